@@ -1,0 +1,44 @@
+using ValvoVex.DMZ.Application.Contracts.Request;
+
+namespace ValvoVex.DMZ.Application.Contracts.Folders.Acls
+{
+    /// <summary>
+    /// Paged, sorted list of a folder's access entries. The defaults are page 1, 25 per page, and
+    /// sorting by "name" ascending.
+    /// </summary>
+    public class FolderAclListRequest : FolderRequest, IPagingRequest, ISortingRequest
+    {
+        private const string DEFAULT_SORT_FIELD = "name";
+        private const string DEFAULT_SORT_DIRECTION = "asc";
+
+        public int Page { get; set; }
+
+        public int PerPage { get; set; }
+
+        public string SortField { get; set; }
+
+        public string SortDirection { get; set; }
+
+        public FolderAclListRequest() :
+            base()
+        {
+            // Set here so that a parameterless instance still has usable paging and sorting.
+            this.SetPaging(1, 25);
+            this.SetSorting(DEFAULT_SORT_FIELD, DEFAULT_SORT_DIRECTION);
+        }
+
+        public FolderAclListRequest(
+            int id,
+            int page = 1,
+            int perPage = 25,
+            string sortField = DEFAULT_SORT_FIELD,
+            string sortDirection = DEFAULT_SORT_DIRECTION)
+            : this()
+        {
+            this.Id = id;
+            // Applied again after this() so that the caller's values replace the defaults.
+            this.SetPaging(page, perPage);
+            this.SetSorting(sortField, sortDirection);
+        }
+    }
+}

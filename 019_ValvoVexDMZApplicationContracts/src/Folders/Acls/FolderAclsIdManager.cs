@@ -1,0 +1,23 @@
+using ValvoVex.DMZ.Application.Contracts.Folders;
+
+namespace ValvoVex.DMZ.Application.Contracts.Folders.Acls
+{
+    /// <summary>
+    /// Whether explicit entries add to inherited ones or replace them.
+    /// </summary>
+    public enum OverrideBehaviourType
+    {
+        AddToInherited,
+        OverrideInherited
+    }
+
+    /// <summary>
+    /// Turns an access entry into a string id and back; ParseId must accept what GetNewId produces.
+    /// </summary>
+    public interface IFolderAclsIdManager
+    {
+        string GetNewId(FolderAclEntry folderAclEntry);
+
+        FolderAclEntry ParseId(string id);
+    }
+}

@@ -1,0 +1,13 @@
+namespace ValvoVex.DMZ.Application.Contracts.Folders
+{
+    /// <summary>
+    /// Which kind of principal an access entry is granted to; 0 means none.
+    /// </summary>
+    public enum FolderAclEntryTypeEnum
+    {
+        None = 0,
+        User = 1,
+        Group = 2,
+        Email = 3
+    }
+}

@@ -1,0 +1,12 @@
+namespace ValvoVex.DMZ.Application.Contracts.Folders
+{
+    /// <summary>
+    /// How a folder takes permissions from its parent: not at all, copied once, or always.
+    /// </summary>
+    public enum FolderInheritPermissionsEnum
+    {
+        None = 0,
+        CopyOnly = 1,//ipCopyOnly
+        Always = 2
+    }
+}

@@ -1,0 +1,44 @@
+using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
+using ValvoVex.DMZ.Application.Contracts.Request;
+
+namespace ValvoVex.DMZ.Application.Contracts.Folders
+{
+    /// <summary>
+    /// Paged, sorted listing of a folder's subfolders, defaulting to page 1, 25 per page, sorted by
+    /// name ascending.
+    /// </summary>
+    public class GetSubfoldersListRequest : IFolderContentListRequest
+    {
+        private const string DEFAULT_SORT_FIELD = "name";
+        private const string DEFAULT_SORT_DIRECTION = "asc";
+
+        public GetSubfoldersListRequest()
+        {
+            this.SetPaging(1, 25);
+            this.SetSorting(DEFAULT_SORT_FIELD, DEFAULT_SORT_DIRECTION);
+        }
+
+        /// <summary>
+        /// The parameterless constructor runs first, so SetPaging and SetSorting are applied twice;
+        /// the second call wins.
+        /// </summary>
+        public GetSubfoldersListRequest(
+            string id,
+            int page = 1, int perPage = 25,
+            string sortField = DEFAULT_SORT_FIELD, string sortDirection = DEFAULT_SORT_DIRECTION
+        ) : this()
+        {
+            this.Id = id;
+            this.SetPaging(page, perPage);
+            this.SetSorting(sortField, sortDirection);
+        }
+
+        public string Id { get; set; }
+        public int Page { get; set; }
+        public int PerPage { get; set; }
+        public string SortField { get; set; }
+        public string SortDirection { get; set; }
+
+        public string Name { get; set; }
+    }
+}

@@ -1,0 +1,8 @@
+namespace ValvoVex.DMZ.Application.Contracts.Folders
+{
+    public enum QuotaLevel
+    {
+        KB,
+        MB
+    }
+}

@@ -1,0 +1,8 @@
+namespace ValvoVex.DMZ.Application.Contracts.Folders
+{
+    public enum ResponseRedirectTypeEnum
+    {
+        RedirectImmediately = 0,
+        RedirectAfter
+    }
+}

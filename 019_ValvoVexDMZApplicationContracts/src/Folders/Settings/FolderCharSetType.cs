@@ -1,0 +1,14 @@
+namespace ValvoVex.DMZ.Application.Contracts.Folders.Settings
+{
+    public enum FolderCharSetType
+    {
+        /// <summary>
+        /// -1 defers to the parent folder setting; 0 means no limits.
+        /// </summary>
+        CheckParentFolder = -1,
+        NoRestrictions = 0,
+        WindowsNtfs,
+        CustomDisallow,
+        CustomAllow
+    }
+}

@@ -1,0 +1,14 @@
+namespace ValvoVex.DMZ.Application.Contracts.Folders.Settings
+{
+    /// <summary>
+    /// Hours, Days and Minutes set a batch interval unit; 0x10 means send at once.
+    /// </summary>
+    public enum FolderNotificationType
+    {
+        None = 0,
+        Hours = 1,
+        Days = 2,
+        Minutes = 3,
+        Immediately = 0x10
+    }
+}

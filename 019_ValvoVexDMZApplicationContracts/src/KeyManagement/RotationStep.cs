@@ -1,0 +1,13 @@
+namespace ValvoVex.DMZ.Application.Contracts.KeyManagement
+{
+    /// <summary>
+    /// Order of rotation steps: files, fields, then a follow-up pass of each.
+    /// </summary>
+    public enum RotationStep : int
+    {
+        Files = 0,
+        Fields = 1,
+        FilesFollowUp = 2,
+        FieldsFollowUp = 3
+    }
+}

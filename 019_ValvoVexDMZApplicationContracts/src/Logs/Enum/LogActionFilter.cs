@@ -1,0 +1,25 @@
+using System;
+
+namespace ValvoVex.DMZ.Application.Contracts.Logs.Enum
+{
+    /// <summary>
+    /// Groups of log actions; the broad ones cover several narrower actions.
+    /// </summary>
+    public enum LogActionFilter
+    {
+        None = 0,
+
+        FileTransfer,   // Upload + Download
+
+        Administration, // UserMaintenance + Reporting + System
+
+        Upload,         // Upload or its subactions
+
+        Download,       // Download or its subactions
+
+        UserMaintenance,
+
+        ContentScanning //Virus Scanning, etc.
+    }
+
+}

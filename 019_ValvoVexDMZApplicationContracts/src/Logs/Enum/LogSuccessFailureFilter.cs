@@ -1,0 +1,14 @@
+using System;
+
+namespace ValvoVex.DMZ.Application.Contracts.Logs.Enum
+{
+    /// <summary>
+    /// Filters log entries by outcome; 0 applies no filter.
+    /// </summary>
+    public enum LogSuccessFailureFilter
+    {
+        None = 0,
+        Success = 1,
+        Error = 2
+    }
+}

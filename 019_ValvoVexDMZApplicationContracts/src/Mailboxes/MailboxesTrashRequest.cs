@@ -1,0 +1,10 @@
+using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
+
+namespace ValvoVex.DMZ.Application.Contracts.Mailboxes
+{
+    /// <summary>
+    /// Carries no fields, because the operation is not selected by any argument.
+    /// </summary>
+    public class MailboxesTrashRequest : IRequest
+    { }
+}

@@ -1,0 +1,14 @@
+namespace ValvoVex.DMZ.Application.Contracts.Packages
+{
+    /// <summary>
+    /// Reply limits: all allowed, no reply-all, or no replies.
+    /// </summary>
+    public enum NoReplyEnum
+    {
+        AllowAll = 0,
+
+        DenyReplyAll = 1,
+
+        DenyAllReplies = 2
+    }
+}

@@ -1,0 +1,14 @@
+namespace ValvoVex.DMZ.Application.Contracts.Packages
+{
+    /// <summary>
+    /// Stored package kind; drafts and templates are not sent.
+    /// </summary>
+    public enum PackageType
+    {
+        General = 0,
+
+        Draft = 1,
+
+        Template = 2
+    }
+}

@@ -1,0 +1,13 @@
+namespace ValvoVex.DMZ.Application.Contracts.Packages.Recipient
+{
+    /// <summary>
+    /// Unreg recipients use contact ids with the unreg_ prefix.
+    /// </summary>
+    public enum RecipientType
+    {
+        User,
+        Group,
+        Unreg,
+        Unverified
+    }
+}

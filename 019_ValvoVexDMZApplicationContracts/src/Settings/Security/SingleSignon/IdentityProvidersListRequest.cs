@@ -1,0 +1,28 @@
+using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
+using ValvoVex.DMZ.Application.Contracts.Request;
+
+namespace ValvoVex.DMZ.Application.Contracts.Settings.Security.SingleSignon;
+
+/// <summary>
+/// Defaults to sorting by name, ascending.
+/// </summary>
+public class IdentityProvidersListRequest : IPagingRequest, IRequest, ISortingRequest
+{
+    private const string DEFAULT_SORT_FIELD = "name";
+    private const string DEFAULT_SORT_DIRECTION = "asc";     
+
+    public string SortField { get; set;  } = DEFAULT_SORT_FIELD;
+    public string SortDirection { get; set;  } = DEFAULT_SORT_DIRECTION;
+    /// <summary>
+    /// -1 means no organisation was given; the handler decides what that selects.
+    /// </summary>
+    public int OrgId { get; set;  } = -1;
+    public IdentityProvidersListRequest() => this.SetPaging();
+    /// <summary>
+    /// Runs the parameterless constructor, then applies the given paging.
+    /// </summary>
+    public IdentityProvidersListRequest(int page = 1, int perPage = 25) : this() => this.SetPaging(page, perPage);
+
+    public int Page { get; set; }
+    public int PerPage { get; set; }
+}

@@ -1,0 +1,16 @@
+using System;
+
+namespace ValvoVex.DMZ.Application.Contracts.Users.Enum
+{
+    public enum UserPermissionType
+    {
+        /// <summary>
+        /// Values rise with privilege, from 6 to 40.
+        /// </summary>
+        TemporaryUser = 6,
+        User = 10,
+        FileAdmin = 20,
+        Admin = 30,
+        SysAdmin = 40
+    }
+}

@@ -1,0 +1,18 @@
+namespace ValvoVex.DMZ.Core
+{
+    /// <summary>
+    /// Kinds of storage the file system can be kept on
+    /// </summary>
+    public enum FilesystemTypes
+    {
+        /// <summary>
+        /// Local Windows file system
+        /// </summary>
+        Windows,
+
+        /// <summary>
+        /// Azure block blob storage
+        /// </summary>
+        AzureBlockBlob
+    }
+}

@@ -1,0 +1,26 @@
+namespace ValvoVex.DMZ.XferStatusServer
+{
+    partial class XferStatusService
+    {
+        private System.ComponentModel.IContainer components = null;
+
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing && (components != null))
+            {
+                components.Dispose();
+            }
+            base.Dispose(disposing);
+        }
+
+        #region Component Designer generated code
+
+        private void InitializeComponent()
+        {
+            components = new System.ComponentModel.Container();
+            this.ServiceName = "ValvoVex Transfer Status Server";
+        }
+
+        #endregion
+    }
+}

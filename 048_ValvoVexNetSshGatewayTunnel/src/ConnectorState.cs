@@ -1,0 +1,11 @@
+namespace ValvoVex.Net.Ssh.GatewayTunnel
+{
+	public enum ConnectorState
+	{
+		Stopping,
+		Stopped,
+		Starting,
+		Started,
+		Error
+	}
+}

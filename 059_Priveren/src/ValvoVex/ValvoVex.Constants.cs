@@ -1,0 +1,17 @@
+namespace ValvoVex
+{
+    /// <summary>ValvoVex constants available to all solution assemblies</summary>
+    public class AssemblyConstants
+    {
+        public const string COMPANY_NAME = "Contoso Ltd";
+        public const string COPYRIGHT = "Copyright © 2001-2021 Contoso Ltd" +
+                        " and/or one of its subsidiaries or affiliates. All rights reserved.";
+        public const string TRADEMARK = "ValvoVex is a trademark of Contoso Ltd";
+        public const string PRODUCT_NAME_DMZ = "ValvoVex Transfer";
+        /// <summary>
+        /// Const values are compiled into every assembly that references them, so rebuild all of
+        /// those assemblies after changing any value here.
+        /// </summary>
+        public const string PRODUCT_VERSION = "13.0.3.41";
+    }
+}

@@ -1,0 +1,29 @@
+using ValvoVex.DMZ.Application.Contracts.Folders;
+using ValvoVex.DMZ.WebApi.Infrastructure.Attributes;
+
+namespace ValvoVex.DMZ.WebApi.Models.Folders
+{
+    /// <summary>
+    ///     Defines the <see cref="BaseUpdateFolderAclEntryRequestModel" />
+    /// </summary>
+    public class BaseUpdateFolderAclEntryRequestModel
+    {
+
+        /// <summary>
+        ///     Gets or sets the Type
+        /// </summary>
+        [SwaggerIncludeEnumValue(FolderAclEntryTypeEnum.User)]
+        [SwaggerIncludeEnumValue(FolderAclEntryTypeEnum.Group)]
+        public FolderAclEntryTypeEnum? Type { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the Id
+        /// </summary>
+        public string Id { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the Permissions
+        /// </summary>
+        public FolderAclPermissionsModel Permissions { get; set; }
+    }
+}

@@ -1,0 +1,40 @@
+using ValvoVex.DMZ.Application.Contracts.Folders.Acls;
+
+namespace ValvoVex.DMZ.WebApi.Models.Folders
+{
+    /// <summary>
+    ///     Defines the <see cref="FolderShareAclPermissionsModel" />
+    /// </summary>
+    public class FolderShareAclPermissionsModel : IFolderShareAclPermissions
+    {
+        /// <summary>
+        ///     Gets or sets a value indicating whether this ReadFiles
+        /// </summary>
+        public bool ReadFiles { get; set; }
+
+        /// <summary>
+        ///     Gets or sets a value indicating whether this WriteFiles
+        /// </summary>
+        public bool WriteFiles { get; set; }
+
+        /// <summary>
+        ///     Gets or sets a value indicating whether this DeleteFiles
+        /// </summary>
+        public bool DeleteFiles { get; set; }
+
+        /// <summary>
+        ///     Gets or sets a value indicating whether this ListFiles
+        /// </summary>
+        public bool ListFiles { get; set; }
+
+        /// <summary>
+        ///     Gets or sets a value indicating whether this Notify
+        /// </summary>
+        public bool Notify { get; set; }
+
+        /// <summary>
+        ///     Gets or sets a value indicating whether this ListUsers
+        /// </summary>
+        public bool ListUsers { get; set; }
+    }
+}

@@ -1,0 +1,101 @@
+using System;
+using ValvoVex.DMZ.Application.Contracts.Organizations;
+
+namespace ValvoVex.DMZ.WebApi.Models.Organizations
+{
+    /// <summary>
+    ///     Defines the <see cref="OrgDetailedModel" />
+    /// </summary>
+    public class OrgDetailedModel : SimpleOrgModel
+    {
+        /// <summary>
+        ///     Gets or sets the ShortName
+        /// </summary>
+        public string ShortName { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the Language
+        /// </summary>
+        public string Language { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the FormattingLocale
+        /// </summary>
+        public string FormattingLocale { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the SecurityBanner
+        /// </summary>
+        public string SecurityBanner { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the SecurityNotice
+        /// </summary>
+        public string SecurityNotice { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the SecurityNoticeStamp
+        /// </summary>
+        public DateTime? SecurityNoticeStamp { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the SecurityNoticeRequired
+        /// </summary>
+        public SecurityNoticeRequirementEnum SecurityNoticeRequired { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the TechInfo
+        /// </summary>
+        public string TechInfo { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the TechName
+        /// </summary>
+        public string TechName { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the TechPhone
+        /// </summary>
+        public string TechPhone { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the TechEmail
+        /// </summary>
+        public string TechEmail { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the InformationLink
+        /// </summary>
+        public string InformationLink { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the InformationLinkName
+        /// </summary>
+        public string InformationLinkName { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the ContactLink
+        /// </summary>
+        public string ContactLink { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the ContactLinkName
+        /// </summary>
+        public string ContactLinkName { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the AllowPassChangeRequests
+        /// </summary>
+        public bool AllowPassChangeRequests { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the BaseURL
+        /// </summary>
+        public string BaseURL { get; set; }
+
+        /// <summary>
+        ///     Gets or sets the Notes
+        /// </summary>
+        public string Notes { get; set; }
+    }
+}

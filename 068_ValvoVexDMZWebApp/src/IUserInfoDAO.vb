@@ -1,0 +1,3 @@
+Public Interface IUserInfoDAO
+    Function GetHomeFolder(userId As String) As FolderDto
+End Interface

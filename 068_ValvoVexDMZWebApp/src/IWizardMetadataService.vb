@@ -1,0 +1,3 @@
+Public Interface IWizardMetadataService
+    Function GetWizardMetadata(userId As String) As WizardMetadataDto
+End Interface
