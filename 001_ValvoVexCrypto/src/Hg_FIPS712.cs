@@ -62,6 +62,7 @@ namespace ValvoVex.Crypto
 		public enum MC_ERROR
 		{
 			MC_ERROR_NONE                    = 0,
+			MC_ERROR_NO_ERROR                = MC_ERROR_NONE,
 			MC_ERROR_DISABLED				 = 31400,
 			MC_ERROR_UNLICENSED              = 31402,
 			MC_ERROR_BAD_CONTEXT             = 31403,
