@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using ValvoVex.DMZ.Application.Contracts.Files;
 using ValvoVex.DMZ.Application.Contracts.Folders;
+using ValvoVex.DMZ.Application.Contracts.Folders.Acls;
 using ValvoVex.DMZ.Application.Contracts.Groups;
 using ValvoVex.DMZ.Application.Contracts.Org;
 using ValvoVex.DMZ.Application.Contracts.Result;

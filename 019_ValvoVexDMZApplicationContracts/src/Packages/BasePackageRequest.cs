@@ -1,7 +1,6 @@
 using ValvoVex.DMZ.Application.Contracts.Files;
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
 using ValvoVex.DMZ.Application.Contracts.Packages.Recipient;
-using ValvoVex.DMZ.Application.Contracts.Util.HtmlCrlf.Dto;
 using System.Collections.Generic;
 
 namespace ValvoVex.DMZ.Application.Contracts.Packages

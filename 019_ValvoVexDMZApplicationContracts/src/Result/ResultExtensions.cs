@@ -121,7 +121,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Result
             result.SortedFields.Add(new SortFieldDto
             {
                 SortField = sortField,
-                SortDirection = isAscending ? SortDirectionEnum.Ascending : SortDirectionEnum.Descending
+                SortDirection = isAscending ? SortDirectionEnum.asc : SortDirectionEnum.desc
             });
         }
     }

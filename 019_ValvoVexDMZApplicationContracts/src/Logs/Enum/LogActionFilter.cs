@@ -8,6 +8,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Logs.Enum
     public enum LogActionFilter
     {
         None = 0,
+        Default = None,
 
         FileTransfer,   // Upload + Download
 

@@ -9,6 +9,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Logs.Enum
     public enum LogSizeComparisonFilter
     {
         None = 0,
+        Default = None,
         LargerOrEqual = 1,
         SmallerOrEqual = -1
     }

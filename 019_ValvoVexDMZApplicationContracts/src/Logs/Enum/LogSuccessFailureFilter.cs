@@ -8,6 +8,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Logs.Enum
     public enum LogSuccessFailureFilter
     {
         None = 0,
+        Default = None,
         Success = 1,
         Error = 2
     }

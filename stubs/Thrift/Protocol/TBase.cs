@@ -1,0 +1,14 @@
+// Stand-in for the old synchronous Apache Thrift C# runtime (the "Thrift" assembly the generated
+// code of this project was written against). ApacheThrift 0.25 on NuGet is async-only, so this holds
+// only the members the tree calls, written from those callers: binary protocol over TCP.
+
+namespace Thrift.Protocol
+{
+    /// <summary>A generated struct: reads and writes itself through a protocol.</summary>
+    public interface TBase
+    {
+        void Read(TProtocol iprot);
+
+        void Write(TProtocol oprot);
+    }
+}
