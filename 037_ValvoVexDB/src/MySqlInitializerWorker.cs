@@ -276,7 +276,8 @@ namespace ValvoVex.DB
                     // NTEXT; columns with no character set pass an empty string.
                     tempcol.ColumnType = GetDataTypeEnumFromString(dr.GetString(1), dr.IsDBNull(6) ? string.Empty : dr.GetString(6));
                     tempcol.AllowNull = dr.GetString(3) == "YES";
-                    tempcol.DefaultValue = dr.IsDBNull(4) ? null : dr.GetString(4);
+                    // MariaDB reports "no default" as the text NULL and string defaults in quotes.
+                    tempcol.DefaultValue = dr.IsDBNull(4) || dr.GetString(4) == "NULL" ? null : dr.GetString(4).Trim('\'');
                     tempcol.AutoIncrement = dr.GetString(5).Contains("auto_increment");
                     if (!dr.IsDBNull(2))
                         tempcol.CharLen = dr.GetInt32(2);
