@@ -47,7 +47,7 @@ namespace InstDBCheckApp
             parms.TryGetValue("debugfile", out debugFile);
             string valvovexApplicationString;
             parms.TryGetValue("application", out valvovexApplicationString);
-            Application valvovexApplication = Application.MIT;
+            Application valvovexApplication = Application.Transfer;
             // Matching ignores case. When the value is missing or unrecognized, TryParse still
             // assigns the out variable: it gets the zero value of Application, whatever the
             // initializer above held.

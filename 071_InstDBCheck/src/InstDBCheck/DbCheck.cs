@@ -162,7 +162,7 @@ namespace InstDBCheck
 
 						// The free-space warning is raised only for SQL Server, and only together
 						// with the many-changes warning.
-						if (checker.GetDatabaseType().Equals(DatabaseType.MSSQLServer))
+						if (checker.GetDatabaseType().Equals(DatabaseType.SqlServer))
 						{
 							issues.Add(new DbCheckIssue() { Status = DbCheckIssueStatus.Warning, Type = DbCheckIssueType.FreeSpaceRequired });
 						}
