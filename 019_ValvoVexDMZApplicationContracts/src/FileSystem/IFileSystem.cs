@@ -10,7 +10,13 @@ namespace ValvoVex.DMZ.Application.Contracts.FileSystem
     public enum FileTimestampType
     {
         Created,
-        LastModified
+        LastModified,
+
+        // Names the file systems and tasks use for the same timestamps.
+        Uploaded = Created,
+        CreatedAt = Created,
+        Modified = LastModified,
+        CreatedOrModified = LastModified
     }
 
     /// <summary>

@@ -12,5 +12,18 @@ namespace ValvoVex.DMZ.Application.Contracts.KeyManagement
         RotationPaused = 4,
         RotationOffSchedule = 5,
         RotationComplete = 6,
+
+        // Names the key management service uses for the same states.
+        Undefined = None,
+        NotRotating = None,
+        EstimatingEncryption = EstimateInProgress,
+        EstimatedEncryption = EstimateAvailable,
+        EncryptingOnSchedule = RotationInProgress,
+        Paused = RotationPaused,
+        PausedOffSchedule = RotationPaused,
+        OffHours = RotationOffSchedule,
+        PausedOnSchedule = RotationOffSchedule,
+        RotationScheduledPaused = RotationOffSchedule,
+        FinishingEncryption = RotationComplete,
     }
 }

@@ -8,6 +8,12 @@ namespace ValvoVex.DMZ.Application.Contracts.KeyManagement
         Files = 0,
         Fields = 1,
         FilesFollowUp = 2,
-        FieldsFollowUp = 3
+        FieldsFollowUp = 3,
+
+        // Names the key management service uses for the same steps.
+        EncryptedFilesInitial = Files,
+        PreviousPublicKeyUpdate = Fields,
+        EncryptedFilesFollowUp = FilesFollowUp,
+        PreviousPublicKeyUpdateFollowUp = FieldsFollowUp
     }
 }
