@@ -7,6 +7,14 @@ namespace ValvoVex.DMZ.Application.Contracts
     {
         LocalEncryptedFileSystem,
         AzureBlobs,
-        ValvoVexEncryptedAzureBlobs
+        ValvoVexEncryptedAzureBlobs,
+
+        // Names the access checker and handlers use; each is the storage set-up that the
+        // checker's case of that name refuses.
+        LocalOrSharedDisk = LocalEncryptedFileSystem,
+        Encrypted = AzureBlobs,
+        Vfs = AzureBlobs,
+        UserSpecific = AzureBlobs,
+        ClearText = ValvoVexEncryptedAzureBlobs
     }
 }

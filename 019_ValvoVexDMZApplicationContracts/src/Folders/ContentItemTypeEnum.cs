@@ -6,6 +6,9 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders
     public enum ContentItemTypeEnum
     {
         Folder,
-        File
+        File,
+
+        // Names other parts use for the same values.
+        Doc = File
     }
 }

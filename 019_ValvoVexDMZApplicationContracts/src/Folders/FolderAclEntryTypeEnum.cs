@@ -8,6 +8,9 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders
         None = 0,
         User = 1,
         Group = 2,
-        Email = 3
+        Email = 3,
+
+        // Names other parts use for the same values.
+        Undefined = None
     }
 }

@@ -7,6 +7,9 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders
     {
         None = 0,
         CopyOnly = 1,//ipCopyOnly
-        Always = 2
+        Always = 2,
+
+        // Names other parts use for the same values.
+        InPlace = Always
     }
 }

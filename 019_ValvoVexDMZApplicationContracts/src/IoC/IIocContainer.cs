@@ -13,7 +13,13 @@ namespace ValvoVex.DMZ.Application.Contracts.IoC
         Transient = 0,
         PerWebRequest,
         Singleton,
-        PerWebRequestOrAsync
+        PerWebRequestOrAsync,
+
+        // Names other parts use for the same values.
+        WebRequest = PerWebRequest,
+        Scope = PerWebRequest,
+        Scoped = PerWebRequest,
+        Hybrid = PerWebRequestOrAsync
     }
 
     /// <summary>

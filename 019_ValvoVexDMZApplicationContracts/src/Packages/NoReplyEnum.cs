@@ -9,6 +9,9 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages
 
         DenyReplyAll = 1,
 
-        DenyAllReplies = 2
+        DenyAllReplies = 2,
+
+        // Names other parts use for the same values.
+        EnableRepliesAndForwards = AllowAll
     }
 }

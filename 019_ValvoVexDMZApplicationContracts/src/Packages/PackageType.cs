@@ -9,6 +9,11 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages
 
         Draft = 1,
 
-        Template = 2
+        Template = 2,
+
+        // Names other parts use for the same values.
+        Package = General,
+        ServerReceived = General,
+        Saved = Template
     }
 }

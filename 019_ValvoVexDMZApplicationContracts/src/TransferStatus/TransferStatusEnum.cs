@@ -8,7 +8,13 @@ namespace ValvoVex.DMZ.Application.Contracts.TransferStatus
         Failed = 0,
         Stalled = 1,
         Active = 2,
-        Completed = 3
+        Completed = 3,
+
+        // Used by other parts, with no counterpart above.
+        Undefined = -1,
+
+        // Names other parts use for the same values.
+        Complete = Completed
     }
 
     public enum TransferModuleEnum
@@ -20,6 +26,17 @@ namespace ValvoVex.DMZ.Application.Contracts.TransferStatus
         FTP = 1,
         SSH = 2,
         ISAPI = 3,
-        REST = 4
+        REST = 4,
+
+        // Names other parts use for the same values.
+        Ftp = FTP,
+        Ssh = SSH,
+        Http = ISAPI,
+        WebApp = ISAPI,
+        WebClient = ISAPI,
+        FileLibrary = ISAPI,
+        DownloadFile = ISAPI,
+        Draft = ISAPI,
+        Rest = REST
     }
 }

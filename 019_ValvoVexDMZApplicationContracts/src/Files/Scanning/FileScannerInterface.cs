@@ -7,7 +7,18 @@ namespace ValvoVex.DMZ.Application.Contracts.Files.Scanning
     {
         Unknown,
         AntiVirus,
-        DLP
+        DLP,
+
+        // Names other parts use for the same values.
+        Undefined = Unknown,
+        Content = AntiVirus,
+        AntivirusScan = AntiVirus,
+        MALWARE_SCAN = AntiVirus,
+        DataLoss = DLP,
+        DataLeakagePrevention = DLP,
+        DLP_SCAN = DLP,
+        DRM_SCAN = DLP,
+        CustomScan = DLP
     }
 
     /// <summary>

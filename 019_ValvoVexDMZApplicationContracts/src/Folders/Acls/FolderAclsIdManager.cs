@@ -8,7 +8,10 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders.Acls
     public enum OverrideBehaviourType
     {
         AddToInherited,
-        OverrideInherited
+        OverrideInherited,
+
+        // Names other parts use for the same values.
+        Overwrite = OverrideInherited
     }
 
     /// <summary>

@@ -9,6 +9,13 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders.Settings
         NoRestrictions = 0,
         WindowsNtfs,
         CustomDisallow,
-        CustomAllow
+        CustomAllow,
+
+        // Names other parts use for the same values.
+        Limited = CustomAllow,
+        Custom = CustomDisallow,
+
+        // Used by other parts, with no counterpart above.
+        UnicodeNoDotDashSpace = 4
     }
 }

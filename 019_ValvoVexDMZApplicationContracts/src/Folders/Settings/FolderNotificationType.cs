@@ -9,6 +9,9 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders.Settings
         Hours = 1,
         Days = 2,
         Minutes = 3,
-        Immediately = 0x10
+        Immediately = 0x10,
+
+        // Names other parts use for the same values.
+        Off = None
     }
 }

@@ -7,6 +7,10 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages.Recipient
     {
         To,
         CC,
-        BCC
+        BCC,
+
+        // Names other parts use for the same values.
+        Cc = CC,
+        Bcc = BCC
     }
 }

@@ -8,6 +8,9 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages.Recipient
         User,
         Group,
         Unreg,
-        Unverified
+        Unverified,
+
+        // Names other parts use for the same values.
+        UnRegistered = Unreg
     }
 }

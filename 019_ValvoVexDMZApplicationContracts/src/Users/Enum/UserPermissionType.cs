@@ -11,6 +11,17 @@ namespace ValvoVex.DMZ.Application.Contracts.Users.Enum
         User = 10,
         FileAdmin = 20,
         Admin = 30,
-        SysAdmin = 40
+        SysAdmin = 40,
+
+        // Used by other parts, with no counterpart above.
+        Anonymous = 0,
+
+        // Names other parts use for the same values.
+        Guest = TemporaryUser,
+        StandardUser = User,
+        Auditor = FileAdmin,
+        OrgAdmin = Admin,
+        CanSend = Admin,
+        SuperUser = SysAdmin
     }
 }

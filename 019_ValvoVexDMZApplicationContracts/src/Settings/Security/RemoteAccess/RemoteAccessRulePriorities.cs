@@ -7,6 +7,10 @@ namespace ValvoVex.DMZ.Application.Contracts.Settings.Security.RemoteAccess
         /// </summary>
         Highest = 0,
         Middle = 1,
-        Lowest = 2
+        Lowest = 2,
+
+        // Names other parts use for the same values.
+        High = Middle,
+        Low = Lowest
     }
 }
