@@ -110,6 +110,15 @@ namespace Microsoft.Web.Administration
             return loc;
         }
 
+        public string[] GetLocationPaths()
+        {
+            return File.Doc.DocumentElement.ChildNodes.OfType<XmlElement>()
+                .Where(e => e.Name == "location").Select(e => e.GetAttribute("path")).ToArray();
+        }
+
+        /// <summary>The section groups this file declares (no parent files stand behind it here).</summary>
+        public SectionGroup GetEffectiveSectionGroup() => RootSectionGroup;
+
         public SectionGroup RootSectionGroup => new SectionGroup(this, File.Child(File.Doc.DocumentElement, "configSections"));
     }
 
@@ -378,6 +387,12 @@ namespace Microsoft.Web.Administration
 
         public T this[int index] => Items[index];
 
+        public bool AllowsAdd => true;
+
+        public bool AllowsClear => true;
+
+        public bool AllowsRemove => true;
+
         public T CreateElement() => CreateElement(ItemTag);
 
         public T CreateElement(string elementTagName) => Wrap(File.NewElement(elementTagName));
@@ -498,6 +513,24 @@ namespace Microsoft.Web.Administration
         {
             get => xml.GetAttribute("type");
             set => xml.SetAttribute("type", value);
+        }
+
+        public string AllowDefinition
+        {
+            get => xml.HasAttribute("allowDefinition") ? xml.GetAttribute("allowDefinition") : "Everywhere";
+            set => xml.SetAttribute("allowDefinition", value);
+        }
+
+        public string AllowLocation
+        {
+            get => xml.HasAttribute("allowLocation") ? xml.GetAttribute("allowLocation") : "true";
+            set => xml.SetAttribute("allowLocation", value);
+        }
+
+        public bool RequirePermission
+        {
+            get => !string.Equals(xml.GetAttribute("requirePermission"), "false", StringComparison.OrdinalIgnoreCase);
+            set => xml.SetAttribute("requirePermission", value ? "true" : "false");
         }
 
         public string OverrideModeDefault

@@ -50,6 +50,22 @@ namespace Microsoft.Web.Administration
 
         public Configuration GetApplicationHostConfiguration() => appHost;
 
+        /// <summary>administration.config beside applicationHost.config.</summary>
+        public Configuration GetAdministrationConfiguration() => Beside("administration.config");
+
+        /// <summary>redirection.config beside applicationHost.config.</summary>
+        public Configuration GetRedirectionConfiguration() => Beside("redirection.config");
+
+        private Configuration Beside(string fileName)
+        {
+            if (!webConfigs.TryGetValue("|" + fileName, out Configuration c))
+            {
+                c = new Configuration(() => new ConfigFile(Path.Combine(Path.GetDirectoryName(Path.GetFullPath(appHost.File.FilePath)), fileName)));
+                webConfigs["|" + fileName] = c;
+            }
+            return c;
+        }
+
         public Configuration GetWebConfiguration(string siteName) => GetWebConfiguration(siteName, "/");
 
         public Configuration GetWebConfiguration(string siteName, string virtualPath)
@@ -133,7 +149,7 @@ namespace Microsoft.Web.Administration
         }
     }
 
-    public sealed class WorkerProcess
+    public sealed class WorkerProcess : ConfigurationElement
     {
         public int ProcessId { get; internal set; }
 
@@ -283,6 +299,16 @@ namespace Microsoft.Web.Administration
                 string ip = info.Substring(0, first);
                 IPAddress address = ip == "*" || ip.Length == 0 ? IPAddress.Any : IPAddress.Parse(ip.Trim('[', ']'));
                 return new IPEndPoint(address, port);
+            }
+        }
+
+        /// <summary>True for bindings in the IP:port:host form (http, https and ftp).</summary>
+        public bool IsIPPortHostBinding
+        {
+            get
+            {
+                string[] parts = (BindingInformation ?? string.Empty).Split(':');
+                return parts.Length >= 3 && int.TryParse(parts[parts.Length - 2], out int _);
             }
         }
 
@@ -472,6 +498,22 @@ namespace Microsoft.Web.Administration
             }
         }
 
+        public long QueueLength
+        {
+            get => GetLong("queueLength", 1000);
+            set => SetAttributeValue("queueLength", value);
+        }
+
+        public ApplicationPoolCpu Cpu
+        {
+            get
+            {
+                ApplicationPoolCpu c = new ApplicationPoolCpu();
+                c.Bind(Config, File.Child(Xml, "cpu"));
+                return c;
+            }
+        }
+
         public ApplicationPoolRecycling Recycling
         {
             get
@@ -512,6 +554,10 @@ namespace Microsoft.Web.Administration
             get => GetString("password", string.Empty);
             set => SetAttributeValue("password", value);
         }
+    }
+
+    public sealed class ApplicationPoolCpu : ConfigurationElement
+    {
     }
 
     public sealed class ApplicationPoolRecycling : ConfigurationElement
