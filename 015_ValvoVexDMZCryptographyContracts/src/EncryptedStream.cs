@@ -17,7 +17,11 @@ namespace ValvoVex.DMZ.Cryptography.Contracts
         public enum CryptoMode
         {
             Encryption,
-            Decryption
+            Decryption,
+            Encrypt = Encryption,
+            Decrypt = Decryption,
+            Write = Encryption,
+            Read = Decryption
         }
 
         private readonly CryptoMode _mode;
@@ -33,17 +37,17 @@ namespace ValvoVex.DMZ.Cryptography.Contracts
         private bool _readComplete;
         private bool _finished;
 
-        public EncryptedStream(FileHeaderStream baseStream, IEncryptedMessageHeader header, ISymmetricAlgorithmFactory symmetricAlgorithmFactory, IHashAlgorithmFactory hashAlgorithmFactory, CryptoMode mode)
+        public EncryptedStream(FileHeaderStream baseStream, IEncryptedMessageHeader encryptedMessageHeader, ISymmetricAlgorithmFactory symmetricAlgorithmFactory, IHashAlgorithmFactory hashAlgorithmFactory, CryptoMode cryptoMode)
         {
-            _mode = mode;
+            _mode = cryptoMode;
             _baseStream = baseStream;
-            _header = header;
+            _header = encryptedMessageHeader;
             _hashAlg = hashAlgorithmFactory.GetSha1();
             // The header must know the hash size before it is first written. HashSize is in bits,
             // so 160 becomes 20 bytes.
             _header.MessageHashLength = _hashAlg.HashSize / 8;
 
-            switch (mode)
+            switch (cryptoMode)
             {
                 case CryptoMode.Encryption:
                     if (!baseStream.CanWrite) throw new ArgumentException("Must be able to write to stream.");
@@ -77,7 +81,7 @@ namespace ValvoVex.DMZ.Cryptography.Contracts
                     break;
 
                 default:
-                    throw new ArgumentException(string.Format("Unexpected CryptoMode value {0}", mode), nameof(mode));
+                    throw new ArgumentException(string.Format("Unexpected CryptoMode value {0}", cryptoMode), nameof(cryptoMode));
             }
 
             // Each buffer holds exactly one block. Read, Write and Finish all depend on these
