@@ -5,7 +5,7 @@ using ValvoVex.DMZ.Crosscutting.Contracts.Settings;
 
 namespace ValvoVex.DMZ.Core
 {
-    public class CoreConfigurationProvider : IConfigurationProvider
+    public class DefaultConfigurationProvider : IConfigurationProvider
     {
 
         public T GetConfiguration<T>() where T : class

@@ -12,7 +12,17 @@ namespace ValvoVex.DMZ.Core
     /// <summary>
     /// Provides a number of methods for data encryption, decryption, and hashing.
     /// </summary>
-    public static class Cryptography
+    namespace Cryptography
+    {
+    using ValvoVex.DMZ.Cryptography.Contracts;
+    using ValvoVex.Crypto.Contracts;
+    using ValvoVex.DMZ.Core.Cryptography.Providers.ValvoVex;
+    using static ValvoVex.DMZ.Core.Cryptography.CryptographyCommon;
+
+    /// <summary>
+    /// State and helpers that Encryption, Hashing and RNG share.
+    /// </summary>
+    public static partial class CryptographyCommon
     {
 
         /// <summary>
@@ -34,12 +44,12 @@ namespace ValvoVex.DMZ.Core
         /// <summary>
         /// Provides one-time static initialization for this class.
         /// </summary>
-        static Cryptography()
+        static CryptographyCommon()
         {
             orgkeyprovider = null;
             ANSIEncoding = Encoding.GetEncoding("ISO-8859-1");
             UTF8Encoding = Encoding.UTF8;
-            SetOrgKeyProvider(new OrgKeyRegistryProvider());
+            SetOrgKeyProvider(new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()));
         }
 
         public static void SetLicenseKey(string Key)
@@ -50,21 +60,21 @@ namespace ValvoVex.DMZ.Core
 
         /* ************** private utility methods ******************** */
 
-        static byte[] texttobytes_utf8(string text) { return texttobytes(text, UTF8Encoding); }
-        static byte[] texttobytes_latin1(string text) { return texttobytes(text, ANSIEncoding); }
-        static byte[] texttobytes(string text, Encoding enc)
+        internal static byte[] texttobytes_utf8(string text) { return texttobytes(text, UTF8Encoding); }
+        internal static byte[] texttobytes_latin1(string text) { return texttobytes(text, ANSIEncoding); }
+        internal static byte[] texttobytes(string text, Encoding enc)
         {
             return enc.GetBytes(text);
         }
 
-        static string bytestotext_utf8(byte[] bytes) { return bytestotext(bytes, UTF8Encoding); }
-        static string bytestotext_latin1(byte[] bytes) { return bytestotext(bytes, ANSIEncoding); }
-        static string bytestotext(byte[] bytes, Encoding enc)
+        internal static string bytestotext_utf8(byte[] bytes) { return bytestotext(bytes, UTF8Encoding); }
+        internal static string bytestotext_latin1(byte[] bytes) { return bytestotext(bytes, ANSIEncoding); }
+        internal static string bytestotext(byte[] bytes, Encoding enc)
         {
             return enc.GetString(bytes);
         }
 
-        static byte[] getsecret(string type)
+        internal static byte[] getsecret(string type)
         {
             switch (type)
             {
@@ -82,6 +92,7 @@ namespace ValvoVex.DMZ.Core
                 default: return null;
             }
         }
+    }
 
         /// <summary>
         /// This class provides methods for data encryption and decryption.
@@ -92,7 +103,7 @@ namespace ValvoVex.DMZ.Core
         /// but performance will be terrible because it has to be byte copied around quite a bit.
         /// There's probably some optimization to be done here.</para>
         /// </summary>
-        public static class Encryption
+        public static partial class Encryption
         {
             private const int MAX_KEY_BYTES = 256/8;
             private const byte ENC_STRING_HEADER_MAGIC = 0xE0;
@@ -127,7 +138,7 @@ namespace ValvoVex.DMZ.Core
                 //  Encrypt the message
                 //
                 byte[] chunk;
-                using (Aes aes = new AesValvoVexCrypto(micryptokey))
+                using (SymmetricAlgorithm aes = new AesValvoVexCrypto(micryptokey))
                 {
                     aes.Key = key;
                     aes.IV = iv;
@@ -252,7 +263,7 @@ namespace ValvoVex.DMZ.Core
                 //  Decrypt the message
                 //
                 byte[] pt;
-                using (Aes aes = new AesValvoVexCrypto(micryptokey))
+                using (SymmetricAlgorithm aes = new AesValvoVexCrypto(micryptokey))
                 {
                     aes.Key = Key;
                     aes.IV = iv;
@@ -372,7 +383,7 @@ namespace ValvoVex.DMZ.Core
                 try
                 {
                     FileHeaderStream stream = fileSystem.OpenWrite(dataFilePath);
-                    return new EncryptedStream(((OrgFolder)dataFilePath.Folder).OrgId, stream, EncryptedStream.CryptoMode.Encryption);
+                    return new ValvoVexFileEncryptionStreamFactory().GetEncryptionStream(stream, orgkeyprovider.GetOrgKey(((OrgFolder)dataFilePath.Folder).OrgId));
                 }
                 catch (Exception e)
                 {
@@ -418,7 +429,7 @@ namespace ValvoVex.DMZ.Core
                 try
                 {
                     FileHeaderStream stream = fileSystem.OpenRead(filePath);
-                    return new EncryptedStream(((OrgFolder)filePath.Folder).OrgId, stream, EncryptedStream.CryptoMode.Decryption);
+                    return new ValvoVexFileEncryptionStreamFactory().GetDecryptionStream(stream, orgkeyprovider.GetBaseKeyProvider(((OrgFolder)filePath.Folder).OrgId));
                 }
                 catch (Exception e)
                 {
@@ -502,6 +513,7 @@ namespace ValvoVex.DMZ.Core
 
 
 
+#if ENCRYPTEDSTREAM_V1 // the first EncryptedStream; 015's EncryptedStream is the one built
             /// <summary>
             /// This class provides a cryptostream that you can use to wrap encryption and decryption
             /// streams.  It provides access to the appropriate encryption and decryption methods, and
@@ -896,6 +908,7 @@ namespace ValvoVex.DMZ.Core
                     return header;
                 }
             }
+#endif
         }
         /// <summary>
         ///  This class encapsulates the computation of SHA-[0-512]/MD5 hashes or HMAC hashes, returning the results as either
@@ -918,7 +931,9 @@ namespace ValvoVex.DMZ.Core
                 SHA1 = 4,
                 SHA256 = 6,
                 SHA384 = 7,
-                SHA512 = 8
+                SHA512 = 8,
+                // the names the newer callers use
+                Md5 = MD5, Sha1 = SHA1, Sha256 = SHA256, Sha384 = SHA384, Sha512 = SHA512
             }
             /// <summary>
             /// Computes the raw hash of the provided bytes using the Algorithm specified.
@@ -934,7 +949,7 @@ namespace ValvoVex.DMZ.Core
                 }
             }
 
-            public static HashAlgorithm GetHashObject(HashAlgorithms algorithm)
+            public static SerializableHashAlgorithm GetHashObject(HashAlgorithms algorithm)
             {
                 switch (algorithm)
                 {
@@ -1210,7 +1225,7 @@ namespace ValvoVex.DMZ.Core
                 //
                 // Fetch institution key
                 //
-                byte[] inskey = orgkeyprovider.getOrgKey(InstID.ToString());
+                byte[] inskey = orgkeyprovider.GetOrgKey(InstID).KeyBytes;
                 if (inskey.Length == 0)
                 {
                     throw new ArgumentException("Invalid organization ID.");
@@ -1291,7 +1306,7 @@ namespace ValvoVex.DMZ.Core
                 byte[] inskey = new byte[0];
                 if(pwhash[1] > 0)
                 {
-                    inskey = orgkeyprovider.getOrgKey(InstID.ToString());
+                    inskey = orgkeyprovider.GetOrgKey(InstID).KeyBytes;
                     if(inskey.Length == 0)
                     {
                         throw new ArgumentException("Invalid organization ID.");
@@ -1502,11 +1517,14 @@ namespace ValvoVex.DMZ.Core
             }
         }
 
-        private static IOrgKeyProvider orgkeyprovider = null;
+    public static partial class CryptographyCommon
+    {
+        internal static IOrgKeyProvider orgkeyprovider = null;
 
-        private static string micryptokey;
+        internal static string micryptokey;
 
         public static readonly Encoding ANSIEncoding;
         public static readonly Encoding UTF8Encoding;
+    }
     }
 }

@@ -42,12 +42,12 @@ namespace ValvoVex.DMZ.Core
             return value;
         }
 
-        public static DbCommand CreateCommand(DbConnection conn, string sql, Dictionary<string, object> parameters, int commandTimeout = 0)
+        public static DbCommand CreateCommand(this DbConnection conn, string sql, Dictionary<string, object> parameters, int commandTimeout = 0)
         {
             return CreateCommand(QueryProvider(conn), conn, sql, parameters, commandTimeout);
         }
 
-        public static DbDataAdapter CreateAdapter(DbConnection conn, string sql, Dictionary<string, object> parameters)
+        public static DbDataAdapter CreateAdapter(this DbConnection conn, string sql, Dictionary<string, object> parameters)
         {
             return CreateDataAdapter(QueryProvider(conn), conn, sql, parameters);
         }

@@ -16,7 +16,6 @@ using ValvoVex.DMZ.Application.Contracts.Infrastructure.Data;
 using ValvoVex.DMZ.Core.Cryptography;
 using ValvoVex.DMZ.Core.Data;
 using ValvoVex.DMZ.Crosscutting.Contracts;
-using ValvoVex.DMZ.Application.Contracts.Storage;
 
 namespace ValvoVex.DMZ.Core
 {

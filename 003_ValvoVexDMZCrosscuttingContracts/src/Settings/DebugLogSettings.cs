@@ -49,5 +49,10 @@ namespace ValvoVex.DMZ.Crosscutting.Contracts.Settings
     /// Remove all new line characters from message text.
     /// </summary>
     public bool RemoveNewlines;
+
+    /// <summary>
+    /// Web farm node id of this server.
+    /// </summary>
+    public int NodeId;
   }
 }

@@ -150,7 +150,7 @@ namespace ValvoVex.DMZ.Core.Cryptography
 
         public static string ComputeInstitutionKey(string Passphrase)
         {
-            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(ValvoVex.Crypto.Contracts.Hashing.HashAlgorithms.Md5))
+            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(Hashing.HashAlgorithms.Md5))
             {
                 byte[] inputpre = SecretProvider.GetSecret("1");
                 ss.TransformBlock(inputpre, 0, inputpre.Length, inputpre, 0);
@@ -197,7 +197,7 @@ namespace ValvoVex.DMZ.Core.Cryptography
 
         private static byte[] MakeV0V1PasswordHash(byte[] salt, byte[] orgKey, string password)
         {
-            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(ValvoVex.Crypto.Contracts.Hashing.HashAlgorithms.Md5))
+            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(Hashing.HashAlgorithms.Md5))
             {
                 return MakePasswordHash(salt, orgKey,
                     Constants.AnsiEncoding.GetBytes(password), ss);
@@ -206,7 +206,7 @@ namespace ValvoVex.DMZ.Core.Cryptography
 
         private static byte[] MakeV2PasswordHash(byte[] salt, byte[] orgKey, string password)
         {
-            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(ValvoVex.Crypto.Contracts.Hashing.HashAlgorithms.Sha384))
+            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(Hashing.HashAlgorithms.Sha384))
             {
                 return MakePasswordHash(salt, orgKey,
                     Constants.AnsiEncoding.GetBytes(password), ss);
@@ -215,7 +215,7 @@ namespace ValvoVex.DMZ.Core.Cryptography
 
         private static byte[] MakeV3V4PasswordHash(byte[] salt, byte[] orgKey, string password)
         {
-            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(ValvoVex.Crypto.Contracts.Hashing.HashAlgorithms.Sha384))
+            using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(Hashing.HashAlgorithms.Sha384))
             {
                 return MakePasswordHash(salt, orgKey, Constants.Utf8Encoding.GetBytes(password), ss);
             }

@@ -45,7 +45,7 @@ namespace ValvoVex.DMZ.Core.Cryptography.Providers.ValvoVex
 
 		#region ENUMS
 
-		internal enum EncryptionAlgorithm : Byte
+		public enum EncryptionAlgorithm : Byte
 		{
 			None = 0,
 			Rijndael = 1

@@ -50,7 +50,7 @@ namespace ValvoVex.DMZ.Core.Cryptography.Providers.ValvoVex
                 throw new ApplicationException("Unexpected file header type " + header.GetType().Name);
 
             ISymmetricAlgorithmFactory symmetricAlgorithmFactory;
-            if (fileHeader.Algorithm == ValvoVexEncryptedFileHeader.Algorithms.Null)
+            if (fileHeader.Algorithm == ValvoVexEncryptedFileHeader.EncryptionAlgorithm.None)
             {
                 symmetricAlgorithmFactory = new NullSymmetricAlgorithmFactory(header.GetEncryptionInitVectorLength());
             }

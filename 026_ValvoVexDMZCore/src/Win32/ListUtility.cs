@@ -1,0 +1,15 @@
+using System;
+
+namespace ValvoVex.DMZ.Core.Win32
+{
+    public static class ListUtility
+    {
+        /// <summary>
+        /// True when the value equals one of the items.
+        /// </summary>
+        public static bool InList<T>(T value, params T[] items)
+        {
+            return Array.IndexOf(items, value) >= 0;
+        }
+    }
+}

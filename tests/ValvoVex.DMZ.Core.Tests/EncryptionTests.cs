@@ -1,0 +1,101 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Runtime.InteropServices;
+using System.Security.Cryptography;
+using System.Text;
+using ValvoVex.DMZ.Core.Cryptography;
+using ValvoVex.DMZ.Core.Cryptography.Providers.Null;
+using ValvoVex.DMZ.Core.Cryptography.Providers.ValvoVex;
+using ValvoVex.DMZ.Core.FileSystem.Local;
+using ValvoVex.DMZ.Cryptography.Contracts;
+using Xunit;
+
+namespace ValvoVex.DMZ.Core.Tests
+{
+    public class EncryptionTests
+    {
+        // The crypto engine stand-in starts unlicensed; the test moves it past the check itself.
+        [DllImport(CryptoEngineName.Library, CallingConvention = CallingConvention.Cdecl)]
+        private static extern int StandInSetLicensed(int licensed);
+
+        private const string Key = "$000102030405060708090A0B0C0D0E0F101112131415161718191A1B1C1D1E1F";
+
+        private static readonly byte[] Data = Encoding.UTF8.GetBytes(string.Concat(Enumerable.Repeat("Grüße aus der Datei. ", 2000)));
+
+        public EncryptionTests()
+        {
+            Assert.Equal(0, StandInSetLicensed(1));
+            CryptographyCommon.SetLicenseKey("test-placeholder");
+        }
+
+        [Fact]
+        public void StringRoundTripsAndWrongKeyIsRefused()
+        {
+            string cipher = Encryption.EncryptStringUTF8("Grüße, secret text", Key);
+
+            Assert.NotEqual("Grüße, secret text", cipher);
+            Assert.Equal("Grüße, secret text", Encryption.DecryptStringUTF8(cipher, Key));
+            Assert.ThrowsAny<Exception>(() => Encryption.DecryptStringUTF8(cipher, "$FF" + Key.Substring(3)));
+        }
+
+        [Fact]
+        public void FileStreamRoundTripsAndTamperingIsDetected()
+        {
+            var key = new BaseKey { IdBytes = new byte[] { 1, 2, 3, 4 }, KeyBytes = Enumerable.Range(0, 32).Select(i => (byte)(i * 7)).ToArray() };
+            var factory = new ValvoVexFileEncryptionStreamFactory();
+            string path = Path.GetTempFileName();
+            try
+            {
+                using (var file = LocalFileHeaderStream.OpenWrite(path))
+                using (var encrypting = factory.GetEncryptionStream(file, key))
+                    encrypting.Write(Data, 0, Data.Length);
+
+                Assert.False(File.ReadAllBytes(path).Skip(200).Take(64).SequenceEqual(Data.Take(64)));
+                Assert.Equal(Data, Decrypt(factory, path, key));
+
+                // Flip one byte of the ciphertext: the decrypted message no longer validates.
+                var bytes = File.ReadAllBytes(path);
+                bytes[bytes.Length - 40] ^= 0x55;
+                File.WriteAllBytes(path, bytes);
+                Assert.Throws<CryptographicException>(() => Decrypt(factory, path, key));
+            }
+            finally
+            {
+                File.Delete(path);
+            }
+        }
+
+        [Fact]
+        public void NullProviderStreamRoundTrips()
+        {
+            var factory = new NullFileEncryptionStreamFactory();
+            var key = new BaseKey { IdBytes = new byte[4], KeyBytes = new byte[32] };
+            string path = Path.GetTempFileName();
+            try
+            {
+                using (var file = LocalFileHeaderStream.OpenWrite(path))
+                using (var encrypting = factory.GetEncryptionStream(file, key))
+                    encrypting.Write(Data, 0, Data.Length);
+
+                Assert.Equal(Data, Decrypt(factory, path, key));
+            }
+            finally
+            {
+                File.Delete(path);
+            }
+        }
+
+        private static byte[] Decrypt(IEncryptedStreamFactory factory, string path, BaseKey key)
+        {
+            using (var file = LocalFileHeaderStream.OpenRead(path))
+            using (var decrypting = factory.GetDecryptionStream(file, id => key))
+            using (var plain = new MemoryStream())
+            {
+                decrypting.CopyTo(plain);
+                decrypting.Finish();
+                return plain.ToArray();
+            }
+        }
+    }
+}
