@@ -44,6 +44,13 @@ namespace ValvoVex.DMZ.Application.Contracts.Reports
         Default = 10, //RC_DEFAULT
 
         [Description("Unknown")]
-        Unknown = 11 //RC_UNKNOWN
+        Unknown = 11, //RC_UNKNOWN
+
+        /// <summary>
+        /// Named by the reports library (030) among the categories that take a date range; no
+        /// report type belongs to it.
+        /// </summary>
+        [Description("Current User Activity")]
+        CurrentUserActivity = 12
     }
 }
