@@ -737,7 +737,7 @@ namespace Priveren.InstallUI
                 }
 
                 // STATE_CANCELLED and STATE_FAILED are not counted in any total.
-                if(progress.ProductState == ProductProgressTable.ProductStates.STATE_NEW)
+                if(progress.ProductState == ProductProgressTable.ProductStates.STATE_QUEUED)
                 {
                     iNumQueued = iNumQueued +1;
                 }
@@ -921,7 +921,7 @@ namespace Priveren.InstallUI
                     progress = (ProductProgressTable)con;
 
                     // Candidate for marking
-                    if( progress.ProductState == ProductProgressTable.ProductStates.STATE_NEW
+                    if( progress.ProductState == ProductProgressTable.ProductStates.STATE_QUEUED
                         || progress.ProductState == ProductProgressTable.ProductStates.STATE_DOWNLOADING 
                         || progress.ProductState == ProductProgressTable.ProductStates.STATE_DOWNLOADED )
                     {   

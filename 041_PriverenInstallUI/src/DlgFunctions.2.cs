@@ -527,7 +527,7 @@ namespace Priveren.InstallUI
                 // The config string is needed to forward all the required data to the 
                 // new instance of the method.
                 Thread showDlgThread = new Thread(
-                    new ParameterizedThreadStart(this.Helper_ShowDlgThread));
+                    new ParameterizedThreadStart(Helper_ShowDlgThread));
                 // Windows Forms needs a single-threaded apartment on the thread that owns the
                 // dialog. Without this, the worker thread would default to MTA.
                 showDlgThread.SetApartmentState(ApartmentState.STA);

@@ -72,7 +72,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -248,7 +248,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -389,7 +389,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -535,7 +535,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -686,7 +686,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -808,7 +808,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -929,7 +929,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -1102,7 +1102,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts
@@ -1243,7 +1243,7 @@ namespace Priveren.InstallUI
 					strErrorMsg = iDuplicates + " duplicate config value(s).";
 
 				// add init data from dictionary to dialog with template-defined variables and UI
-				this.Helper_InitTemplateDlgVars(dlg, dictInitData);
+				Helper_InitTemplateDlgVars(dlg, dictInitData);
 
 				// Now let dictionary set specific variables in this dialog
 				// Value helps us make a tri-state of sorts

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using System.Xml.Schema;
-using ProgressBars;
 
 namespace Priveren.InstallUI
 {

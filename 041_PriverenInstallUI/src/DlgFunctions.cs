@@ -25,7 +25,7 @@ namespace Priveren.InstallUI
     // DlgFunctions Class
     // This interface will be called internally by all the dialog functions
     // --------------------------------------------------------------------------------------------------
-    public class DlgFunctions
+    public partial class DlgFunctions
     {
         // Marshaling for Dialog Functions
         // SD return values
@@ -794,7 +794,7 @@ namespace Priveren.InstallUI
                         //// Download & Install_Progress Template (WindowsForms) 
                         if (String.Compare(strTempValue, INIT_OPTION_VAL_DLG_DOWN_AND_INST_PROGRESS, true) == 0)
                         {
-                            DlgDownloadAndInstallProgress myDlg = new DlgDownloadAndInstallProgress();
+                            DlgDownloadAndInstallProgress2 myDlg = new DlgDownloadAndInstallProgress2();
                             if (dConfigData.TryGetValue(INIT_OPTION_PARENT_WINDOW_HANDLE, out strTempValue2))
                             {
                                 long lValue = Convert.ToInt64(strTempValue2);

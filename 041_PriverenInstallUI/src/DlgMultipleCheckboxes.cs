@@ -5,7 +5,6 @@ using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
-using Priveren.IpsLib;
 using Microsoft.Win32;
 
 namespace Priveren.InstallUI
