@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders
     /// <summary>
     /// Which kind of principal an access entry is granted to; 0 means none.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum FolderAclEntryTypeEnum
     {
         None = 0,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders
     /// <summary>
     /// How a folder takes permissions from its parent: not at all, copied once, or always.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum FolderInheritPermissionsEnum
     {
         None = 0,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.KeyManagement
     /// <summary>
     /// Stored as int; keep the numbers when adding states.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum KeyRotationState : int
     {
         None = 0,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.KeyManagement
     /// <summary>
     /// Order of rotation steps: files, fields, then a follow-up pass of each.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum RotationStep : int
     {
         Files = 0,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages
     /// <summary>
     /// Reply limits: all allowed, no reply-all, or no replies.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum NoReplyEnum
     {
         AllowAll = 0,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages
     /// <summary>
     /// Stored package kind; drafts and templates are not sent.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum PackageType
     {
         General = 0,

@@ -1,5 +1,6 @@
 namespace ValvoVex.DMZ.Application.Contracts.TransferStatus
 {
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum TransferStatusEnum
     {
         /// <summary>
@@ -17,6 +18,7 @@ namespace ValvoVex.DMZ.Application.Contracts.TransferStatus
         Complete = Completed
     }
 
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum TransferModuleEnum
     {
         /// <summary>

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Files.Scanning
     /// <summary>
     /// Kind of content scan; Unknown is the default value.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum FileScanType
     {
         Unknown,

@@ -5,6 +5,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders.Acls
     /// <summary>
     /// Whether explicit entries add to inherited ones or replace them.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum OverrideBehaviourType
     {
         AddToInherited,

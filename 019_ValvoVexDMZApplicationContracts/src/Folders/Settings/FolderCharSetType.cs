@@ -1,5 +1,6 @@
 namespace ValvoVex.DMZ.Application.Contracts.Folders.Settings
 {
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum FolderCharSetType
     {
         /// <summary>

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders.Settings
     /// <summary>
     /// Hours, Days and Minutes set a batch interval unit; 0x10 means send at once.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum FolderNotificationType
     {
         None = 0,

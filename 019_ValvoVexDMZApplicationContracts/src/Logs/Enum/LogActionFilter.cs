@@ -5,6 +5,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Logs.Enum
     /// <summary>
     /// Groups of log actions; the broad ones cover several narrower actions.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum LogActionFilter
     {
         None = 0,

@@ -5,6 +5,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Logs.Enum
     /// <summary>
     /// Filters log entries by outcome; 0 applies no filter.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum LogSuccessFailureFilter
     {
         None = 0,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages.Recipient
     /// <summary>
     /// How a recipient is addressed on a package.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum RecipientRole
     {
         To,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Packages.Recipient
     /// <summary>
     /// Unreg recipients use contact ids with the unreg_ prefix.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum RecipientType
     {
         User,

@@ -3,6 +3,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Result.Errors
     /// <summary>
     /// Values are explicit, so stored or sent numbers stay fixed.
     /// </summary>
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum ErrorType
     {
         InternalError = 0,

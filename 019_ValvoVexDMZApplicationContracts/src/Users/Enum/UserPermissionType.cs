@@ -2,6 +2,7 @@ using System;
 
 namespace ValvoVex.DMZ.Application.Contracts.Users.Enum
 {
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum UserPermissionType
     {
         /// <summary>

@@ -1,5 +1,6 @@
 namespace ValvoVex.DMZ.Application.Contracts.Settings.Security.RemoteAccess
 {
+    [Newtonsoft.Json.JsonConverter(typeof(Common.JoinedNamesEnumConverter))]
     public enum RemoteAccessRulePriorities
     {
         /// <summary>
