@@ -27,22 +27,9 @@ namespace Thrift
 
         protected ExceptionType type;
 
-        public TApplicationException()
-        {
-        }
-
-        public TApplicationException(ExceptionType type) : this(type, type.ToString())
-        {
-        }
-
         public TApplicationException(ExceptionType type, string message) : base(message)
         {
             this.type = type;
-        }
-
-        public ExceptionType Type
-        {
-            get { return type; }
         }
 
         public static TApplicationException Read(TProtocol iprot)

@@ -29,10 +29,5 @@ namespace Thrift.Transport
         {
             this.type = type;
         }
-
-        public ExceptionType Type
-        {
-            get { return type; }
-        }
     }
 }
