@@ -65,7 +65,7 @@ namespace ValvoVex.DMZ.Crosscutting.ConfigurationProvider
         {
             return new AzureBlobSettings
             {
-                IsEnabled = SystemSettings.FilesystemType == FilesystemTypes.AzureBlob,
+                IsEnabled = SystemSettings.FilesystemType == FilesystemTypes.AzureBlockBlob,
                 Account = SystemSettings.AzureBlobStorageAccount,
                 Container = SystemSettings.AzureBlobContainer,
                 Key = SystemSettings.AzureBlobKey,
