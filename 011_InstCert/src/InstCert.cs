@@ -262,9 +262,9 @@ namespace InstCert
                     ShowMsg("Setting SSLStoreNameID");
                     try
                     {
-                        // The store name is written as the StoreName enum value held by this
-                        // instance, LocalMachine "My" unless set otherwise.
-                        msAdmin.SetMetabaseData(SSL_STORE_NAME_ID, Path, m_StoreName);
+                        // The store name is written as the name of the StoreName held by this
+                        // instance ("My" unless set otherwise); the metabase takes it as a string.
+                        msAdmin.SetMetabaseData(SSL_STORE_NAME_ID, Path, m_StoreName.ToString());
                     }
                     catch (Exception ex)
                     {
@@ -273,7 +273,7 @@ namespace InstCert
                         ShowMsg("Retry Setting SSLStoreNameID");
                         try
                         {
-                            msAdmin.SetMetabaseData(SSL_STORE_NAME_ID, Path, m_StoreName);
+                            msAdmin.SetMetabaseData(SSL_STORE_NAME_ID, Path, m_StoreName.ToString());
                         }
                         catch (Exception ex2)
                         {
