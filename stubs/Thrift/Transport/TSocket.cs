@@ -2,6 +2,7 @@
 // code of this project was written against). ApacheThrift 0.25 on NuGet is async-only, so this holds
 // only the members the tree calls, written from those callers: binary protocol over TCP.
 
+using System;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
@@ -72,52 +73,68 @@ namespace Thrift.Transport
 
         public override int Read(byte[] buf, int off, int len)
         {
-            if (inputStream == null)
+            // A local copy, since Close may run on another thread (a server stopping).
+            Stream stream = inputStream;
+            if (stream == null)
             {
                 throw new TTransportException(TTransportException.ExceptionType.NotOpen, "Cannot read from null inputstream");
             }
 
             try
             {
-                return inputStream.Read(buf, off, len);
+                return stream.Read(buf, off, len);
             }
             catch (IOException ex)
             {
                 throw new TTransportException(TTransportException.ExceptionType.Unknown, ex.Message, ex);
             }
+            catch (ObjectDisposedException ex)
+            {
+                throw new TTransportException(TTransportException.ExceptionType.NotOpen, ex.Message, ex);
+            }
         }
 
         public override void Write(byte[] buf, int off, int len)
         {
-            if (outputStream == null)
+            Stream stream = outputStream;
+            if (stream == null)
             {
                 throw new TTransportException(TTransportException.ExceptionType.NotOpen, "Cannot write to null outputstream");
             }
 
             try
             {
-                outputStream.Write(buf, off, len);
+                stream.Write(buf, off, len);
             }
             catch (IOException ex)
             {
                 throw new TTransportException(TTransportException.ExceptionType.Unknown, ex.Message, ex);
             }
+            catch (ObjectDisposedException ex)
+            {
+                throw new TTransportException(TTransportException.ExceptionType.NotOpen, ex.Message, ex);
+            }
         }
 
         public override void Flush()
         {
-            if (outputStream == null)
+            Stream stream = outputStream;
+            if (stream == null)
             {
                 throw new TTransportException(TTransportException.ExceptionType.NotOpen, "Cannot flush null outputstream");
             }
 
             try
             {
-                outputStream.Flush();
+                stream.Flush();
             }
             catch (IOException ex)
             {
                 throw new TTransportException(TTransportException.ExceptionType.Unknown, ex.Message, ex);
+            }
+            catch (ObjectDisposedException ex)
+            {
+                throw new TTransportException(TTransportException.ExceptionType.NotOpen, ex.Message, ex);
             }
         }
 
