@@ -2,6 +2,7 @@ using System;
 using System.ComponentModel;
 using System.ServiceProcess;
 using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Core.Win32;
 using ValvoVex.DMZ.Crosscutting.Contracts;
 using ValvoVex.Licensing;
 using ValvoVex.Net.Mail;
