@@ -12,7 +12,7 @@ namespace ValvoVex.Automation.DatabaseConnectionProvider
             if (ValvoVexCryptoInterop.MCGetState() == ValvoVexCryptoInterop.MC_STATE.MC_STATE_UNLICENSED)
             {
                 var err = ValvoVexCryptoInterop.MCSetLicenseKey(LicenseKey);
-                if (err != ValvoVexCryptoInterop.MC_ERROR.MC_ERROR_OKAY)
+                if (err != ValvoVexCryptoInterop.MC_ERROR.MC_ERROR_NONE)
                     throw new ApplicationException("Error setting ValvoVexCrypto license key: " + err);
             }
         }

@@ -38,7 +38,7 @@ namespace InstMIDMZDBCheck
 				using (DbConn db = new DbConn(settings))
 				{
 					string error_string = string.Empty;
-					if (!db.Connect(ref error_string))
+					if (!db.Connect(out error_string))
 					{
 						throw new ApplicationException("Unable to connect to the database: " + error_string);
 					}
@@ -101,7 +101,7 @@ namespace InstMIDMZDBCheck
 							Type = DbCheckIssueType.ManyChangesRequired
 						});
 
-						if (checker.GetDatabaseType().Equals(DatabaseType.MSSQLServer))
+						if (checker.GetDatabaseType().Equals(DatabaseType.SqlServer))
 						{
 							dbCheckIssues.Add(new DbCheckIssue()
 							{

@@ -1,0 +1,82 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Security;
+using MySql.Data.MySqlClient;
+using ValvoVex.DB;
+using Xunit;
+
+namespace InstDBCheckApp.Tests
+{
+    // Runs InstDBCheckApp.exe against the vvdb_check database that tests/ValvoVex.DB.Tests/setup.sh
+    // prepares, through the Automation provider plug-in and the settings an installation keeps in
+    // the registry (a private Mono registry store, given to the program by MONO_REGISTRY_PATH).
+    public class InstDBCheckAppTests
+    {
+        static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
+        static readonly string RegistryStore = Path.Combine(Bin, "registry-053");
+
+        static int Run(string args)
+        {
+            var psi = new ProcessStartInfo("mono", "InstDBCheckApp.exe " + args)
+            {
+                WorkingDirectory = Bin,
+                UseShellExecute = false,
+                RedirectStandardOutput = true
+            };
+            psi.EnvironmentVariables["MONO_REGISTRY_PATH"] = RegistryStore;
+            using (var p = Process.Start(psi))
+            {
+                p.StandardOutput.ReadToEnd();
+                p.WaitForExit();
+                return p.ExitCode;
+            }
+        }
+
+        // Mono keeps each key as a folder (lower-case names) with its values in values.xml.
+        static void WriteKey(string path, params string[] nameValues)
+        {
+            string dir = Path.Combine(RegistryStore, "LocalMachine", path.ToLowerInvariant().Replace('\\', '/'));
+            Directory.CreateDirectory(dir);
+            string xml = "<values>";
+            for (int i = 0; i < nameValues.Length; i += 2)
+                xml += "<value name=\"" + nameValues[i] + "\" type=\"string\">" + SecurityElement.Escape(nameValues[i + 1]) + "</value>";
+            File.WriteAllText(Path.Combine(dir, "values.xml"), xml + "</values>");
+        }
+
+        static void WriteAutomationSettings()
+        {
+            WriteKey(@"Software\ZenbeZo\ValvoVexCentral", "Dialect", "MYSQL", "StatsDSN", "DSN=vvdbcheck;");
+            WriteKey(@"SOFTWARE\ODBC\ODBC.INI\vvdbcheck", "Server", "localhost", "Database", "vvdb_check", "UID", "vvdbtest", "PWD", "");
+        }
+
+        [Fact]
+        public void Check_ReportsTruncationForAColumnLongerThanTheSchemaAllows()
+        {
+            WriteAutomationSettings();
+            string schemaFile = Path.Combine(Bin, "DatabaseSchema.xml");
+            using (var conn = new MySqlConnection("Server=localhost;Database=vvdb_check;Uid=vvdbtest;Pwd=;SslMode=None;"))
+            {
+                conn.Open();
+                new DatabaseInitializer(conn).Populate(schemaFile);
+                foreach (string sql in new[] {
+                    "ALTER TABLE users MODIFY COLUMN RealName varchar(400)",
+                    "INSERT INTO users (Username, RealName) VALUES ('longname', REPEAT('x', 300))" })
+                {
+                    using (var cmd = new MySqlCommand(sql, conn)) cmd.ExecuteNonQuery();
+                }
+            }
+
+            string outFile = Path.Combine(Bin, "dbcheck-out.txt");
+            File.Delete(outFile);
+            Assert.Equal(0, Run("-schemafile:DatabaseSchema.xml -outfile:" + outFile + " -application:automation"));
+            Assert.Equal("Error|TruncationRequired|", File.ReadAllText(outFile));
+        }
+
+        [Fact]
+        public void MissingOutfile_ShowsUsageAndExitsWith1()
+        {
+            Assert.Equal(1, Run("-schemafile:DatabaseSchema.xml"));
+        }
+    }
+}
