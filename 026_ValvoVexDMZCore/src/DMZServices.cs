@@ -58,6 +58,30 @@ namespace ValvoVex.DMZ.Core
         /// <summary>
         /// Refers to the GatewayTunnelService
         /// </summary>
-        GatewayTunnelService
+        GatewayTunnelService,
+
+        /// <summary>
+        /// The Windows Task Scheduler service.
+        /// </summary>
+        Schedule,
+
+        // Other names that callers use for the same services.
+        KeyManagement = ValvoVexKeyManagementService,
+        HA = ValvoVexDMZHA,
+        DMZHAService = ValvoVexDMZHA,
+        Helper = ValvoVexDMZHelper,
+        MIDMZCLEANUP = ValvoVexDMZHelper,
+        SysStat = ValvoVexSysStat,
+        INETMON = ValvoVexSysStat,
+        SSH = ValvoVexDMZSSH,
+        FTP = ValvoVexDMZFTP,
+        IIS = W3SVC,
+        WebService = W3SVC,
+        FASTWEB = W3SVC,
+        XferStatusServer = XferStatusService,
+        XFERCTL = XferStatusService,
+        Gateway = GatewayTunnelService,
+        Sftp_Gateway = GatewayTunnelService,
+        SCHED = Schedule
     }
 }
