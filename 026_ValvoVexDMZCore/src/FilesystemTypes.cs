@@ -13,6 +13,11 @@ namespace ValvoVex.DMZ.Core
         /// <summary>
         /// Azure block blob storage
         /// </summary>
-        AzureBlockBlob
+        AzureBlockBlob,
+
+        /// <summary>
+        /// The name other callers use for Azure block blob storage
+        /// </summary>
+        AzureBlob = AzureBlockBlob
     }
 }
