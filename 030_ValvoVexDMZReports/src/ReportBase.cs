@@ -32,7 +32,7 @@ namespace ValvoVex.DMZ.Reports
 		private int _OrgID = -1;
 		private string _OrgLogRetain = "";
 		private string _OrgName = "";
-		private ReportTypes _ReportType = ReportTypes.CustomReport;
+		private ReportTypes _ReportType = ReportTypes.CustomCustom;
 		private string _SysStatRetain = "";
 		public string CreateStamp = "";
 		public string CreateUsername = "";
@@ -58,7 +58,7 @@ namespace ValvoVex.DMZ.Reports
 		public ReportSizeUnits Option_SizeUnits = ReportSizeUnits.MB;
 		public string Option_StartDate = "";
 		public int Option_UsernameThreshold = 5;
-		public ReportOutputFormats OutputFormat = ReportOutputFormats.HTML_STYLED;
+		public ReportOutputFormats OutputFormat = ReportOutputFormats.HTMLSTYLED;
 		public int OverwriteExistingFile = 1;
 		public string ReportTitle = "";
 		public string SaveAsFile = "";
@@ -302,7 +302,7 @@ namespace ValvoVex.DMZ.Reports
 		{
 			get
 			{
-				if (ReportCategory == ReportCategories.AdHocTransfers ||
+				if (ReportCategory == ReportCategories.AdHocTransfer ||
 				    ReportCategory == ReportCategories.CurrentUserActivity ||
 				    ReportCategory == ReportCategories.FileTransfer ||
 				    ReportCategory == ReportCategories.Security ||
@@ -328,17 +328,17 @@ namespace ValvoVex.DMZ.Reports
 			get {
 				// Size units apply to UserStatus reports only for the six quota types. The other
 				// UserStatus reports have no size columns.
-				if (ReportCategory == ReportCategories.AdHocTransfers ||
+				if (ReportCategory == ReportCategories.AdHocTransfer ||
 				    ReportCategory == ReportCategories.CurrentUserActivity ||
 				    ReportCategory == ReportCategories.Storage ||
 				    ReportCategory == ReportCategories.Performance ||
 				    (ReportCategory == ReportCategories.UserStatus &&
-				     (_ReportType == ReportTypes.UserStatus_FolderQuota_StatusAll ||
-				      _ReportType == ReportTypes.UserStatus_FolderQuota_StatusHasQuota ||
-				      _ReportType == ReportTypes.UserStatus_FolderQuota_StatusNearOrOverQuota ||
-				      _ReportType == ReportTypes.UserStatus_PackageQuota_StatusAll ||
-				      _ReportType == ReportTypes.UserStatus_PackageQuota_StatusHasQuota ||
-				      _ReportType == ReportTypes.UserStatus_PackageQuota_StatusNearOrOverQuota)))
+				     (_ReportType == ReportTypes.UserStatusFolderQuotaAny ||
+				      _ReportType == ReportTypes.UserStatusFolderQuotaDefined ||
+				      _ReportType == ReportTypes.UserStatusFolderQuotaNearAbove ||
+				      _ReportType == ReportTypes.UserStatusPackageQuotaAny ||
+				      _ReportType == ReportTypes.UserStatusPackageQuotaDefined ||
+				      _ReportType == ReportTypes.UserStatusPackageQuotaNearAbove)))
 				{
 					return true;
 				}
@@ -398,7 +398,7 @@ namespace ValvoVex.DMZ.Reports
 		{
 			get
 			{
-				if (ReportCategory == ReportCategories.CustomReport)
+				if (ReportCategory == ReportCategories.Custom)
 				{
 					return true;
 				}
@@ -413,7 +413,7 @@ namespace ValvoVex.DMZ.Reports
 		{
 			get
 			{
-				if (ReportCategory == ReportCategories.CustomReport)
+				if (ReportCategory == ReportCategories.Custom)
 				{
 					return true;
 				}
@@ -428,7 +428,7 @@ namespace ValvoVex.DMZ.Reports
 		{
 			get
 			{
-				if (ReportCategory == ReportCategories.CustomReport)
+				if (ReportCategory == ReportCategories.Custom)
 				{
 					return true;
 				}
@@ -439,17 +439,17 @@ namespace ValvoVex.DMZ.Reports
 		/// <summary>
 		/// Gets Custom_Grouping_Supported, a bool representing whether Custom_Grouping is supported by the report
 		/// </summary>
-		public bool Custom_Grouping_Supported => ReportCategory == ReportCategories.CustomReport;
+		public bool Custom_Grouping_Supported => ReportCategory == ReportCategories.Custom;
 
 		/// <summary>
 		/// Gets Custom_Order_Supported, a bool representing whether Custom_Order is supported by the report
 		/// </summary>
-		public bool Custom_Order_Supported => ReportCategory == ReportCategories.CustomReport;
+		public bool Custom_Order_Supported => ReportCategory == ReportCategories.Custom;
 
 		/// <summary>
 		/// Gets Custom_Limit_Supported, a bool representing whether Custom_Limit is supported by the report
 		/// </summary>
-		public bool Custom_Limit_Supported => ReportCategory == ReportCategories.CustomReport;
+		public bool Custom_Limit_Supported => ReportCategory == ReportCategories.Custom;
 
 		/// <summary>
 		/// This counts the option flags that are on. It is added to the options XML so that callers
@@ -529,7 +529,7 @@ namespace ValvoVex.DMZ.Reports
 		/// Gets or Sets the ReportCategory
 		/// </summary>
 		/// <returns></returns>
-		public ReportCategories ReportCategory { get; set; } = ReportCategories.CustomReport;
+		public ReportCategories ReportCategory { get; set; } = ReportCategories.Custom;
 
 		public Hashtable XSLCache
 		{
@@ -559,8 +559,8 @@ namespace ValvoVex.DMZ.Reports
 					return ".xml";
 				case ReportOutputFormats.CSV:
 					return ".csv";
-				case ReportOutputFormats.HTML:
-				case ReportOutputFormats.HTML_STYLED:
+				case ReportOutputFormats.HTMLNAKED:
+				case ReportOutputFormats.HTMLSTYLED:
 					return ".html";
 				default:
 					return ".txt";
@@ -585,7 +585,7 @@ namespace ValvoVex.DMZ.Reports
 			// The system category is left out of the list unless the caller asks for it.
 			var skippedCategories = includeSystem
 				? new ReportCategories[] { }
-				: new [] { ReportCategories.SystemReports };
+				: new [] { ReportCategories.System };
 			return EnumTypeAsXml<ReportCategories>(skipItems: skippedCategories);
 		}
 
@@ -647,7 +647,7 @@ namespace ValvoVex.DMZ.Reports
 			}
 			// A type that matches no category falls back to CustomReport, which turns on every
 			// Custom_*_Supported flag.
-			return ReportCategories.CustomReport;
+			return ReportCategories.Custom;
 		}
 
 		/// <summary>
@@ -1428,11 +1428,11 @@ namespace ValvoVex.DMZ.Reports
 				case ReportOutputFormats.CSV:
 					reportString = DbConn.DR2CSV(dataReader, true, CSV_Delimiter, CSV_QuoteMark, CSV_EscapeFormulaPrefix);
 					break;
-				case ReportOutputFormats.HTML:
+				case ReportOutputFormats.HTMLNAKED:
 					reportString = _MySQL.DR2HTML(ref dataReader);
 					reportString = ReportHTMLHeader(false) + reportString + ReportHTMLFooter(false);
 					break;
-				case ReportOutputFormats.HTML_STYLED:
+				case ReportOutputFormats.HTMLSTYLED:
 					reportString = _MySQL.DR2HTML(
 						ref dataReader,
 						true,
@@ -1468,338 +1468,338 @@ namespace ValvoVex.DMZ.Reports
 			dataReader = null;
 			switch (_ReportType)
 			{
-				case ReportTypes.AdHocTransfer_UserSnapshot:
+				case ReportTypes.AdHocTransferUserSnapshot:
 					dataReader = CreateReport_AdHocTransferUserSnapshot_AsDataReader();
 					break;
-				case ReportTypes.AdHocTransfers_Hour:
-					// The _Hour report types pass ReportTimePeriods.Unknown, so no period column
+				case ReportTypes.AdHocTransferTotal:
+					// The report types without a period pass ReportTimePeriods.NONE, so no period column
 					// or grouping is added. Rows are totals over the whole date range.
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Unknown, false);
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.NONE, false);
 					break;
-				case ReportTypes.AdHocTransfers_Month:
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Month, false);
+				case ReportTypes.AdHocTransferByMonth:
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.ByMonth, false);
 					break;
-				case ReportTypes.AdHocTransfers_Week:
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Week, false);
+				case ReportTypes.AdHocTransferByWeek:
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.ByWeek, false);
 					break;
-				case ReportTypes.AdHocTransfers_Day:
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Day, false);
+				case ReportTypes.AdHocTransferByDay:
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.ByDay, false);
 					break;
-				case ReportTypes.AdHocTransfers_User_Hour:
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Unknown, true);
+				case ReportTypes.AdHocTransferByUser:
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.NONE, true);
 					break;
-				case ReportTypes.AdHocTransfers_User_Month:
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Month, true);
+				case ReportTypes.AdHocTransferByMonthByUser:
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.ByMonth, true);
 					break;
-				case ReportTypes.AdHocTransfers_User_Week:
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Week, true);
+				case ReportTypes.AdHocTransferByWeekByUser:
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.ByWeek, true);
 					break;
-				case ReportTypes.AdHocTransfers_User_Day:
-					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.Day, true);
+				case ReportTypes.AdHocTransferByDayByUser:
+					dataReader = CreateReport_AdHocTransferActivityByPeriodByUser_AsDataReader(ReportTimePeriods.ByDay, true);
 					break;
-				case ReportTypes.AdHocTransfers_Group_Hour:
-					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.Unknown);
+				case ReportTypes.AdHocTransferByGroup:
+					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.AdHocTransfers_Group_Month:
-					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.Month);
+				case ReportTypes.AdHocTransferByMonthByGroup:
+					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.ByMonth);
 					break;
-				case ReportTypes.AdHocTransfers_Group_Week:
-					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.Week);
+				case ReportTypes.AdHocTransferByWeekByGroup:
+					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.ByWeek);
 					break;
-				case ReportTypes.AdHocTransfers_Group_Day:
-					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.Day);
+				case ReportTypes.AdHocTransferByDayByGroup:
+					dataReader = CreateReport_AdHocTransferActivityByGroupByPeriod_AsDataReader(ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_Hour:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Unknown, false, "", false);
+				case ReportTypes.FileTransferTotal:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.NONE, false, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_Month:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Month, false, "", false);
+				case ReportTypes.FileTransferByMonth:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByMonth, false, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_Week:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Week, false, "", false);
+				case ReportTypes.FileTransferByWeek:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByWeek, false, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_Day:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Day, false, "", false);
+				case ReportTypes.FileTransferByDay:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByDay, false, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_User_Hour:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Unknown, true, "", false);
+				case ReportTypes.FileTransferByUser:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.NONE, true, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_User_Month:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Month, true, "", false);
+				case ReportTypes.FileTransferByUserByMonth:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByMonth, true, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_User_Week:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Week, true, "", false);
+				case ReportTypes.FileTransferByUserByWeek:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByWeek, true, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_User_Day:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Day, true, "", false);
+				case ReportTypes.FileTransferByUserByDay:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByDay, true, "", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByGroupByInterface_Hour:
-					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.Unknown);
+				case ReportTypes.FileTransferByGroup:
+					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.FileTransferByPeriodByGroupByInterface_Month:
-					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.Month);
+				case ReportTypes.FileTransferByGroupByMonth:
+					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.ByMonth);
 					break;
-				case ReportTypes.FileTransferByPeriodByGroupByInterface_Week:
-					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.Week);
+				case ReportTypes.FileTransferByGroupByWeek:
+					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.ByWeek);
 					break;
-				case ReportTypes.FileTransferByPeriodByGroupByInterface_Day:
-					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.Day);
+				case ReportTypes.FileTransferByGroupByDay:
+					dataReader = CreateReport_FileTransferByGroupByPeriod_AsDataReader(ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByRemoteIP_Hour:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Unknown, false, "log.IPAddress", false);
+				case ReportTypes.FileTransferByIP:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.NONE, false, "log.IPAddress", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByRemoteIP_Month:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Month, false, "log.IPAddress", false);
+				case ReportTypes.FileTransferByIPByMonth:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByMonth, false, "log.IPAddress", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByRemoteIP_Week:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Week, false, "log.IPAddress", false);
+				case ReportTypes.FileTransferByIPByWeek:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByWeek, false, "log.IPAddress", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByRemoteIP_Day:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Day, false, "log.IPAddress", false);
+				case ReportTypes.FileTransferByIPByDay:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByDay, false, "log.IPAddress", false);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByByInterface_Hour:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Unknown, false, "", true);
+				case ReportTypes.FileTransferByInterface:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.NONE, false, "", true);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByByInterface_Month:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Month, false, "", true);
+				case ReportTypes.FileTransferByInterfaceByMonth:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByMonth, false, "", true);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByByInterface_Week:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Week, false, "", true);
+				case ReportTypes.FileTransferByInterfaceByWeek:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByWeek, false, "", true);
 					break;
-				case ReportTypes.FileTransferByPeriodByUserByPartyByInterface_ByByInterface_Day:
-					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.Day, false, "", true);
+				case ReportTypes.FileTransferByInterfaceByDay:
+					dataReader = CreateReport_FileTransferByPeriodByUserByPartyByInterface_AsDataReader(ReportTimePeriods.ByDay, false, "", true);
 					break;
-				case ReportTypes.UserMaintenance_ByActivity_Hour:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Unknown);
+				case ReportTypes.UserMaintenanceTotal:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.UserMaintenance_ByActivity_Month:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Month);
+				case ReportTypes.UserMaintenanceByMonth:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.ByMonth);
 					break;
-				case ReportTypes.UserMaintenance_ByActivity_Week:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Week);
+				case ReportTypes.UserMaintenanceByWeek:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.ByWeek);
 					break;
-				case ReportTypes.UserMaintenance_ByActivity_Day:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Day);
+				case ReportTypes.UserMaintenanceByDay:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.UserMaintenance_ByActivityByUser_Hour:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Unknown);
+				case ReportTypes.UserMaintenanceByActivity:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.UserMaintenance_ByActivityByUser_Month:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Month);
+				case ReportTypes.UserMaintenanceByActivityByMonth:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.ByMonth);
 					break;
-				case ReportTypes.UserMaintenance_ByActivityByUser_Week:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Week);
+				case ReportTypes.UserMaintenanceByActivityByWeek:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.ByWeek);
 					break;
-				case ReportTypes.UserMaintenance_ByActivityByUser_Day:
-					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Day);
+				case ReportTypes.UserMaintenanceByActivityByDay:
+					dataReader = CreateReport_UserMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.UserStatus_FolderQuota_StatusAll:
+				case ReportTypes.UserStatusFolderQuotaAny:
 					dataReader = CreateReport_UserStatusFolderQuota_AsDataReader(false, false);
 					break;
-				case ReportTypes.UserStatus_FolderQuota_StatusHasQuota:
+				case ReportTypes.UserStatusFolderQuotaDefined:
 					dataReader = CreateReport_UserStatusFolderQuota_AsDataReader(true, false);
 					break;
-				case ReportTypes.UserStatus_FolderQuota_StatusNearOrOverQuota:
+				case ReportTypes.UserStatusFolderQuotaNearAbove:
 					dataReader = CreateReport_UserStatusFolderQuota_AsDataReader(true, true);
 					break;
-				case ReportTypes.UserStatus_PackageQuota_StatusAll:
+				case ReportTypes.UserStatusPackageQuotaAny:
 					dataReader = CreateReport_UserStatusPackageQuota_AsDataReader(false, false);
 					break;
-				case ReportTypes.UserStatus_PackageQuota_StatusHasQuota:
+				case ReportTypes.UserStatusPackageQuotaDefined:
 					dataReader = CreateReport_UserStatusPackageQuota_AsDataReader(true, false);
 					break;
-				case ReportTypes.UserStatus_PackageQuota_StatusNearOrOverQuota:
+				case ReportTypes.UserStatusPackageQuotaNearAbove:
 					dataReader = CreateReport_UserStatusPackageQuota_AsDataReader(true, true);
 					break;
-				case ReportTypes.UserStatus_StatusActiveUsers:
+				case ReportTypes.UserStatusActiveUsers:
 					dataReader = CreateReport_UserStatusActiveUsers_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_StatusInactiveUsers:
+				case ReportTypes.UserStatusInactiveUsers:
 					dataReader = CreateReport_UserStatusInactiveUsers_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_PasswordAboutToExpire:
+				case ReportTypes.UserStatusPasswordAboutToExpire:
 					dataReader = CreateReport_UserStatusPasswordAboutToExpire_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_SignOnNoticeAccepted:
+				case ReportTypes.UserStatusSignOnNoticeAccepted:
 					dataReader = CreateReport_UserStatusSignOnNoticeAccepted_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_GroupSummary:
+				case ReportTypes.UserStatusGroupSummary:
 					dataReader = CreateReport_UserStatusGroupSummary_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_GroupMembership:
+				case ReportTypes.UserStatusGroupMembership:
 					dataReader = CreateReport_UserStatusGroupMembership_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_UserListForAuditors:
+				case ReportTypes.UserStatusUserListForAuditors:
 					dataReader = CreateReport_UserStatusUserListForAuditors_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_DefaultHomeFolderPermissions:
+				case ReportTypes.UserStatusDefaultHomeFolderPermissions:
 					dataReader = CreateReport_UserStatusDefaultHomeFolderPermissions_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_FolderPermissions:
+				case ReportTypes.UserStatusFolderPermissions:
 					dataReader = CreateReport_UserStatusFolderPermissions_AsDataReader();
 					break;
-				case ReportTypes.UserStatus_AddressBooks:
+				case ReportTypes.UserStatusAddressBooks:
 					dataReader = CreateReport_UserStatusAddressBooks_AsDataReader();
 					break;
-				case ReportTypes.Security_SuspiciousUsernamesManyAttempts:
+				case ReportTypes.SecuritySuspiciousUsernamesManyAttempts:
 					dataReader = CreateReport_SecuritySuspiciousUsernamesManyAttempts_AsDataReader();
 					break;
-				case ReportTypes.Security_SuspiciousUsernamesManyIPs:
+				case ReportTypes.SecuritySuspiciousUsernamesManyIPs:
 					dataReader = CreateReport_SecuritySuspiciousUsernamesManyIPs_AsDataReader();
 					break;
-				case ReportTypes.Security_SuspiciousIPsManyAttempts:
+				case ReportTypes.SecuritySuspiciousIPsManyAttempts:
 					dataReader = CreateReport_SecuritySuspiciousIPsManyAttempts_AsDataReader();
 					break;
-				case ReportTypes.Security_SuspiciousIPsManyUsernames:
+				case ReportTypes.SecuritySuspiciousIPsManyUsernames:
 					dataReader = CreateReport_SecuritySuspiciousIPsManyUsernames_AsDataReader();
 					break;
-				case ReportTypes.Security_LockedOutIPsCurrent:
+				case ReportTypes.SecurityLockedOutIPsCurrent:
 					dataReader = CreateReport_SecurityLockedOutIPsCurrent_AsDataReader();
 					break;
-				case ReportTypes.Security_LockedOutIPsHistorical:
+				case ReportTypes.SecurityLockedOutIPsHistorical:
 					dataReader = CreateReport_SecurityLockedOutIPsHistorical_AsDataReader();
 					break;
-				case ReportTypes.Security_LockedOutUsersCurrent:
+				case ReportTypes.SecurityLockedOutUsersCurrent:
 					dataReader = CreateReport_SecurityLockedOutUsersCurrent_AsDataReader();
 					break;
-				case ReportTypes.Security_LockedOutUsersHistorical:
+				case ReportTypes.SecurityLockedOutUsersHistorical:
 					dataReader = CreateReport_SecurityLockedOutUsersHistorical_AsDataReader();
 					break;
-				case ReportTypes.Storage_ByFolderByUser_HddSpcAssignedFolder:
+				case ReportTypes.StorageTotal:
 					dataReader = CreateReport_StorageByFolderByUser_AsDataReader(false, false);
 					break;
-				case ReportTypes.Storage_ByFolderByUser_ByUser_HddSpcAssignedFolder:
+				case ReportTypes.StorageByFolder:
 					dataReader = CreateReport_StorageByFolderByUser_AsDataReader(true, false);
 					break;
-				case ReportTypes.Storage_ByFolderIncludingSubfolders_HddSpcAssignedFolder:
+				case ReportTypes.StorageByFolderIncludingSubFolders:
 					dataReader = CreateReport_StorageByFolderIncludingSubfolders_AsDataReader();
 					break;
-				case ReportTypes.Storage_ByFolderByUser_ByFolder_HddSpcAssignedFolder:
+				case ReportTypes.StorageByUser:
 					dataReader = CreateReport_StorageByFolderByUser_AsDataReader(false, true);
 					break;
-				case ReportTypes.Storage_ByGroup_HddSpcAssignedFolder:
+				case ReportTypes.StorageByGroup:
 					dataReader = CreateReport_StorageByGroup_AsDataReader();
 					break;
-				case ReportTypes.Performance_CPUPerMonth:
+				case ReportTypes.PerformanceCPUAll:
 					// The PerMonth performance types also pass Unknown, so they produce one row
 					// over the selected range rather than one row per month.
-					dataReader = CreateReport_Performance_AsDataReader("CPUUsagePercent", ReportTimePeriods.Unknown);
+					dataReader = CreateReport_Performance_AsDataReader("CPUUsagePercent", ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_CPUPerDay:
-					dataReader = CreateReport_Performance_AsDataReader("CPUUsagePercent", ReportTimePeriods.Day);
+				case ReportTypes.PerformanceCPUByDay:
+					dataReader = CreateReport_Performance_AsDataReader("CPUUsagePercent", ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_CPUPerHour:
-					dataReader = CreateReport_Performance_AsDataReader("CPUUsagePercent", ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceCPUByHour:
+					dataReader = CreateReport_Performance_AsDataReader("CPUUsagePercent", ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_DiskActivityPerMonth:
-					dataReader = CreateReport_PerformanceDisk_AsDataReader(ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceDiskAll:
+					dataReader = CreateReport_PerformanceDisk_AsDataReader(ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_DiskActivityPerDay:
-					dataReader = CreateReport_PerformanceDisk_AsDataReader(ReportTimePeriods.Day);
+				case ReportTypes.PerformanceDiskByDay:
+					dataReader = CreateReport_PerformanceDisk_AsDataReader(ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_DiskActivityPerHour:
-					dataReader = CreateReport_PerformanceDisk_AsDataReader(ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceDiskByHour:
+					dataReader = CreateReport_PerformanceDisk_AsDataReader(ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_HandlesPerMonth:
-					dataReader = CreateReport_Performance_AsDataReader("Handles", ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceHandlesAll:
+					dataReader = CreateReport_Performance_AsDataReader("Handles", ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_HandlesPerDay:
-					dataReader = CreateReport_Performance_AsDataReader("Handles", ReportTimePeriods.Day);
+				case ReportTypes.PerformanceHandlesByDay:
+					dataReader = CreateReport_Performance_AsDataReader("Handles", ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_HandlesPerHour:
-					dataReader = CreateReport_Performance_AsDataReader("Handles", ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceHandlesByHour:
+					dataReader = CreateReport_Performance_AsDataReader("Handles", ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_MemoryPerMonth:
-					dataReader = CreateReport_PerformanceMemory_AsDataReader("MemUsed", ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceMemUsageAll:
+					dataReader = CreateReport_PerformanceMemory_AsDataReader("MemUsed", ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_MemoryPerDay:
-					dataReader = CreateReport_PerformanceMemory_AsDataReader("MemUsed", ReportTimePeriods.Day);
+				case ReportTypes.PerformanceMemUsageByDay:
+					dataReader = CreateReport_PerformanceMemory_AsDataReader("MemUsed", ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_MemoryPerHour:
-					dataReader = CreateReport_PerformanceMemory_AsDataReader("MemUsed", ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceMemUsageByHour:
+					dataReader = CreateReport_PerformanceMemory_AsDataReader("MemUsed", ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_VirtMemoryPerMonth:
-					dataReader = CreateReport_PerformanceMemory_AsDataReader("VMSize", ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceVMSizeAll:
+					dataReader = CreateReport_PerformanceMemory_AsDataReader("VMSize", ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_VirtMemoryPerDay:
-					dataReader = CreateReport_PerformanceMemory_AsDataReader("VMSize", ReportTimePeriods.Day);
+				case ReportTypes.PerformanceVMSizeByDay:
+					dataReader = CreateReport_PerformanceMemory_AsDataReader("VMSize", ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_VirtMemoryPerHour:
-					dataReader = CreateReport_PerformanceMemory_AsDataReader("VMSize", ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceVMSizeByHour:
+					dataReader = CreateReport_PerformanceMemory_AsDataReader("VMSize", ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_ProcessesPerMonth:
-					dataReader = CreateReport_PerformanceProcesses_AsDataReader(ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceProcessesAll:
+					dataReader = CreateReport_PerformanceProcesses_AsDataReader(ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_ProcessesPerDay:
-					dataReader = CreateReport_PerformanceProcesses_AsDataReader(ReportTimePeriods.Day);
+				case ReportTypes.PerformanceProcessesByDay:
+					dataReader = CreateReport_PerformanceProcesses_AsDataReader(ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_ProcessesPerHour:
-					dataReader = CreateReport_PerformanceProcesses_AsDataReader(ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceProcessesByHour:
+					dataReader = CreateReport_PerformanceProcesses_AsDataReader(ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_SessionsPerMonth:
-					dataReader = CreateReport_PerformanceSessions_AsDataReader(ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceSessionsAll:
+					dataReader = CreateReport_PerformanceSessions_AsDataReader(ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_SessionsPerDay:
-					dataReader = CreateReport_PerformanceSessions_AsDataReader(ReportTimePeriods.Day);
+				case ReportTypes.PerformanceSessionsByDay:
+					dataReader = CreateReport_PerformanceSessions_AsDataReader(ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_SessionsPerHour:
-					dataReader = CreateReport_PerformanceSessions_AsDataReader(ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceSessionsByHour:
+					dataReader = CreateReport_PerformanceSessions_AsDataReader(ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_ThreadsPerMonth:
-					dataReader = CreateReport_Performance_AsDataReader("Threads", ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceThreadsAll:
+					dataReader = CreateReport_Performance_AsDataReader("Threads", ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_ThreadsPerDay:
-					dataReader = CreateReport_Performance_AsDataReader("Threads", ReportTimePeriods.Day);
+				case ReportTypes.PerformanceThreadsByDay:
+					dataReader = CreateReport_Performance_AsDataReader("Threads", ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_ThreadsPerHour:
-					dataReader = CreateReport_Performance_AsDataReader("Threads", ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceThreadsByHour:
+					dataReader = CreateReport_Performance_AsDataReader("Threads", ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.Performance_SummaryPerMonth:
-					dataReader = CreateReport_PerformanceSummary_AsDataReader(ReportTimePeriods.Unknown);
+				case ReportTypes.PerformanceSummaryAll:
+					dataReader = CreateReport_PerformanceSummary_AsDataReader(ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.Performance_SummaryPerDay:
-					dataReader = CreateReport_PerformanceSummary_AsDataReader(ReportTimePeriods.Day);
+				case ReportTypes.PerformanceSummaryByDay:
+					dataReader = CreateReport_PerformanceSummary_AsDataReader(ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.Performance_SummaryPerHour:
-					dataReader = CreateReport_PerformanceSummary_AsDataReader(ReportTimePeriods.Hour);
+				case ReportTypes.PerformanceSummaryByHour:
+					dataReader = CreateReport_PerformanceSummary_AsDataReader(ReportTimePeriods.ByHour);
 					break;
-				case ReportTypes.CustomReport:
+				case ReportTypes.CustomCustom:
 					dataReader = CreateReport_Custom_AsDataReader();
 					break;
-				case ReportTypes.ContentScanning_AllViolations:
+				case ReportTypes.ContentScanningViolations:
 					dataReader = CreateReport_ContentScanningViolations_AsDataReader();
 					break;
-				case ReportTypes.ContentScanning_AllDLPViolations:
+				case ReportTypes.ContentScanningDLPViolations:
 					dataReader = CreateReport_ContentScanningDLPViolations_AsDataReader();
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_Hour:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Unknown);
+				case ReportTypes.ContentScanningMaintenanceTotal:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_Month:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Month);
+				case ReportTypes.ContentScanningMaintenanceByMonth:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.ByMonth);
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_Week:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Week);
+				case ReportTypes.ContentScanningMaintenanceByWeek:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.ByWeek);
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_Day:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.Day);
+				case ReportTypes.ContentScanningMaintenanceByDay:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(false, ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_User_Hour:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Unknown);
+				case ReportTypes.ContentScanningMaintenanceByActivity:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.NONE);
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_User_Month:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Month);
+				case ReportTypes.ContentScanningMaintenanceByActivityByMonth:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.ByMonth);
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_User_Week:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Week);
+				case ReportTypes.ContentScanningMaintenanceByActivityByWeek:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.ByWeek);
 					break;
-				case ReportTypes.ContentScanning_MaintenanceByActivityByPeriod_User_Day:
-					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.Day);
+				case ReportTypes.ContentScanningMaintenanceByActivityByDay:
+					dataReader = CreateReport_ContentScanningMaintenanceByActivityByPeriod_AsDataReader(true, ReportTimePeriods.ByDay);
 					break;
-				case ReportTypes.System_OrganizationKeys:
+				case ReportTypes.SystemOrgKeys:
 					dataReader = CreateReport_System_OrgKeys();
 					break;
-				case ReportTypes.System_OrganizationKeyRotationStatus:
+				case ReportTypes.SystemOrgKeyRotations:
 					dataReader = CreateReport_System_OrgKeyRotationStatus();
 					break;
 				case ReportTypes.Unknown:
@@ -2374,19 +2374,19 @@ namespace ValvoVex.DMZ.Reports
 
 			switch (RTP)
 			{
-				case ReportTimePeriods.Month:
+				case ReportTimePeriods.ByMonth:
 					periodSQL =
 						$"ips_Concat3(YEAR({FieldPeriod}),'-',LPAD(MONTH({FieldPeriod}), 2, '0')) AS Month";
 					break;
-				case ReportTimePeriods.Week:
+				case ReportTimePeriods.ByWeek:
 					periodSQL =
 						$"ips_Concat3(YEAR({FieldPeriod}),'-',LPAD(WEEK({FieldPeriod}), 2, '0')) AS Week";
 					break;
-				case ReportTimePeriods.Day:
+				case ReportTimePeriods.ByDay:
 					periodSQL =
 						$"RTRIM(CAST(CONCAT(YEAR({FieldPeriod}),'-',LPAD(MONTH({FieldPeriod}), 2, '0'),'-',LPAD(DAY({FieldPeriod}), 2, '0'),'','','','') AS char)) AS Day";
 					break;
-				case ReportTimePeriods.Hour:
+				case ReportTimePeriods.ByHour:
 					periodSQL =
 						$"RTRIM(CAST(LPAD(HOUR({FieldPeriod}), 2, '0') AS CHAR)) AS Hour";
 					break;
@@ -2409,16 +2409,16 @@ namespace ValvoVex.DMZ.Reports
 			{
 				switch (RTP)
 				{
-					case ReportTimePeriods.Month:
+					case ReportTimePeriods.ByMonth:
 						periodSQL = "YEAR(" + FieldPeriod + "),MONTH(" + FieldPeriod + ")";
 						break;
-					case ReportTimePeriods.Week:
+					case ReportTimePeriods.ByWeek:
 						periodSQL = "YEAR(" + FieldPeriod + "),WEEK(" + FieldPeriod + ")";
 						break;
-					case ReportTimePeriods.Day:
+					case ReportTimePeriods.ByDay:
 						periodSQL = "YEAR(" + FieldPeriod + "),MONTH(" + FieldPeriod + "),DAY(" + FieldPeriod + ")";
 						break;
-					case ReportTimePeriods.Hour:
+					case ReportTimePeriods.ByHour:
 						periodSQL = "HOUR(" + FieldPeriod + ")";
 						break;
 				}
@@ -2427,16 +2427,16 @@ namespace ValvoVex.DMZ.Reports
 			{
 				switch (RTP)
 				{
-					case ReportTimePeriods.Month:
+					case ReportTimePeriods.ByMonth:
 						periodSQL = "Month";
 						break;
-					case ReportTimePeriods.Week:
+					case ReportTimePeriods.ByWeek:
 						periodSQL = "Week";
 						break;
-					case ReportTimePeriods.Day:
+					case ReportTimePeriods.ByDay:
 						periodSQL = "Day";
 						break;
-					case ReportTimePeriods.Hour:
+					case ReportTimePeriods.ByHour:
 						periodSQL = "Hour";
 						break;
 				}
@@ -3627,10 +3627,10 @@ namespace ValvoVex.DMZ.Reports
 		private IDataReader CreateReport_System_OrgKeyRotationStatus()
 		{
 			bool IsRotationStarted(ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationStatusResult status) =>
-				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationStartedWaitingForReadyToRotateNotification ||
-				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationStartedReadyToRotate ||
-				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationStartedFinalizing ||
-				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationStartedCompleted;
+				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationInProgress ||
+				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationPaused ||
+				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationOffSchedule ||
+				status.State == ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState.RotationComplete;
 			string FormatRotationPercentComplete(ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationStatusResult status)
 			{
 				if (IsRotationStarted(status))
@@ -3724,10 +3724,10 @@ namespace ValvoVex.DMZ.Reports
 			{
 				// The attempt-threshold wording is used only for the four suspicious-activity
 				// report types, not for the lockout reports in the same category.
-				if (_ReportType == ReportTypes.Security_SuspiciousIPsManyAttempts ||
-					_ReportType == ReportTypes.Security_SuspiciousIPsManyUsernames ||
-					_ReportType == ReportTypes.Security_SuspiciousUsernamesManyAttempts ||
-					_ReportType == ReportTypes.Security_SuspiciousUsernamesManyIPs)
+				if (_ReportType == ReportTypes.SecuritySuspiciousIPsManyAttempts ||
+					_ReportType == ReportTypes.SecuritySuspiciousIPsManyUsernames ||
+					_ReportType == ReportTypes.SecuritySuspiciousUsernamesManyAttempts ||
+					_ReportType == ReportTypes.SecuritySuspiciousUsernamesManyIPs)
 				{
 					OutStr = TechBase.DelimitAppend(OutStr, Option_AttemptThreshold + " or More Failed Attempts", " and ");
 				}
@@ -3736,7 +3736,7 @@ namespace ValvoVex.DMZ.Reports
 			// Option_UsernameThreshold - does report support this?
 			if (Option_UsernameThreshold_Supported)
 			{
-				if (_ReportType == ReportTypes.Security_SuspiciousIPsManyUsernames)
+				if (_ReportType == ReportTypes.SecuritySuspiciousIPsManyUsernames)
 				{
 					OutStr = TechBase.DelimitAppend(OutStr, Option_UsernameThreshold + " or More Unique Usernames", " and ");
 				}
@@ -3745,7 +3745,7 @@ namespace ValvoVex.DMZ.Reports
 			// Option_IPThreshold - does report support this?
 			if (Option_IPThreshold_Supported)
 			{
-				if (_ReportType == ReportTypes.Security_SuspiciousUsernamesManyIPs)
+				if (_ReportType == ReportTypes.SecuritySuspiciousUsernamesManyIPs)
 				{
 					OutStr = TechBase.DelimitAppend(OutStr, Option_IPThreshold + " or More Unique IP Addresses", " and ");
 				}
@@ -3756,8 +3756,8 @@ namespace ValvoVex.DMZ.Reports
 			// Option_StartDate - not for lockout reports
 			if (Option_StartDate_Supported &&
 				Option_StartDate.Length > 0 &&
-				_ReportType != ReportTypes.Security_LockedOutIPsCurrent &&
-				_ReportType != ReportTypes.Security_LockedOutUsersCurrent)
+				_ReportType != ReportTypes.SecurityLockedOutIPsCurrent &&
+				_ReportType != ReportTypes.SecurityLockedOutUsersCurrent)
 			{
 				OutStr = TechBase.DelimitAppend(OutStr, "On or After " + Option_StartDate_Parsed, " and ");
 			}
@@ -3767,14 +3767,14 @@ namespace ValvoVex.DMZ.Reports
 			// Option_EndDate - not for lockout reports
 			if (Option_EndDate_Supported &&
 				Option_EndDate.Length > 0 &&
-				_ReportType != ReportTypes.Security_LockedOutIPsCurrent &&
-				_ReportType != ReportTypes.Security_LockedOutUsersCurrent)
+				_ReportType != ReportTypes.SecurityLockedOutIPsCurrent &&
+				_ReportType != ReportTypes.SecurityLockedOutUsersCurrent)
 			{
 				OutStr = TechBase.DelimitAppend(OutStr, "On or Before " + Option_EndDate_Parsed, " and ");
 			}
 
 			// Custom - Custom is just a straight report override, so these deserve special explanation
-			if (_ReportType == ReportTypes.CustomReport)
+			if (_ReportType == ReportTypes.CustomCustom)
 			{
 				// A custom report replaces any text built above with a list of its own components.
 				OutStr = "Fields='" + Custom_Fields + "', Tables='" + Custom_Tables + "'";
