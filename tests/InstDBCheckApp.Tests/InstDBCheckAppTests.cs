@@ -44,10 +44,10 @@ namespace InstDBCheckApp.Tests
             File.WriteAllText(Path.Combine(dir, "values.xml"), xml + "</values>");
         }
 
-        static void WriteAutomationSettings()
+        static void WriteAutomationSettings(string user = "vvdbtest")
         {
             WriteKey(@"Software\ZenbeZo\ValvoVexCentral", "Dialect", "MYSQL", "StatsDSN", "DSN=vvdbcheck;");
-            WriteKey(@"SOFTWARE\ODBC\ODBC.INI\vvdbcheck", "Server", "localhost", "Database", "vvdb_check", "UID", "vvdbtest", "PWD", "");
+            WriteKey(@"SOFTWARE\ODBC\ODBC.INI\vvdbcheck", "Server", "localhost", "Database", "vvdb_check", "UID", user, "PWD", "");
         }
 
         [Fact]
@@ -71,6 +71,15 @@ namespace InstDBCheckApp.Tests
             File.Delete(outFile);
             Assert.Equal(0, Run("-schemafile:DatabaseSchema.xml -outfile:" + outFile + " -application:automation"));
             Assert.Equal("Error|TruncationRequired|", File.ReadAllText(outFile));
+        }
+
+        [Fact]
+        public void Check_ReportsARefusedLoginAsACredentialsIssue()
+        {
+            WriteAutomationSettings("vvdbnouser");
+            string outFile = Path.Combine(Bin, "dbcheck-cred-out.txt");
+            Assert.Equal(0, Run("-schemafile:DatabaseSchema.xml -outfile:" + outFile + " -application:automation"));
+            Assert.StartsWith("Error|Credentials|", File.ReadAllText(outFile));
         }
 
         [Fact]
