@@ -383,7 +383,7 @@ namespace ValvoVex.DMZ.Core
                 try
                 {
                     FileHeaderStream stream = fileSystem.OpenWrite(dataFilePath);
-                    return new ValvoVexFileEncryptionStreamFactory().GetEncryptionStream(stream, orgkeyprovider.GetOrgKey(((OrgFolder)dataFilePath.Folder).OrgId));
+                    return s_fileStreamFactory.GetEncryptionStream(stream, orgkeyprovider.GetOrgKey(((OrgFolder)dataFilePath.Folder).OrgId));
                 }
                 catch (Exception e)
                 {
@@ -429,7 +429,7 @@ namespace ValvoVex.DMZ.Core
                 try
                 {
                     FileHeaderStream stream = fileSystem.OpenRead(filePath);
-                    return new ValvoVexFileEncryptionStreamFactory().GetDecryptionStream(stream, orgkeyprovider.GetBaseKeyProvider(((OrgFolder)filePath.Folder).OrgId));
+                    return s_fileStreamFactory.GetDecryptionStream(stream, orgkeyprovider.GetBaseKeyProvider(((OrgFolder)filePath.Folder).OrgId));
                 }
                 catch (Exception e)
                 {

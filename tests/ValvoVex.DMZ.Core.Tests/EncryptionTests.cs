@@ -86,6 +86,43 @@ namespace ValvoVex.DMZ.Core.Tests
             }
         }
 
+        [Theory]
+        [InlineData(false, "#%")]
+        [InlineData(true, "#@%")]
+        public void DatabaseValuesRoundTripUnderTheOrgKey(bool useMit512, string prefix)
+        {
+            Encryption.SetProviders(new FixedOrgKeys(), null, null);
+            try
+            {
+                string stored = Encryption.EncryptBytesForDatabase(Data, 3, useMit512);
+
+                Assert.Equal(prefix, Encryption.GetPrefixForEncryptedDatabaseValue(stored));
+                Assert.Equal(Data, Encryption.DecryptBytesForDatabase(stored, 3));
+                // Values that belong to no organisation need a key this build does not have.
+                Assert.Throws<CryptographicException>(() => Encryption.EncryptBytesForDatabase(Data, -1, useMit512));
+            }
+            finally
+            {
+                Encryption.SetProviders(new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()), null, null);
+            }
+        }
+
+        /// <summary>
+        /// One fixed key per organisation, for the test.
+        /// </summary>
+        private sealed class FixedOrgKeys : IOrgKeyProvider
+        {
+            private static OrgKey KeyOf(int orgId) => new OrgKey { IdBytes = BitConverter.GetBytes(orgId), KeyBytes = Enumerable.Range(orgId, 32).Select(i => (byte)i).ToArray() };
+            public OrgKey GetOrgKey(int orgId) => KeyOf(orgId);
+            public Func<byte[], BaseKey> GetBaseKeyProvider(int orgId) => id => KeyOf(orgId);
+            public OrgKey GetOrgKey(int orgId, byte[] keyId) => throw new NotSupportedException();
+            public System.Collections.Generic.IEnumerable<OrgKey> ListOrgKeys(int orgId) => throw new NotSupportedException();
+            public System.Collections.Generic.List<OrgKey> ListOrgKeys(int orgId, ValvoVex.DMZ.Application.Contracts.Result.OutCollectionInfo collectionInfo, int pageNum = -1, int perPage = 25, string sortBy = "", bool sortAscending = false) => throw new NotSupportedException();
+            public OrgKey SetOrgKey(int orgId, string passphrase) => throw new NotSupportedException();
+            public bool PassphraseResultsInValidKey(string passphrase) => throw new NotSupportedException();
+            public void DeleteOrgKeys(int orgId) => throw new NotSupportedException();
+        }
+
         private static byte[] Decrypt(IEncryptedStreamFactory factory, string path, BaseKey key)
         {
             using (var file = LocalFileHeaderStream.OpenRead(path))
