@@ -1,0 +1,76 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Security;
+using MySql.Data.MySqlClient;
+using ValvoVex.DB;
+using Xunit;
+
+namespace InstMIDMZDBCheckApp.Tests
+{
+    // Runs InstMIDMZDBCheckApp.exe against the vvdb_check6 database that
+    // tests/ValvoVex.DB.Tests/setup.sh prepares, with the database settings an installation keeps in
+    // the registry (a private Mono registry store, given to the program by MONO_REGISTRY_PATH).
+    public class InstMIDMZDBCheckAppTests
+    {
+        static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
+        static readonly string RegistryStore = Path.Combine(Bin, "registry-006");
+
+        static int Run(string args)
+        {
+            var psi = new ProcessStartInfo("mono", "InstMIDMZDBCheckApp.exe " + args)
+            {
+                WorkingDirectory = Bin,
+                UseShellExecute = false,
+                RedirectStandardOutput = true
+            };
+            psi.EnvironmentVariables["MONO_REGISTRY_PATH"] = RegistryStore;
+            using (var p = Process.Start(psi))
+            {
+                p.StandardOutput.ReadToEnd();
+                p.WaitForExit();
+                return p.ExitCode;
+            }
+        }
+
+        // Mono keeps each key as a folder (lower-case names) with its values in values.xml.
+        static void WriteKey(string path, params string[] nameValues)
+        {
+            string dir = Path.Combine(RegistryStore, "LocalMachine", path.ToLowerInvariant().Replace('\\', '/'));
+            Directory.CreateDirectory(dir);
+            string xml = "<values>";
+            for (int i = 0; i < nameValues.Length; i += 2)
+                xml += "<value name=\"" + nameValues[i] + "\" type=\"string\">" + SecurityElement.Escape(nameValues[i + 1]) + "</value>";
+            File.WriteAllText(Path.Combine(dir, "values.xml"), xml + "</values>");
+        }
+
+        [Fact]
+        public void Check_ReportsTruncationForAColumnLongerThanTheSchemaAllows()
+        {
+            WriteKey(@"SOFTWARE\Standard Networks\siLock", "DSN", "vvdbcheck6", "DBEngine", "MySQL");
+            WriteKey(@"SOFTWARE\ODBC\ODBC.INI\vvdbcheck6", "Server", "localhost", "Database", "vvdb_check6", "UID", "vvdbtest");
+            using (var conn = new MySqlConnection("Server=localhost;Database=vvdb_check6;Uid=vvdbtest;Pwd=;SslMode=None;"))
+            {
+                conn.Open();
+                new DatabaseInitializer(conn).Populate(Path.Combine(Bin, "DatabaseSchema.xml"));
+                foreach (string sql in new[] {
+                    "ALTER TABLE folders MODIFY COLUMN Name varchar(400)",
+                    "INSERT INTO folders (ID, Name) VALUES (1, REPEAT('x', 300))" })
+                {
+                    using (var cmd = new MySqlCommand(sql, conn)) cmd.ExecuteNonQuery();
+                }
+            }
+
+            string outFile = Path.Combine(Bin, "dbcheck6-out.txt");
+            File.Delete(outFile);
+            Assert.Equal(0, Run("-schemafile:DatabaseSchema.xml -outfile:" + outFile));
+            Assert.Equal("Error|TruncationRequired|", File.ReadAllText(outFile));
+        }
+
+        [Fact]
+        public void MissingOutfile_ShowsUsageAndExitsWith1()
+        {
+            Assert.Equal(1, Run("-schemafile:DatabaseSchema.xml"));
+        }
+    }
+}
