@@ -1,0 +1,82 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Exit states and logging levels of the console programs. Exit states follow the task result codes
+    /// (40 success, 20 error, 10 fatal); logging levels follow Core's LogLev scale.
+    /// </summary>
+    public enum SILConst
+    {
+        EXIT_SUCCESS = 40,
+        EXIT_ERROR = 10,
+        LOGGING_FATALERR = 10,
+        LOGGING_HIGH = 30,
+        LOGGING_STANDARD = 40,
+        LOGGING_DETAIL = 50,
+        LOGGING_DEBUGGING = 60,
+    }
+
+    /// <summary>Debug levels on the same 10..60 scale as Core's LogLev.</summary>
+    public enum DebugLevels
+    {
+        DL_None = 0,
+        DL_Errors = 10,
+        DL_Warnings = 20,
+        DL_Informuser = 30,
+        DL_Info = 40,
+        DL_Detail = 50,
+        DL_All = 60,
+    }
+
+    /// <summary>Log levels of the older crypto layer, on the LogLev scale.</summary>
+    public enum EX_LOGLEVELS
+    {
+        ERROR = 10,
+        WARNING = 20,
+        INFO = 40,
+        DEBUG = 60,
+    }
+
+    /// <summary>Organization authentication methods (Institutions.AuthMethod).</summary>
+    public enum EAuthMethod
+    {
+        amInternal = 0,
+        amRADIUS = 1,
+        amLDAP_Bind = 2,
+        amLDAP_AdminBind = 3,
+        amLDAP_Compare = 4,
+        amExternal = 10,
+    }
+
+    /// <summary>Folder type numbers stored in folders.FolderType.</summary>
+    public static class FolderTypes
+    {
+        public const int FTYPE_DISTRIBUTION = 4;
+        public const int FTYPE_HOME = 7;
+        public const int FTYPE_LOG = 10;
+        public const int FTYPE_WEBPOST = 19;
+        public const int FTYPE_MESSAGES = 22;
+        public const int FTYPE_MAILBOX = 25;
+        public const int FTYPE_ORGROOT = 30;
+        public const int FTYPE_DRAFT = 26;
+    }
+
+    /// <summary>Folder type numbers as an enum (folders.FolderType).</summary>
+    public enum DbFolderType
+    {
+        Distribution = 4,
+        HomeFolder = 7,
+        SysLogs = 10,
+        WebPosts = 19,
+        Messages = 22,
+        Mailbox = 25,
+        SysReports = 28,
+    }
+
+    /// <summary>Reminder classes stored in foldernotifstamps.ReminderClass.</summary>
+    public enum NotificationClass
+    {
+        SenderReminder = 1,
+        RecipientReminder = 2,
+        NoDownloadReminder = 3,
+    }
+}

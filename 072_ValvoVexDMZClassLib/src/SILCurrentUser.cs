@@ -1,0 +1,149 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Core.Cryptography;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// The identity the program acts as (objUser) and the organization it acts in. Console programs act
+    /// as the built-in Automation user, a system administrator of the chosen organization.
+    /// </summary>
+    public class SILCurrentUser
+    {
+        public const string AUTOMATION_USERNAME = "Automation";
+        public const string ANONYMOUS_USERNAME = "Anonymous";
+        /// <summary>Permission of a system administrator.</summary>
+        public const int PERMISSION_SYSADMIN = 40;
+
+        private readonly SILGlobals m_globs;
+        private SILDictionary<string, string> m_inst = new SILDictionary<string, string>(string.Empty);
+
+        public SILCurrentUser(SILGlobals globs)
+        {
+            m_globs = globs;
+        }
+
+        public string Username { get; private set; } = string.Empty;
+
+        public int Permission { get; private set; }
+
+        public int InstID { get; private set; }
+
+        /// <summary>The current organization's row (column name to text; missing columns give "").</summary>
+        public SILDictionary<string, string> Inst => m_inst;
+
+        public string InstName => m_inst["Name"];
+        public string InstBaseURL => m_inst["BaseURL"];
+        public string InstNoteSig => m_inst["NoteSig"];
+        public string InstMessagesFolderID => m_inst["MessagesFolderID"];
+        public string InstEmailNoteFlags => m_inst["EmailNoteFlags"];
+        public string InstStylesheetFile => m_inst["StylesheetFile"];
+        public string InstFormResponseEmail => m_inst["FormResponseEmail"];
+        public string InstTechName => m_inst["TechName"];
+        public string InstTechPhone => m_inst["TechPhone"];
+        public string InstTechEmail => m_inst["TechEmail"];
+        public string InstPassLength => m_inst["PassLength"];
+        public string InstPassStrength => m_inst["PassStrength"];
+
+        /// <summary>
+        /// Acts as the Automation user (system administrator) in the given organization and loads
+        /// that organization's settings; an organization not (yet) in the database leaves them empty.
+        /// </summary>
+        public void ActAsAutomation(int instId = 0)
+        {
+            Username = AUTOMATION_USERNAME;
+            Permission = PERMISSION_SYSADMIN;
+            LoadInst(instId);
+        }
+
+        /// <summary>Acts as the anonymous user of the given organization.</summary>
+        public void ActAsAnonymous(int instId = 0)
+        {
+            Username = ANONYMOUS_USERNAME;
+            Permission = 0;
+            LoadInst(instId);
+        }
+
+        private void LoadInst(int instId)
+        {
+            InstID = instId;
+            var row = m_globs.objWrap.DoReadQueryRow("SELECT * FROM institutions WHERE ID=" + instId.ToString(CultureInfo.InvariantCulture), false);
+            m_inst = row ?? new SILDictionary<string, string>(string.Empty);
+        }
+
+        /// <summary>The language code if it is one of the installed languages, else the default "en".</summary>
+        public string CheckUserLangCode(string langCode)
+        {
+            if (!string.IsNullOrEmpty(langCode) && m_globs.objI11N.LanguageExists(langCode))
+                return langCode;
+            return SILI11N.DEFAULT_LANG;
+        }
+
+        /// <summary>True when the address is a loopback address or one of this machine's own.</summary>
+        public bool IsIPLocal(string ipAddress)
+        {
+            if (!System.Net.IPAddress.TryParse(ipAddress, out var ip))
+                return false;
+            if (System.Net.IPAddress.IsLoopback(ip))
+                return true;
+            try
+            {
+                foreach (var local in System.Net.Dns.GetHostAddresses(System.Net.Dns.GetHostName()))
+                    if (local.Equals(ip))
+                        return true;
+            }
+            catch (System.Net.Sockets.SocketException)
+            {
+            }
+            return false;
+        }
+    }
+
+    /// <summary>Random numbers and organization keys (objCrypt).</summary>
+    public class SILCrypt
+    {
+        public SILCrypt(SILGlobals globs)
+        {
+        }
+
+        /// <summary>Name of the application the keys belong to.</summary>
+        public string AppName { get; set; } = string.Empty;
+
+        public string LastError { get; private set; } = string.Empty;
+
+        /// <summary>A random non-negative number below int.MaxValue.</summary>
+        public int MakeRandomInt()
+        {
+            return (int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(int.MaxValue);
+        }
+
+        /// <summary>
+        /// Sets the organization's key from a passphrase (registry Institutions\id\Key, via Core's
+        /// org key provider). Returns 0, or 1 with LastError on failure.
+        /// </summary>
+        public int SetInstitutionKey(string instId, string passphrase)
+        {
+            try
+            {
+                new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()).SetOrgKey(int.Parse(instId, CultureInfo.InvariantCulture), passphrase);
+                LastError = string.Empty;
+                return 0;
+            }
+            catch (Exception ex)
+            {
+                LastError = ex.Message;
+                return 1;
+            }
+        }
+    }
+
+    /// <summary>String encryption through Core's EncryptUtility (objSNIEncryption).</summary>
+    public class SILSNIEncryption
+    {
+        public string EncryptString(string plainText, string key) => EncryptUtility.Encrypt(plainText, key);
+
+        public string DecryptString(string cipherText, string key) => EncryptUtility.Decrypt(cipherText, key);
+    }
+}

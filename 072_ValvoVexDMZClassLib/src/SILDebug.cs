@@ -1,0 +1,67 @@
+using System;
+using ValvoVex.DMZ.Core;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Debug logging of the programs (objDebug): messages go to the logger handed to
+    /// SILGlobals.InitGlobals, else to Core's LogUtility. Levels are on the LogLev scale (10 errors .. 60 all).
+    /// </summary>
+    public class SILDebug
+    {
+        private readonly SILGlobals m_globs;
+
+        public SILDebug(SILGlobals globs)
+        {
+            m_globs = globs;
+        }
+
+        /// <summary>Debug level from the registry (SNICOMLog\Debug), 40 when unset.</summary>
+        public int GetDebug()
+        {
+            return RegUtility.GetSILRegIntValue(SystemSettings.REG_KEY_NAME_DEBUGLOGGING, "Debug", 40);
+        }
+
+        /// <summary>Re-reads the debug level into the logger.</summary>
+        public void ReadDebugSettings()
+        {
+            var logger = m_globs.Logger;
+            if (logger is IApplicationLogger appLogger)
+                appLogger.RefreshSettings();
+        }
+
+        public void Log(LogLev level, string message)
+        {
+            var logger = m_globs.Logger;
+            if (logger != null)
+                logger.LogMessage(level, message);
+            else
+                LogUtility.Log(level, message);
+        }
+
+        public void Log(int level, string message)
+        {
+            Log((LogLev)level, message);
+        }
+
+        /// <summary>Long text logged in pieces of at most 4000 characters.</summary>
+        public void LogLarge(int level, string message)
+        {
+            const int piece = 4000;
+            for (int i = 0; i < message.Length; i += piece)
+                Log(level, message.Substring(i, Math.Min(piece, message.Length - i)));
+        }
+
+        public void Error(string message) => Log(LogLev.Error, message);
+
+        public void Warning(string message) => Log(LogLev.Warning, message);
+
+        public void Exception(string source, Exception ex) => Exception(LogLev.Error, source, ex);
+
+        public void Exception(LogLev level, string source, Exception ex)
+        {
+            Log(level, source + ": " + ex.GetType().Name + ": " + ex.Message);
+            Log(LogLev.AllDebug, ex.StackTrace ?? string.Empty);
+        }
+    }
+}

@@ -1,0 +1,396 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Core.Cryptography;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// The engine of the programs (objEngine): the org, user and folder operations, the audit log,
+    /// notifications, and the last error (ErrorCode/ErrorDescription) of any of them.
+    /// </summary>
+    public partial class SILEngine
+    {
+        private readonly SILGlobals m_globs;
+
+        public SILEngine(SILGlobals globs)
+        {
+            m_globs = globs;
+            orgEngine = new SILOrgEngine(this, globs);
+            userEngine = new SILUserEngine(this, globs);
+            folderEngine = new SILFolderEngine(this, globs);
+        }
+
+        public int ErrorCode { get; set; }
+
+        public string ErrorDescription { get; set; } = string.Empty;
+
+        public SILOrgEngine orgEngine { get; }
+
+        public SILUserEngine userEngine { get; }
+
+        public SILFolderEngine folderEngine { get; }
+
+        public void ClearError()
+        {
+            ErrorCode = 0;
+            ErrorDescription = string.Empty;
+        }
+
+        public void SetError(int code, string description)
+        {
+            ErrorCode = code;
+            ErrorDescription = description;
+            m_globs.objDebug.Log(LogLev.Error, "SILEngine error " + code + ": " + description);
+        }
+
+        /// <summary>
+        /// Writes one row to the audit log table (log). The arguments after the action follow the
+        /// table's columns: org, user, folder, file, target, address, error number, four parameters,
+        /// message, transfer size, agent, duration, certificate, virtual folder, scanner, interface.
+        /// </summary>
+        public void LogAuditLong(Enum action, object instId, string username, object folderId, string folderPath,
+            object fileId, string fileName, string targetId, string targetName, string ipAddress, int errorNumber,
+            string parm1 = "", string parm2 = "", string parm3 = "", object parm4 = null, string message = "",
+            object xferSize = null, string agentBrand = "", string agentVersion = "", object duration = null,
+            string cert = "", string virtualFolderId = "", string virtualFolderPath = "", string cscanName = "")
+        {
+            var values = new SILDictionary<string, string>(string.Empty);
+            values.Add("LogTime", m_globs.objWrap.NiceNow(true));
+            values.Add("Action", AuditLogActions.GetActionString(action));
+            values.Add("InstID", SILDBWrap.MakeNonNull(instId, "0"));
+            values.Add("Username", username ?? string.Empty);
+            values.Add("FolderID", SILDBWrap.MakeNonNull(folderId, "0"));
+            values.Add("FolderPath", folderPath ?? string.Empty);
+            values.Add("FileID", SILDBWrap.MakeNonNull(fileId, "0"));
+            values.Add("FileName", fileName ?? string.Empty);
+            values.Add("TargetID", targetId ?? string.Empty);
+            values.Add("TargetName", targetName ?? string.Empty);
+            values.Add("IPAddress", ipAddress ?? string.Empty);
+            values.Add("Error", errorNumber.ToString(CultureInfo.InvariantCulture));
+            values.Add("Parm1", parm1 ?? string.Empty);
+            values.Add("Parm2", parm2 ?? string.Empty);
+            values.Add("Parm3", parm3 ?? string.Empty);
+            values.Add("Parm4", SILDBWrap.MakeNonNull(parm4));
+            values.Add("Message", message ?? string.Empty);
+            values.Add("XferSize", SILDBWrap.MakeNonNull(xferSize, "0"));
+            values.Add("AgentBrand", agentBrand ?? string.Empty);
+            values.Add("AgentVersion", agentVersion ?? string.Empty);
+            values.Add("ResilNode", m_globs.ResiliencyNode);
+            values.Add("Duration", SILDBWrap.MakeNonNull(duration, "0"));
+            values.Add("Cert", cert ?? string.Empty);
+            values.Add("VirtualFolderID", virtualFolderId ?? string.Empty);
+            values.Add("VirtualFolderPath", virtualFolderPath ?? string.Empty);
+            values.Add("CScanName", cscanName ?? string.Empty);
+            string table = "log";
+            SILDictionary<string, string> none = null;
+            if (m_globs.objWrap.DoInsertQuery(ref table, ref values, ref none) != (int)SILConst.EXIT_SUCCESS)
+                SetError(3000, "Unable to write audit log entry: " + m_globs.objWrap.LastError);
+        }
+    }
+
+    /// <summary>Organization (institution) operations.</summary>
+    public class SILOrgEngine
+    {
+        private readonly SILEngine m_engine;
+        private readonly SILGlobals m_globs;
+
+        public SILOrgEngine(SILEngine engine, SILGlobals globs)
+        {
+            m_engine = engine;
+            m_globs = globs;
+        }
+
+        /// <summary>
+        /// Adds an organization and returns its ID, or -1 on failure (see ErrorDescription). The
+        /// first organization in an empty table gets ID 0 (the system organization), later ones the
+        /// next free ID. A non-empty passphrase becomes the organization's key.
+        /// </summary>
+        public int InstAdd(string name, string passphrase, string passphraseConfirm, string description,
+            string techName = "", string techPhone = "", string techEmail = "", string baseUrl = "")
+        {
+            m_engine.ClearError();
+            if (string.IsNullOrEmpty(name))
+            {
+                m_engine.SetError(2000, "An organization needs a name");
+                return -1;
+            }
+            if ((passphrase ?? string.Empty) != (passphraseConfirm ?? string.Empty))
+            {
+                m_engine.SetError(2001, "The passphrases do not match");
+                return -1;
+            }
+            var wrap = m_globs.objWrap;
+            string count = wrap.GetValue("SELECT COUNT(*) FROM institutions", "");
+            if (count == SILDBWrap.ERROR_VALUE)
+            {
+                m_engine.SetError(2002, "Unable to read institutions: " + wrap.LastError);
+                return -1;
+            }
+            int newId = 0;
+            if (count != "0")
+                newId = int.Parse(wrap.GetValue("SELECT MAX(ID) FROM institutions", ""), CultureInfo.InvariantCulture) + 1;
+
+            var values = new SILDictionary<string, string>(string.Empty);
+            values.Add("ID", newId.ToString(CultureInfo.InvariantCulture));
+            values.Add("Name", name);
+            values.Add("TechName", techName ?? string.Empty);
+            values.Add("TechPhone", techPhone ?? string.Empty);
+            values.Add("TechEmail", techEmail ?? string.Empty);
+            values.Add("BaseURL", baseUrl ?? string.Empty);
+            values.Add("SchemeID", SILOrganization.GetDefaultScheme().Id.ToString(CultureInfo.InvariantCulture));
+            string table = "institutions";
+            SILDictionary<string, string> none = null;
+            if (wrap.DoInsertQuery(ref table, ref values, ref none) != (int)SILConst.EXIT_SUCCESS)
+            {
+                m_engine.SetError(2003, "Unable to add organization " + name + ": " + wrap.LastError);
+                return -1;
+            }
+
+            if (!string.IsNullOrEmpty(passphrase))
+            {
+                int rc = m_globs.objCrypt.SetInstitutionKey(newId.ToString(CultureInfo.InvariantCulture), passphrase);
+                if (rc != 0)
+                {
+                    wrap.DoUpdateQuery("DELETE FROM institutions WHERE ID=@id", new Dictionary<string, object> { { "@id", newId } });
+                    m_engine.SetError(2004, "Unable to set the key of organization " + name + ": " + m_globs.objCrypt.LastError);
+                    return -1;
+                }
+            }
+            m_globs.objDebug.Log(LogLev.MoreDebug, "SILOrgEngine.InstAdd: added organization " + newId + " '" + name + "' (" + description + ")");
+            return newId;
+        }
+
+        /// <summary>Sets the organization's failed-signon lockout: attempts allowed, within minutes, locked for minutes (0 = until unlocked).</summary>
+        public bool InstChangeUserLockoutSettings(int instId, int maxAttempts, int withinMinutes, int expireMinutes)
+        {
+            m_engine.ClearError();
+            bool ok = m_globs.objWrap.DoUpdateQuery(
+                "UPDATE institutions SET UserLockoutAttempts=@a,UserLockoutTime=@t,UserLockoutExpireTime=@e WHERE ID=@id",
+                new Dictionary<string, object> { { "@a", maxAttempts }, { "@t", withinMinutes }, { "@e", expireMinutes }, { "@id", instId } });
+            if (!ok)
+                m_engine.SetError(2010, "Unable to change lockout settings: " + m_globs.objWrap.LastError);
+            return ok;
+        }
+
+        /// <summary>
+        /// Adds the default reports of an organization. No default report set is defined in this
+        /// build, so none is added (a warning is logged).
+        /// </summary>
+        public void InstAddDefaultReports(string instId)
+        {
+            m_globs.objDebug.Log(LogLev.Warning, "SILOrgEngine.InstAddDefaultReports: no default report set is defined; none added to organization " + instId);
+        }
+
+        /// <summary>
+        /// Adds the default classification types of an organization. None are defined in this build,
+        /// so none is added (a warning is logged).
+        /// </summary>
+        public void InstAddDefaultClassificationTypes(int instId)
+        {
+            m_globs.objDebug.Log(LogLev.Warning, "SILOrgEngine.InstAddDefaultClassificationTypes: no default classification types are defined; none added to organization " + instId);
+        }
+    }
+
+    /// <summary>User operations.</summary>
+    public class SILUserEngine
+    {
+        private readonly SILEngine m_engine;
+        private readonly SILGlobals m_globs;
+
+        public SILUserEngine(SILEngine engine, SILGlobals globs)
+        {
+            m_engine = engine;
+            m_globs = globs;
+        }
+
+        /// <summary>
+        /// Adds a user. The new user's ID (username) is returned in <paramref name="myUsername"/>; the
+        /// password is stored as the organization-keyed password hash. Returns false on failure (see
+        /// ErrorDescription).
+        /// </summary>
+        public bool UserAdd(string myLoginName, ref string myUsername, string pass1, string pass2,
+            string mustChangePassword, object myInstId,
+            string realName, string email, string receivesNotification,
+            int permission, string notes, string langCode, string homeFolderPath,
+            ref string groupList, ref string cloneParentUsername,
+            ref string userAuthMethod, ref bool skipGroupCheck, ref string sendPasswordByEmail,
+            ref bool addedViaExtAuth, ref bool bypassPermCheck,
+            int promptIfRealNameExists, int promptIfHomeFolderExists,
+            ref string existingHomeFolderPath, ref string suggestedHomeFolderPath, string sendAsUser = "", bool notifyAdmins = false)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            int instId = 0;
+            int.TryParse(SILDBWrap.MakeNonNull(myInstId, "0"), out instId);
+            if (string.IsNullOrEmpty(myLoginName))
+            {
+                m_engine.SetError(1000, "A user needs a login name");
+                return false;
+            }
+            if ((pass1 ?? string.Empty) != (pass2 ?? string.Empty))
+            {
+                m_engine.SetError(1001, "The passwords do not match");
+                return false;
+            }
+            if (wrap.Exists("SELECT 1 FROM users WHERE InstID=" + instId + " AND LoginName=" + wrap.QuoteForSQL(myLoginName) + " AND Deleted=0"))
+            {
+                m_engine.SetError(1002, "A user with login name " + myLoginName + " already exists");
+                return false;
+            }
+
+            string passwordHash;
+            try
+            {
+                passwordHash = ApplicationHashing.ComputePasswordHash(pass1 ?? string.Empty, instId);
+            }
+            catch (Exception ex)
+            {
+                m_engine.SetError(1003, "Unable to hash the password of " + myLoginName + ": " + ex.Message);
+                return false;
+            }
+
+            string username = MakeNewUsername();
+            var values = new SILDictionary<string, string>(string.Empty);
+            values.Add("Username", username);
+            values.Add("LoginName", myLoginName);
+            values.Add("InstID", instId.ToString(CultureInfo.InvariantCulture));
+            values.Add("RealName", realName ?? string.Empty);
+            values.Add("Email", email ?? string.Empty);
+            values.Add("Password", passwordHash);
+            values.Add("Permission", permission.ToString(CultureInfo.InvariantCulture));
+            values.Add("Status", "active");
+            values.Add("Deleted", "0");
+            values.Add("Notes", notes ?? string.Empty);
+            values.Add("LangUser", langCode ?? string.Empty);
+            values.Add("ReceivesNotification", string.IsNullOrEmpty(receivesNotification) ? "0" : receivesNotification);
+            values.Add("MustChangePassword", SILUtility.BoolToStr(SILUtility.StrToBool(mustChangePassword)));
+            values.Add("CreateStamp", wrap.NiceNow(true));
+            values.Add("PasswordChangeStamp", wrap.NiceNow(true));
+            values.Add("CreateUsername", m_globs.objUser.Username);
+            string table = "users";
+            SILDictionary<string, string> none = null;
+            if (wrap.DoInsertQuery(ref table, ref values, ref none) != (int)SILConst.EXIT_SUCCESS)
+            {
+                m_engine.SetError(1004, "Unable to add user " + myLoginName + ": " + wrap.LastError);
+                return false;
+            }
+            myUsername = username;
+            return true;
+        }
+
+        /// <summary>A new random user ID (lower-case letters and digits) not yet in the users table.</summary>
+        private string MakeNewUsername()
+        {
+            const string chars = "abcdefghijklmnopqrstuvwxyz0123456789";
+            while (true)
+            {
+                var sb = new char[16];
+                for (int i = 0; i < sb.Length; i++)
+                    sb[i] = chars[(int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(chars.Length)];
+                string name = new string(sb);
+                if (!m_globs.objWrap.Exists("SELECT 1 FROM users WHERE Username=" + m_globs.objWrap.QuoteForSQL(name)))
+                    return name;
+            }
+        }
+    }
+
+    /// <summary>Folder operations.</summary>
+    public class SILFolderEngine
+    {
+        private readonly SILEngine m_engine;
+        private readonly SILGlobals m_globs;
+
+        public SILFolderEngine(SILEngine engine, SILGlobals globs)
+        {
+            m_engine = engine;
+            m_globs = globs;
+        }
+
+        /// <summary>Path prefixes of root folders by folder type.</summary>
+        private static readonly Dictionary<int, string> RootPrefixes = new Dictionary<int, string>
+        {
+            { 4, "Distribution" }, { 7, "Home" }, { 10, "Log" }, { 19, "WebPosts" }, { 22, "Messages" }, { 25, "Mailboxes" },
+        };
+
+        /// <summary>A new random folder ID (9 digits) not yet in the folders table.</summary>
+        public string FolderNewID()
+        {
+            while (true)
+            {
+                long id = 100000000 + ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(900000000);
+                string s = id.ToString(CultureInfo.InvariantCulture);
+                if (!m_globs.objWrap.Exists("SELECT 1 FROM folders WHERE ID=" + s))
+                    return s;
+            }
+        }
+
+        /// <summary>
+        /// The stored path of a folder: a root folder's path is its type's prefix and its name
+        /// ("Home/x"); a subfolder's is its parent's path and its name.
+        /// </summary>
+        public string FolderMakeSimplePath(string name, object folderType, string parentId)
+        {
+            if (string.IsNullOrEmpty(parentId) || parentId == "0")
+            {
+                int.TryParse(SILDBWrap.MakeNonNull(folderType, "0"), out int type);
+                return RootPrefixes.TryGetValue(type, out string prefix) ? prefix + "/" + name : name;
+            }
+            string parentPath = m_globs.objWrap.GetValue("SELECT FolderPath FROM folders WHERE ID=" + m_globs.objWrap.QuoteForSQL(parentId), "FolderPath");
+            return parentPath + "/" + name;
+        }
+
+        /// <summary>Creates the folder's directory in the file store (FilesBaseDir\org\folder).</summary>
+        public bool FolderFSCreateFolder(int instId, int folderId)
+        {
+            try
+            {
+                Directory.CreateDirectory(FileUtility.ConcatDirs(SystemSettings.FilesBaseDir, instId.ToString(CultureInfo.InvariantCulture), folderId.ToString(CultureInfo.InvariantCulture)));
+                return true;
+            }
+            catch (Exception ex)
+            {
+                m_engine.SetError(4001, "Unable to create folder directory: " + ex.Message);
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// Adds the root folder of the current user's organization (folder type FTYPE_ORGROOT) and
+        /// returns its ID; an existing root is returned as it is. "0" on failure.
+        /// </summary>
+        public string FolderAddRoot()
+        {
+            var wrap = m_globs.objWrap;
+            int instId = m_globs.objUser.InstID;
+            string existing = wrap.GetValue("SELECT ID FROM folders WHERE InstID=" + instId + " AND FolderType=" + FolderTypes.FTYPE_ORGROOT + " AND ParentID=0", "");
+            if (existing == SILDBWrap.ERROR_VALUE)
+            {
+                m_engine.SetError(4002, "Unable to read folders: " + wrap.LastError);
+                return "0";
+            }
+            if (existing.Length > 0)
+                return existing;
+            string id = FolderNewID();
+            var values = new SILDictionary<string, string>(string.Empty);
+            values.Add("ID", id);
+            values.Add("InstID", instId.ToString(CultureInfo.InvariantCulture));
+            values.Add("ParentID", "0");
+            values.Add("Name", "/");
+            values.Add("FolderPath", "/");
+            values.Add("FolderType", FolderTypes.FTYPE_ORGROOT.ToString(CultureInfo.InvariantCulture));
+            values.Add("SystemType", "1");
+            values.Add("CreateStamp", wrap.NiceNow(true));
+            string table = "folders";
+            SILDictionary<string, string> none = null;
+            if (wrap.DoInsertQuery(ref table, ref values, ref none) != (int)SILConst.EXIT_SUCCESS)
+            {
+                m_engine.SetError(4003, "Unable to add the root folder: " + wrap.LastError);
+                return "0";
+            }
+            return id;
+        }
+    }
+}

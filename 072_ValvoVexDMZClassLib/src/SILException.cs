@@ -1,0 +1,14 @@
+using System;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>An error raised by the class library with its numeric code.</summary>
+    public class SILException : Exception
+    {
+        public SILException(string message) : base(message) { }
+        public SILException(int errorCode, string message) : base(message) { ErrorCode = errorCode; }
+        public SILException(string message, Exception inner) : base(message, inner) { }
+
+        public int ErrorCode { get; set; }
+    }
+}

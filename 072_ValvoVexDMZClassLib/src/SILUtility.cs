@@ -1,0 +1,296 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Net.Mail;
+using System.Text;
+using System.Text.RegularExpressions;
+using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Core.Cryptography;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Helpers of the programs: XML tags and escaping, macros, lists, bit sets, booleans as stored
+    /// ("1"/"0"), result-code comparison (40 good, 20 error, 10 fatal), new record IDs and mail.
+    /// </summary>
+    public class SILUtility
+    {
+        private readonly SILGlobals m_globs;
+
+        public SILUtility(SILGlobals globs)
+        {
+            m_globs = globs;
+        }
+
+        #region XML
+
+        /// <summary>Escapes text for XML/XHTML; with <paramref name="keepNewLines"/> line breaks stay as they are, else they become &amp;#10;.</summary>
+        public static string XHTMLClean(string text, bool keepNewLines = true)
+        {
+            if (string.IsNullOrEmpty(text))
+                return string.Empty;
+            var sb = new StringBuilder(text.Length + 16);
+            foreach (char c in text)
+            {
+                switch (c)
+                {
+                    case '&': sb.Append("&amp;"); break;
+                    case '<': sb.Append("&lt;"); break;
+                    case '>': sb.Append("&gt;"); break;
+                    case '"': sb.Append("&quot;"); break;
+                    case '\'': sb.Append("&#39;"); break;
+                    case '\n': sb.Append(keepNewLines ? "\n" : "&#10;"); break;
+                    case '\r': sb.Append(keepNewLines ? "\r" : "&#13;"); break;
+                    default:
+                        // Control characters are not allowed in XML 1.0 text.
+                        if (c < ' ' && c != '\t') break;
+                        sb.Append(c);
+                        break;
+                }
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>Reverses XHTMLClean (named and numeric entities).</summary>
+        public static string XHTMLUnClean(string text)
+        {
+            if (string.IsNullOrEmpty(text))
+                return string.Empty;
+            return System.Net.WebUtility.HtmlDecode(text);
+        }
+
+        /// <summary>&lt;name&gt;escaped value&lt;/name&gt;</summary>
+        public static string MakeTag(string name, object value)
+        {
+            return "<" + name + ">" + XHTMLClean(Convert.ToString(value, CultureInfo.InvariantCulture)) + "</" + name + ">";
+        }
+
+        /// <summary>Appends &lt;name&gt;escaped value&lt;/name&gt; to the builder.</summary>
+        public static void MakeTag(StringBuilder sb, string name, object value)
+        {
+            sb.Append(MakeTag(name, value));
+        }
+
+        /// <summary>A tag whose value is escaped only when <paramref name="clean"/>.</summary>
+        public static string MakeTag(string name, object value, bool clean)
+        {
+            string v = Convert.ToString(value, CultureInfo.InvariantCulture);
+            return "<" + name + ">" + (clean ? XHTMLClean(v) : v) + "</" + name + ">";
+        }
+
+        public static void MakeTag(StringBuilder sb, string name, object value, bool clean)
+        {
+            sb.Append(MakeTag(name, value, clean));
+        }
+
+        public static void StartTag(StringBuilder sb, string name)
+        {
+            sb.Append('<').Append(name).Append('>');
+        }
+
+        public static void EndTag(StringBuilder sb, string name)
+        {
+            sb.Append("</").Append(name).Append('>');
+        }
+
+        #endregion
+
+        #region Macros
+
+        /// <summary>Replaces every [MACRO] (any case) in the text with the value.</summary>
+        public static string ProcessSingleMacro(string text, string macro, string value)
+        {
+            if (string.IsNullOrEmpty(text))
+                return text ?? string.Empty;
+            return Regex.Replace(text, Regex.Escape("[" + macro + "]"), (value ?? string.Empty).Replace("$", "$$"), RegexOptions.IgnoreCase);
+        }
+
+        #endregion
+
+        #region Lists
+
+        /// <summary>The values, each wrapped in <paramref name="quote"/>, joined by <paramref name="delim"/>.</summary>
+        public static string MakeQuotedDelimString(string delim, string quote, params string[] values)
+        {
+            return string.Join(delim, values.Select(v => quote + v + quote));
+        }
+
+        public static string ListJoin(IEnumerable<string> list, string delim)
+        {
+            return string.Join(delim, list);
+        }
+
+        public static string ListJoinAndQuote(IEnumerable list, string delim, string quote)
+        {
+            return string.Join(delim, list.Cast<object>().Select(v => quote + Convert.ToString(v, CultureInfo.InvariantCulture) + quote));
+        }
+
+        /// <summary>The list without repeats, first occurrence kept, order kept.</summary>
+        public static List<string> GetDistinctList(List<string> list)
+        {
+            return list.Distinct().ToList();
+        }
+
+        #endregion
+
+        #region Bits and booleans
+
+        /// <summary>The bit set with the given bit numbers set.</summary>
+        public static long BitSum(int[] bits)
+        {
+            long sum = 0;
+            foreach (int b in bits)
+                sum |= 1L << b;
+            return sum;
+        }
+
+        /// <summary>The bit set plus the given bit numbers.</summary>
+        public static long BitsAdd(long value, int[] bits)
+        {
+            return value | BitSum(bits);
+        }
+
+        public static long BitsAdd(long value, int bit)
+        {
+            return value | (1L << bit);
+        }
+
+        /// <summary>True when bit number <paramref name="bit"/> is set in the value.</summary>
+        public static bool BitIsSet(long value, long bit)
+        {
+            return (value & (1L << (int)bit)) != 0;
+        }
+
+        /// <summary>"1" for true, "0" for false, as booleans are stored.</summary>
+        public static string BoolToStr(bool value)
+        {
+            return value ? "1" : "0";
+        }
+
+        /// <summary>
+        /// "1", "true", "yes", "on" (any case) and any other nonzero number are true; everything else,
+        /// empty and null included, is false.
+        /// </summary>
+        public static bool StrToBool(object value)
+        {
+            string s = Convert.ToString(value, CultureInfo.InvariantCulture)?.Trim() ?? string.Empty;
+            switch (s.ToLowerInvariant())
+            {
+                case "true":
+                case "yes":
+                case "on":
+                    return true;
+            }
+            return double.TryParse(s, NumberStyles.Any, CultureInfo.InvariantCulture, out double d) && d != 0;
+        }
+
+        public static bool IntToBool(int value)
+        {
+            return value != 0;
+        }
+
+        public static bool IsAlphaNum(string value)
+        {
+            return !string.IsNullOrEmpty(value) && value.All(char.IsLetterOrDigit);
+        }
+
+        #endregion
+
+        #region Console and dates
+
+        public static void SetConsoleToUTF8()
+        {
+            try
+            {
+                Console.OutputEncoding = new UTF8Encoding(false);
+            }
+            catch (IOException)
+            {
+                // no console attached
+            }
+        }
+
+        /// <summary>A date as "yyyy-MM-dd HH:mm:ss".</summary>
+        public static string MakeStandardTimeDate(DateTime value)
+        {
+            return value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
+        }
+
+        #endregion
+
+        #region Result codes (40 success, 30 warning, 20 error, 10 fatal; lower is worse)
+
+        public bool IsWorseThan(ref int code, ref int reference)
+        {
+            return code < reference;
+        }
+
+        public int WorseOf(int a, int b)
+        {
+            return Math.Min(a, b);
+        }
+
+        public int LesserOf(int a, int b)
+        {
+            return Math.Min(a, b);
+        }
+
+        #endregion
+
+        #region New record IDs
+
+        /// <summary>
+        /// Sets <paramref name="newId"/> to one more than the highest ID in the table (1 for an empty
+        /// table). Returns 40, or 10 when the table cannot be read.
+        /// </summary>
+        private int MakeNewID(string table, ref string newId)
+        {
+            string max = m_globs.objWrap.GetValue("SELECT MAX(ID) FROM " + table, "");
+            if (max == SILDBWrap.ERROR_VALUE)
+                return (int)SILConst.EXIT_ERROR;
+            long.TryParse(max, out long n);
+            newId = (n + 1).ToString(CultureInfo.InvariantCulture);
+            return (int)SILConst.EXIT_SUCCESS;
+        }
+
+        public int MakeNewAuthSourceID(ref string newId) => MakeNewID("authsources", ref newId);
+
+        public int MakeNewCertID(ref string newId) => MakeNewID("certinfo", ref newId);
+
+        public int MakeNewExpirationPolicyID(ref string newId) => MakeNewID("expirationpolicies", ref newId);
+
+        public int MakeNewPasswordPolicyID(ref string newId) => MakeNewID("passwordpolicies", ref newId);
+
+        #endregion
+
+        #region Field encryption
+
+        /// <summary>Prefix that marks a field value encrypted with an organization key.</summary>
+        public const string DB_CRYPT_FIELD_PREFIX = "#@";
+
+        /// <summary>Encrypts a field value with the organization's key (Core crypto and the registry's org keys).</summary>
+        public static string DBFieldEncryptByOrg(string value, int orgId)
+        {
+            if (string.IsNullOrEmpty(value))
+                return string.Empty;
+            var key = new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()).GetOrgKey(orgId);
+            return DB_CRYPT_FIELD_PREFIX + ValvoVex.DMZ.Core.Cryptography.Encryption.EncryptString(value, key.KeyString);
+        }
+
+        /// <summary>
+        /// Decrypts a RADIUS secret stored by older versions. Those secrets were sealed with a key held
+        /// hidden in the product, which is not available here: every call fails plainly.
+        /// </summary>
+        public string RADIUSDecrypt(string value)
+        {
+            if (string.IsNullOrEmpty(value))
+                return string.Empty;
+            throw new SILException("RADIUSDecrypt: the key for stored RADIUS secrets is not available");
+        }
+
+        #endregion
+    }
+}

@@ -1,0 +1,40 @@
+using System;
+using System.Reflection;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>Names the database table an enum member stands for.</summary>
+    [AttributeUsage(AttributeTargets.Field)]
+    public sealed class TableNameAttribute : Attribute
+    {
+        public TableNameAttribute(string name) { Name = name; }
+        public string Name { get; }
+    }
+
+    /// <summary>Tables addressed through the SQL builders.</summary>
+    public enum SqlTable
+    {
+        [TableName("files")] Files,
+        [TableName("folders")] Folders,
+        [TableName("institutions")] Institutions,
+        [TableName("users")] Users,
+        [TableName("newfiles")] NewFiles,
+        [TableName("folderfile")] FolderFile,
+        [TableName("filetokens")] FileTokens,
+        [TableName("auditlogfailedaccess")] AuditLogFailedAccess,
+        [TableName("downloadhash")] DownloadHash,
+        [TableName("filedownloadhash")] FileDownloadHash,
+        [TableName("userusedmfacodes")] TABLE_USER_USED_MFA_CODES,
+    }
+
+    public static class EnumExtensions
+    {
+        /// <summary>The table name given by the member's TableName attribute, else the member name.</summary>
+        public static string GetTableNameAttribute(this Enum value)
+        {
+            FieldInfo field = value.GetType().GetField(value.ToString());
+            var attr = field?.GetCustomAttribute<TableNameAttribute>();
+            return attr != null ? attr.Name : value.ToString();
+        }
+    }
+}

@@ -1,0 +1,54 @@
+#!/usr/bin/env bash
+# Sets up a server for the programs (idempotent, as root): starts MariaDB, creates the databases
+# vvdmz (the server's), vvdmz_test (043's tests) and vvdmz_libtest (072's tests), a user 'vvdmz'@'localhost' with an empty
+# password, the file store folder, and the registry settings the programs read (Mono's registry:
+# HKLM\SOFTWARE\Standard Networks\siLock and the ODBC DSNs vvdmz, vvdmz_test, vvdmz_libtest).
+# The tables are then created with 043:  mono CreateTables.exe <NonWebDir> vvdmz MySQL <SysAdminPW> "" <WebDir> inittables admin
+set -euo pipefail
+NONWEB="${VVDMZ_NONWEB:-/var/lib/vvdmz}"
+if ! mysqladmin ping >/dev/null 2>&1; then
+  service mariadb start >/dev/null 2>&1 || true
+  for i in $(seq 1 30); do
+    mysqladmin ping >/dev/null 2>&1 && break
+    sleep 1
+  done
+fi
+mysqladmin ping >/dev/null
+# The programs' SQL names tables in mixed case (Institutions, Folders ...) as MySQL on Windows
+# accepts; MariaDB here must compare table names without case the same way.
+if [ "$(mysql -u root -N -e 'SELECT @@lower_case_table_names')" != "1" ]; then
+  printf '[mysqld]\nlower_case_table_names=1\n' > /etc/mysql/mariadb.conf.d/60-valvovex.cnf
+  service mariadb restart >/dev/null 2>&1 || true
+  for i in $(seq 1 30); do
+    mysqladmin ping >/dev/null 2>&1 && break
+    sleep 1
+  done
+fi
+mysql -u root <<'SQL'
+CREATE DATABASE IF NOT EXISTS vvdmz;
+CREATE DATABASE IF NOT EXISTS vvdmz_test;
+CREATE DATABASE IF NOT EXISTS vvdmz_libtest;
+CREATE USER IF NOT EXISTS 'vvdmz'@'localhost' IDENTIFIED BY '';
+GRANT ALL PRIVILEGES ON vvdmz.* TO 'vvdmz'@'localhost';
+GRANT ALL PRIVILEGES ON vvdmz_test.* TO 'vvdmz'@'localhost';
+GRANT ALL PRIVILEGES ON vvdmz_libtest.* TO 'vvdmz'@'localhost';
+FLUSH PRIVILEGES;
+SQL
+mkdir -p "$NONWEB/Files" "$NONWEB/Logs" "$NONWEB/InstallScripts" "$NONWEB/Scheduler" "$NONWEB/wwwroot/images/InstLogos"
+# Registry values are written through Mono's own registry API (the programs read them the same way).
+csharp -e "
+var sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Standard Networks\\siLock\");
+if (sil.GetValue(\"DSN\") == null) sil.SetValue(\"DSN\", \"vvdmz\");
+sil.SetValue(\"DBEngine\", \"MySQL\");
+sil.SetValue(\"MySQLValvovexPW\", \"\");
+if (sil.GetValue(\"MySQLDir\") == null) sil.SetValue(\"MySQLDir\", \"/usr\");
+if (sil.GetValue(\"NonWebBaseDir\") == null) sil.SetValue(\"NonWebBaseDir\", \"$NONWEB\");
+if (sil.GetValue(\"WebBaseDir\") == null) sil.SetValue(\"WebBaseDir\", \"$NONWEB/wwwroot\");
+if (sil.GetValue(\"EmailAddrForErrors\") == null) sil.SetValue(\"EmailAddrForErrors\", \"\");
+if (sil.GetValue(\"EmailAddrAutomation\") == null) sil.SetValue(\"EmailAddrAutomation\", \"automation@localhost\");
+sil.CreateSubKey(\"MySQL\").SetValue(\"Server\", \"localhost\");
+foreach (var db in new[] { \"vvdmz\", \"vvdmz_test\", \"vvdmz_libtest\" }) {
+  var odbc = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\ODBC\\ODBC.INI\\\" + db);
+  odbc.SetValue(\"Server\", \"localhost\"); odbc.SetValue(\"Database\", db); odbc.SetValue(\"UID\", \"vvdmz\");
+}
+" >/dev/null
