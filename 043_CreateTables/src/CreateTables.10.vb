@@ -651,12 +651,12 @@ Partial Module CreateTables
         ' existing header images are therefore kept and only a warning is logged.
         System.IO.File.Copy(sNullGifPath, System.IO.Path.Combine(sInstLogoPath, "logoright_" & rs("ID").Value & ".gif"))
       Catch ex As Exception
-        siGlobs.objDebug.Log(ValvoVex.DMZ.Core.ELogTypes.Warning, "Populate_LayoutSettings: Ignoring error copying null.gif to logoright_" & rs("ID").Value & ".gif: " & ex.Message)
+        siGlobs.objDebug.Log(ValvoVex.DMZ.Core.LogLev.Warning, "Populate_LayoutSettings: Ignoring error copying null.gif to logoright_" & rs("ID").Value & ".gif: " & ex.Message)
       End Try
       Try
         System.IO.File.Copy(sNullGifPath, System.IO.Path.Combine(sInstLogoPath, "headerbg_" & rs("ID").Value & ".gif"))
       Catch ex As Exception
-        siGlobs.objDebug.Log(ValvoVex.DMZ.Core.ELogTypes.Warning, "Populate_LayoutSettings: Ignoring error copying null.gif to headerbg_" & rs("ID").Value & ".gif: " & ex.Message)
+        siGlobs.objDebug.Log(ValvoVex.DMZ.Core.LogLev.Warning, "Populate_LayoutSettings: Ignoring error copying null.gif to headerbg_" & rs("ID").Value & ".gif: " & ex.Message)
       End Try
       rs.MoveNext()
     Loop

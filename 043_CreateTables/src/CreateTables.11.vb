@@ -236,7 +236,7 @@ Partial Module CreateTables
             String.Format("UPDATE certinfo SET CertData = SUBSTRING(CertData,2,{0}(CertData)-2)" &
                           " WHERE (CertType=1 OR CertType=2 OR CertType=3) AND CertData IS NOT NULL AND {0}(CertData) > 1" &
                           " AND SUBSTRING(CertData,1,1) = '""' AND SUBSTRING(CertData,{0}(CertData),1) = '""'",
-                          IIf(siGlobs.objWrap.Connection.Engine = SIDBEngine.SIMSSql, "DATALENGTH", "CHAR_LENGTH"))
+                          IIf(siGlobs.objWrap.Connection.Engine = SIDBEngine.SQLServer, "DATALENGTH", "CHAR_LENGTH"))
 
         If Not siGlobs.objWrap.DoUpdateQuery(query) Then
             siGlobs.objDebug.Log(DebugLevels.DL_Errors, scriptkey & ": Error updating certinfo table")

@@ -239,10 +239,15 @@ Partial Module CreateTables
     ''' <summary>
     ''' Walks the IIS ADSI tree three levels deep: site, root, then virtual directory. Names are
     ''' compared without regard to case. It returns the site number of the first match, or an empty
-    ''' string if none matches.
+    ''' string if none matches or there is no IIS metabase to ask.
     ''' </summary>
     Public Function FindWebNumberForVirtDir(VirtDirName As String) As String
-        Dim W3Svc As Object = GetObject("IIS://localhost/W3SVC")
+        Dim W3Svc As Object
+        Try
+            W3Svc = GetObject("IIS://localhost/W3SVC")
+        Catch ex As Exception
+            Return String.Empty
+        End Try
         For Each WebSite As Object In W3Svc
             For Each WebRoot As Object In WebSite
                 For Each VirtDir As Object In WebRoot

@@ -1,4 +1,3 @@
-Imports interop.siLockCRYPTLib
 Imports ValvoVex.DMZ.Application.Contracts
 Imports ValvoVex.DMZ.ClassLib
 Imports ValvoVex.DMZ.Core

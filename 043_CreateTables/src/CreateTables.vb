@@ -40,7 +40,6 @@ Partial Module CreateTables
     Private progressTotalNonDb As Integer
     Private progressCurrent As Integer
     Private Const DBSCHEMADEFINITIONFILENAME As String = "DatabaseSchema.xml"
-	Private Const GENERIC_ALL As Int32 = &H10000000
 	Private Const GENERIC_READ As Int32 = &H80000000
 	Private Const GENERIC_WRITE As Int32 = &H40000000
 	Private ReadOnly progressWriterLock As New Object()
@@ -385,13 +384,13 @@ Partial Module CreateTables
 
     End Function
     Public Sub LogDBStatement(sender As Object, e As DbStatementEventArgs)
-		' Only statements of type sql are echoed, and only to the status line, not to the log.
-		If e.Type = DbStatementEventArgs.StatementType.sql Then
+		' Only the statements that change the database (NONQUERY) are echoed, and only to the status line, not to the log.
+		If e.Type = DbStatementEventArgs.StatementType.NONQUERY Then
 			ShowStatusMsg(e.Statement)
 		End If
 	End Sub
 	Public Sub LogDBCompletedStatement(sender As Object, e As DbStatementEventArgs)
-		If e.Type = DbStatementEventArgs.StatementType.sql Then
+		If e.Type = DbStatementEventArgs.StatementType.NONQUERY Then
 			ShowStatusMsg("Completed successfully")
 		End If
 	End Sub
