@@ -166,7 +166,7 @@ namespace ValvoVex.DMZ.Core {
 		}
 
 		/// <summary>
-		/// File actions, codes 1001 to 1023. Every key in these enums is 16 characters or fewer.
+		/// File actions, codes 1001 to 1024. Every key in these enums is 16 characters or fewer.
 		/// </summary>
 		public enum File {
 			[LogActionString("file_addasattch")]
@@ -214,7 +214,9 @@ namespace ValvoVex.DMZ.Core {
 			[LogActionString("file_plinkedit")]
 			PublicLinkEdit = 1022,
 			[LogActionString("file_plinkdelete")]
-			PublicLinkDelete = 1023
+			PublicLinkDelete = 1023,
+			[LogActionString("file_tokenstore")]
+			TokenStore = 1024
 		}
 
 		/// <summary>
@@ -325,7 +327,7 @@ namespace ValvoVex.DMZ.Core {
 		}
 
 		/// <summary>
-		/// Message actions, codes 4001 to 4006.
+		/// Message actions, codes 4001 to 4008.
 		/// </summary>
 		public enum Message {
 			[LogActionString("msg_post")]
@@ -339,11 +341,15 @@ namespace ValvoVex.DMZ.Core {
 			[LogActionString("msg_cleardlp")]
 			ClearMessageDLPTags = 4005,
 			[LogActionString("msg_clrattchdlp")]
-			ClearAttachmentDLPTags = 4006
+			ClearAttachmentDLPTags = 4006,
+			[LogActionString("msg_xcscannames")]
+			UpdateCScanNames = 4007,
+			[LogActionString("msg_xcscantreat")]
+			UpdateCScanTreatmentsSet = 4008
 		}
 
 		/// <summary>
-		/// Organisation actions, codes 3001 to 3180. Keys use the inst_ prefix up to 3170 and org_
+		/// Organisation actions, codes 3001 to 3188. Keys use the inst_ prefix up to 3170 and org_
 		/// from 3171. Both sets are returned by GetOrgActionsDelimString.
 		/// </summary>
 		public enum Org {
@@ -721,7 +727,23 @@ namespace ValvoVex.DMZ.Core {
 			[LogActionString("org_krsetsched")]
 			ScheduleEncryptionKeyRotation = 3179,
 			[LogActionString("org_krendrot")]
-			CompleteEncryptedKeyRotation = 3180
+			CompleteEncryptedKeyRotation = 3180,
+			[LogActionString("org_createkey")]
+			CreateKey = 3181,
+			[LogActionString("org_normal")]
+			NormalInst = 3182,
+			[LogActionString("org_xcscanign")]
+			UpdateCScanIgnore = 3183,
+			[LogActionString("org_xcscannames")]
+			UpdateCScanNames = 3184,
+			[LogActionString("org_xcscannmall")]
+			UpdateCScanNamesAllOrgs = 3185,
+			[LogActionString("org_xcscanspec")]
+			UpdateCScanSpec = 3186,
+			[LogActionString("org_xcscantmout")]
+			UpdateCScanTimeout = 3187,
+			[LogActionString("org_xcscantreat")]
+			UpdateCScanTreatmentsSet = 3188
 		}
 
 		/// <summary>

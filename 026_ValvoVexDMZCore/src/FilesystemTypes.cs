@@ -18,6 +18,19 @@ namespace ValvoVex.DMZ.Core
         /// <summary>
         /// The name other callers use for Azure block blob storage
         /// </summary>
-        AzureBlob = AzureBlockBlob
+        AzureBlob = AzureBlockBlob,
+
+        /// <summary>
+        /// No storage type recorded
+        /// </summary>
+        Unknown = -1,
+
+        // Other names that callers use for the same storage types.
+        Local = Windows,
+        LocalOrNSF = Windows,
+        LocalDirectories = Windows,
+        AzureStorageData = AzureBlockBlob,
+        AzureBlobStorage = AzureBlockBlob,
+        AzureBlobs = AzureBlockBlob
     }
 }

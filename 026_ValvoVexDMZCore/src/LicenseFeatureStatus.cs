@@ -13,6 +13,12 @@ namespace ValvoVex.DMZ.Core
     /// <summary>
     /// License exists, and is not marked evaluation
     /// </summary>
-    Production
+    Production,
+
+    // Other names that callers use for the same states.
+    NotAvailable = Disabled,
+    Unlicensed = Disabled,
+    Expiring = Evaluation,
+    Available = Production
   }
 }
