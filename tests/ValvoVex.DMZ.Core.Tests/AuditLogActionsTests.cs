@@ -1,0 +1,16 @@
+using System;
+using Xunit;
+
+namespace ValvoVex.DMZ.Core.Tests
+{
+    public class AuditLogActionsTests
+    {
+        [Fact]
+        public void ActionKeysJoinForSqlAndSkipForeignValues()
+        {
+            Assert.Equal("'org_createkey','file_tokenstore','msg_post'",
+                AuditLogActions.GetActionsDelimString(",", "'", AuditLogActions.Org.CreateKey, DayOfWeek.Monday,
+                    AuditLogActions.File.TokenStore, AuditLogActions.Message.Post));
+        }
+    }
+}
