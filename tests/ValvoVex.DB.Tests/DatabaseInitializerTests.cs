@@ -55,5 +55,24 @@ namespace ValvoVex.DB.Tests
                 init.Update(schema);
             }
         }
+
+        [Fact]
+        public void Update_RefusesToShortenAColumnWhoseDataWouldNotFit_BeforeChangingAnything()
+        {
+            using (var conn = Open())
+            {
+                var init = new DatabaseInitializer(conn);
+                init.Populate(SchemaFile);
+                Scalar(conn, "ALTER TABLE users MODIFY COLUMN RealName varchar(400)");
+                Scalar(conn, "INSERT INTO users (Username, RealName) VALUES ('longname', REPEAT('x', 300))");
+                Scalar(conn, "ALTER TABLE users DROP COLUMN Email");
+
+                DbSchema schema = DbSchema.LoadFromXMLFile(SchemaFile);
+                schema.Version++;
+                Assert.Throws<ApplicationException>(() => init.Update(schema));
+
+                Assert.Equal(0L, Convert.ToInt64(Scalar(conn, "SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_SCHEMA='vvdb_test' AND TABLE_NAME='users' AND COLUMN_NAME='Email'")));
+            }
+        }
     }
 }
