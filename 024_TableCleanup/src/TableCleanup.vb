@@ -188,7 +188,7 @@ Module TableCleanup
                 Else
                     _logger.LogMessage(LogLev.Error, UName & " --User Activated.")
                     ' Add Audit Log Entry
-                    siGlobs.objEngine.LogAuditLong(AuditLogActions.User.UserStatusChanged, InstID, "Automation", "", "", "", "", user, realName, "", 0, user, "active", "", "", "", "", "", "", 0, "", "", "", "")
+                    siGlobs.objEngine.LogAuditLong(AuditLogActions.User.ChangeSecurityStatus, InstID, "Automation", "", "", "", "", user, realName, "", 0, user, "active", "", "", "", "", "", "", 0, "", "", "", "")
                     i += 1
                 End If
             End If
@@ -283,7 +283,7 @@ Module TableCleanup
                     If siGlobs.objWrap.DoUpdateQuery(sSQL & "(" & SILUtility.ListJoinAndQuote(sList, ",", "'") & ");", Nothing) Then
                         For Each sIP In sList
                             ' Add Audit Log Entry
-                            siGlobs.objEngine.LogAuditLong(AuditLogActions.Org.HostLocked, "0", "Automation", "", "", "", "", "", "", sIP, 0, sIP, "reallowed", "", "", "", "", "", "", 0, "", "", "", "")
+                            siGlobs.objEngine.LogAuditLong(AuditLogActions.Org.ChangeIPLockout, "0", "Automation", "", "", "", "", "", "", sIP, 0, sIP, "reallowed", "", "", "", "", "", "", 0, "", "", "", "")
                         Next
                         MyMsg = UName & "Unlocked " & sList.Count & " IP addresses OK"
                         ShowMsg(MyMsg)
@@ -507,7 +507,7 @@ Module TableCleanup
               "Log.LogTime, Institutions.UserLockoutExpireTime " & _
               "FROM Users " & _
               "LEFT JOIN Institutions ON Users.InstID=Institutions.ID " & _
-              "LEFT JOIN Log ON Log.Action='" & AuditLogActions.GetActionString(AuditLogActions.User.UserStatusChanged) & "' " & _
+              "LEFT JOIN Log ON Log.Action='" & AuditLogActions.GetActionString(AuditLogActions.User.ChangeSecurityStatus) & "' " & _
               "AND Log.TargetID=Users.Username " & _
               "AND Log.Parm2='lockedout' " & _
               "WHERE Users.Status = 'lockedout' " & _

@@ -79,4 +79,20 @@ namespace ValvoVex.DMZ.ClassLib
         RecipientReminder = 2,
         NoDownloadReminder = 3,
     }
+
+    /// <summary>Kinds of entry in folder permission lists (folderperminfo.EntryType).</summary>
+    public enum EntryType
+    {
+        User = 0,
+        UserGroup = 1,
+    }
+
+    /// <summary>User permission levels (users.Permission): higher includes lower.</summary>
+    public enum Permission
+    {
+        EndUser = 10,
+        FileAdmin = 20,
+        InstAdmin = 30,
+        Admin = 40,
+    }
 }

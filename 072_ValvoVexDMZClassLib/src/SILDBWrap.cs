@@ -319,10 +319,10 @@ namespace ValvoVex.DMZ.ClassLib
             return "'" + value.ToString(dateOnly ? "yyyy-MM-dd" : "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
         }
 
-        /// <summary>A date and time as a quoted SQL literal.</summary>
-        public string FormatDateTime(DateTime value)
+        /// <summary>A date and time as a quoted SQL literal; date only when <paramref name="dateOnly"/>.</summary>
+        public string FormatDateTime(DateTime value, bool dateOnly = false)
         {
-            return FormatDate(value, false);
+            return FormatDate(value, dateOnly);
         }
 
         public string EscapeName(string name)
@@ -345,9 +345,12 @@ namespace ValvoVex.DMZ.ClassLib
             return "'" + EscapeValue(value) + "'";
         }
 
-        /// <summary>Wraps statements in a transaction for the engine.</summary>
+        /// <summary>Wraps statements (separated by ";") in a transaction for the engine.</summary>
         public string GetTransactionSQL(string statements)
         {
+            statements = statements.TrimEnd();
+            if (!statements.EndsWith(";"))
+                statements += ";";
             return IsSqlServer
                 ? "BEGIN TRANSACTION; " + statements + " COMMIT TRANSACTION;"
                 : "START TRANSACTION; " + statements + " COMMIT;";

@@ -57,14 +57,15 @@ namespace ValvoVex.DMZ.ClassLib
             object xferSize = null, string agentBrand = "", string agentVersion = "", object duration = null,
             string cert = "", string virtualFolderId = "", string virtualFolderPath = "", string cscanName = "")
         {
+            string Number(object v) { string t = SILDBWrap.MakeNonNull(v); return t.Length == 0 ? "0" : t; }
             var values = new SILDictionary<string, string>(string.Empty);
             values.Add("LogTime", m_globs.objWrap.NiceNow(true));
             values.Add("Action", AuditLogActions.GetActionString(action));
-            values.Add("InstID", SILDBWrap.MakeNonNull(instId, "0"));
+            values.Add("InstID", Number(instId));
             values.Add("Username", username ?? string.Empty);
-            values.Add("FolderID", SILDBWrap.MakeNonNull(folderId, "0"));
+            values.Add("FolderID", Number(folderId));
             values.Add("FolderPath", folderPath ?? string.Empty);
-            values.Add("FileID", SILDBWrap.MakeNonNull(fileId, "0"));
+            values.Add("FileID", Number(fileId));
             values.Add("FileName", fileName ?? string.Empty);
             values.Add("TargetID", targetId ?? string.Empty);
             values.Add("TargetName", targetName ?? string.Empty);
@@ -75,13 +76,13 @@ namespace ValvoVex.DMZ.ClassLib
             values.Add("Parm3", parm3 ?? string.Empty);
             values.Add("Parm4", SILDBWrap.MakeNonNull(parm4));
             values.Add("Message", message ?? string.Empty);
-            values.Add("XferSize", SILDBWrap.MakeNonNull(xferSize, "0"));
+            values.Add("XferSize", Number(xferSize));
             values.Add("AgentBrand", agentBrand ?? string.Empty);
             values.Add("AgentVersion", agentVersion ?? string.Empty);
             values.Add("ResilNode", m_globs.ResiliencyNode);
-            values.Add("Duration", SILDBWrap.MakeNonNull(duration, "0"));
+            values.Add("Duration", Number(duration));
             values.Add("Cert", cert ?? string.Empty);
-            values.Add("VirtualFolderID", virtualFolderId ?? string.Empty);
+            values.Add("VirtualFolderID", Number(virtualFolderId));
             values.Add("VirtualFolderPath", virtualFolderPath ?? string.Empty);
             values.Add("CScanName", cscanName ?? string.Empty);
             string table = "log";

@@ -25,6 +25,9 @@ namespace ValvoVex.DMZ.ClassLib
             m_globs = globs;
         }
 
+        /// <summary>Folder of the XSL templates used for notifications (set by the programs from SystemSettings.XSLPathRoot).</summary>
+        public string XSLPath { get; set; } = string.Empty;
+
         #region XML
 
         /// <summary>Escapes text for XML/XHTML; with <paramref name="keepNewLines"/> line breaks stay as they are, else they become &amp;#10;.</summary>

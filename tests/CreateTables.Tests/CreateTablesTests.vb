@@ -30,8 +30,21 @@ Public Class CreateTablesTests
         Directory.CreateDirectory(Path.Combine(NonWebDir, "Scheduler"))
     End Sub
 
-    ''' <summary>Runs CreateTables.exe under Mono from its own folder and returns its output.</summary>
+    ''' <summary>
+    ''' Runs CreateTables.exe under Mono from its own folder and returns its output. inittables
+    ''' records its NonWebDir in the registry; the server's value is put back afterwards.
+    ''' </summary>
     Private Shared Function RunCreateTables(mode As String) As String
+        Dim silKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
+        Dim serverNonWeb = silKey.GetValue("NonWebBaseDir")
+        Try
+            Return RunCreateTablesProcess(mode)
+        Finally
+            If serverNonWeb IsNot Nothing Then silKey.SetValue("NonWebBaseDir", serverNonWeb)
+        End Try
+    End Function
+
+    Private Shared Function RunCreateTablesProcess(mode As String) As String
         Dim psi As New ProcessStartInfo("mono", String.Join(" ", {"CreateTables.exe", NonWebDir, "vvdmz_test", "MySQL", "Adm1nPass!", """""", Path.Combine(NonWebDir, "wwwroot"), mode, "admin"}))
         psi.WorkingDirectory = BinDir
         psi.UseShellExecute = False

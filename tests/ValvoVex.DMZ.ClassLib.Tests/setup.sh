@@ -3,7 +3,7 @@
 # vvdmz (the server's), vvdmz_test (043's tests) and vvdmz_libtest (072's tests), a user 'vvdmz'@'localhost' with an empty
 # password, the file store folder, and the registry settings the programs read (Mono's registry:
 # HKLM\SOFTWARE\Standard Networks\siLock and the ODBC DSNs vvdmz, vvdmz_test, vvdmz_libtest).
-# The tables are then created with 043:  mono CreateTables.exe <NonWebDir> vvdmz MySQL <SysAdminPW> "" <WebDir> inittables admin
+# Then, once 043 is built, the server database vvdmz gets its tables from 043 CreateTables (inittables).
 set -euo pipefail
 NONWEB="${VVDMZ_NONWEB:-/var/lib/vvdmz}"
 if ! mysqladmin ping >/dev/null 2>&1; then
@@ -38,11 +38,11 @@ mkdir -p "$NONWEB/Files" "$NONWEB/Logs" "$NONWEB/InstallScripts" "$NONWEB/Schedu
 # Registry values are written through Mono's own registry API (the programs read them the same way).
 csharp -e "
 var sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Standard Networks\\siLock\");
-if (sil.GetValue(\"DSN\") == null) sil.SetValue(\"DSN\", \"vvdmz\");
+sil.SetValue(\"DSN\", \"vvdmz\");
 sil.SetValue(\"DBEngine\", \"MySQL\");
 sil.SetValue(\"MySQLValvovexPW\", \"\");
 if (sil.GetValue(\"MySQLDir\") == null) sil.SetValue(\"MySQLDir\", \"/usr\");
-if (sil.GetValue(\"NonWebBaseDir\") == null) sil.SetValue(\"NonWebBaseDir\", \"$NONWEB\");
+sil.SetValue(\"NonWebBaseDir\", \"$NONWEB\");
 if (sil.GetValue(\"WebBaseDir\") == null) sil.SetValue(\"WebBaseDir\", \"$NONWEB/wwwroot\");
 if (sil.GetValue(\"EmailAddrForErrors\") == null) sil.SetValue(\"EmailAddrForErrors\", \"\");
 if (sil.GetValue(\"EmailAddrAutomation\") == null) sil.SetValue(\"EmailAddrAutomation\", \"automation@localhost\");
@@ -52,3 +52,9 @@ foreach (var db in new[] { \"vvdmz\", \"vvdmz_test\", \"vvdmz_libtest\" }) {
   odbc.SetValue(\"Server\", \"localhost\"); odbc.SetValue(\"Database\", db); odbc.SetValue(\"UID\", \"vvdmz\");
 }
 " >/dev/null
+# Create the server's tables with 043 (when built and not done yet). Without a licence the run
+# stops at the sysadmin password (Errors file), after the tables, org 0, file types and schemes.
+CT="$(cd "$(dirname "$0")/../.." && pwd)/043_CreateTables/src/bin/Debug/CreateTables.exe"
+if [ -f "$CT" ] && [ "$(mysql -u root -N -e "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema='vvdmz'")" = "0" ]; then
+  (cd "$(dirname "$CT")" && MONO_IOMAP=all mono CreateTables.exe "$NONWEB" vvdmz MySQL "Adm1nPass" "" "$NONWEB/wwwroot" inittables admin >/dev/null 2>&1) || true
+fi
