@@ -40,17 +40,20 @@ namespace ValvoVex.DMZ.Core
         /// </summary>
         AllDebug = 60,
 
-        // Other names that callers across the tree use for the same levels.
+        // Other names that callers across the tree use for the same levels. Where callers step
+        // a logger up through several names (Output, Debug, Detail, Dump; Output, Debug,
+        // Operation, Timing; Info before Debug), those names keep that order.
         Fatal = Error, CriticalError = Error, LogLevCritical = Error, BasicError = Error, Errors = Error,
         ERROR = Error, ERR = Error, Err = Error, error = Error, VERYIMPORTANT = Error,
         Warn = Warning, WARN = Warning, Warnings = Warning, MsgAndWarn = Warning,
-        MsgOnly = Success, ProgramStatus = Success, Minimal = Success, Output = Success,
-        Info = SomeDebug, INFO = SomeDebug, Information = SomeDebug, NOTICE = SomeDebug, Normal = SomeDebug,
-        LogLevNormal = SomeDebug, Transfer = SomeDebug, Operation = SomeDebug, ENGINE = SomeDebug,
-        ENGINE_STATE = SomeDebug, Timing = SomeDebug,
-        Debug = MoreDebug, DEBUG = MoreDebug, debug = MoreDebug, LogLevDebug = MoreDebug, Detailed = MoreDebug,
-        Detail = MoreDebug, ProcessFlow = MoreDebug, Logic = MoreDebug, Diagnostic = MoreDebug, Diag = MoreDebug,
-        DevelopmentInfo = MoreDebug, DEBUG_LEVEL = MoreDebug,
+        Info = Success, INFO = Success, Information = Success, NOTICE = Success, Normal = Success,
+        LogLevNormal = Success, Transfer = Success, Minimal = Success, MsgOnly = Success,
+        ProgramStatus = Success, Output = Success,
+        Debug = SomeDebug, DEBUG = SomeDebug, debug = SomeDebug, LogLevDebug = SomeDebug, ProcessFlow = SomeDebug,
+        Logic = SomeDebug, DEBUG_LEVEL = SomeDebug, ENGINE = SomeDebug, ENGINE_STATE = SomeDebug,
+        Detail = MoreDebug, Detailed = MoreDebug, Operation = MoreDebug, Diagnostic = MoreDebug, Diag = MoreDebug,
+        DevelopmentInfo = MoreDebug,
         Trace = AllDebug, DebugVerbose = AllDebug, Verbose = AllDebug, LogLevVeryVerbose = AllDebug, Dump = AllDebug,
+        Timing = AllDebug,
     }
 }
