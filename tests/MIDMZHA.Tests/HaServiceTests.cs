@@ -36,14 +36,14 @@ namespace MIDMZHA.Tests
             }
         }
 
-        private static void WriteSettings()
+        private static void WriteSettings(string filesBaseDir = Dir + "/files", string smtpPassword = "")
         {
             if (Directory.Exists(Registry)) Directory.Delete(Registry, true);
             Directory.CreateDirectory(Dir + "/files");
             Directory.CreateDirectory(Dir + "/logs");
             WriteKey(@"software/standard networks/silock",
                 ("DSN", "vvha"), ("DBEngine", "MySQL"), ("NonWebBaseDir", Dir),
-                ("FilesBaseDir", Dir + "/files"), ("LogsBaseDir", Dir + "/logs"),
+                ("FilesBaseDir", filesBaseDir), ("EmailServerPwd", smtpPassword), ("LogsBaseDir", Dir + "/logs"),
                 ("EmailServer", "127.0.0.1"), ("EmailServerPort", 2527), ("EmailServerConnectionTimeout", 10),
                 ("EmailAddrForCriticalErrors", "ops@example.test"), ("EmailAddrAutomation", "ha@example.test"));
             WriteKey(@"software/standard networks/silock/mysql",
@@ -81,6 +81,17 @@ namespace MIDMZHA.Tests
             return false;
         }
 
+        private static Process StartService(string lockFile, bool redirectErrors = false)
+        {
+            var start = new ProcessStartInfo("/usr/bin/mono-service",
+                $"--no-daemon -l:{lockFile} -d:{Path.GetDirectoryName(ServiceExe)} {ServiceExe}")
+            {
+                UseShellExecute = false, RedirectStandardError = redirectErrors, RedirectStandardOutput = redirectErrors
+            };
+            start.EnvironmentVariables["MONO_REGISTRY_PATH"] = Registry;
+            return Process.Start(start);
+        }
+
         [Fact]
         public void DatabaseOutageStopsServicesAndMailsThenRecoveryRestartsThem()
         {
@@ -91,10 +102,7 @@ namespace MIDMZHA.Tests
             string lockFile = Dir + "/ha.lock";
             File.Delete(lockFile);
 
-            var start = new ProcessStartInfo("/usr/bin/mono-service",
-                $"--no-daemon -l:{lockFile} -d:{Path.GetDirectoryName(ServiceExe)} {ServiceExe}") { UseShellExecute = false };
-            start.EnvironmentVariables["MONO_REGISTRY_PATH"] = Registry;
-            var service = Process.Start(start);
+            var service = StartService(lockFile);
             try
             {
                 // A first round (about every 5 s) passes and sends nothing.
@@ -116,6 +124,31 @@ namespace MIDMZHA.Tests
                 Run("/bin/bash", Dir + "/start-db.sh");
                 if (File.Exists(lockFile)) Run("/bin/kill", File.ReadAllText(lockFile).Trim());
                 if (!service.WaitForExit(15000)) service.Kill();
+            }
+        }
+
+        /// <summary>
+        /// A stored SMTP password is decrypted with a hidden key (CGKI), which this build does not
+        /// have: the first alert mail fails there, outside the mail step's error handling, and the
+        /// worker thread's exception ends the service.
+        /// </summary>
+        [Fact]
+        public void StoredSmtpPasswordEndsTheServiceAtTheHiddenKey()
+        {
+            WriteSettings(filesBaseDir: "/nonexistent/vvhatest", smtpPassword: "stored-secret");
+            string lockFile = Dir + "/ha-cgki.lock";
+            File.Delete(lockFile);
+            var service = StartService(lockFile, redirectErrors: true);
+            var output = service.StandardOutput.ReadToEndAsync();
+            var errors = service.StandardError.ReadToEndAsync();
+            try
+            {
+                Assert.True(service.WaitForExit(40000), "the service did not end");
+                Assert.Contains("CGKI.GKIS: hidden keys are not available", output.Result + errors.Result);
+            }
+            finally
+            {
+                if (!service.HasExited) service.Kill();
             }
         }
     }
