@@ -21,7 +21,7 @@ namespace Priveren.InstallUI
             bottom
         }
 
-        private string m_Text;
+        private string m_Text = ""; // Mono's WebBrowser makes its window, reading Text, inside the base constructor
         private string m_CSSClass;
         private string m_CSSDivClass;
         private string m_CSSFile;

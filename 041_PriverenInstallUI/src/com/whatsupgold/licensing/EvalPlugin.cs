@@ -33,6 +33,7 @@ namespace Priveren.InstallUI.com.whatsupgold.licensing {
         }
     }
 
+    [System.Web.Services.WebServiceBindingAttribute(Name="EvalPluginSoap", Namespace="http://eval.vendor.example/")]
     public class EvalPlugin : System.Web.Services.Protocols.SoapHttpClientProtocol {
         public PluginResponse RequestPlugin(PluginRequest request) {
             throw new System.Net.WebException("The plugin evaluation licence service is not available.", System.Net.WebExceptionStatus.ConnectFailure);
