@@ -46,6 +46,14 @@ namespace Microsoft.Web.Administration
 
         internal XmlElement NewElement(string name) => Doc.CreateElement(name);
 
+        /// <summary>A new child that is dropped again on save when nothing is written into it.</summary>
+        internal XmlElement AppendTracked(XmlElement parent, XmlElement child)
+        {
+            parent.AppendChild(child);
+            created.Add(child);
+            return child;
+        }
+
         internal void Save()
         {
             // Elements that were only looked at are not written.
@@ -55,7 +63,8 @@ namespace Microsoft.Web.Administration
                 removed = false;
                 foreach (XmlElement e in created)
                 {
-                    if (e.ParentNode != null && !e.HasAttributes && !e.HasChildNodes)
+                    bool bareLocation = e.Name == "location" && e.Attributes.Count == 1 && e.HasAttribute("path");
+                    if (e.ParentNode != null && (!e.HasAttributes || bareLocation) && !e.HasChildNodes)
                     {
                         e.ParentNode.RemoveChild(e);
                         removed = true;
@@ -106,8 +115,7 @@ namespace Microsoft.Web.Administration
                     return e;
             XmlElement loc = File.NewElement("location");
             loc.SetAttribute("path", path);
-            root.AppendChild(loc);
-            return loc;
+            return File.AppendTracked(root, loc);
         }
 
         public string[] GetLocationPaths()
