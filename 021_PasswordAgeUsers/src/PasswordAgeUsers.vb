@@ -478,7 +478,7 @@ Module PasswordAgeUsers
             Case 0
                 ShowMsg(String.Format("{0}: Sent Email for user {1} ({2})", _
                       "PasswordAgeUsers.SendTheEmail", RealName, UserName), LogLev.MsgOnly)
-                siGlobs.objEngine.LogAuditLong(AuditLogActions.User.NotificationSent, InstID, "Automation", "", "", "",
+                siGlobs.objEngine.LogAuditLong(AuditLogActions.User.SendEmailNotification, InstID, "Automation", "", "", "",
                                                "", UserName, RealName, "", 0, EmailAddr, CStr(45))
                 TotalEmails = TotalEmails + 1
             Case 3510
@@ -489,7 +489,7 @@ Module PasswordAgeUsers
                 MyCode = siGlobs.objUtility.WorseOf(MyCode, 20)
                 SignalError(String.Format("{0}: Error sending email to: {1} at Inst: {2}", _
                                            "PasswordAgeUsers.SendTheEmail", EmailAddr, InstID))
-                siGlobs.objEngine.LogAuditLong(AuditLogActions.User.NotificationSent, InstID, "Automation", "", "", "", _
+                siGlobs.objEngine.LogAuditLong(AuditLogActions.User.SendEmailNotification, InstID, "Automation", "", "", "", _
                                                "", UserName, RealName, "", 3500, EmailAddr, CStr(45), "", "", EmptyNull2)
                 ProblemEmails = ProblemEmails + 1
                 TotalEmails = TotalEmails + 1

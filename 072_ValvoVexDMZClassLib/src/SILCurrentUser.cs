@@ -10,7 +10,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// The identity the program acts as (objUser) and the organization it acts in. Console programs act
     /// as the built-in Automation user, a system administrator of the chosen organization.
     /// </summary>
-    public class SILCurrentUser
+    public partial class SILCurrentUser
     {
         public const string AUTOMATION_USERNAME = "Automation";
         public const string ANONYMOUS_USERNAME = "Anonymous";

@@ -14,7 +14,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// The programs' database wrapper: read, update and insert queries, value lookups, SQL text helpers
     /// and named locks, over Core's DbConn.
     /// </summary>
-    public class SILDBWrap
+    public partial class SILDBWrap
     {
         /// <summary>Value read from a failed GetValue.</summary>
         public const string ERROR_VALUE = "*ERROR*";

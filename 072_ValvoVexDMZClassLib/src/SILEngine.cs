@@ -93,7 +93,7 @@ namespace ValvoVex.DMZ.ClassLib
     }
 
     /// <summary>Organization (institution) operations.</summary>
-    public class SILOrgEngine
+    public partial class SILOrgEngine
     {
         private readonly SILEngine m_engine;
         private readonly SILGlobals m_globs;
@@ -141,6 +141,7 @@ namespace ValvoVex.DMZ.ClassLib
             values.Add("TechPhone", techPhone ?? string.Empty);
             values.Add("TechEmail", techEmail ?? string.Empty);
             values.Add("BaseURL", baseUrl ?? string.Empty);
+            values.Add("NoteSig", string.Empty);
             values.Add("SchemeID", SILOrganization.GetDefaultScheme().Id.ToString(CultureInfo.InvariantCulture));
             string table = "institutions";
             SILDictionary<string, string> none = null;
@@ -196,7 +197,7 @@ namespace ValvoVex.DMZ.ClassLib
     }
 
     /// <summary>User operations.</summary>
-    public class SILUserEngine
+    public partial class SILUserEngine
     {
         private readonly SILEngine m_engine;
         private readonly SILGlobals m_globs;
@@ -261,6 +262,7 @@ namespace ValvoVex.DMZ.ClassLib
             values.Add("RealName", realName ?? string.Empty);
             values.Add("Email", email ?? string.Empty);
             values.Add("Password", passwordHash);
+            values.Add("PassHistory", string.Empty);
             values.Add("Permission", permission.ToString(CultureInfo.InvariantCulture));
             values.Add("Status", "active");
             values.Add("Deleted", "0");
@@ -299,7 +301,7 @@ namespace ValvoVex.DMZ.ClassLib
     }
 
     /// <summary>Folder operations.</summary>
-    public class SILFolderEngine
+    public partial class SILFolderEngine
     {
         private readonly SILEngine m_engine;
         private readonly SILGlobals m_globs;

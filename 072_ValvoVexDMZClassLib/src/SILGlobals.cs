@@ -8,7 +8,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// connection (objWrap) and the helper objects. Console programs call InitGlobals(logger), then
     /// InitVariables, check DBConnected, and finish with CleanupVariables.
     /// </summary>
-    public class SILGlobals
+    public partial class SILGlobals
     {
         /// <summary>Stored value of a false flag in the database.</summary>
         public const string FALSEDB = "0";

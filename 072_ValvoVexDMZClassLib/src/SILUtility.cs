@@ -16,7 +16,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// Helpers of the programs: XML tags and escaping, macros, lists, bit sets, booleans as stored
     /// ("1"/"0"), result-code comparison (40 good, 20 error, 10 fatal), new record IDs and mail.
     /// </summary>
-    public class SILUtility
+    public partial class SILUtility
     {
         private readonly SILGlobals m_globs;
 
@@ -220,6 +220,42 @@ namespace ValvoVex.DMZ.ClassLib
         public static string MakeStandardTimeDate(DateTime value)
         {
             return value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
+        }
+
+        #endregion
+
+        #region Organization texts and URLs
+
+        /// <summary>
+        /// The part of a multi-language text for the current language. Such texts hold parts marked
+        /// "[lang:xx]..." (one per language); the current language's part is taken, else the
+        /// default language's, else the text before the first marker. Text without markers is returned as it is.
+        /// </summary>
+        public string GetSubstrForLang(string text)
+        {
+            if (string.IsNullOrEmpty(text) || text.IndexOf("[lang:", StringComparison.OrdinalIgnoreCase) < 0)
+                return text ?? string.Empty;
+            var parts = Regex.Split(text, @"\[lang:([A-Za-z\-]+)\]", RegexOptions.IgnoreCase);
+            string current = m_globs?.objI11N?.GetLang() ?? SILI11N.DEFAULT_LANG;
+            string fallback = null;
+            for (int i = 1; i + 1 < parts.Length; i += 2)
+            {
+                if (string.Equals(parts[i], current, StringComparison.OrdinalIgnoreCase))
+                    return parts[i + 1];
+                if (string.Equals(parts[i], SILI11N.DEFAULT_LANG, StringComparison.OrdinalIgnoreCase))
+                    fallback = parts[i + 1];
+            }
+            return fallback ?? parts[0];
+        }
+
+        /// <summary>
+        /// The address users reach the site at: the organization's base URL when it has one, else the
+        /// server's (registry BaseURL), with the trailing slash removed.
+        /// </summary>
+        public string GetURLHuman(string orgBaseUrl)
+        {
+            string url = string.IsNullOrEmpty(orgBaseUrl) ? RegUtility.GetSILRegValueDef("BaseURL", string.Empty) : orgBaseUrl;
+            return url.TrimEnd('/');
         }
 
         #endregion

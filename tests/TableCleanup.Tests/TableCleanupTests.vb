@@ -17,8 +17,8 @@ Public Class TableCleanupTests
             For Each t In {"institutions WHERE ID=7024", "users WHERE InstID=7024", "activesessions WHERE InstID=7024", "log WHERE InstID=7024", "userusedmfacodes WHERE Username LIKE 'tc024%'"}
                 Exec(conn, "DELETE FROM " & t)
             Next
-            Exec(conn, "INSERT INTO institutions (ID,Name,UserLockoutExpireTime) VALUES (7024,'TableCleanup org',15)")
-            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Status) VALUES ('tc024old','old',7024,'Old Lock','lockedout'),('tc024new','new',7024,'New Lock','lockedout')")
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,UserLockoutExpireTime) VALUES (7024,'TableCleanup org','','',15)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Status,PassHistory) VALUES ('tc024old','old',7024,'Old Lock','lockedout',''),('tc024new','new',7024,'New Lock','lockedout','')")
             Exec(conn, "INSERT INTO log (LogTime,Action,InstID,TargetID,Parm2) VALUES (TIMESTAMPADD(MINUTE,-20,NOW()),'user_xsecurity',7024,'tc024old','lockedout'),(TIMESTAMPADD(MINUTE,-5,NOW()),'user_xsecurity',7024,'tc024new','lockedout')")
             Exec(conn, "INSERT INTO activesessions (SessionID,InstID,Username,LastTouch,Timeout) VALUES ('tc024stale',7024,'tc024old',TIMESTAMPADD(MINUTE,-30,NOW()),10),('tc024live',7024,'tc024new',NOW(),10)")
             Exec(conn, "INSERT INTO userusedmfacodes (Username,UsedStamp) VALUES ('tc024old',TIMESTAMPADD(HOUR,-1,NOW()))")

@@ -46,15 +46,27 @@ sil.SetValue(\"NonWebBaseDir\", \"$NONWEB\");
 if (sil.GetValue(\"WebBaseDir\") == null) sil.SetValue(\"WebBaseDir\", \"$NONWEB/wwwroot\");
 if (sil.GetValue(\"EmailAddrForErrors\") == null) sil.SetValue(\"EmailAddrForErrors\", \"\");
 if (sil.GetValue(\"EmailAddrAutomation\") == null) sil.SetValue(\"EmailAddrAutomation\", \"automation@localhost\");
+sil.SetValue(\"EmailServer\", \"localhost\");
+sil.SetValue(\"EmailServerPort\", 2599, Microsoft.Win32.RegistryValueKind.DWord);
 sil.CreateSubKey(\"MySQL\").SetValue(\"Server\", \"localhost\");
 foreach (var db in new[] { \"vvdmz\", \"vvdmz_test\", \"vvdmz_libtest\" }) {
   var odbc = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\ODBC\\ODBC.INI\\\" + db);
   odbc.SetValue(\"Server\", \"localhost\"); odbc.SetValue(\"Database\", db); odbc.SetValue(\"UID\", \"vvdmz\");
 }
 " >/dev/null
-# Create the server's tables with 043 (when built and not done yet). Without a licence the run
-# stops at the sysadmin password (Errors file), after the tables, org 0, file types and schemes.
+# SMTP sink on localhost:2599 (the registry's EmailServer/EmailServerPort); mail lands in $NONWEB-mail.
+if ! (exec 3<>/dev/tcp/127.0.0.1/2599) 2>/dev/null; then
+  nohup python3 "$(dirname "$0")/smtpsink.py" 2599 "$NONWEB-mail" >/dev/null 2>&1 &
+  sleep 1
+fi
+# Create the server's tables with 043: inittables when the database is empty (without a licence it
+# stops at the sysadmin password, after the tables, org 0, file types and schemes), then noinittables,
+# which records the conversions and brings an existing database up to the current schema.
 CT="$(cd "$(dirname "$0")/../.." && pwd)/043_CreateTables/src/bin/Debug/CreateTables.exe"
-if [ -f "$CT" ] && [ "$(mysql -u root -N -e "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema='vvdmz'")" = "0" ]; then
-  (cd "$(dirname "$CT")" && MONO_IOMAP=all mono CreateTables.exe "$NONWEB" vvdmz MySQL "Adm1nPass" "" "$NONWEB/wwwroot" inittables admin >/dev/null 2>&1) || true
+if [ -f "$CT" ]; then
+  cd "$(dirname "$CT")"
+  if [ "$(mysql -u root -N -e "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema='vvdmz'")" = "0" ]; then
+    MONO_IOMAP=all mono CreateTables.exe "$NONWEB" vvdmz MySQL "Adm1nPass" "" "$NONWEB/wwwroot" inittables admin >/dev/null 2>&1 || true
+  fi
+  MONO_IOMAP=all mono CreateTables.exe "$NONWEB" vvdmz MySQL "Adm1nPass" "" "$NONWEB/wwwroot" noinittables admin >/dev/null 2>&1 || true
 fi
