@@ -3,7 +3,7 @@ using System.Globalization;
 using System.IO;
 using System.Threading;
 
-namespace ValvoVex.DMZ.Core.Win32
+namespace ValvoVex.DMZ.Core
 {
     /// <summary>
     /// A log written to a file named by the caller. When the file reaches its size limit it is
