@@ -1,6 +1,6 @@
 using System;
 
-namespace ValvoVex.DMZ.Core.Win32
+namespace ValvoVex.DMZ.Core
 {
     /// <summary>
     /// One licensed feature as the licence decoders report it: its number, a description, whether

@@ -1,7 +1,8 @@
 using System;
 using System.ServiceProcess;
+using ValvoVex.DMZ.Core.Win32;
 
-namespace ValvoVex.DMZ.Core.Win32
+namespace ValvoVex.DMZ.Core
 {
     /// <summary>
     /// Starts and stops the product's services and scheduled tasks. A service that is not

@@ -1,6 +1,6 @@
 using System;
 
-namespace ValvoVex.DMZ.Core.Win32
+namespace ValvoVex.DMZ.Core
 {
     public static class ListUtility
     {
