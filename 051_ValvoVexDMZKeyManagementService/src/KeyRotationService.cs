@@ -5,14 +5,13 @@ using System.Threading;
 using System.Threading.Tasks;
 
 using ValvoVex.DMZ.Core;
-using ValvoVex.DMZ.Core.AuditLogActions;
+using static ValvoVex.DMZ.Core.AuditLogActions;
 using ValvoVex.DMZ.Core.Cryptography;
 using ValvoVex.DMZ.Crosscutting.Contracts;
 using ValvoVex.DMZ.KeyManagementService.Estimation;
 using ValvoVex.DMZ.KeyManagementService.Properties;
 using ValvoVex.Net.Mail;
 
-using ApplicationListKeyRotationResult = ValvoVex.DMZ.Application.Contracts.KeyManagement.ListKeyRotationResult;
 using ApplicationKeyRotationState = ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationState;
 using ApplicationKeyRotationSchedule = ValvoVex.DMZ.Application.Contracts.KeyManagement.KeyRotationSchedule;
 
@@ -21,8 +20,6 @@ using ServiceKeyRotationInfo = ValvoVex.DMZ.KeyManagementService.State.KeyRotati
 using OrgKey = ValvoVex.DMZ.Cryptography.Contracts.OrgKey;
 using IOrgKeyProvider = ValvoVex.DMZ.Cryptography.Contracts.IOrgKeyProvider;
 using ValvoVex.DMZ.KeyManagementService.Scheduler;
-using KeyRotationTriggerType = ValvoVex.DMZ.Core.KeyRotationTriggerType;
-using KeyRotationCompleteType = ValvoVex.DMZ.Core.KeyRotationCompleteType;
 
 
 namespace ValvoVex.DMZ.KeyManagementService
@@ -855,42 +852,42 @@ namespace ValvoVex.DMZ.KeyManagementService
 		{
 			// The arguments are positional. The org id and "Automation" go first, and the key ids
 			// or estimate go in the slots after the 0.
-			_auditLogEngine.LogAuditLong(Org.BeginKeyRotationEstimate, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, "", "", "", 0);
+			_auditLogEngine.LogAuditLong(AuditLogActions.Org.BeginEncryptionKeyRotationEstimate, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, "", "", "", 0);
 		}
 
 		private void AuditLogCompleteKeyRotationEstimate(int orgId, int estimatedSeconds, int durationSeconds)
 		{
-			_auditLogEngine.LogAuditLong(Org.CompleteKeyRotationEstimate, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, estimatedSeconds.ToString(), string.Empty, string.Empty, string.Empty, string.Empty, "", "", "", durationSeconds);
+			_auditLogEngine.LogAuditLong(AuditLogActions.Org.CompleteEncryptionKeyRotationEstimate, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, estimatedSeconds.ToString(), string.Empty, string.Empty, string.Empty, string.Empty, "", "", "", durationSeconds);
 		}
 
 		private void AuditLogSetNewEncryptionKey(int orgId, string newKeyId)
 		{
-			_auditLogEngine.LogAuditLong(Org.SetNewEncryptionKey, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, newKeyId, string.Empty, string.Empty, string.Empty, string.Empty, "", "", "", 0);
+			_auditLogEngine.LogAuditLong(AuditLogActions.Org.SetNewEncryptionKey, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, newKeyId, string.Empty, string.Empty, string.Empty, string.Empty, "", "", "", 0);
 		}
 
 		private void AuditLogBeginKeyRotation(int orgId, string oldKeyId, string newKeyId)
 		{
-			_auditLogEngine.LogAuditLong(Org.BeginKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
+			_auditLogEngine.LogAuditLong(AuditLogActions.Org.BeginEncryptionKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
 		}
 
 		private void AuditLogPauseKeyRotation(int orgId, string oldKeyId, string newKeyId, bool isScheduled)
 		{
-			_auditLogEngine.LogAuditLong(isScheduled ? Org.PauseKeyRotationScheduled : Org.PauseKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
+			_auditLogEngine.LogAuditLong(isScheduled ? AuditLogActions.Org.ScheduledPauseEncryptionKeyRotation : AuditLogActions.Org.PauseEncryptionKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
 		}
 
 		private void AuditLogResumeKeyRotation(int orgId, string oldKeyId, string newKeyId, bool isScheduled)
 		{
-			_auditLogEngine.LogAuditLong(isScheduled ? Org.ResumeKeyRotationScheduled : Org.ResumeKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
+			_auditLogEngine.LogAuditLong(isScheduled ? AuditLogActions.Org.ScheduledResumeEncryptionKeyRotation : AuditLogActions.Org.ResumeEncryptionKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
 		}
 
 		private void AuditLogSetRotationSchedule(int orgId, string oldKeyId, string newKeyId)
 		{
-			_auditLogEngine.LogAuditLong(Org.SetRotationSchedule, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
+			_auditLogEngine.LogAuditLong(AuditLogActions.Org.ScheduleEncryptionKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", 0);
 		}
 
 		private void AuditLogCompleteKeyRotation(int orgId, int durationSeconds, string oldKeyId, string newKeyId)
 		{
-			_auditLogEngine.LogAuditLong(Org.CompleteKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", durationSeconds);
+			_auditLogEngine.LogAuditLong(AuditLogActions.Org.CompleteEncryptedKeyRotation, orgId.ToString(), "Automation", string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, string.Empty, 0, oldKeyId, newKeyId, string.Empty, string.Empty, string.Empty, "", "", "", durationSeconds);
 		}
 
 		#endregion

@@ -6,6 +6,7 @@ using ValvoVex.DMZ.Application.Contracts.KeyManagement;
 using ValvoVex.DMZ.ClassLib;
 using ValvoVex.DMZ.ClassLib.DAL;
 using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Core.Win32;
 using ValvoVex.DMZ.Core.Data;
 using ValvoVex.DMZ.Core.FileSystem.Azure;
 using ValvoVex.DMZ.Core.FileSystem.Local;
@@ -40,7 +41,7 @@ namespace ValvoVex.DMZ.KeyManagementService
             Mapper.Initialize(config =>
             {
                 config.CreateMap<KeyRotationEstimateState, KeyRotationResponseEstimateDetails>()
-                    .ConvertUsing(source =>
+                    .ConvertUsing((source, destination) =>
                     {
                         if (source == null)
                         {
@@ -56,7 +57,7 @@ namespace ValvoVex.DMZ.KeyManagementService
                     });
 
                 config.CreateMap<KeyRotationRotationState, KeyRotationResponseRotationDetails>()
-                    .ConvertUsing(mapStateToThriftResponse);
+                    .ConvertUsing((source, destination) => mapStateToThriftResponse(source));
 
                 config.CreateMap<KeyRotationStateContainer, KeyRotationResponse>()
                     .ForMember(d => d.EstimateDetails, m => m.MapFrom(s => s.EstimateState))
@@ -117,8 +118,8 @@ namespace ValvoVex.DMZ.KeyManagementService
                     completedEncryptedDatabaseFields: source.CompletedEncryptedDatabaseFields,
                     totalEncryptedDatabaseFields: source.TotalEncryptedDatabaseFields,
                     runtimeSeconds: source.RuntimeSeconds,
-                    estimatedSecondsRemaining: (long)source.EstimatedSecondsRemaining,
-                    currentStep: source.CurrentStep,
+                    estimatedSecondsRemaining: (int)source.EstimatedSecondsRemaining,
+                    currentStep: (RotationResponseStep)source.CurrentStep,
                     failedEncryptedFiles: failedEncryptedFileList,
                     failedEncryptedFields: failedEncryptedFieldList,
                     schedule: schedule);
