@@ -1,5 +1,5 @@
 namespace DeleteParmFiles {
-    using DeleteParmFiles.My;
+    using global::DeleteParmFiles.My;
     using Microsoft.VisualBasic;
     using Microsoft.VisualBasic.CompilerServices;
     using ValvoVex.DMZ.ClassLib;
