@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
+using System.Reflection;
 using System.Text;
 
 namespace ValvoVex.DMZ.Core {
@@ -44,10 +46,16 @@ namespace ValvoVex.DMZ.Core {
 			actionstrings = new Dictionary<Enum, string>();
 			foreach (Type TypeObj in actionenumtypes) {
 				foreach (Enum EnumValue in Enum.GetValues(TypeObj)) {
-					// GetCustomAttribute returns null for a member without LogActionString, and
-					// the next line then throws. Every member, including the obsolete ones, must
-					// keep the attribute.
-					actionstring = (LogActionStringAttribute)Attribute.GetCustomAttribute(TypeObj.GetField(EnumValue.ToString()), typeof(LogActionStringAttribute));
+					// A code that has a second name (a name callers use for the same action) is
+					// listed once per name; its key is taken once.
+					if (actionstrings.ContainsKey(EnumValue)) continue;
+					// The key is read from whichever name of the code carries LogActionString; a
+					// code none of whose names has it makes the next line throw. Every member,
+					// including the obsolete ones, must keep the attribute.
+					actionstring = TypeObj.GetFields(BindingFlags.Public | BindingFlags.Static)
+						.Where(f => EnumValue.Equals(f.GetValue(null)))
+						.Select(f => (LogActionStringAttribute)Attribute.GetCustomAttribute(f, typeof(LogActionStringAttribute)))
+						.FirstOrDefault(a => a != null);
 					// Add throws on a repeated key. Numeric codes must stay unique within each
 					// enum. Key strings are not checked for uniqueness here, so a repeated string
 					// would make log rows ambiguous between two actions.
@@ -116,10 +124,10 @@ namespace ValvoVex.DMZ.Core {
 		GetEnumDelimValueString(Type EnumType, string Delimiter, string QuoteChar) {
 			List<Enum> EnumList = new List<Enum>();
 			// Enum.GetValues returns members in ascending numeric order, so the joined list runs
-			// in code order. For File it runs from file_addasattch (1001) to file_plinkdelete
-			// (1023). Obsolete members are included.
+			// in code order. For File it runs from file_addasattch (1001) to file_tokenstore
+			// (1024). Obsolete members are included; a code with a second name is listed once.
 			foreach (Enum EnumValue in Enum.GetValues(EnumType)) {
-				EnumList.Add(EnumValue);
+				if (!EnumList.Contains(EnumValue)) EnumList.Add(EnumValue);
 			}
 			return GetActionsDelimString(Delimiter, QuoteChar, EnumList.ToArray());
 		}
@@ -216,7 +224,15 @@ namespace ValvoVex.DMZ.Core {
 			[LogActionString("file_plinkdelete")]
 			PublicLinkDelete = 1023,
 			[LogActionString("file_tokenstore")]
-			TokenStore = 1024
+			TokenStore = 1024,
+
+			// Other names that callers use for the same actions.
+			UploadFile = Upload,
+			File_Add = Upload,
+			File_Remove = Delete,
+			UploadNotifySent = SendEmailNotificiation,
+			FileDeliveredToRecipient = SendEmailNotificiation,
+			Email_Send = SendEmailNotificiation
 		}
 
 		/// <summary>

@@ -12,5 +12,13 @@ namespace ValvoVex.DMZ.Core.Tests
                 AuditLogActions.GetActionsDelimString(",", "'", AuditLogActions.Org.CreateKey, DayOfWeek.Monday,
                     AuditLogActions.File.TokenStore, AuditLogActions.Message.Post));
         }
+
+        [Fact]
+        public void SecondNamesShareTheKeyAndAreListedOnce()
+        {
+            Assert.Equal("file_upload", AuditLogActions.GetActionString(AuditLogActions.File.UploadFile));
+            string all = AuditLogActions.GetFileActionsDelimString();
+            Assert.Equal(all.IndexOf("'file_upload'"), all.LastIndexOf("'file_upload'"));
+        }
     }
 }
