@@ -1,0 +1,87 @@
+using System.Data;
+using ValvoVex.DMZ.Application.Contracts.Reports;
+using ValvoVex.DMZ.Core;
+using Xunit;
+
+namespace ValvoVex.DMZ.Reports.Tests
+{
+    /// <summary>
+    /// The reports run against the local MariaDB that setup.sh prepares (database vvreports_test,
+    /// user vvreports with an empty password); the test creates the tables the report reads.
+    /// </summary>
+    public class ReportBaseTests
+    {
+        private static DbConn Open()
+        {
+            return new DbConn(new SILDictionary<string, string>(string.Empty)
+            {
+                { "Engine", "MySQL" },
+                { "Server", "localhost" },
+                { "Database", "vvreports_test" },
+                { "User", "vvreports" },
+                { "Password", "" },
+                { "OptionA", "Server={0};Database={1};Uid={2};Password={3};Pooling=false;Connect Timeout=5;SslMode=None;" },
+                { "RetryCount", "0" },
+                { "RetryPause", "0" },
+            });
+        }
+
+        [Fact]
+        public void ATypeGivesItsCategoryAndNameAndTheDefinitionReadsBack()
+        {
+            var report = new ReportBase { ReportType = ReportTypes.FileTransferByUserByMonth, OutputFormat = ReportOutputFormats.CSV };
+            Assert.Equal(ReportCategories.FileTransfer, report.ReportCategory);
+            Assert.Equal("File Transfer - By User, By Month", report.ReportName);
+
+            var loaded = new ReportBase();
+            Assert.True(loaded.LoadFromXML(report.XMLIdentity(true)));
+            Assert.Equal(ReportTypes.FileTransferByUserByMonth, loaded.ReportType);
+            Assert.Equal(ReportOutputFormats.CSV, loaded.OutputFormat);
+
+            var securityTypes = ReportBase.ReportTypesAsXML(ReportCategories.Security);
+            Assert.Contains("SecurityLockedOutUsersCurrent", securityTypes);
+            Assert.DoesNotContain("FileTransfer", securityTypes);
+        }
+
+        [Fact]
+        public void FileTransfersByUserAreCountedAndWrittenAsCsv()
+        {
+            using (var conn = Open())
+            {
+                Assert.True(conn.Connect(out string error), error);
+                foreach (var sql in new[]
+                {
+                    "DROP TABLE IF EXISTS log, institutions, users",
+                    "CREATE TABLE institutions (ID INT, Name VARCHAR(50))",
+                    "CREATE TABLE users (Username VARCHAR(50), LoginName VARCHAR(50), RealName VARCHAR(50))",
+                    "CREATE TABLE log (ID INT AUTO_INCREMENT PRIMARY KEY, InstID INT, Username VARCHAR(50), LogTime DATETIME, " +
+                        "Action VARCHAR(20), XferSize BIGINT, Error INT, AgentBrand VARCHAR(50), IPAddress VARCHAR(50))",
+                    "INSERT INTO institutions VALUES (4, 'Org Four'), (5, 'Org Five')",
+                    "INSERT INTO users VALUES ('u1', 'alice', 'Alice A'), ('u2', 'bob', '=Bob')",
+                    "INSERT INTO log (InstID, Username, LogTime, Action, XferSize, Error) VALUES " +
+                        "(4, 'u1', '2026-01-05 10:00:00', 'file_upload', 1048576, 0), " +
+                        "(4, 'u1', '2026-01-06 10:00:00', 'file_upload', 2097152, 0), " +
+                        "(4, 'u2', '2026-01-06 11:00:00', 'file_download', 1048576, 0), " +
+                        "(4, 'u2', '2026-01-06 12:00:00', 'file_download', 1048576, 1), " +
+                        "(5, 'u1', '2026-01-06 12:00:00', 'file_upload', 1048576, 0)",
+                })
+                {
+                    Assert.True(conn.DoExec(sql), sql);
+                }
+
+                var report = new ReportBase { ReportType = ReportTypes.FileTransferByUser, OrgID = 4, OutputFormat = ReportOutputFormats.CSV };
+                report.AttachValvoVexTech(conn);
+                DataTable table = report.CreateReportAsDataTable("Username", true);
+                Assert.True(report.FormatReport(table, out string csv));
+
+                var lines = csv.Split(new[] { "\r\n" }, System.StringSplitOptions.None);
+                Assert.Equal(3, lines.Length);
+                Assert.StartsWith("\"OrgName\",\"Username\",\"Realname\",\"Action\",\"Transfers\"", lines[0]);
+                // Failed transfers and other organisations are left out; a value starting like a
+                // formula is escaped.
+                Assert.StartsWith("\"Org Four\",\"alice\",\"Alice A\",\"Upload\",\"2\"", lines[1]);
+                Assert.StartsWith("\"Org Four\",\"bob\",\"'=Bob\",\"Download\",\"1\"", lines[2]);
+            }
+        }
+    }
+}
