@@ -238,7 +238,7 @@ namespace UpdateMITForGW
             // address is escaped; the other two values are fixed numbers.
             sSQLStr = string.Format("SELECT 1 FROM hostpermits WHERE Host = '{0}' AND InstID = '{1}' AND PermitID = '{2}'", EscapeSqlString(IPAddressToAdd), 0, 10);
 
-            return siGlobs.objWrap.Exists(sSQLStr, ref result);
+            return siGlobs.objWrap.Exists(sSQLStr, result);
         }
 
         private static string EscapeSqlString(string value)
@@ -287,7 +287,7 @@ namespace UpdateMITForGW
             // as it is.
             var level = (LogLev)(cfg.DebugLevel > (int)LogLev.Warning ? cfg.DebugLevel : (int)LogLev.Warning);
 
-            var firstLogger = new SimpleLogger(Console.Out, Console.Error)
+            var firstLogger = new SimpleLogger(Console.Out, Console.Error, null)
             {
                 Level = level
             };
