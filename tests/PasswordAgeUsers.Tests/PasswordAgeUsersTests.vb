@@ -27,7 +27,7 @@ Public Class PasswordAgeUsersTests
 
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
-            For Each t In {"institutions WHERE ID=7021", "users WHERE InstID=7021", "passwordpolicies WHERE ID=7021", "log WHERE InstID=7021"}
+            For Each t In {"log WHERE InstID=7021", "institutions WHERE ID=7021", "users WHERE InstID=7021", "passwordpolicies WHERE ID=7021"}
                 Exec(conn, "DELETE FROM " & t)
             Next
             Exec(conn, "INSERT INTO institutions (ID,Name,AuthMethod,BaseURL,NoteSig,FormResponseEmail) VALUES (7021,'Aging org',0,'https://dmz.example','','org7021@dmz.example')")

@@ -14,7 +14,7 @@ Public Class TableCleanupTests
     Public Sub TableCleanup_RemovesStaleRows_AndUnlocksUsersPastTheLockoutTime()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
-            For Each t In {"institutions WHERE ID=7024", "users WHERE InstID=7024", "activesessions WHERE InstID=7024", "log WHERE InstID=7024", "userusedmfacodes WHERE Username LIKE 'tc024%'"}
+            For Each t In {"log WHERE InstID=7024", "institutions WHERE ID=7024", "users WHERE InstID=7024", "activesessions WHERE InstID=7024", "userusedmfacodes WHERE Username LIKE 'tc024%'"}
                 Exec(conn, "DELETE FROM " & t)
             Next
             Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,UserLockoutExpireTime) VALUES (7024,'TableCleanup org','','',15)")

@@ -28,10 +28,15 @@ mysql -u root <<'SQL'
 CREATE DATABASE IF NOT EXISTS vvdmz;
 CREATE DATABASE IF NOT EXISTS vvdmz_test;
 CREATE DATABASE IF NOT EXISTS vvdmz_libtest;
+CREATE DATABASE IF NOT EXISTS vvdmz_remote;
 CREATE USER IF NOT EXISTS 'vvdmz'@'localhost' IDENTIFIED BY '';
 GRANT ALL PRIVILEGES ON vvdmz.* TO 'vvdmz'@'localhost';
 GRANT ALL PRIVILEGES ON vvdmz_test.* TO 'vvdmz'@'localhost';
 GRANT ALL PRIVILEGES ON vvdmz_libtest.* TO 'vvdmz'@'localhost';
+-- A second server's log database for 017 ArchiveLog -remote... (its user needs a password there).
+CREATE USER IF NOT EXISTS 'vvdmzremote'@'localhost' IDENTIFIED BY 'remotepw';
+GRANT ALL PRIVILEGES ON vvdmz_remote.* TO 'vvdmzremote'@'localhost';
+GRANT ALL PRIVILEGES ON vvdmz_remote.* TO 'vvdmz'@'localhost';
 FLUSH PRIVILEGES;
 SQL
 mkdir -p "$NONWEB/Files" "$NONWEB/Logs" "$NONWEB/InstallScripts" "$NONWEB/Scheduler" "$NONWEB/wwwroot/images/InstLogos"
