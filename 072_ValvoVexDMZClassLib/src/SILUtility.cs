@@ -279,6 +279,80 @@ namespace ValvoVex.DMZ.ClassLib
 
         #endregion
 
+        #region Mail
+
+        /// <summary>Sends a plain-text mail (the short form).</summary>
+        public int SendEmail(string sessionId, string toAddress, MailAddress from, string subject, string body)
+        {
+            string textBody = string.Empty, cc = string.Empty, bcc = string.Empty, replyTo = string.Empty, headers = string.Empty, errMsg = string.Empty;
+            bool isHtml = false;
+            return SendEmail(sessionId, toAddress, from, subject, ref body, ref textBody, ref isHtml, ref cc, ref bcc, ref replyTo, ref headers, ref errMsg, string.Empty, null, null, string.Empty);
+        }
+
+        /// <summary>
+        /// Sends a mail through the SMTP server of the settings (EmailServer, EmailServerPort) to one
+        /// or more addresses (separated by commas or semicolons), with an HTML or text body, an
+        /// optional alternative text body, copies, reply address and a file attachment. Returns 40
+        /// when sent, else 30 with <paramref name="errMsg"/> telling why.
+        /// </summary>
+        public int SendEmail(string sessionId, string toAddress, MailAddress from, string subject, ref string body, ref string textBody,
+            ref bool isHtml, ref string cc, ref string bcc, ref string replyTo, ref string headers, ref string errMsg,
+            string attachmentPath, object attachmentData, object attachmentName, string messageId)
+        {
+            errMsg = string.Empty;
+            string[] recipients = SplitAddresses(toAddress);
+            if (recipients.Length == 0)
+            {
+                errMsg = "No recipient address";
+                return 30;
+            }
+            if (string.IsNullOrEmpty(RegUtility.GetSILRegValueDef("EmailServer", string.Empty)))
+            {
+                errMsg = "No SMTP server configured";
+                return 30;
+            }
+            try
+            {
+                using (var message = new MailMessage())
+                {
+                    message.From = from;
+                    foreach (string to in recipients)
+                        message.To.Add(to);
+                    foreach (string a in SplitAddresses(cc))
+                        message.CC.Add(a);
+                    foreach (string a in SplitAddresses(bcc))
+                        message.Bcc.Add(a);
+                    if (!string.IsNullOrEmpty(replyTo))
+                        message.ReplyToList.Add(replyTo);
+                    message.Subject = subject ?? string.Empty;
+                    message.SubjectEncoding = Encoding.UTF8;
+                    message.Body = body ?? string.Empty;
+                    message.BodyEncoding = Encoding.UTF8;
+                    message.IsBodyHtml = isHtml;
+                    if (isHtml && !string.IsNullOrEmpty(textBody))
+                        message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(textBody, Encoding.UTF8, "text/plain"));
+                    if (!string.IsNullOrEmpty(attachmentPath) && File.Exists(attachmentPath))
+                        message.Attachments.Add(new Attachment(attachmentPath));
+                    SILEngine.SendMail(message);
+                }
+                return 40;
+            }
+            catch (Exception ex)
+            {
+                errMsg = "Unable to send mail to " + toAddress + ": " + ex.Message;
+                m_globs?.objDebug?.Log(LogLev.Error, "SILUtility.SendEmail: " + errMsg);
+                return 30;
+            }
+        }
+
+        private static string[] SplitAddresses(string list)
+        {
+            return (list ?? string.Empty).Split(new[] { ',', ';' }, StringSplitOptions.RemoveEmptyEntries)
+                .Select(a => a.Trim()).Where(a => a.Length > 0).ToArray();
+        }
+
+        #endregion
+
         #region New record IDs
 
         /// <summary>
