@@ -232,7 +232,12 @@ namespace ValvoVex.DMZ.Core {
 			File_Remove = Delete,
 			UploadNotifySent = SendEmailNotificiation,
 			FileDeliveredToRecipient = SendEmailNotificiation,
-			Email_Send = SendEmailNotificiation
+			Email_Send = SendEmailNotificiation,
+			Preview = View,
+			Receive = Upload,
+			WebPosted = SubmitWebpost,
+			XferFromUser = Upload,
+			XferToUser = Download
 		}
 
 		/// <summary>
@@ -805,7 +810,12 @@ namespace ValvoVex.DMZ.Core {
 			[LogActionString("sec_selfreg")]
 			SelfRegistration = 6012,
 			[LogActionString("sec_noticeaccept")]
-			SecNoticeAcceptance = 6013
+			SecNoticeAcceptance = 6013,
+
+			// Other names that callers use for the same actions.
+			SecurityFTPLoginFail = Signon,
+			SecuritySSHLoginFail2 = Signon,
+			SecurityFTPCertFail = ClientCertSignon
 		}
 
 		/// <summary>
@@ -861,6 +871,9 @@ namespace ValvoVex.DMZ.Core {
 			NOOP = 7019,
 			[LogActionString("inst_xchpswreset")]
 			ChangeAllowOrgAdminsPasswordReset = 7020,
+
+			// Other names that callers use for the same actions.
+			ViewDebugLog = DownloadDebugLog,
 		}
 
 		/// <summary>
