@@ -914,7 +914,7 @@ namespace ValvoVex.DMZ.Core
         ///  This class encapsulates the computation of SHA-[0-512]/MD5 hashes or HMAC hashes, returning the results as either
         ///  byte arrays or as a hex string.
         /// </summary>
-        public static class Hashing
+        public static partial class Hashing
         {
             /// <summary>
             /// Type of hash algorithm to compute.
@@ -1459,7 +1459,7 @@ namespace ValvoVex.DMZ.Core
             }
         }
 
-        public static class RNG
+        public static partial class RNG
         {
             static readonly RandomNumberGenerator m_rng;
 
