@@ -387,7 +387,7 @@ namespace ValvoVex.DMZ.KeyManagementService
         private static IDataConnectionFactory GetDataConnectionFactory(IConfigurationProvider configProvider)
         {
             return new DbConnFactory(
-                dbSettings: configProvider.GetConfiguration<DatabaseSettings>());
+                settings: configProvider.GetConfiguration<DatabaseSettings>());
         }
 
         private static IEmailNotificationService GetNotificationService(IConfigurationProvider configProvider, ILogger logger)

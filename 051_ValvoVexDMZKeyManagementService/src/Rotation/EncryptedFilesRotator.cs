@@ -212,9 +212,9 @@ namespace ValvoVex.DMZ.KeyManagementService.Rotation
             }
 
             // Decrypt file to a tempfile with the new key.
-            using (var decryptStream = filePath.OpenFileForDecryption(_fileSystem))
+            using (var decryptStream = Encryption.OpenFileForDecryption(filePath, _fileSystem))
             {
-                using (var encryptStream = newKeyFilePath.OpenFileForEncryption(_fileSystem))
+                using (var encryptStream = Encryption.OpenFileForEncryption(newKeyFilePath, _fileSystem))
                 {
                     decryptStream.CopyTo(encryptStream);
 
