@@ -13,7 +13,8 @@ using Xunit;
 namespace ValvoVex.Net.Tests
 {
     // Needs the hosts that setup.sh starts on loopback: c-icap (echo service) on 1344, an SMTP sink
-    // on 2525 writing to smtp.log, rsyslogd on UDP 5514 writing to syslog.log.
+    // on 2525 writing to smtp.log, rsyslogd on UDP 5514 writing to syslog.log and on TLS 16514
+    // (self-signed certificate) writing to syslog-tls.log.
     public class NetTests
     {
         private const string Host = "127.0.0.1";
@@ -102,6 +103,18 @@ namespace ValvoVex.Net.Tests
 
             Assert.True(WaitForText(Path.Combine(Dir, "syslog.log"), bsdText));
             Assert.True(WaitForText(Path.Combine(Dir, "syslog.log"), ietfText));
+        }
+
+        [Fact]
+        public void IetfSyslogMessageReachesTheSyslogServerOverTls()
+        {
+            var text = "tls message " + Guid.NewGuid();
+            // The server's certificate is self-signed: the sender is told to accept it.
+            var tls = new TlsIetfSyslogSender(Host, 16514, Facility.User, "ValvoVexTests", true);
+            tls.SendMessage(Severity.Notice, text);
+            tls.Close();
+
+            Assert.True(WaitForText(Path.Combine(Dir, "syslog-tls.log"), text));
         }
     }
 }

@@ -2,7 +2,8 @@
 # Starts the hosts the ValvoVex.Net tests talk to, on loopback only, each once:
 #   c-icap (Debian c-icap, echo service) on 127.0.0.1:1344,
 #   an SMTP sink (python3's smtpd DebuggingServer) on 127.0.0.1:2525, printing mail to $D/smtp.log,
-#   rsyslogd (Debian rsyslog, own config and pid file) on UDP 127.0.0.1:5514, writing to $D/syslog.log.
+#   rsyslogd (Debian rsyslog, own config and pid file) on UDP 127.0.0.1:5514, writing to $D/syslog.log,
+#   and a second one (rsyslog-openssl, self-signed certificate) on TLS 127.0.0.1:16514, writing to $D/syslog-tls.log.
 set -u
 D=/tmp/valvovex-net-tests
 mkdir -p "$D"
@@ -44,6 +45,21 @@ CONF
   rsyslogd -f "$D/rsyslog.conf" -i "$D/rsyslog.pid"
 fi
 
-for port in 1344 2525 5514; do
+if ! listening 16514; then
+  if [ ! -f "$D/syslog-tls.crt" ]; then
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=127.0.0.1" \
+      -keyout "$D/syslog-tls.key" -out "$D/syslog-tls.crt" >/dev/null 2>&1
+  fi
+  cat > "$D/rsyslog-tls.conf" <<CONF
+global(DefaultNetstreamDriver="ossl" DefaultNetstreamDriverCAFile="$D/syslog-tls.crt"
+       DefaultNetstreamDriverCertFile="$D/syslog-tls.crt" DefaultNetstreamDriverKeyFile="$D/syslog-tls.key")
+module(load="imtcp" StreamDriver.Name="ossl" StreamDriver.Mode="1" StreamDriver.AuthMode="anon")
+input(type="imtcp" address="127.0.0.1" port="16514" ruleset="tls")
+ruleset(name="tls") { action(type="omfile" file="$D/syslog-tls.log") }
+CONF
+  rsyslogd -f "$D/rsyslog-tls.conf" -i "$D/rsyslog-tls.pid"
+fi
+
+for port in 1344 2525 5514 16514; do
   for i in $(seq 1 50); do listening $port && break; sleep 0.1; done
 done
