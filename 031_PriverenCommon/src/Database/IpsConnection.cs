@@ -196,7 +196,7 @@ namespace Priveren.Common.Database
         // A NULL or DBNULL value is dropped from the dictionary.
         public IpsDictionary<string, string> GetDict(string sql, params object[] sqlvalues)
         {
-            IpsDictionary<string, string> dict = new IpsDictionary<string, string>();
+            IpsDictionary<string, string> dict = new IpsDictionary<string, string>(null);
             using (IDataReader rdr = GetReader(sql, sqlvalues))
             {
                 if (rdr.Read())
