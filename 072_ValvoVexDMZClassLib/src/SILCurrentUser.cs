@@ -47,6 +47,9 @@ namespace ValvoVex.DMZ.ClassLib
         public string InstPassLength => m_inst["PassLength"];
         public string InstPassStrength => m_inst["PassStrength"];
 
+        /// <summary>The current organization's settings that a program may change for its own run (the note signature).</summary>
+        public SILOrgSettings Org => new SILOrgSettings(m_inst);
+
         /// <summary>
         /// Acts as the Automation user (system administrator) in the given organization and loads
         /// that organization's settings; an organization not (yet) in the database leaves them empty.
@@ -145,5 +148,22 @@ namespace ValvoVex.DMZ.ClassLib
         public string EncryptString(string plainText, string key) => EncryptUtility.Encrypt(plainText, key);
 
         public string DecryptString(string cipherText, string key) => EncryptUtility.Decrypt(cipherText, key);
+    }
+
+    /// <summary>A view of the current organization's row through which a program changes a setting for its run.</summary>
+    public class SILOrgSettings
+    {
+        private readonly SILDictionary<string, string> m_inst;
+
+        public SILOrgSettings(SILDictionary<string, string> inst)
+        {
+            m_inst = inst;
+        }
+
+        public string NoteSig
+        {
+            get => m_inst["NoteSig"];
+            set => m_inst["NoteSig"] = value;
+        }
     }
 }

@@ -89,6 +89,24 @@ namespace ValvoVex.DMZ.ClassLib
             sb.Append(MakeTag(name, value, clean));
         }
 
+        /// <summary>A tag around several parts that are markup already (made by MakeTag), joined as they are.</summary>
+        public static string MakeTag(string name, object first, object second, params object[] more)
+        {
+            var sb = new StringBuilder();
+            MakeTag(sb, name, first, second, more);
+            return sb.ToString();
+        }
+
+        /// <summary>Appends a tag around several parts that are markup already.</summary>
+        public static void MakeTag(StringBuilder sb, string name, object first, object second, params object[] more)
+        {
+            StartTag(sb, name);
+            sb.Append(Convert.ToString(first, CultureInfo.InvariantCulture)).Append(Convert.ToString(second, CultureInfo.InvariantCulture));
+            foreach (object part in more ?? new object[0])
+                sb.Append(Convert.ToString(part, CultureInfo.InvariantCulture));
+            EndTag(sb, name);
+        }
+
         public static void StartTag(StringBuilder sb, string name)
         {
             sb.Append('<').Append(name).Append('>');
@@ -391,6 +409,29 @@ namespace ValvoVex.DMZ.ClassLib
                 return string.Empty;
             var key = new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()).GetOrgKey(orgId);
             return DB_CRYPT_FIELD_PREFIX + ValvoVex.DMZ.Core.Cryptography.Encryption.EncryptString(value, key.KeyString);
+        }
+
+        /// <summary>Decrypts a field value of the current organization (see DBFieldDecryptByOrg).</summary>
+        public string DBFieldDecrypt(string value)
+        {
+            return DBFieldDecryptByOrg(value, m_globs?.objUser?.InstID ?? 0);
+        }
+
+        /// <summary>
+        /// Decrypts a field value stored encrypted with the organization's key: the database forms of
+        /// Core's Encryption ("#%", "#@%", ...) or DBFieldEncryptByOrg's "#@" form. A value without
+        /// such a prefix is plain and comes back as it is.
+        /// </summary>
+        public string DBFieldDecryptByOrg(string value, int orgId)
+        {
+            if (string.IsNullOrEmpty(value))
+                return string.Empty;
+            if (ValvoVex.DMZ.Core.Cryptography.Encryption.GetPrefixForEncryptedDatabaseValue(value) != null)
+                return Encoding.UTF8.GetString(ValvoVex.DMZ.Core.Cryptography.Encryption.DecryptBytesForDatabase(value, orgId));
+            if (!value.StartsWith(DB_CRYPT_FIELD_PREFIX, StringComparison.Ordinal))
+                return value;
+            var key = new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()).GetOrgKey(orgId);
+            return ValvoVex.DMZ.Core.Cryptography.Encryption.DecryptString(value.Substring(DB_CRYPT_FIELD_PREFIX.Length), key.KeyString);
         }
 
         /// <summary>

@@ -44,15 +44,15 @@ namespace Swagger.Net
                 return GetOrRegister(underlying);
             }
 
+            if (type.IsEnum)
+            {
+                return new Schema { type = "string", @enum = Enum.GetNames(type).Cast<object>().ToList() };
+            }
+
             Schema simple = SimpleSchema(type);
             if (simple != null)
             {
                 return simple;
-            }
-
-            if (type.IsEnum)
-            {
-                return new Schema { type = "string", @enum = Enum.GetNames(type).Cast<object>().ToList() };
             }
 
             Type dictionaryValue = DictionaryValueType(type);

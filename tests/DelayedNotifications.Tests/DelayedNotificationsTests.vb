@@ -1,0 +1,71 @@
+Imports MySql.Data.MySqlClient
+
+' Needs the server that tests/ValvoVex.DMZ.ClassLib.Tests/setup.sh prepares (database vvdmz, DSN in the
+' registry, the SMTP sink on 127.0.0.1:2599 storing mail in /var/lib/vvdmz-mail). Organization 7066.
+Public Class DelayedNotificationsTests
+
+    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
+        Using cmd As New MySqlCommand(sql, conn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub DelayedNotifications_SendsTheDueReceiptsToTheSender_AndKeepsThoseNotYetDue()
+        Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
+        ' The text receipt's template (40): the sender and each package's subject.
+        Dim templates = Path.Combine(CStr(sil.GetValue("WebBaseDir")), "templates")
+        Directory.CreateDirectory(templates)
+        File.WriteAllText(Path.Combine(templates, "notification40.xsl"),
+            "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:output method=""text""/>" &
+            "<xsl:template match=""/root"">Receipts for <xsl:value-of select=""MyLoginName""/>:<xsl:for-each select=""Package""> [<xsl:value-of select=""Subject""/>]</xsl:for-each></xsl:template></xsl:stylesheet>")
+        Dim mailDir = "/var/lib/vvdmz-mail"
+        Dim mailBefore = If(Directory.Exists(mailDir), Directory.GetFiles(mailDir), New String() {})
+
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            For Each t In {"log WHERE InstID=7066", "institutions WHERE ID=7066", "users WHERE InstID=7066", "files WHERE InstID=7066", "delayednotifications WHERE MessageID LIKE '7066%'"}
+                Exec(conn, "DELETE FROM " & t)
+            Next
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,FormResponseEmail) VALUES (7066,'Receipts org','https://dmz.example','[ORGNAME] team','org7066@dmz.example')")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,ReceivesNotification,LangUser,PassHistory) VALUES " &
+                 "('dn066send','sender066',7066,'Sam Sender','sender066@dmz.example',0,'active',0,1,'en','')," &
+                 "('dn066recip','recip066',7066,'Rita Recipient','recip066@dmz.example',0,'active',0,1,'en','')")
+            Exec(conn, "INSERT INTO files (ID,InstID,UploadUsername,UploadComment,UploadStamp,OriginalFilename,FileSize) VALUES " &
+                 "(706601,7066,'dn066send','Quarterly figures',TIMESTAMPADD(HOUR,-3,NOW()),'',0)," &
+                 "(706602,7066,'dn066send','',TIMESTAMPADD(HOUR,-3,NOW()),'figures.pdf',12345)," &
+                 "(706603,7066,'dn066send','Later news',TIMESTAMPADD(HOUR,-1,NOW()),'',0)")
+            Exec(conn, "INSERT INTO delayednotifications (MessageID,DetailID,UserName,Downloaded,NotificationDate) VALUES " &
+                 "('706601',706601,'dn066recip',TIMESTAMPADD(HOUR,-2,NOW()),TIMESTAMPADD(MINUTE,-5,NOW()))," &
+                 "('706601',706602,'dn066recip',TIMESTAMPADD(HOUR,-2,NOW()),TIMESTAMPADD(MINUTE,-5,NOW()))," &
+                 "('706603',706603,'dn066recip',NOW(),TIMESTAMPADD(HOUR,1,NOW()))")
+
+            Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-delayednotifications")
+            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
+            Directory.CreateDirectory(workDir)
+            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DelayedNotifications.exe"))
+            psi.WorkingDirectory = workDir
+            psi.UseShellExecute = False
+            psi.RedirectStandardOutput = True
+            psi.RedirectStandardError = True
+            Dim output As String
+            Using p = Process.Start(psi)
+                Dim errText = p.StandardError.ReadToEndAsync()
+                output = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                output &= errText.Result
+            End Using
+
+            Assert.True(File.Exists(Path.Combine(workDir, "DelayedNotifications.ok")), output)
+            Dim mails = Directory.GetFiles(mailDir).Except(mailBefore).Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains("sender066@dmz.example")).ToArray()
+            Dim mail = Assert.Single(mails)
+            Assert.Contains("From: org7066@dmz.example", mail)
+            Dim body = mail.Substring(mail.IndexOf(vbLf & vbLf) + 2)
+            If mail.Contains("Content-Transfer-Encoding: base64") Then body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(body.Replace(vbLf, "").Replace(vbCr, "")))
+            Assert.Equal("Receipts for sender066: [Quarterly figures]", body.Trim())
+            Assert.Equal("706603", CStr(Exec(conn, "SELECT GROUP_CONCAT(MessageID) FROM delayednotifications WHERE MessageID LIKE '7066%'")))
+            Assert.Equal(1L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7066 AND Username='Automation' AND TargetID='dn066send'")))
+        End Using
+    End Sub
+
+End Class
