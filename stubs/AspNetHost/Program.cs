@@ -1,11 +1,15 @@
 // Stand-in for IIS on this machine (xsp4 from Debian fails at start on this Mono): serves one
 // physical site folder through System.Web.Hosting.ApplicationHost and an HttpListener on a loopback
-// port. Usage: mono AspNetHost.exe <port> <site folder> [virtual path, default /]
+// port. Usage: mono AspNetHost.exe <port> <site folder> [virtual path, default /] [--https]
 // The site's bin/ must hold AspNetHost.exe too (the ASP.NET domain loads the host type from there);
-// it is copied in at start when missing or older.
+// it is copied in at start when missing or older. With --https the port speaks TLS with the
+// certificate Mono's HttpListener takes from ~/.config/.mono/httplistener/<port>.cer/.pvk; a
+// self-signed one for CN=localhost is made there with Mono's makecert when none is there.
 
 using System;
+using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Threading;
 using System.Web;
@@ -17,14 +21,20 @@ namespace AspNetHost
     {
         public static int Main(string[] args)
         {
+            bool https = args.Contains("--https");
+            args = args.Where(a => a != "--https").ToArray();
             if (args.Length < 2 || !int.TryParse(args[0], out int port))
             {
-                Console.Error.WriteLine("usage: mono AspNetHost.exe <port> <site folder> [virtual path]");
+                Console.Error.WriteLine("usage: mono AspNetHost.exe <port> <site folder> [virtual path] [--https]");
                 return 2;
             }
 
             string physicalDir = Path.GetFullPath(args[1]);
             string virtualDir = args.Length > 2 ? args[2] : "/";
+            if (https && !EnsureCertificate(port))
+            {
+                return 1;
+            }
             if (!physicalDir.EndsWith("/")) physicalDir += "/";
 
             string self = typeof(Program).Assembly.Location;
@@ -37,9 +47,40 @@ namespace AspNetHost
             }
 
             var site = (SiteHost)ApplicationHost.CreateApplicationHost(typeof(SiteHost), virtualDir, physicalDir);
-            Console.WriteLine("Serving {0} at http://127.0.0.1:{1}{2}", physicalDir, port, virtualDir);
-            site.Run(port, virtualDir);
+            string scheme = https ? "https" : "http";
+            Console.WriteLine("Serving {0} at {1}://127.0.0.1:{2}{3}", physicalDir, scheme, port, virtualDir);
+            site.Run(scheme, port, virtualDir);
             return 0;
+        }
+
+        private static bool EnsureCertificate(int port)
+        {
+            string dir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "httplistener");
+            string cer = Path.Combine(dir, port + ".cer");
+            string pvk = Path.Combine(dir, port + ".pvk");
+            if (File.Exists(cer) && File.Exists(pvk))
+            {
+                return true;
+            }
+
+            Directory.CreateDirectory(dir);
+            var start = new ProcessStartInfo("makecert", "-r -n CN=localhost -sv \"" + pvk + "\" \"" + cer + "\"")
+            {
+                UseShellExecute = false,
+                RedirectStandardOutput = true,
+            };
+            using (Process makecert = Process.Start(start))
+            {
+                makecert.StandardOutput.ReadToEnd();
+                makecert.WaitForExit();
+                if (makecert.ExitCode != 0 || !File.Exists(cer))
+                {
+                    Console.Error.WriteLine("makecert could not make " + cer);
+                    return false;
+                }
+            }
+            Console.WriteLine("Made a self-signed certificate for CN=localhost: " + cer);
+            return true;
         }
     }
 
@@ -54,12 +95,12 @@ namespace AspNetHost
             return null;
         }
 
-        public void Run(int port, string virtualDir)
+        public void Run(string scheme, int port, string virtualDir)
         {
             string prefixPath = virtualDir.EndsWith("/") ? virtualDir : virtualDir + "/";
             var listener = new HttpListener();
-            listener.Prefixes.Add("http://127.0.0.1:" + port + prefixPath);
-            listener.Prefixes.Add("http://localhost:" + port + prefixPath);
+            listener.Prefixes.Add(scheme + "://127.0.0.1:" + port + prefixPath);
+            listener.Prefixes.Add(scheme + "://localhost:" + port + prefixPath);
             listener.Start();
             while (listener.IsListening)
             {
