@@ -422,13 +422,9 @@ namespace Priveren.ServerPackage
             }
         }
 
-        /// <summary>
-        /// The element is written as "Folder", but Load only accepts "SubFolder" elements inside a
-        /// folder.
-        /// </summary>
         public override void Save(XmlTextWriter writer)
         {
-            writer.WriteStartElement("Folder");
+            writer.WriteStartElement("SubFolder");
 
             CommonSave(writer);
         }

@@ -9,7 +9,10 @@ namespace Priveren.ServerPackage
     {
         Low,
         Medium,
-        High
+        High,
+        Strength_Low = Low,
+        Strength_Medium = Medium,
+        Strength_High = High
     }
 
     /// <summary>
@@ -20,7 +23,11 @@ namespace Priveren.ServerPackage
         Unspecified,
         PlainText,
         SHA256,
-        SHA512Salted
+        SHA512Salted,
+        DMZPreMD5,
+        ValvoVexV1,
+        Format_MD5encr,
+        Format_SHA1encr
     }
 
     // Delegates for Validators

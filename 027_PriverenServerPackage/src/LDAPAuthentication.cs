@@ -373,7 +373,7 @@ namespace Priveren.ServerPackage
                 if (vcontext.Mode == ValidateMode.Server)
                 {
                     if (m_stype == LDAPServerType.ActiveDirectory)
-                        m_ServerType = "AD";
+                        m_ServerType = "ActiveDirectory";
                     else
                         m_ServerType = null;
 
@@ -460,6 +460,8 @@ namespace Priveren.ServerPackage
     public enum LDAPServerType
     {
         ActiveDirectory = 0,
-        OpenLDAP = 1
+        OpenLDAP = 1,
+        Microsoft_ActiveDirectory = ActiveDirectory,
+        Novell_eDirectory = OpenLDAP
     }
 }

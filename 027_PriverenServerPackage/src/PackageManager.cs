@@ -189,7 +189,7 @@ namespace Priveren.ServerPackage
 			// Load looks for, then removed.
 			string tmp = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
 
-			while (File.Exists(tmp))
+			while (System.IO.File.Exists(tmp))
 				tmp = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
 
 			FileInfo fi = new FileInfo(tmp);

@@ -15,30 +15,34 @@ namespace Priveren.ServerPackage
 		WS_FTP,
 		Brolga,
 		DMZ,
-	}
-	public enum ValidatePhase
-	{
-		One,
-		Two,
+		// Names other versions of the callers use. Export (typed fields written out as text for
+		// Save) is WFT for users, folders and perms, Server for hosts, groups and LDAP, Backup for
+		// sysadmins and Accounts in the export; the import into Transfer is WarnSkip.
+		WFT = GenericExport,
+		Server = GenericExport,
+		Backup = GenericExport,
+		Accounts = GenericExport,
+		WarnSkip = DMZ,
 	}
 
 	public enum TopFolderType
 	{
 		Home,
-		Shared
+		Shared,
+		Distribution = Shared
 	}
 
 	public enum UserRole
 	{
 		TempUser,
 		User,
-		Admin
-	}
-
-	public enum LDAPServerType
-	{
-		ActiveDirectory,
-		OpenLDAP,
+		Admin,
+		Anonymous,
+		Temporary = TempUser,
+		SysAdmin = Admin,
+		Role_User = User,
+		Role_Administrator = Admin,
+		Role_Guest = Anonymous
 	}
 
 	#endregion

@@ -1,7 +1,6 @@
 using System.Xml;
 using System.Security.Cryptography;
 using Priveren.Common.Util;
-using Priveren.Common.Crypto;
 
 namespace Priveren.ServerPackage
 {

@@ -2,26 +2,7 @@ using Priveren.Common.Util;
 
 namespace Priveren.ServerPackage
 {
-	//This represents the function that will be called for sysadmin validation
-	public delegate bool SysAdminValidatorCallbackType(ValidateContext vc, SysAdmin sa);
-
-	//This represents the function that will be called for host validation
-	public delegate bool HostValidatorCallbackType(ValidateContext vc, Host host);
-
-	//This represents the function that will be called for user validation
-	public delegate bool UserValidatorCallbackType(ValidateContext vc, User user);
-
-	//This represents the function that will be called for group validation
-	public delegate bool GroupValidatorCallbackType(ValidateContext vc, Group group);
-
-	//This represents the function that will be called for top folder validation
-	public delegate bool TopFolderValidatorCallbackType(ValidateContext vc, TopFolder tf);
-
-	//This represents the function that will be called for subfolder validation
-	public delegate bool SubFolderValidatorCallbackType(ValidateContext vc, SubFolder sf);
-
-	//This represents the function that will be called for file validation
-	public delegate bool FileValidatorCallbackType(ValidateContext vc, ServerFile file);
+	// The validator callbacks (void, taking File) are in ImportExportDefinitions.cs.
 
 	/// <summary>
 	/// Defines the phase of validation
@@ -35,7 +16,11 @@ namespace Priveren.ServerPackage
 		/// <summary>
 		/// Second phase
 		/// </summary>
-		Two
+		Two,
+		/// <summary>
+		/// The main phase, where text and typed fields are converted: the first
+		/// </summary>
+		Main = One
 	}
 
 	/// <summary>
