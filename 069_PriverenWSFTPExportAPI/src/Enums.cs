@@ -13,7 +13,11 @@ namespace Priveren.WSFTP.Export.API
         /// <summary>
         /// Shares value 5 with ExtAuth_IMail, so the two compare equal.
         /// </summary>
-        ExtAuth_Unknown     = 5
+        ExtAuth_Unknown     = 5,
+        /// <summary>
+        /// The server's own user database, as the runner names it.
+        /// </summary>
+        ExtAuth_None        = ExtAuth_WS_FTP
     }
 
 	#endregion
