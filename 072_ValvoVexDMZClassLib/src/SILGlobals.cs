@@ -38,6 +38,7 @@ namespace ValvoVex.DMZ.ClassLib
         public SILCurrentUser objUser { get; private set; }
         public SILCrypt objCrypt { get; private set; }
         public SILSNIEncryption objSNIEncryption { get; private set; }
+        public SILSNIUtil objSNIUtil { get; } = new SILSNIUtil();
 
         /// <summary>Name of the database settings (registry value DSN) the connection is opened with.</summary>
         public string TheDSN { get; set; }
@@ -128,6 +129,16 @@ namespace ValvoVex.DMZ.ClassLib
         public bool DoLogHashing()
         {
             return RegUtility.GetSILRegIntValue("LogHashing", 1) != 0;
+        }
+    }
+
+    /// <summary>System helpers (objSNIUtil).</summary>
+    public class SILSNIUtil
+    {
+        /// <summary>Milliseconds of a monotonic clock, for timing a run.</summary>
+        public double GetTickCount()
+        {
+            return System.Diagnostics.Stopwatch.GetTimestamp() * 1000.0 / System.Diagnostics.Stopwatch.Frequency;
         }
     }
 }
