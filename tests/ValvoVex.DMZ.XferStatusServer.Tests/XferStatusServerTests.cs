@@ -99,6 +99,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
             finally
             {
                 manager.OnStop();
+                Registry.LocalMachine.DeleteSubKey(@"SOFTWARE\Standard Networks\siLock\Institutions\" + OrgId, false);
             }
         }
     }
