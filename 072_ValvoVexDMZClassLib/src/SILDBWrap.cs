@@ -247,6 +247,19 @@ namespace ValvoVex.DMZ.ClassLib
             return list;
         }
 
+        /// <summary>The first column of every remaining row of a recordset (with <paramref name="fixNulls"/> a NULL gives "", else null).</summary>
+        public List<string> GetList(IRecordset rs, bool fixNulls)
+        {
+            var list = new List<string>();
+            while (!rs.EOF)
+            {
+                object v = rs.Fields[0].Value;
+                list.Add(fixNulls || !(v is DBNull) ? MakeNonNull(v) : null);
+                rs.MoveNext();
+            }
+            return list;
+        }
+
         /// <summary>The first column of every row, each wrapped in <paramref name="quote"/>, joined by <paramref name="delim"/>.</summary>
         public string GetDelimitedString(string sql, string delim, string quote)
         {

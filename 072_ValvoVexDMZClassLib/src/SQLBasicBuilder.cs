@@ -88,6 +88,19 @@ namespace ValvoVex.DMZ.ClassLib
             }
         }
 
+        public SQLBasicBuilder AddColumnsToSelect(SqlTable table, params string[] columns)
+        {
+            foreach (var c in columns) AddColumnToSelect(table.GetTableNameAttribute(), c);
+            return this;
+        }
+
+        /// <summary>table.column AS alias.</summary>
+        public SQLBasicBuilder AddAliasColumnToSelect(SqlTable table, string column, string alias)
+        {
+            m_select.Add(Col(table.GetTableNameAttribute(), column) + " AS " + m_formatter.FormatName(alias));
+            return this;
+        }
+
         /// <summary>Adds an SQL expression to the select list as it is.</summary>
         public SQLBasicBuilder AddLiteralToSelect(string expression)
         {
@@ -117,6 +130,8 @@ namespace ValvoVex.DMZ.ClassLib
             m_joins.Add("LEFT JOIN " + table + " AS " + alias + " ON " + onClause);
             return this;
         }
+
+        public SQLBasicBuilder AddLeftJoin(SqlTable table, string onClause) => AddLeftJoin(table.GetTableNameAttribute(), onClause);
 
         public SQLBasicBuilder AddInnerJoin(string table, string onClause)
         {
@@ -202,6 +217,19 @@ namespace ValvoVex.DMZ.ClassLib
             if (!string.IsNullOrEmpty(error))
                 throw new SILException(error);
             return rs;
+        }
+
+        /// <summary>True when the SELECT returns at least one row.</summary>
+        public bool SelectExists()
+        {
+            string inner = "SELECT " + (m_select.Count == 0 ? "*" : string.Join(",", m_select)) + FromAndWhere();
+            string sql = "SELECT CASE WHEN EXISTS (" + inner + ") THEN 1 ELSE 0 END";
+            using (IRecordset rs = m_factory.GetRecordset(sql, m_parameters, true, out string error, m_allowReadOnly))
+            {
+                if (!string.IsNullOrEmpty(error))
+                    throw new SILException(error);
+                return !rs.EOF && Convert.ToInt32(rs.Fields[0].Value) == 1;
+            }
         }
 
         /// <summary>The number of rows the SELECT (without its limit) returns.</summary>
