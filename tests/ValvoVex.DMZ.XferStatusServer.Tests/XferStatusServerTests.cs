@@ -18,6 +18,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
     /// API on 3492 (registry defaults). Transfers are posted with the generated update client, as
     /// the transfer modules do, and read back with the generated reporting client.
     /// </summary>
+    [Collection("XferStatusServer")]
     public class XferStatusServerTests
     {
         private const int OrgId = 9101;
@@ -58,6 +59,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
             // The counter categories that "-createperfcounters" installs; Mono keeps them per
             // process, so they are made in this one.
             ValvoVex.DMZ.XferStatusServer.PerfCounters.PerfCtrs.CreateCounters();
+            AutoMapper.Mapper.Reset();
             var manager = new ServiceManager();
             manager.OnStart();
             try
