@@ -9,7 +9,7 @@ namespace ValvoVex.DMZ.Core.Tests
     /// </summary>
     public class DbConnTests
     {
-        private static DbConn Open(string database = "vvcore_test")
+        internal static DbConn Open(string database = "vvcore_test")
         {
             var conn = new DbConn(new SILDictionary<string, string>(string.Empty)
             {
