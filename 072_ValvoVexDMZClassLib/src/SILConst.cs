@@ -56,7 +56,7 @@ namespace ValvoVex.DMZ.ClassLib
         public const int FTYPE_WEBPOST = 19;
         public const int FTYPE_MESSAGES = 22;
         public const int FTYPE_MAILBOX = 25;
-        public const int FTYPE_ORGROOT = 30;
+        public const int FTYPE_ORGROOT = 99;
         public const int FTYPE_DRAFT = 26;
     }
 

@@ -151,12 +151,25 @@ namespace ValvoVex.DMZ.ClassLib
                 return -1;
             }
 
+            // Every organization's folders hang below its root folder.
+            var actAs = m_globs.objUser;
+            int prevInst = actAs.InstID;
+            actAs.ActAsAutomation(newId);
+            string rootId = m_engine.folderEngine.FolderAddRoot();
+            actAs.ActAsAutomation(prevInst);
+            if (rootId == "0")
+            {
+                wrap.DoUpdateQuery("DELETE FROM institutions WHERE ID=@id", new Dictionary<string, object> { { "@id", newId } });
+                return -1;
+            }
+
             if (!string.IsNullOrEmpty(passphrase))
             {
                 int rc = m_globs.objCrypt.SetInstitutionKey(newId.ToString(CultureInfo.InvariantCulture), passphrase);
                 if (rc != 0)
                 {
                     wrap.DoUpdateQuery("DELETE FROM institutions WHERE ID=@id", new Dictionary<string, object> { { "@id", newId } });
+                    wrap.DoUpdateQuery("DELETE FROM folders WHERE InstID=@id", new Dictionary<string, object> { { "@id", newId } });
                     m_engine.SetError(2004, "Unable to set the key of organization " + name + ": " + m_globs.objCrypt.LastError);
                     return -1;
                 }

@@ -10,7 +10,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// Fluent builder of one SELECT: columns, joins, WHERE terms (values as parameters), ORDER BY and
     /// a row limit; runs it as a recordset, a count or XML.
     /// </summary>
-    public class SQLBasicBuilder
+    public partial class SQLBasicBuilder
     {
         public enum OrderDirection
         {
@@ -203,11 +203,15 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>The SELECT text (values are parameters).</summary>
         public string GetQuery()
         {
-            string sql = "SELECT " + (m_select.Count == 0 ? "*" : string.Join(",", m_select)) + FromAndWhere();
+            bool sqlServer = (m_factory as DbConn)?.Engine == SIDBEngine.SQLServer;
+            string top = Limit > 0 && sqlServer ? "TOP " + Limit + " " : string.Empty;
+            string sql = "SELECT " + top + (m_select.Count == 0 ? "*" : string.Join(",", m_select)) + FromAndWhere();
             string order = string.Join(",", m_orderBy);
-            if (Limit > 0)
-                return m_formatter.ResultPage(sql, order, 0, Limit);
-            return order.Length > 0 ? sql + " ORDER BY " + order : sql;
+            if (order.Length > 0)
+                sql += " ORDER BY " + order;
+            if (Limit > 0 && !sqlServer)
+                sql += " LIMIT " + Limit;
+            return sql;
         }
 
         /// <summary>Runs the SELECT; the rows are read at once.</summary>
@@ -302,7 +306,7 @@ namespace ValvoVex.DMZ.ClassLib
         }
     }
 
-    public class SqlUpdateBuilder : SqlExecutableQueryBuilder
+    public partial class SqlUpdateBuilder : SqlExecutableQueryBuilder
     {
         private readonly List<string> m_sets = new List<string>();
 
@@ -374,7 +378,7 @@ namespace ValvoVex.DMZ.ClassLib
     }
 
     /// <summary>Insert builders: one row (DMLRecord) or many rows in one statement (DMLBulkInsert).</summary>
-    public class DMLRecord
+    public partial class DMLRecord
     {
         private readonly SILGlobals m_globs;
         private readonly string m_table;

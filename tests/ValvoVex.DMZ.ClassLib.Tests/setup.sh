@@ -39,7 +39,7 @@ GRANT ALL PRIVILEGES ON vvdmz_remote.* TO 'vvdmzremote'@'localhost';
 GRANT ALL PRIVILEGES ON vvdmz_remote.* TO 'vvdmz'@'localhost';
 FLUSH PRIVILEGES;
 SQL
-mkdir -p "$NONWEB/Files" "$NONWEB/Logs" "$NONWEB/InstallScripts" "$NONWEB/Scheduler" "$NONWEB/wwwroot/images/InstLogos"
+mkdir -p "$NONWEB/Files/Checkpoints" "$NONWEB/Files/AS2MDN" "$NONWEB/Files/PkgTemp" "$NONWEB/Logs" "$NONWEB/InstallScripts" "$NONWEB/Scheduler" "$NONWEB/wwwroot/images/InstLogos"
 # Registry values are written through Mono's own registry API (the programs read them the same way).
 csharp -e "
 var sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Standard Networks\\siLock\");

@@ -1,0 +1,192 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using ValvoVex.DMZ.Application.Contracts.FileSystem;
+using ValvoVex.DMZ.Core;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    public partial class SILFileEngine
+    {
+        /// <summary>
+        /// Deletes a file: its content in the file store, its new-file and folder links and its files
+        /// row. With <paramref name="audit"/> the deletion is written to the audit log.
+        /// </summary>
+        public bool FileDelete(string fileId, bool secure, bool audit)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            var row = wrap.DoReadQueryRow("SELECT ID,InstID,FolderID,Name FROM files WHERE ID=" + wrap.QuoteForSQL(fileId));
+            if (row == null)
+            {
+                m_engine.SetError(2020, "File " + fileId + " was not found");
+                return false;
+            }
+            try
+            {
+                var path = new DataFilePath(int.Parse(row["InstID"], CultureInfo.InvariantCulture), int.Parse(row["FolderID"], CultureInfo.InvariantCulture), fileId);
+                var fs = m_globs.FileSystemFactory.Create();
+                if (fs.Exists(path))
+                {
+                    var result = secure ? fs.DeleteSecure(path) : fs.Delete(path);
+                    if (result != null && !result.IsSuccessful)
+                    {
+                        m_engine.SetError(3000, "Unable to delete the content of file " + fileId);
+                        return false;
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                m_engine.SetError(3000, "Unable to delete the content of file " + fileId + ": " + ex.Message);
+                return false;
+            }
+            var p = new Dictionary<string, object> { { "@f", fileId } };
+            if (!wrap.DoUpdateQuery("DELETE FROM newfiles WHERE FileID=@f", p) ||
+                !wrap.DoUpdateQuery("DELETE FROM folderfile WHERE FileID=@f", p) ||
+                !wrap.DoUpdateQuery("DELETE FROM files WHERE ID=@f", p))
+            {
+                m_engine.SetError(1000, "Unable to delete file " + fileId + ": " + wrap.LastError);
+                return false;
+            }
+            if (audit)
+                m_engine.LogAuditLong(AuditLogActions.File.Delete, row["InstID"], m_globs.objUser.Username, row["FolderID"], "", fileId, row["Name"], "", "", "", 0);
+            return true;
+        }
+    }
+
+    public partial class SILFolderEngine
+    {
+        /// <summary>
+        /// Deletes a folder (and, recursively, its subfolders) with its permission entries. The
+        /// folders deleted and the users whose permissions change are added to the two lists, for
+        /// FolderClearFolderPermsByFolders.
+        /// </summary>
+        public bool FolderDelete(object folderId, bool recursive, ref List<string> clearByFolder, ref List<string> clearByTarget, bool audit)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            string id = SILDBWrap.MakeNonNull(folderId);
+            var row = wrap.DoReadQueryRow("SELECT ID,InstID,FolderPath FROM folders WHERE ID=" + wrap.QuoteForSQL(id));
+            if (row == null)
+            {
+                m_engine.SetError(2020, "Folder " + id + " was not found");
+                return false;
+            }
+            if (recursive)
+            {
+                foreach (string sub in wrap.GetList("SELECT ID FROM folders WHERE ParentID=" + wrap.QuoteForSQL(id)))
+                    if (!FolderDelete(sub, true, ref clearByFolder, ref clearByTarget, audit))
+                        return false;
+            }
+            else if (wrap.Exists("SELECT 1 FROM folders WHERE ParentID=" + wrap.QuoteForSQL(id)))
+            {
+                m_engine.SetError(3116, "Folder " + id + " has subfolders");
+                return false;
+            }
+            foreach (string user in wrap.GetList("SELECT DISTINCT Username FROM folderuser WHERE FolderID=" + wrap.QuoteForSQL(id) + " AND Username<>''"))
+                if (!clearByTarget.Contains(user))
+                    clearByTarget.Add(user);
+            clearByFolder.Add(id);
+            var p = new Dictionary<string, object> { { "@f", id } };
+            if (!wrap.DoUpdateQuery("DELETE FROM folderuser WHERE FolderID=@f", p) ||
+                !wrap.DoUpdateQuery("DELETE FROM folders WHERE ID=@f", p))
+            {
+                m_engine.SetError(1000, "Unable to delete folder " + id + ": " + wrap.LastError);
+                return false;
+            }
+            if (audit)
+                m_engine.LogAuditLong(AuditLogActions.Folder.Delete, row["InstID"], m_globs.objUser.Username, id, row["FolderPath"], "", "", "", "", "", 0);
+            return true;
+        }
+
+        /// <summary>
+        /// Makes the cached folder permissions of the listed users of the organization be rebuilt
+        /// (folderperminfo.ClearFolderPerms) after the listed folders changed.
+        /// </summary>
+        public bool FolderClearFolderPermsByFolders(string instId, List<string> byFolder, List<string> byTarget, int entryType, string reserved1, string reserved2, string reserved3)
+        {
+            if (byTarget == null || byTarget.Count == 0)
+                return true;
+            var wrap = m_globs.objWrap;
+            var p = new Dictionary<string, object> { { "@i", instId } };
+            var names = new List<string>();
+            for (int i = 0; i < byTarget.Count; i++)
+            {
+                names.Add("@u" + i);
+                p["@u" + i] = byTarget[i];
+            }
+            return wrap.DoUpdateQuery("UPDATE folderperminfo SET ClearFolderPerms=1 WHERE InstID=@i AND Username IN (" + string.Join(",", names) + ")", p);
+        }
+
+        /// <summary>
+        /// Recomputes folders.TotalBytesWithSubs below (and including) the folder: the sizes of its
+        /// undeleted files plus its subfolders' totals.
+        /// </summary>
+        public bool FolderTotalBytesWithSubsCalculateRecur(string folderId, string instId, bool update)
+        {
+            return Total(folderId, update) >= 0;
+        }
+
+        private long Total(string folderId, bool update)
+        {
+            var wrap = m_globs.objWrap;
+            string own = wrap.GetValue("SELECT COALESCE(SUM(FileSize),0) FROM files WHERE FolderID=" + wrap.QuoteForSQL(folderId) + " AND Deleted=0", "");
+            if (own == SILDBWrap.ERROR_VALUE)
+                return -1;
+            long total = long.Parse(own, CultureInfo.InvariantCulture);
+            foreach (string sub in wrap.GetList("SELECT ID FROM folders WHERE ParentID=" + wrap.QuoteForSQL(folderId)))
+            {
+                long t = Total(sub, update);
+                if (t < 0)
+                    return -1;
+                total += t;
+            }
+            if (update && !wrap.DoUpdateQuery("UPDATE folders SET TotalBytesWithSubs=@t WHERE ID=@f", new Dictionary<string, object> { { "@t", total }, { "@f", folderId } }))
+                return -1;
+            return total;
+        }
+    }
+
+    public partial class SILUtility
+    {
+        /// <summary>
+        /// Overwrites a file with zeros, then deletes it. Returns 40; on failure 10 with the error
+        /// number and text in <paramref name="errCode"/> and <paramref name="errText"/>.
+        /// </summary>
+        public int DeleteFileSecure(string path, ref int errCode, ref string errText)
+        {
+            try
+            {
+                var info = new FileInfo(path);
+                if (info.Exists)
+                {
+                    using (var fs = new FileStream(path, FileMode.Open, FileAccess.Write))
+                    {
+                        var zeros = new byte[64 * 1024];
+                        long left = fs.Length;
+                        while (left > 0)
+                        {
+                            int n = (int)Math.Min(zeros.Length, left);
+                            fs.Write(zeros, 0, n);
+                            left -= n;
+                        }
+                    }
+                    info.Delete();
+                }
+                errCode = 0;
+                errText = string.Empty;
+                return (int)SILConst.EXIT_SUCCESS;
+            }
+            catch (Exception ex)
+            {
+                errCode = ex.HResult;
+                errText = ex.Message;
+                return (int)SILConst.EXIT_ERROR;
+            }
+        }
+    }
+}

@@ -1,0 +1,57 @@
+Imports MySql.Data.MySqlClient
+
+' Needs the server that tests/ValvoVex.DMZ.ClassLib.Tests/setup.sh prepares (database vvdmz with the
+' tables from 043, DSN vvdmz and file store /var/lib/vvdmz/Files in the registry). The rows used here
+' belong to organization 7023.
+Public Class GarbageCollectionTests
+
+    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
+        Using cmd As New MySqlCommand(sql, conn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub GarbageCollection_DeletesFilesPastTheirFolderCleanTime()
+        Dim filesDir = Path.Combine(CStr(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Standard Networks\siLock").GetValue("NonWebBaseDir")), "Files", "7023", "702304")
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            For Each t In {"files WHERE InstID=7023", "folders WHERE InstID=7023", "institutions WHERE ID=7023"}
+                Exec(conn, "DELETE FROM " & t)
+            Next
+            ' Every organization has its root folder (type 99), as InstAdd makes it; the collector walks them all.
+            Exec(conn, "INSERT INTO folders (ID,InstID,ParentID,Name,FolderPath,FolderType,SystemType) SELECT 800000000+i.ID,i.ID,0,'/','/',99,1 FROM institutions i " &
+                       "WHERE NOT EXISTS (SELECT 1 FROM folders f WHERE f.InstID=i.ID AND f.FolderType=99) AND NOT EXISTS (SELECT 1 FROM folders f2 WHERE f2.ID=800000000+i.ID)")
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig) VALUES (7023,'Cleaning org','','')")
+            Exec(conn, "INSERT INTO folders (ID,InstID,ParentID,Name,FolderPath,FolderType,SystemType,CleanType,CleanTime,CreateStamp,LastContentActivityStamp) VALUES " &
+                       "(702399,7023,0,'/','/',99,1,0,0,NOW(),NOW()),(702304,7023,702399,'Drop','Distribution/Drop',4,0,2,30,NOW(),NOW())")
+            Exec(conn, "INSERT INTO files (ID,InstID,FolderID,Name,FileSize,Deleted,UploadStamp) VALUES " &
+                       "(702301,7023,702304,'old.txt',3,0,TIMESTAMPADD(DAY,-40,NOW())),(702302,7023,702304,'new.txt',3,0,TIMESTAMPADD(DAY,-5,NOW()))")
+            Directory.CreateDirectory(filesDir)
+            File.WriteAllText(Path.Combine(filesDir, "702301"), "old")
+            File.WriteAllText(Path.Combine(filesDir, "702302"), "new")
+
+            Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-garbagecollection")
+            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
+            Directory.CreateDirectory(workDir)
+            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GarbageCollection.exe"))
+            psi.WorkingDirectory = workDir
+            psi.UseShellExecute = False
+            psi.RedirectStandardOutput = True
+            psi.RedirectStandardError = True
+            Dim output As String
+            Using p = Process.Start(psi)
+                Dim errText = p.StandardError.ReadToEndAsync()
+                output = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                output &= errText.Result
+            End Using
+
+            Assert.True(File.Exists(Path.Combine(workDir, "GarbageCollection.ok")), output)
+            Assert.Equal("702302", CStr(Exec(conn, "SELECT GROUP_CONCAT(ID) FROM files WHERE InstID=7023")))
+            Assert.False(File.Exists(Path.Combine(filesDir, "702301")), output)
+            Assert.True(File.Exists(Path.Combine(filesDir, "702302")))
+        End Using
+    End Sub
+
+End Class
