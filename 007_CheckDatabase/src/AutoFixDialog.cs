@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Threading.Tasks;
 using System.Windows.Forms;
-using ValvoVex.DB.DbSchema;
+using static ValvoVex.DB.DbSchema;
 
 namespace CheckDatabase
 {

@@ -1,7 +1,7 @@
 using System;
 using System.IO;
 using ValvoVex.DB;
-using ValvoVex.DB.DbSchema;
+using static ValvoVex.DB.DbSchema;
 using ValvoVex.DMZ.Core;
 
 namespace CheckDatabase

@@ -1,5 +1,5 @@
 using CristiPotlog.Controls;
-using ValvoVex.DB.DbSchema;
+using static ValvoVex.DB.DbSchema;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
