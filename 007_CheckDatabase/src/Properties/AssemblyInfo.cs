@@ -1,0 +1,5 @@
+using System.Reflection;
+using System.Runtime.CompilerServices;
+
+[assembly: AssemblyTitle("CheckDatabase")]
+[assembly: InternalsVisibleTo("CheckDatabase.Tests")]
