@@ -90,6 +90,22 @@ namespace ValvoVex.DMZ.ClassLib
             if (m_globs.objWrap.DoInsertQuery(ref table, ref values, ref none) != (int)SILConst.EXIT_SUCCESS)
                 SetError(3000, "Unable to write audit log entry: " + m_globs.objWrap.LastError);
         }
+
+        /// <summary>Whether login names must be unique across all organizations ("1") or only within one ("0").</summary>
+        public bool SysChangeEnforceUniqueLoginNames(string enforce)
+        {
+            ClearError();
+            try
+            {
+                SystemSettings.EnforceUniqueLoginNames = SILUtility.StrToBool(enforce);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                SetError(3001, "Unable to change the unique login names setting: " + ex.Message);
+                return false;
+            }
+        }
     }
 
     /// <summary>Organization (institution) operations.</summary>
@@ -176,6 +192,175 @@ namespace ValvoVex.DMZ.ClassLib
             }
             m_globs.objDebug.Log(LogLev.MoreDebug, "SILOrgEngine.InstAdd: added organization " + newId + " '" + name + "' (" + description + ")");
             return newId;
+        }
+
+        /// <summary>Whether full names must be unique within the organization: "1" yes, "0" no.</summary>
+        public bool InstChangeRequireUniqueFullNames(int instId, string requireUnique)
+        {
+            m_engine.ClearError();
+            if (!m_globs.objWrap.DoUpdateQuery("UPDATE institutions SET RequireUniqueFullNames=@r WHERE ID=@id",
+                new Dictionary<string, object> { { "@r", SILUtility.StrToBool(requireUnique) ? 1 : 0 }, { "@id", instId } }))
+            {
+                m_engine.SetError(2005, "Unable to change the unique full names setting of organization " + instId + ": " + m_globs.objWrap.LastError);
+                return false;
+            }
+            return true;
+        }
+
+        /// <summary>Sets the rights (folder relationship bits) users get on their own home folders.</summary>
+        public void InstChangeHomeFolderRelationship(ref string instId, ref string relationship, int reserved)
+        {
+            m_engine.ClearError();
+            if (!m_globs.objWrap.DoUpdateQuery("UPDATE institutions SET HomeFolderRelationship=@r WHERE ID=@id",
+                new Dictionary<string, object> { { "@r", relationship }, { "@id", instId } }))
+                m_engine.SetError(2006, "Unable to change the home folder rights of organization " + instId + ": " + m_globs.objWrap.LastError);
+        }
+
+        /// <summary>
+        /// Sets the organization's sign-on method (institutions.AuthMethod); enabled "0" keeps the
+        /// organization's own user database.
+        /// </summary>
+        public bool InstChangeAuthMethod(int instId, string authMethod, string enabled)
+        {
+            m_engine.ClearError();
+            string method = SILUtility.StrToBool(enabled) ? authMethod : "0";
+            if (!m_globs.objWrap.DoUpdateQuery("UPDATE institutions SET AuthMethod=@m WHERE ID=@id",
+                new Dictionary<string, object> { { "@m", method }, { "@id", instId } }))
+            {
+                m_engine.SetError(2007, "Unable to change the sign-on method of organization " + instId + ": " + m_globs.objWrap.LastError);
+                return false;
+            }
+            return true;
+        }
+
+        /// <summary>
+        /// Adds an external authentication source to the organization and returns its ID in
+        /// <paramref name="authId"/>. Source type "0" is LDAP, "1" Active Directory; method
+        /// "ldap_lookupauth" looks the user up before binding; position "top" puts the source first.
+        /// </summary>
+        public bool InstAddAuthSource(string name, string method, string sourceType, string reserved, string position, string instId, ref string authId)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            string max = wrap.GetValue("SELECT MAX(ID) FROM authsources", "");
+            string maxPriority = wrap.GetValue("SELECT MAX(Priority) FROM authsources WHERE InstID=" + wrap.QuoteForSQL(instId), "");
+            if (max == SILDBWrap.ERROR_VALUE || maxPriority == SILDBWrap.ERROR_VALUE)
+            {
+                m_engine.SetError(2008, "Unable to read the authentication sources: " + wrap.LastError);
+                return false;
+            }
+            int id = (max.Length == 0 ? 0 : int.Parse(max, CultureInfo.InvariantCulture)) + 1;
+            int priority = 1;
+            if (position == "top")
+                wrap.DoUpdateQuery("UPDATE authsources SET Priority=Priority+1 WHERE InstID=@i", new Dictionary<string, object> { { "@i", instId } });
+            else if (maxPriority.Length > 0)
+                priority = int.Parse(maxPriority, CultureInfo.InvariantCulture) + 1;
+            if (!wrap.DoUpdateQuery("INSERT INTO authsources (ID, InstID, Name, SourceType, Priority, Enabled, LDAPAuthType, LDAPServerType) VALUES (@id, @i, @n, 0, @p, 0, @a, @t)",
+                new Dictionary<string, object> { { "@id", id }, { "@i", instId }, { "@n", name ?? string.Empty }, { "@p", priority },
+                    { "@a", method == "ldap_lookupauth" ? 1 : 0 }, { "@t", SILUtility.StrToBool(sourceType) ? 1 : 0 } }))
+            {
+                m_engine.SetError(2009, "Unable to add authentication source " + name + ": " + wrap.LastError);
+                return false;
+            }
+            authId = id.ToString(CultureInfo.InvariantCulture);
+            return true;
+        }
+
+        /// <summary>Renames an authentication source and enables ("1") or disables it.</summary>
+        public bool AuthSourceChangeGenericSettings(string authId, string name, string enabled)
+        {
+            return ChangeAuthSource(authId, new Dictionary<string, object> { { "Name", name ?? string.Empty }, { "Enabled", SILUtility.StrToBool(enabled) ? 1 : 0 } });
+        }
+
+        /// <summary>The servers of an LDAP source: path, login template, admin login and password of the primary and the backup server.</summary>
+        public bool AuthSourceChangeLDAPSettings(string authId, string lookupAuth, string primaryPath, string primaryLoginTemplate,
+            string primaryAdminLogin, string primaryAdminPassword, string backupPath, string backupLoginTemplate,
+            string backupAdminLogin, string backupAdminPassword, string enabled)
+        {
+            return ChangeAuthSource(authId, new Dictionary<string, object>
+            {
+                { "LDAPAuthType", SILUtility.StrToBool(lookupAuth) ? 1 : 0 },
+                { "LDAPPath", primaryPath ?? string.Empty }, { "PrimaryLoginTemplate", primaryLoginTemplate ?? string.Empty },
+                { "PrimaryAdminLogin", primaryAdminLogin ?? string.Empty }, { "PrimaryAdminPassword", primaryAdminPassword ?? string.Empty },
+                { "LDAPBackupPath", backupPath ?? string.Empty }, { "BackupLoginTemplate", backupLoginTemplate ?? string.Empty },
+                { "BackupAdminLogin", backupAdminLogin ?? string.Empty }, { "BackupAdminPassword", backupAdminPassword ?? string.Empty },
+                { "Enabled", SILUtility.StrToBool(enabled) ? 1 : 0 },
+            });
+        }
+
+        /// <summary>
+        /// How users of an LDAP source are found and created: the search filter, the login, full
+        /// name and email attributes, the home folder template, the user to clone and the
+        /// organization default sign-on method for new users.
+        /// </summary>
+        public bool AuthSourceChangeLDAPUserSettings(string authId, string autoCreate, string autoSync, string expireUnauthorized,
+            string ignoreBlankEmail, string userSearch, string loginField, string fullNameField, string emailField,
+            string homeFolder, string notesField, string userClone, string userCloneRealName, string clientCertField,
+            string defaultUserAuthMethod, string groupMembershipField, string groupObjClass, string groupMaskRule,
+            string groupCheckMaskRule, string homeNameConv)
+        {
+            int I(string v) => int.TryParse(v, NumberStyles.Integer, CultureInfo.InvariantCulture, out int n) ? n : 0;
+            return ChangeAuthSource(authId, new Dictionary<string, object>
+            {
+                { "AutoCreateUserScheduler", I(autoCreate) }, { "AutoSyncUserScheduler", I(autoSync) },
+                { "ExpireUnauthorizedUsers", I(expireUnauthorized) }, { "IgnoreBlankEmail", I(ignoreBlankEmail) },
+                { "LDAPUserObjClass", userSearch ?? string.Empty }, { "LDAPUsernameField", loginField ?? string.Empty },
+                { "UserFullname", fullNameField ?? string.Empty }, { "UserEmail", emailField ?? string.Empty },
+                { "UserHomeFolder", homeFolder ?? string.Empty }, { "UserNotes", notesField ?? string.Empty },
+                { "UserClone", userClone ?? string.Empty }, { "UserCloneRealName", userCloneRealName ?? string.Empty },
+                { "LDAPClientCertField", clientCertField ?? string.Empty }, { "DefaultUserAuthMethod", I(defaultUserAuthMethod) },
+                { "LDAPGroupMembershipField", groupMembershipField ?? string.Empty }, { "LDAPGroupObjClass", groupObjClass ?? string.Empty },
+                { "LDAPGroupMaskRule", I(groupMaskRule) }, { "LDAPGroupCheckMaskRule", I(groupCheckMaskRule) }, { "HomeNameConv", I(homeNameConv) },
+            });
+        }
+
+        private bool ChangeAuthSource(string authId, Dictionary<string, object> columns)
+        {
+            m_engine.ClearError();
+            var parameters = new Dictionary<string, object> { { "@id", authId } };
+            var sets = new List<string>();
+            foreach (var c in columns)
+            {
+                sets.Add(c.Key + "=@" + c.Key);
+                parameters.Add("@" + c.Key, c.Value);
+            }
+            if (!m_globs.objWrap.Exists("SELECT 1 FROM authsources WHERE ID=" + m_globs.objWrap.QuoteForSQL(authId))
+                || !m_globs.objWrap.DoUpdateQuery("UPDATE authsources SET " + string.Join(",", sets) + " WHERE ID=@id", parameters))
+            {
+                m_engine.SetError(2010, "Unable to change authentication source " + authId + ": " + m_globs.objWrap.LastError);
+                return false;
+            }
+            return true;
+        }
+
+        /// <summary>
+        /// Adds an expiration policy to the organization and returns its ID (0 on failure). The
+        /// options are comma-separated flags ("256,64") that are added up.
+        /// </summary>
+        public int ExpirationPolicyAdd(string name, string description, string options, DateTime expireDate, int expireWarnTime,
+            int activityExpireTime, int creationExpireTime, int signonExpireNumber, int instId, bool audit)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            int opts = 0;
+            foreach (string o in (options ?? string.Empty).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+                opts |= int.Parse(o.Trim(), CultureInfo.InvariantCulture);
+            string max = wrap.GetValue("SELECT MAX(ID) FROM expirationpolicies", "");
+            if (max == SILDBWrap.ERROR_VALUE)
+            {
+                m_engine.SetError(2011, "Unable to read the expiration policies: " + wrap.LastError);
+                return 0;
+            }
+            int id = (max.Length == 0 ? 0 : int.Parse(max, CultureInfo.InvariantCulture)) + 1;
+            if (!wrap.DoUpdateQuery("INSERT INTO expirationpolicies (ID, InstID, Name, Description, Opts, ExpireDate, ExpireWarnTime, ActivityExpireTime, CreationExpireTime, SignonExpireNumber) " +
+                                    "VALUES (@id, @i, @n, @d, @o, @e, @w, @a, @c, @s)",
+                new Dictionary<string, object> { { "@id", id }, { "@i", instId }, { "@n", name ?? string.Empty }, { "@d", description ?? string.Empty },
+                    { "@o", opts }, { "@e", expireDate }, { "@w", expireWarnTime }, { "@a", activityExpireTime }, { "@c", creationExpireTime }, { "@s", signonExpireNumber } }))
+            {
+                m_engine.SetError(2012, "Unable to add expiration policy " + name + ": " + wrap.LastError);
+                return 0;
+            }
+            return id;
         }
 
         /// <summary>Sets the organization's failed-signon lockout: attempts allowed, within minutes, locked for minutes (0 = until unlocked).</summary>
@@ -293,7 +478,66 @@ namespace ValvoVex.DMZ.ClassLib
                 m_engine.SetError(1004, "Unable to add user " + myLoginName + ": " + wrap.LastError);
                 return false;
             }
+            // The groups the new user is a member of (comma-separated group IDs).
+            foreach (string groupId in (groupList ?? string.Empty).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+                if (!wrap.DoUpdateQuery("INSERT INTO groupuser (InstID, GroupID, Username, Relationship) VALUES (@i, @g, @u, 0)",
+                        new Dictionary<string, object> { { "@i", instId }, { "@g", groupId.Trim() }, { "@u", username } }))
+                    m_engine.SetError(1008, "Unable to add user " + myLoginName + " to group " + groupId + ": " + wrap.LastError);
             myUsername = username;
+            return true;
+        }
+
+        /// <summary>Gives the user an expiration policy (its ID).</summary>
+        public bool UserChangeExpiration(string username, string policyId)
+        {
+            return ChangeUser(username, "ExpirationPolicy", policyId);
+        }
+
+        /// <summary>Adds a sign-on credential of the user; type "4" is the SSH key fingerprint.</summary>
+        public bool UserCertAdd(ref string username, ref string certType, ref string certData, bool audit)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            SILDictionary<string, string> user = wrap.DoReadQueryRow("SELECT InstID,LoginName FROM users WHERE Username=" + wrap.QuoteForSQL(username));
+            if (user == null)
+            {
+                m_engine.SetError(1005, "User " + username + " was not found");
+                return false;
+            }
+            bool ssh = certType == "4";
+            if (!wrap.DoUpdateQuery("INSERT INTO certinfo (InstID, Username, CertType, CertData, DataType, LoginName, SSHFingerprint, RootCert, Timestamp) VALUES (@i, @u, @t, @d, 0, @l, @f, 0, @now)",
+                    new Dictionary<string, object> { { "@i", user["InstID"] }, { "@u", username }, { "@t", certType }, { "@d", ssh ? string.Empty : certData ?? string.Empty },
+                        { "@l", user["LoginName"] }, { "@f", ssh ? certData ?? string.Empty : string.Empty }, { "@now", DateTime.Now } })
+                || (ssh && !ChangeUser(username, "SSHFingerprint", certData)))
+            {
+                m_engine.SetError(1006, "Unable to add a credential of user " + username + ": " + wrap.LastError);
+                return false;
+            }
+            return true;
+        }
+
+        /// <summary>Sets the folder the user starts in.</summary>
+        public bool UserChangeDefaultFolder(ref string username, ref string folderId, ref bool setName, ref bool setSubFolders)
+        {
+            return ChangeUser(username, "DefaultFolderID", folderId);
+        }
+
+        /// <summary>"1" restricts the user to the default folder and the folders below it, "0" lifts that.</summary>
+        public bool UserChangeDefaultFolderSettings(string username, string restrict)
+        {
+            return ChangeUser(username, "DefaultFolderSettings", SILUtility.StrToBool(restrict) ? "1" : "0");
+        }
+
+        private bool ChangeUser(string username, string column, string value)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            if (!wrap.Exists("SELECT 1 FROM users WHERE Username=" + wrap.QuoteForSQL(username))
+                || !wrap.DoUpdateQuery("UPDATE users SET " + column + "=@v WHERE Username=@u", new Dictionary<string, object> { { "@v", value ?? string.Empty }, { "@u", username } }))
+            {
+                m_engine.SetError(1007, "Unable to change " + column + " of user " + username + ": " + wrap.LastError);
+                return false;
+            }
             return true;
         }
 

@@ -64,6 +64,15 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
+        /// The web form of InitGlobals. A program that imports or converts data passes no request,
+        /// response or session and gets the globals of a program (InitGlobals without a logger).
+        /// </summary>
+        public void InitGlobals(ref System.Web.HttpRequest request, ref System.Web.HttpResponse response, ref System.Web.SessionState.HttpSessionState session)
+        {
+            InitGlobals((ILogger)null);
+        }
+
+        /// <summary>
         /// Without a logger from the caller the messages go to the product's debug log (Core's
         /// FileLogger: a file named after the program in the debug log folder of the settings).
         /// </summary>

@@ -397,6 +397,36 @@ namespace ValvoVex.DMZ.ClassLib
 
         #endregion
 
+        #region Random passwords
+
+        private const string PasswordLetters = "abcdefghijkmnopqrstuvwxyzABCDEFGHJKLMNPQRSTUVWXYZ";
+        private const string PasswordDigits = "23456789";
+
+        /// <summary>
+        /// A random password of letters and digits, between <paramref name="minLength"/> and
+        /// <paramref name="maxLength"/> characters long, with at least one digit.
+        /// </summary>
+        public string MakeNewRandomPassword(ref int maxLength, ref int minLength)
+        {
+            int min = Math.Max(2, Math.Min(minLength, maxLength));
+            int length = min + (int)RNG.GenerateRandomInt(Math.Max(maxLength, min) - min + 1);
+            var sb = new StringBuilder(length);
+            string all = PasswordLetters + PasswordDigits;
+            for (int i = 0; i < length - 1; i++)
+                sb.Append(all[(int)RNG.GenerateRandomInt(all.Length)]);
+            sb.Insert((int)RNG.GenerateRandomInt(length), PasswordDigits[(int)RNG.GenerateRandomInt(PasswordDigits.Length)]);
+            return sb.ToString();
+        }
+
+        /// <summary>A random passphrase for a new organization's key: 24 letters and digits.</summary>
+        public string MakeRandomPassphrase()
+        {
+            int max = 24, min = 24;
+            return MakeNewRandomPassword(ref max, ref min);
+        }
+
+        #endregion
+
         #region Field encryption
 
         /// <summary>Prefix that marks a field value encrypted with an organization key.</summary>
