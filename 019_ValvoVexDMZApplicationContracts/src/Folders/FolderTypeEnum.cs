@@ -22,6 +22,17 @@ namespace ValvoVex.DMZ.Application.Contracts.Folders
 
         RootArchives = 110,
 
-        RootWebposts = 119
+        RootWebposts = 119,
+
+        // Types of the newer folder model that 005's FolderAddHandler maps parent to child with.
+        MyFolder = 41,
+
+        MyFolderSubFolder = 42,
+
+        MyFolderShared = 43,
+
+        SharedFolder = 44,
+
+        WorkSpace = 45
     }
 }
