@@ -4,9 +4,15 @@
 
 namespace Thrift.Transport
 {
-    public abstract class TTransport
+    public abstract class TTransport : System.IDisposable
     {
         public abstract bool IsOpen { get; }
+
+        /// <summary>Disposing a transport closes it.</summary>
+        public void Dispose()
+        {
+            Close();
+        }
 
         public abstract void Open();
 
