@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using ValvoVex.DMZ.Core;
 using ValvoVex.DMZ.Core.Cryptography;
+using ValvoVex.DMZ.Application.Contracts.FileSystem;
 
 namespace ValvoVex.DMZ.ClassLib
 {
@@ -35,6 +36,9 @@ namespace ValvoVex.DMZ.ClassLib
         public SILDictionary<string, string> Inst => m_inst;
 
         public string InstName => m_inst["Name"];
+
+        /// <summary>The current organization's messaging setting (1 on, 0 off).</summary>
+        public int InstMessaging => Org.Messaging;
         public string InstBaseURL => m_inst["BaseURL"];
         public string InstNoteSig => m_inst["NoteSig"];
         public string InstMessagesFolderID => m_inst["MessagesFolderID"];
@@ -105,10 +109,15 @@ namespace ValvoVex.DMZ.ClassLib
     }
 
     /// <summary>Random numbers and organization keys (objCrypt).</summary>
-    public class SILCrypt
+    public class SILCrypt : siLockCRYPTLib.siLockCryptAPI
     {
+        private readonly SILGlobals m_globs;
+        private DataFilePath m_encryptFile;
+        private System.IO.MemoryStream m_encryptBuffer;
+
         public SILCrypt(SILGlobals globs)
         {
+            m_globs = globs;
         }
 
         /// <summary>Name of the application the keys belong to.</summary>
@@ -120,6 +129,69 @@ namespace ValvoVex.DMZ.ClassLib
         public int MakeRandomInt()
         {
             return (int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(int.MaxValue);
+        }
+
+        /// <summary>The text of the last error (the COM interface's name of LastError).</summary>
+        public string ErrorString => LastError;
+
+        /// <summary>
+        /// Starts storing a file of the organization in the file store, encrypted; the data file
+        /// is named "folder ID/file ID". Returns 0, or 1 with LastError.
+        /// </summary>
+        public int EncryptToFileStart(string instId, string dataFile)
+        {
+            string[] parts = (dataFile ?? string.Empty).Split('/');
+            if (parts.Length != 2 || !int.TryParse(instId, NumberStyles.Integer, CultureInfo.InvariantCulture, out int org)
+                || !int.TryParse(parts[0], NumberStyles.Integer, CultureInfo.InvariantCulture, out int folder))
+            {
+                LastError = "Invalid data file " + dataFile + " of organization " + instId;
+                return 1;
+            }
+            m_encryptFile = new DataFilePath(org, folder, parts[1]);
+            m_encryptBuffer = new System.IO.MemoryStream();
+            LastError = string.Empty;
+            return 0;
+        }
+
+        /// <summary>Adds the first <paramref name="count"/> bytes of the buffer to the file started. Returns 0, or 1 with LastError.</summary>
+        public int EncryptToFileContinueArray(byte[] buffer, int count)
+        {
+            if (m_encryptBuffer == null)
+            {
+                LastError = "No file was started";
+                return 1;
+            }
+            m_encryptBuffer.Write(buffer, 0, count);
+            return 0;
+        }
+
+        /// <summary>Encrypts the content into the file store with the organization's key. Returns 0, or 1 with LastError.</summary>
+        public int EncryptToFileFinish()
+        {
+            try
+            {
+                if (m_encryptBuffer == null)
+                    throw new InvalidOperationException("No file was started");
+                Encryption.EncryptToFile(m_encryptFile, m_encryptBuffer.ToArray(), m_globs.FileSystemFactory.Create());
+                LastError = string.Empty;
+                return 0;
+            }
+            catch (Exception ex)
+            {
+                LastError = "Unable to store the file: " + ex.Message;
+                return 1;
+            }
+            finally
+            {
+                m_encryptBuffer = null;
+                m_encryptFile = null;
+            }
+        }
+
+        /// <summary>The stored form of a password in the organization (the organization-keyed password hash).</summary>
+        public string CreatePWHashWithInst(string password, string instId)
+        {
+            return ApplicationHashing.ComputePasswordHash(password ?? string.Empty, int.Parse(instId, CultureInfo.InvariantCulture));
         }
 
         /// <summary>
@@ -164,6 +236,13 @@ namespace ValvoVex.DMZ.ClassLib
         {
             get => m_inst["NoteSig"];
             set => m_inst["NoteSig"] = value;
+        }
+
+        /// <summary>Whether the organization's users can send secure messages (1) or not (0).</summary>
+        public int Messaging
+        {
+            get => int.TryParse(m_inst["Messaging"], NumberStyles.Integer, CultureInfo.InvariantCulture, out int m) ? m : 0;
+            set => m_inst["Messaging"] = value.ToString(CultureInfo.InvariantCulture);
         }
     }
 }
