@@ -10,5 +10,6 @@ namespace ValvoVex.DMZ.ClassLib
         public SILException(string message, Exception inner) : base(message, inner) { }
 
         public int ErrorCode { get; set; }
+        public string ErrorDescription => Message;
     }
 }

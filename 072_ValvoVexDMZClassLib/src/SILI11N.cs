@@ -10,7 +10,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// NonWebRoot\Languages\&lt;lang&gt;.txt of lines "number=text"; "%1" and "%2" in a text take the
     /// arguments. A message missing from the current language falls back to the default language.
     /// </summary>
-    public class SILI11N : Application.Contracts.Engine.ISILGetMsg
+    public partial class SILI11N : Application.Contracts.Engine.ISILGetMsg
     {
         public const string DEFAULT_LANG = "en";
 

@@ -17,7 +17,9 @@ namespace ValvoVex.DMZ.ClassLib
             Ascending,
             Descending,
             ASC = Ascending,
+            Asc = Ascending,
             DESC = Descending,
+            Desc = Descending,
         }
 
         private readonly IQueryFormatter m_formatter;

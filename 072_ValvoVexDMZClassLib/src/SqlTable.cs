@@ -25,6 +25,12 @@ namespace ValvoVex.DMZ.ClassLib
         [TableName("downloadhash")] DownloadHash,
         [TableName("filedownloadhash")] FileDownloadHash,
         [TableName("userusedmfacodes")] TABLE_USER_USED_MFA_CODES,
+        [TableName("files")] XFile,
+        [TableName("files")] INCLUDE_FILES,
+        [TableName("folders")] INCLUDE_FOLDERS,
+        [TableName("filetransfers")] XferLog,
+        [TableName("filetransfers")] INCLUDE_FILE_TRANSFERS,
+        [TableName("xinst")] xinst,
     }
 
     public static class EnumExtensions

@@ -218,7 +218,7 @@ namespace ValvoVex.DMZ.Application.Files
                 pszErrorDescription: out downloadErrorDescription,
                 fIsMultipleFileDownload: _isMultipleFileDownload,
                 _filePublicLinkId);
-            _activeTransfersUpdateService.End(_xferId, DateTime.Now);
+            _activeTransfersUpdateService.End(_xferId, DateTime.Now, 0, string.Empty, true);
             return downloadErrorDescription;
         }
 

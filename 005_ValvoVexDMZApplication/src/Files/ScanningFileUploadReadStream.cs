@@ -4,7 +4,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using ValvoVex.DMZ.Application.Contracts.Files.Scanning;
 using ValvoVex.DMZ.Application.Contracts.FileSystem;
-using ValvoVex.DMZ.Cryptography.Contracts.EncryptedStream;
+using static ValvoVex.DMZ.Cryptography.Contracts.EncryptedStream;
 
 namespace ValvoVex.DMZ.Application.Files
 {

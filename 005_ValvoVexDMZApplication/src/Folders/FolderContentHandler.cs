@@ -254,7 +254,7 @@ namespace ValvoVex.DMZ.Application.Folders
             // Correlated subquery used for IsShared. A row exists when the folder, or the folder
             // it inherits rights from, has a group entry, or an entry for another user that lacks
             // the ShareWith relationship bit.
-            var foldersExistUserDirectSharedSql = new SQLBasicBuilder(_queryFormatter, _recordsetFactory, SqlTable.folders);
+            var foldersExistUserDirectSharedSql = new SQLBasicBuilder(_queryFormatter, _recordsetFactory, SqlTable.Folders);
 
             foldersExistUserDirectSharedSql
                 .AddLiteralToSelect("1")
@@ -311,7 +311,7 @@ namespace ValvoVex.DMZ.Application.Folders
         /// </summary>
         private SQLBasicBuilder GetFilesSqlBuilder(SILFolder folder, FolderContentUserPermission userPermission)
         {
-            SQLBasicBuilder filesSql = new SQLBasicBuilder(_queryFormatter, _recordsetFactory, SqlTable.files);
+            SQLBasicBuilder filesSql = new SQLBasicBuilder(_queryFormatter, _recordsetFactory, SqlTable.Files);
             
             filesSql.AddColumnToSelect("files", "Id")
                 .AddAliasColumnToSelect("folderperms", "ID", "ParentId")

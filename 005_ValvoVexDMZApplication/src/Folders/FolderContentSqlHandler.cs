@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using ValvoVex.DMZ.Application.Contracts.Folders;
+using ValvoVex.DMZ.Application.Contracts.Folders.Content;
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.Data;
 using ValvoVex.DMZ.Application.Contracts.Request;

@@ -20,7 +20,7 @@ using ValvoVex.DMZ.Application.Contracts.Users;
 using ValvoVex.DMZ.ClassLib;
 using ValvoVex.DMZ.Core;
 using ValvoVex.DMZ.Crosscutting.Contracts;
-using ValvoVex.DMZ.Cryptography.Contracts.EncryptedStream;
+using static ValvoVex.DMZ.Cryptography.Contracts.EncryptedStream;
 
 namespace ValvoVex.DMZ.Application.Folders
 {
@@ -332,7 +332,7 @@ namespace ValvoVex.DMZ.Application.Folders
 
         private FileTransferStream CreateFileUploadStream(DataFilePath filePath)
         {
-            var fileTransferMode = CryptoMode.ReadWrite;
+            var fileTransferMode = CryptoMode.Write;
 
             return new FileTransferStream(
                 filePath,

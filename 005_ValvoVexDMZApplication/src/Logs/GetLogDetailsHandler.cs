@@ -8,6 +8,7 @@ namespace ValvoVex.DMZ.Application.Logs
     using global::ValvoVex.DMZ.Application.Contracts.Logs;
     using global::ValvoVex.DMZ.Application.Contracts.Result;
     using global::ValvoVex.DMZ.ClassLib;
+    using Errors = global::ValvoVex.DMZ.Application.Contracts.Result.Errors;
 
     /// <summary>
     /// provides the request handler for LogRequest

@@ -1,5 +1,6 @@
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
 using ValvoVex.DMZ.Application.Contracts.Org;
+using ValvoVex.DMZ.Application.Contracts.Result;
 using ValvoVex.DMZ.ClassLib;
 
 namespace ValvoVex.DMZ.Application.Organization

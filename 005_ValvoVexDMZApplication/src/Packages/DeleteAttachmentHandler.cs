@@ -45,7 +45,7 @@ namespace ValvoVex.DMZ.Application.Packages
                 // The raw engine code is passed along so callers see it even when it maps to no
                 // specific type.
                 result.SetError(
-                    errorType: GetErrorType(_globalEngine.ErrorCode),
+                    error: GetErrorType(_globalEngine.ErrorCode),
                     _globalEngine.ErrorDescription,
                     _globalEngine.ErrorCode);
             }

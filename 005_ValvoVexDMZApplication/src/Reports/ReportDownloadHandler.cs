@@ -63,12 +63,13 @@ namespace ValvoVex.DMZ.Application.Reports
             }
             // The length and hash are taken from the UTF-8 bytes, so FileSize is in bytes, not
             // characters.
-            byte[] contentBytes = Constants.Utf8Encoding.GetBytes(reportContent);
+            byte[] contentBytes = Core.Constants.Utf8Encoding.GetBytes(reportContent);
 
             result.Filename = fileName;
             result.OriginalFilename = fileName;
             result.FileSize = contentBytes.Length;
             result.FileStream = new MemoryStream(contentBytes);
+            result.ContentType = contentType;
             // The hash covers exactly the bytes placed in the stream.
             result.Hash = Hashing.ComputeSha1HashString(contentBytes);
 

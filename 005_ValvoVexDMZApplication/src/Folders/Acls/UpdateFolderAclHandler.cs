@@ -1,4 +1,5 @@
 using ValvoVex.DMZ.Application.Contracts.Folders.Acls;
+using ValvoVex.DMZ.Application.Contracts.Result;
 using ValvoVex.DMZ.Application.Contracts.Folders;
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
 using ValvoVex.DMZ.ClassLib;

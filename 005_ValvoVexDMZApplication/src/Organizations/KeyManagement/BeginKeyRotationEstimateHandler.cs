@@ -37,7 +37,7 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
             // This check returns true when the org is the system org, so unlike the others a true
             // result stops the request.
             if (_accessChecker.CheckIsSystemOrg(result, request.OrgId, true)) return result;
-            if (!_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.UserSpecific)) return result;
+            if (!_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.UserSpecific })) return result;
 
             result = _keyManagementServiceClient.BeginEstimate(request);
 

@@ -51,7 +51,7 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
             if (!_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name)) return result;
             if (!_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.OrgAdmin)) return result;
             if (_accessChecker.CheckIsSystemOrg(result, request.OrgId, true)) return result;
-            if (!_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.UserSpecific)) return result;
+            if (!_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.UserSpecific })) return result;
 
             // Normalize must run before IsValid so that null day entries are dropped rather than
             // dereferenced; it does nothing when Schedule is null.

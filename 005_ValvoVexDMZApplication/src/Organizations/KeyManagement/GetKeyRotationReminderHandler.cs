@@ -33,7 +33,7 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
             if (!_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name)) return result;
             if (!_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.OrgAdmin)) return result;
             if (_accessChecker.CheckIsSystemOrg(result, request.OrgId, true)) return result;
-            if (!_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.UserSpecific)) return result;
+            if (!_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.UserSpecific })) return result;
 
             // The engine's value is passed through as is; no date handling happens here.
             result.ReminderDate = _orgEngine.InstGetKeyRotationReminder(request.OrgId);

@@ -30,7 +30,7 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
             if (!_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name)) return result;
             if (!_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.OrgAdmin)) return result;
             if (_accessChecker.CheckIsSystemOrg(result, request.OrgId, true)) return result;
-            if (!_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.UserSpecific)) return result;
+            if (!_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.UserSpecific })) return result;
 
             // The service's result replaces the local one entirely, including any error it
             // carries.

@@ -32,8 +32,8 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
       // result, which is returned without calling the service. A system org fails the gate.
       if (!_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name) ||
           !_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.SysAdmin) ||
-          _accessChecker.CheckIsSystemOrg(result, request.OrgId) ||
-          !_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.Vfs))
+          _accessChecker.CheckIsSystemOrg(result, request.OrgId, true) ||
+          !_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.Vfs }))
         return result;
 
       return _keyManagementServiceClient.PauseRotation(request);

@@ -32,8 +32,8 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
       // On the first failing check its error is left in result and the service is never called.
       if (!_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name) ||
           !_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.SysAdmin) ||
-          _accessChecker.CheckIsSystemOrg(result, request.OrgId) ||
-          !_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.Vfs))
+          _accessChecker.CheckIsSystemOrg(result, request.OrgId, true) ||
+          !_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.Vfs }))
         return result;
 
       // Only the error is copied back, so a failure from the service still yields a HasErrorResult

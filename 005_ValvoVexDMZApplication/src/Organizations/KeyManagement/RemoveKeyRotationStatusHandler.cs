@@ -33,8 +33,8 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
       // error even when the feature is off.
       if (!_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.SysAdmin) ||
           !_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name) ||
-          _accessChecker.CheckIsSystemOrg(result, request.OrgId) ||
-          !_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.Vfs))
+          _accessChecker.CheckIsSystemOrg(result, request.OrgId, true) ||
+          !_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.Vfs }))
         return result;
 
       // Only the error is carried over; an empty error means the status was cleared.

@@ -32,8 +32,8 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
       // the error already set on result.
       if (!_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name) ||
           !_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.SysAdmin) ||
-          _accessChecker.CheckIsSystemOrg(result, request.OrgId) ||
-          !_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.Vfs))
+          _accessChecker.CheckIsSystemOrg(result, request.OrgId, true) ||
+          !_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.Vfs }))
         return result;
 
       return _keyManagementServiceClient.ResumeRotation(request);

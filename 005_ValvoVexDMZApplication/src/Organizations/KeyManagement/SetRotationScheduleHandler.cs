@@ -41,8 +41,8 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
 
       if (!_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name) ||
           !_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.SysAdmin) ||
-          _accessChecker.CheckIsSystemOrg(result, request.OrgId) ||
-          !_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.Vfs))
+          _accessChecker.CheckIsSystemOrg(result, request.OrgId, true) ||
+          !_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.Vfs }))
         return result;
 
       // Normalize is called before the null check, so a null Schedule throws here instead of

@@ -45,8 +45,8 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
 
       if (!_accessChecker.CheckUserHasMinPermission(result, UserPermissionType.SysAdmin) ||
           !_accessChecker.CheckFeatureIsEnabled(result, KeyRotationFeature.Name) ||
-          _accessChecker.CheckIsSystemOrg(result, request.OrgId) ||
-          !_accessChecker.CheckAllowedFileSystemConfig(result, FileSystemConfigTypes.Vfs))
+          _accessChecker.CheckIsSystemOrg(result, request.OrgId, true) ||
+          !_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.Vfs }))
         return result;
 
       // Strength is tested first; both failures use code 2680 and differ only in the message.

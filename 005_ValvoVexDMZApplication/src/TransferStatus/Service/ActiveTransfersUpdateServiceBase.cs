@@ -6,6 +6,7 @@ using Thrift.Protocol;
 using Thrift.Transport;
 using ValvoVex.XferStatusServer.StatusApi;
 using XferStatusUpdateAPI = ValvoVex.XferStatusServer.StatusApi.XferStatusUpdateAPI;
+using TransferDirectionEnum = ValvoVex.DMZ.Application.Contracts.Common.TransferDirectionEnum;
 using ValvoVex.DMZ.Application.Contracts;
 using ValvoVex.DMZ.Application.Contracts.Result;
 using ValvoVex.DMZ.Application.Contracts.Result.Errors;
@@ -85,7 +86,7 @@ namespace ValvoVex.DMZ.Application.TransferStatus.Service
                 FolderType = folderType,
                 AgentBrand = agentBrand,
                 AgentVersion = agentVersion,
-                Direction = direction,
+                Direction = (ValvoVex.XferStatusServer.StatusApi.TransferDirectionEnum)direction,
                 FileId = fileId,
                 Filename = filename,
                 FolderId = folderId,

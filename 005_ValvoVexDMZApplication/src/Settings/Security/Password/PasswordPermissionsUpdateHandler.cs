@@ -8,6 +8,7 @@ using ValvoVex.DMZ.ClassLib;
 using ValvoVex.DMZ.SILText;
 using System.Collections.Generic;
 using ValvoVex.DMZ.Application.Result.Errors;
+using Error = ValvoVex.DMZ.Application.Result.Errors.Error;
 
 namespace ValvoVex.DMZ.Application.Settings.Security.Password
 {

@@ -8,6 +8,7 @@ using ValvoVex.DMZ.Application.Contracts.Settings.Security.UserAuth;
 using ValvoVex.DMZ.ClassLib;
 using ValvoVex.DMZ.SILText;
 using ValvoVex.DMZ.Application.Result.Errors;
+using Error = ValvoVex.DMZ.Application.Result.Errors.Error;
 
 namespace ValvoVex.DMZ.Application.Settings.Security.UserAuth
 {

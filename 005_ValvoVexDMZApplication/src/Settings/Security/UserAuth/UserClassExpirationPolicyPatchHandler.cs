@@ -7,6 +7,7 @@ using ValvoVex.DMZ.ClassLib;
 using System.Collections.Generic;
 using ValvoVex.DMZ.SILText;
 using ValvoVex.DMZ.Application.Result.Errors;
+using Error = ValvoVex.DMZ.Application.Result.Errors.Error;
 
 namespace ValvoVex.DMZ.Application.Settings.Security.UserAuth
 {
