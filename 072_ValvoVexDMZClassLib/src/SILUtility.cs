@@ -65,10 +65,30 @@ namespace ValvoVex.DMZ.ClassLib
             return System.Net.WebUtility.HtmlDecode(text);
         }
 
-        /// <summary>&lt;name&gt;escaped value&lt;/name&gt;</summary>
+        /// <summary>
+        /// &lt;name&gt;escaped value&lt;/name&gt;; a value that is markup already (tags made by MakeTag,
+        /// nested by the callers) goes in as it is.
+        /// </summary>
         public static string MakeTag(string name, object value)
         {
-            return "<" + name + ">" + XHTMLClean(Convert.ToString(value, CultureInfo.InvariantCulture)) + "</" + name + ">";
+            string v = Convert.ToString(value, CultureInfo.InvariantCulture);
+            return "<" + name + ">" + (IsMarkup(v) ? v : XHTMLClean(v)) + "</" + name + ">";
+        }
+
+        private static bool IsMarkup(string text)
+        {
+            if (string.IsNullOrEmpty(text) || text[0] != '<' || text[text.Length - 1] != '>')
+                return false;
+            try
+            {
+                using (var reader = System.Xml.XmlReader.Create(new StringReader(text), new System.Xml.XmlReaderSettings { ConformanceLevel = System.Xml.ConformanceLevel.Fragment }))
+                    while (reader.Read()) { }
+                return true;
+            }
+            catch (System.Xml.XmlException)
+            {
+                return false;
+            }
         }
 
         /// <summary>Appends &lt;name&gt;escaped value&lt;/name&gt; to the builder.</summary>
