@@ -34,7 +34,7 @@ namespace Priveren.DMZ.Import
             m_dmz.InitVariables(false);
 
             // Without a database connection no later call can work, so construction fails.
-            if (!m_dmz.DBConnected)
+            if (!m_dmz.DBConnected())
             {
                 throw new SimpleException("Unable to fully initialize Transfer libraries");
             }

@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Application.Contracts.FileSystem;
 
 namespace ValvoVex.DMZ.ClassLib
 {
@@ -27,6 +28,53 @@ namespace ValvoVex.DMZ.ClassLib
 
         protected override SILEngine Engine => m_engine;
         protected override SILGlobals Globs => m_globs;
+
+        /// <summary>
+        /// Starts an upload into a folder: the file gets a new ID and a row that stays deleted until
+        /// FileEndUploadGood; the organization, the uploading user, the data file the content goes to
+        /// ("folder ID/file ID") and the folder are handed back. Returns 40, or 10 with the error set.
+        /// </summary>
+        public int FileStartOfUpload(int folderId, ref string agentBrand, ref string agentVersion, ref string orgId, ref string userId,
+            ref string originalFileName, long fileSize, ref string fileName, ref string externalCreator, ref string newFileId,
+            ref string dataFile, ref DataFilePath dataFilePath, ref SILFolder folder)
+        {
+            Engine.ClearError();
+            folder = SILFolder.FromID(Globs.objWrap, folderId.ToString(System.Globalization.CultureInfo.InvariantCulture));
+            if (folder == null)
+            {
+                Fail(ErrFolderNotFound, "Folder " + folderId + " was not found");
+                return (int)SILConst.EXIT_ERROR;
+            }
+            string id = Engine.fileEngine.FileMakeNewID();
+            Insert("files", new System.Collections.Generic.Dictionary<string, object> { { "ID", id }, { "InstID", folder.InstID }, { "FolderID", folderId },
+                    { "Name", fileName ?? string.Empty }, { "OriginalFilename", fileName ?? string.Empty }, { "FileSize", fileSize }, { "Deleted", 1 },
+                    { "UploadStamp", Now }, { "UploadUsername", User.Username }, { "UploadAgentBrand", agentBrand ?? string.Empty },
+                    { "UploadAgentVersion", agentVersion ?? string.Empty } });
+            if (Engine.ErrorCode != 0)
+                return (int)SILConst.EXIT_ERROR;
+            newFileId = id;
+            orgId = folder.InstID.ToString(System.Globalization.CultureInfo.InvariantCulture);
+            userId = User.Username;
+            dataFilePath = new DataFilePath(folder.InstID, folderId, id);
+            dataFile = folderId.ToString(System.Globalization.CultureInfo.InvariantCulture) + "/" + id;
+            return (int)SILConst.EXIT_SUCCESS;
+        }
+
+        /// <summary>
+        /// Completes an upload started by FileStartOfUpload once its content is stored: the row gets
+        /// its name, size and comment and is no longer deleted. Returns 40, or 10 with the error set.
+        /// </summary>
+        public int FileEndUploadGood(string fileId, int folderId, long fileSize, string hash, string dataFile, string fileName, string comment,
+            bool integrityChecked, double elapsedSeconds, string uploadIP, string agentBrand, string agentVersion, string reserved,
+            bool notify, bool overwrite)
+        {
+            Engine.ClearError();
+            if (!Exec("UPDATE files SET Name=@n, OriginalFilename=@n, FileSize=@s, Hash=@h, UploadComment=@c, UploadIP=@ip, Deleted=0 WHERE ID=@id AND FolderID=@f",
+                    P("@n", fileName ?? string.Empty, "@s", fileSize, "@h", hash ?? string.Empty, "@c", comment ?? string.Empty, "@ip", uploadIP ?? string.Empty,
+                      "@id", fileId ?? string.Empty, "@f", folderId)))
+                return (int)SILConst.EXIT_ERROR;
+            return (int)SILConst.EXIT_SUCCESS;
+        }
 
         /// <summary>A download of several files: every file's hash recorded for the download must match.</summary>
         public void ValidateDownload(string downloadId, string hash, string agentBrand, string agentVersion)

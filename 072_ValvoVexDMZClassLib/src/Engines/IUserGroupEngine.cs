@@ -41,6 +41,14 @@ namespace ValvoVex.DMZ.ClassLib
             AdminFolderAccess = I(r, "AdminMemberAccess"),
         };
 
+        /// <summary>Adds a group to the current organization; true when it was added (its ID in <paramref name="newId"/>).</summary>
+        public bool UserGroupAdd(ref string name, ref string description, ref string newId, ref string vendorStoreName)
+        {
+            string vendorGroupName = string.Empty;
+            UserGroupAdd(ref name, ref description, ref newId, ref vendorStoreName, ref vendorGroupName);
+            return !string.IsNullOrEmpty(newId);
+        }
+
         public void UserGroupAdd(ref string name, ref string description, ref string newId, ref string vendorStoreName, ref string vendorGroupName)
         {
             Engine.ClearError();

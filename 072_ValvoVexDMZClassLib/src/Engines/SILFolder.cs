@@ -75,6 +75,23 @@ namespace ValvoVex.DMZ.ClassLib
             return FromRow(ds.Tables[0].Rows[0]);
         }
 
+        /// <summary>
+        /// Reads this object again from the folder with the given ID; a <paramref name="relationship"/>
+        /// of 0 or more replaces the rights read with it. False when there is no such folder.
+        /// </summary>
+        public bool RepopGivenFolder(SILDBWrap wrap, int folderId, long relationship)
+        {
+            SILFolder f = FromID(wrap, folderId.ToString(CultureInfo.InvariantCulture));
+            if (f == null)
+                return false;
+            foreach (var prop in typeof(SILFolder).GetProperties())
+                if (prop.CanWrite)
+                    prop.SetValue(this, prop.GetValue(f));
+            if (relationship >= 0)
+                Relationship = relationship;
+            return true;
+        }
+
         internal static SILFolder FromRow(DataRow r)
         {
             string S(string c) => r.Table.Columns.Contains(c) ? SILDBWrap.MakeNonNull(r[c]) : string.Empty;

@@ -631,6 +631,66 @@ namespace ValvoVex.DMZ.ClassLib
             return ok;
         }
 
+        /// <summary>Gives a group rights on a folder, added to the rights it has (the form without notification or share permissions).</summary>
+        public bool FolderUserGroupAdd(string folderId, string groupId, ref int permissions, bool recurse, bool audit)
+        {
+            return FolderUserGroupAdd(folderId, string.Empty, groupId, ref permissions, audit, false, string.Empty, 0);
+        }
+
+        /// <summary>Gives a user rights on a folder, added to the rights it has, or with <paramref name="remove"/> takes the user's entry away.</summary>
+        public bool FolderUserAdd(string folderId, ref string userId, ref int permissions, string clickToken, bool remove, bool download, bool audit)
+        {
+            if (remove)
+                return int.TryParse(folderId, out int id) ? FolderUserDelete(id, userId, "user") : Fail(ErrInvalidId, "Invalid folder ID " + folderId);
+            return FolderUserAdd(folderId, userId, permissions, default(OverrideBehaviourType), false, audit, false, false, string.Empty, string.Empty, 0);
+        }
+
+        /// <summary>
+        /// Makes sure every folder of a path ("/Distribution/a/b/") exists in the current
+        /// organization, adding the missing ones below the organization's root (as home folders when
+        /// the path starts with "Home", else as distribution folders). Returns the ID of the last
+        /// folder, or 0 (see ErrorDescription); with <paramref name="failIfExists"/> an existing last
+        /// folder is an error. The IDs and paths of added folders are appended to the lists.
+        /// </summary>
+        public int FolderAddByPath(string path, bool failIfExists, int inheritPermissions, ref List<string> addedIds, ref List<string> addedPaths,
+            bool notifyDelete, bool caseInsensitive)
+        {
+            Engine.ClearError();
+            string[] names = (path ?? string.Empty).Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries);
+            string root = Value("SELECT ID FROM folders WHERE InstID=@i AND ParentID=0 AND FolderType=@t", P("@i", User.InstID, "@t", FolderTypes.FTYPE_ORGROOT));
+            if (names.Length == 0 || string.IsNullOrEmpty(root))
+            {
+                Fail(ErrFolderNotFound, "No folder path " + path + " in organization " + User.InstID);
+                return 0;
+            }
+            int folderType = names[0] == "Home" ? FolderTypes.FTYPE_HOME : FolderTypes.FTYPE_DISTRIBUTION;
+            int parent = int.Parse(root, CultureInfo.InvariantCulture);
+            for (int i = 0; i < names.Length; i++)
+            {
+                string existing = Value("SELECT ID FROM folders WHERE ParentID=@p AND Name=@n", P("@p", parent, "@n", names[i]));
+                if (!string.IsNullOrEmpty(existing))
+                {
+                    if (failIfExists && i == names.Length - 1)
+                    {
+                        Fail(ErrAlreadyExists, "Folder " + path + " already exists");
+                        return 0;
+                    }
+                    parent = int.Parse(existing, CultureInfo.InvariantCulture);
+                    continue;
+                }
+                int newId = 0, type = folderType, parentNumber = parent, inherit = inheritPermissions;
+                string folderPath = string.Empty, mailbase = string.Empty, parentId = parent.ToString(CultureInfo.InvariantCulture);
+                bool disableAutoDelete = false, inheritUserPerms = inheritPermissions != 0, notify = notifyDelete, noCase = caseInsensitive;
+                if (FolderAdd(names[i], ref newId, ref type, ref parentNumber, ref folderPath, ref mailbase, ref disableAutoDelete, ref parentId,
+                        ref inheritUserPerms, ref notify, ref noCase, ref inherit, true) == 0)
+                    return 0;
+                parent = newId;
+                addedIds?.Add(newId.ToString(CultureInfo.InvariantCulture));
+                addedPaths?.Add(folderPath);
+            }
+            return parent;
+        }
+
         public bool FolderUserDelete(int folderId, string entityId, string entityType)
         {
             Engine.ClearError();
