@@ -150,7 +150,7 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>
         /// Runs a two-column SELECT and returns it as a dictionary of first column to second column.
         /// </summary>
-        public SILDictionary<string, string> DoVertDictQuery(string sql, string defaultValue)
+        public SILDictionary<string, string> DoVertDictQuery(string sql, string defaultValue = "")
         {
             var result = new SILDictionary<string, string>(defaultValue);
             ADORecordset rs = null;

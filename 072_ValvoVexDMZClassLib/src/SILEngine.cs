@@ -407,6 +407,44 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
+        /// Whether a user is expired under an expiration policy, and by which rule (expireType: 8 the
+        /// explicit date, 0 the time since creation, 1 the time since the last activity, 7 the sign-on
+        /// count). The policy's option bits as the programs read them: 1 expire by creation time, 2 by
+        /// inactivity (with 1024 a received package counts as activity), 8 by sign-on count, 256 on
+        /// the explicit date.
+        /// </summary>
+        public bool UserIsExpired(DateTime createStamp, DateTime lastLoginStamp, DateTime lastPkgReceivedStamp, int usedUses,
+            long expireOpts, DateTime expireDate, int creationExpireTime, int activityExpireTime, int signonExpireNumber, ref int expireType)
+        {
+            DateTime now = DateTime.Now;
+            if ((expireOpts & 256) != 0 && now.Date >= expireDate.Date)
+            {
+                expireType = 8;
+                return true;
+            }
+            if ((expireOpts & 1) != 0 && createStamp.AddDays(creationExpireTime) <= now)
+            {
+                expireType = 0;
+                return true;
+            }
+            if ((expireOpts & 2) != 0)
+            {
+                DateTime lastActivity = (expireOpts & 1024) != 0 && lastPkgReceivedStamp > lastLoginStamp ? lastPkgReceivedStamp : lastLoginStamp;
+                if (lastActivity.AddDays(activityExpireTime) <= now)
+                {
+                    expireType = 1;
+                    return true;
+                }
+            }
+            if ((expireOpts & 8) != 0 && signonExpireNumber > 0 && usedUses >= signonExpireNumber)
+            {
+                expireType = 7;
+                return true;
+            }
+            return false;
+        }
+
+        /// <summary>
         /// Adds a user. The new user's ID (username) is returned in <paramref name="myUsername"/>; the
         /// password is stored as the organization-keyed password hash. Returns false on failure (see
         /// ErrorDescription).

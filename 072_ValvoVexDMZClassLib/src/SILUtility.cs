@@ -317,6 +317,42 @@ namespace ValvoVex.DMZ.ClassLib
 
         #endregion
 
+        #region Licence
+
+        /// <summary>
+        /// Whether the licence allows the feature, with the licence's limit for it (for example the
+        /// number of licensed users), the days left and its serial. The licence (registry LicenseType
+        /// 1 = key, 2 = file) is read through Core's decoders; without a valid licence the answer is no.
+        /// </summary>
+        public bool FeatureIsValid(int feature, ref string serial, ref int daysLeft, ref int limit)
+        {
+            bool production = false;
+            string licSerial = string.Empty;
+            int licLimit = 0, licDaysLeft = 0;
+            bool valid;
+            if (RegUtility.GetSILRegIntValue("LicenseType", 1) == 2)
+            {
+                var file = new ValvoVex.DMZ.Core.Win32.LicenseFileDecoder();
+                valid = file.LoadFile(RegUtility.GetSILRegValueDef("LicenseFile", string.Empty)) == 0
+                    && file.CheckFeature(feature, ref licLimit, ref licDaysLeft, ref production, ref licSerial) == 0;
+            }
+            else
+            {
+                var key = new ValvoVex.DMZ.Core.Win32.LicenseKeyDecoder();
+                valid = key.LoadKey(RegUtility.GetSILRegValueDef("LicenseKey", string.Empty), 0) == 0
+                    && key.CheckFeature(feature, ref licLimit, ref licDaysLeft, ref production, ref licSerial) == 0;
+            }
+            if (valid)
+            {
+                serial = licSerial;
+                daysLeft = licDaysLeft;
+                limit = licLimit;
+            }
+            return valid;
+        }
+
+        #endregion
+
         #region Mail
 
         /// <summary>Sends a plain-text mail (the short form).</summary>

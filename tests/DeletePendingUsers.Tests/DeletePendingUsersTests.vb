@@ -1,0 +1,64 @@
+Imports MySql.Data.MySqlClient
+
+' Needs the server that tests/ValvoVex.DMZ.ClassLib.Tests/setup.sh prepares (database vvdmz, DSN in the
+' registry, the SMTP sink on 127.0.0.1:2599). The rows used here belong to organization 7049.
+Public Class DeletePendingUsersTests
+
+    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
+        Using cmd As New MySqlCommand(sql, conn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Private Shared Function Run() As String
+        Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-deletependingusers")
+        If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
+        Directory.CreateDirectory(workDir)
+        Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DeletePendingUsers.exe"))
+        psi.WorkingDirectory = workDir
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
+        Using p = Process.Start(psi)
+            Dim errText = p.StandardError.ReadToEndAsync()
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            output &= errText.Result
+            If File.Exists(Path.Combine(workDir, "DeletePendingUsers.ok")) Then output &= "[ok] " & File.ReadAllText(Path.Combine(workDir, "DeletePendingUsers.ok"))
+            Return output
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub DeletePendingUsers_ExpiresUsersPastTheirPolicy_DeletesLongExpiredOnes_AndPurgesDeletedRows()
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            For Each t In {"log WHERE InstID=7049", "institutions WHERE ID=7049", "users WHERE InstID=7049", "expirationpolicies WHERE ID=7049"}
+                Exec(conn, "DELETE FROM " & t)
+            Next
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,DeleteUserAfterExpiration) VALUES (7049,'Pending org','','',100,7)")
+            ' Expire 5 days after creation (option bit 1).
+            Exec(conn, "INSERT INTO expirationpolicies (ID,InstID,Name,Opts,CreationExpireTime) VALUES (7049,7049,'5 days',1,5)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,Status,Deleted,Permission,ExpirationPolicy,CreateStamp,PassHistory,LangUser) VALUES " &
+                 "('dp049old','old049',7049,'Old Guest','',  'active',0,10,7049,TIMESTAMPADD(DAY,-10,NOW()),'','en')," &
+                 "('dp049new','new049',7049,'New Guest','',  'active',0,10,7049,TIMESTAMPADD(DAY,-1,NOW()),'','en')," &
+                 "('dp049gone','gone049',7049,'Long Expired','','accountexpired',0,10,0,TIMESTAMPADD(DAY,-40,NOW()),'','en')," &
+                 "('dp049recent','recent049',7049,'Just Expired','','accountexpired',0,10,0,TIMESTAMPADD(DAY,-40,NOW()),'','en')," &
+                 "('dp049purge','purge049',7049,'Marked Deleted','','active',1,10,0,TIMESTAMPADD(DAY,-40,NOW()),'','en')")
+            Exec(conn, "INSERT INTO log (LogTime,Action,InstID,Username,TargetID,Parm2) VALUES " &
+                 "(TIMESTAMPADD(DAY,-30,NOW()),'user_xsecurity',7049,'Automation','dp049gone','accountexpired')," &
+                 "(TIMESTAMPADD(DAY,-2,NOW()),'user_xsecurity',7049,'Automation','dp049recent','accountexpired')")
+
+            Dim output = Run()
+
+            Assert.Contains("[ok]", output)
+            Assert.Equal("accountexpired", CStr(Exec(conn, "SELECT Status FROM users WHERE Username='dp049old'")))
+            Assert.Equal(1L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7049 AND TargetID='dp049old' AND Parm2='accountexpired'")))
+            Assert.Equal("active", CStr(Exec(conn, "SELECT Status FROM users WHERE Username='dp049new'")))
+            Assert.Equal(1L, CLng(Exec(conn, "SELECT Deleted FROM users WHERE Username='dp049gone'")))
+            Assert.Equal(0L, CLng(Exec(conn, "SELECT Deleted FROM users WHERE Username='dp049recent'")))
+            Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM users WHERE Username='dp049purge'")))
+        End Using
+    End Sub
+
+End Class
