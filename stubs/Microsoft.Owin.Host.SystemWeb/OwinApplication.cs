@@ -94,7 +94,7 @@ namespace Microsoft.Owin.Host.SystemWeb
         /// <summary>
         /// In order: appSettings owin:appStartup (a type name or an OwinStartup friendly name), an
         /// [assembly: OwinStartup] attribute, a class named Startup in the namespace named as its
-        /// assembly.
+        /// assembly or in the global namespace.
         /// </summary>
         private static Action<IAppBuilder> FindStartup()
         {
@@ -132,7 +132,7 @@ namespace Microsoft.Owin.Host.SystemWeb
                 else
                 {
                     startupType = assemblies
-                        .Select(a => SafeGetType(a, a.GetName().Name + ".Startup"))
+                        .Select(a => SafeGetType(a, a.GetName().Name + ".Startup") ?? SafeGetType(a, "Startup"))
                         .FirstOrDefault(t => t != null);
                 }
             }

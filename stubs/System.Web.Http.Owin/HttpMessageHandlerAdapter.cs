@@ -41,26 +41,6 @@ namespace System.Web.Http.Owin
 
         public override async Task Invoke(IOwinContext context)
         {
-            HttpContext httpContext = HttpContext.Current;
-            SynchronizationContext previous = SynchronizationContext.Current;
-            if (httpContext != null)
-            {
-                // Continuations of the Web API pipeline see the request's HttpContext.Current.
-                SynchronizationContext.SetSynchronizationContext(new HttpContextSynchronizationContext(httpContext));
-            }
-
-            try
-            {
-                await InvokeCore(context);
-            }
-            finally
-            {
-                SynchronizationContext.SetSynchronizationContext(previous);
-            }
-        }
-
-        private async Task InvokeCore(IOwinContext context)
-        {
             HttpRequestMessage request = CreateRequest(context);
             HttpResponseMessage response = null;
             try
@@ -185,52 +165,6 @@ namespace System.Web.Http.Owin
             public override void SetLength(long value) => throw new NotSupportedException();
 
             public override void Write(byte[] buffer, int offset, int count) => throw new NotSupportedException();
-        }
-    }
-
-    /// <summary>
-    /// Runs posted continuations on the thread pool with HttpContext.Current set to the request's
-    /// context.
-    /// </summary>
-    internal sealed class HttpContextSynchronizationContext : SynchronizationContext
-    {
-        private readonly HttpContext _context;
-
-        public HttpContextSynchronizationContext(HttpContext context)
-        {
-            _context = context;
-        }
-
-        public override void Post(SendOrPostCallback d, object state)
-        {
-            ThreadPool.QueueUserWorkItem(_ => Run(d, state));
-        }
-
-        public override void Send(SendOrPostCallback d, object state)
-        {
-            Run(d, state);
-        }
-
-        public override SynchronizationContext CreateCopy()
-        {
-            return new HttpContextSynchronizationContext(_context);
-        }
-
-        private void Run(SendOrPostCallback d, object state)
-        {
-            HttpContext previous = HttpContext.Current;
-            SynchronizationContext previousContext = Current;
-            HttpContext.Current = _context;
-            SetSynchronizationContext(this);
-            try
-            {
-                d(state);
-            }
-            finally
-            {
-                HttpContext.Current = previous;
-                SetSynchronizationContext(previousContext);
-            }
         }
     }
 }
