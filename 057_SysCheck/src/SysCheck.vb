@@ -260,7 +260,7 @@ Module SysCheck
         ' usage, we should add that process here.
         MyMsg = ModName & ".CheckLocalDrives: checking freespace on local drives"
 
-        Dim config As IConfigurationProvider = New DefaultConfigurationProvider()
+        Dim config As ValvoVex.DMZ.Crosscutting.Contracts.IConfigurationProvider = New DefaultConfigurationProvider()
         Dim azureBlobSettings = config.GetConfiguration(Of AzureBlobSettings)()
 
         If azureBlobSettings.IsEnabled Then
@@ -990,7 +990,7 @@ Module SysCheck
         ' exists after the console setup.
         SILUtility.SetConsoleToUTF8()
 
-        Dim config As IConfigurationProvider = New DefaultConfigurationProvider()
+        Dim config As ValvoVex.DMZ.Crosscutting.Contracts.IConfigurationProvider = New DefaultConfigurationProvider()
         Dim debugLogSettings = config.GetConfiguration(Of DebugLogSettings)()
 
         ' The configured DebugLevel is used only when it is above LogLev.Info. Otherwise the level

@@ -22,6 +22,18 @@ namespace ValvoVex.DMZ.ClassLib
             return RegUtility.GetSILRegIntValue(SystemSettings.REG_KEY_NAME_DEBUGLOGGING, "Debug", 40);
         }
 
+        /// <summary>Debug level of the FTP server (registry siLockFTPServer\MsgLevel), 3 when unset.</summary>
+        public int GetFTPDebug()
+        {
+            return RegUtility.GetSILRegIntValue("siLockFTPServer", "MsgLevel", 3);
+        }
+
+        /// <summary>Debug level of the SSH server (registry SSHServer\MsgLevel), 30 when unset.</summary>
+        public int GetSSHDebug()
+        {
+            return RegUtility.GetSILRegIntValue(SystemSettings.REG_KEY_NAME_SSHSERVER, "MsgLevel", 30);
+        }
+
         /// <summary>Re-reads the debug level into the logger.</summary>
         public void ReadDebugSettings()
         {

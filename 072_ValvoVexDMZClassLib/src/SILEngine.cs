@@ -33,6 +33,39 @@ namespace ValvoVex.DMZ.ClassLib
 
         public SILFolderEngine folderEngine { get; }
 
+        /// <summary>
+        /// Tests the content scanning server (antivirus, or DLP when <paramref name="isDLP"/>) of the
+        /// settings: an ICAP OPTIONS request to its URL must be answered with success. On failure
+        /// ErrorDescription tells why. The scanner ID and the last argument are not used.
+        /// </summary>
+        public bool SysTestCScan(string scannerId, bool isDLP, bool reserved)
+        {
+            ClearError();
+            CScanSettings settings = SILGlobals.GetCScanSettings(this, false, isDLP);
+            try
+            {
+                using (var client = new ValvoVex.Net.Icap.IcapClient(settings.ServerURL))
+                {
+                    client.ConnectionTimeout = settings.ConnTimeoutSecs;
+                    client.MaxConnectionAttempts = Math.Max(1, settings.MaxAttempts);
+                    client.Connect();
+                    client.Options();
+                    var response = client.GetResponse();
+                    if (!response.IsSuccess)
+                    {
+                        SetError(3600, "Content scanning server " + settings.ServerURL + " answered " + response.StatusCode + " " + response.StatusDescription);
+                        return false;
+                    }
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                SetError(3600, "Content scanning server " + settings.ServerURL + " could not be reached: " + ex.Message);
+                return false;
+            }
+        }
+
         public void ClearError()
         {
             ErrorCode = 0;
@@ -391,6 +424,21 @@ namespace ValvoVex.DMZ.ClassLib
         public void InstAddDefaultClassificationTypes(int instId)
         {
             m_globs.objDebug.Log(LogLev.Warning, "SILOrgEngine.InstAddDefaultClassificationTypes: no default classification types are defined; none added to organization " + instId);
+        }
+
+        /// <summary>The IDs of every organization (column ID), in order.</summary>
+        public ADORecordset InstListIDs()
+        {
+            ADORecordset rs = null;
+            m_globs.objWrap.DoReadQuery("SELECT ID FROM institutions ORDER BY ID", ref rs);
+            return rs;
+        }
+
+        /// <summary>One column of an organization's row ("" when there is none; "*ERROR*" when it cannot be read).</summary>
+        public string InstGetField(object instId, string field)
+        {
+            string id = Convert.ToInt32(instId, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture);
+            return m_globs.objWrap.GetValue("SELECT " + m_globs.objWrap.EscapeName(field) + " FROM institutions WHERE ID=" + id, field);
         }
     }
 

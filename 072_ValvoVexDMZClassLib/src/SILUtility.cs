@@ -287,6 +287,54 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
+        /// The XML turned into text by an XSL template of the template folder (XSLPath, else the
+        /// settings' XSLPathRoot; the current language's subfolder first). "" when the template is
+        /// missing or fails.
+        /// </summary>
+        public string XMerge(string xml, string xslFile)
+        {
+            try
+            {
+                string root = string.IsNullOrEmpty(XSLPath) ? SystemSettings.XSLPathRoot : XSLPath;
+                string path = Path.Combine(root, m_globs?.objI11N?.GetLang() ?? string.Empty, xslFile);
+                if (!File.Exists(path))
+                    path = Path.Combine(root, xslFile);
+                var transform = new System.Xml.Xsl.XslCompiledTransform();
+                transform.Load(path);
+                using (var reader = System.Xml.XmlReader.Create(new StringReader(xml)))
+                using (var writer = new StringWriter(CultureInfo.InvariantCulture))
+                {
+                    transform.Transform(reader, null, writer);
+                    return writer.ToString();
+                }
+            }
+            catch (Exception ex)
+            {
+                m_globs?.objDebug?.Log(LogLev.Error, "SILUtility.XMerge: template " + xslFile + ": " + ex.Message);
+                return string.Empty;
+            }
+        }
+
+        /// <summary>The file name of a command line's program (the first word, or the quoted first part).</summary>
+        public string GetBaseFilename(string commandLine)
+        {
+            string cmd = (commandLine ?? string.Empty).Trim();
+            string program;
+            if (cmd.StartsWith("\"", StringComparison.Ordinal))
+            {
+                int end = cmd.IndexOf('"', 1);
+                program = end < 0 ? cmd.Substring(1) : cmd.Substring(1, end - 1);
+            }
+            else
+            {
+                int space = cmd.IndexOf(' ');
+                program = space < 0 ? cmd : cmd.Substring(0, space);
+            }
+            int slash = program.LastIndexOfAny(new[] { '\\', '/' });
+            return slash < 0 ? program : program.Substring(slash + 1);
+        }
+
+        /// <summary>
         /// The address users reach the site at: the organization's base URL when it has one, else the
         /// server's (registry BaseURL), with the trailing slash removed.
         /// </summary>

@@ -28,6 +28,8 @@ namespace ValvoVex.DMZ.ClassLib
     /// <summary>Settings of one content scanner (antivirus or DLP over ICAP), from the registry.</summary>
     public class CScanSettings
     {
+        /// <summary>The scanner's number in the settings (registry CScanAVID / CScanDLPID).</summary>
+        public int ID { get; set; }
         public bool Enabled { get; set; }
         public string CSName { get; set; } = string.Empty;
         public int CSType { get; set; }
@@ -56,6 +58,7 @@ namespace ValvoVex.DMZ.ClassLib
             string p = dlp ? "CScanDLP" : "CScanAV";
             return new CScanSettings
             {
+                ID = RegUtility.GetSILRegIntValue(p + "ID", 0),
                 Enabled = RegUtility.GetSILRegIntValue(p + "Enabled", 0) != 0,
                 CSName = RegUtility.GetSILRegValueDef(p + "Name", string.Empty),
                 CSType = RegUtility.GetSILRegIntValue(p + "Type", 0),
