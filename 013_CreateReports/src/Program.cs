@@ -18,7 +18,7 @@ namespace CreateReports {
             siGlobs.InitGlobals(_logger);
             siGlobs.InitVariables(false);
             // Without a database the job exits early and skips cleanup and unmount.
-            if (!siGlobs.DBConnected) {
+            if (!siGlobs.DBConnected()) {
                 _logger.Error("CreateReports: Failed to Open Database.");
                 return;
             }
@@ -62,7 +62,7 @@ namespace CreateReports {
                             GROUP BY reports.InstID,institutions.Name 
                             ORDER BY reports.InstID";
 
-            var dsInstitutions = DB.DoRead_DS(string.Format(instIds, nameof(ReportCategories.AUDIT)), null);
+            var dsInstitutions = DB.DoRead_DS(string.Format(instIds, (int)ReportCategories.Default), null);
             if (dsInstitutions == null) {
                 _logger.Error("CreateReports: Unable to read institutions list.");
                 return (int)ErrLev.eDBFailure;
@@ -92,7 +92,7 @@ namespace CreateReports {
                 string sql = @"SELECT ID,ReportTitle,SaveInFolder,Schedule FROM reports 
                                     WHERE ReportCategory <> '{0}' AND InstID = '{1}' ORDER BY ReportTitle;";
 
-                var dsReports = rds.DoRead_DS(string.Format(sql, nameof(ReportCategories.AUDIT), Convert.ToInt32(CurrentInstID)), null);
+                var dsReports = rds.DoRead_DS(string.Format(sql, (int)ReportCategories.Default, Convert.ToInt32(CurrentInstID)), null);
                 if (dsReports == null) {
                     _logger.Error("CreateReports: Unable to query reports to run!");
                     // Ends the whole run, and organizations after this one are not processed.

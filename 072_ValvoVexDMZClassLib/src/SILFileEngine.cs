@@ -66,6 +66,13 @@ namespace ValvoVex.DMZ.ClassLib
             }
         }
 
+        /// <summary>One column of a file's row ("" when there is none; "*ERROR*" when it cannot be read). The third argument is not used.</summary>
+        public string FileGetField(string fileId, string field, int reserved)
+        {
+            long.TryParse(fileId, NumberStyles.Integer, CultureInfo.InvariantCulture, out long id);
+            return m_globs.objWrap.GetValue("SELECT " + m_globs.objWrap.EscapeName(field) + " FROM files WHERE ID=" + id.ToString(CultureInfo.InvariantCulture), field);
+        }
+
         /// <summary>
         /// Saves a text as a new file in the folder: the content is encrypted into the file store, then
         /// the files row is added. Returns 40 with the new ID in <paramref name="newFileId"/>, or 10

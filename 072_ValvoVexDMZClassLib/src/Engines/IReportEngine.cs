@@ -95,7 +95,7 @@ namespace ValvoVex.DMZ.ClassLib
             long id = Insert("reports", new Dictionary<string, object>
             {
                 { "InstID", inst }, { "ReportCategory", (int)category }, { "ReportType", (int)type }, { "ReportTitle", title },
-                { "SaveInFolder", report.SaveInFolder }, { "Schedule", int.TryParse(report.Schedule, out int sched) ? sched : 0 }, { "Definition", report.XMLIdentity(true) },
+                { "SaveInFolder", report.SaveInFolder }, { "Schedule", report.Schedule ?? string.Empty }, { "Definition", report.XMLIdentity(true) },
                 { "CreateUsername", User.Username }, { "CreateStamp", DateTime.Now }, { "LastChangeStamp", DateTime.Now },
             });
             return id > 0 ? (int)id : -1;
@@ -209,6 +209,42 @@ namespace ValvoVex.DMZ.ClassLib
             fileName = string.Concat(report.ReportTitle.Split(System.IO.Path.GetInvalidFileNameChars())) + ext;
             runResults = ToRows(t, pageNum, perPage);
             return content;
+        }
+
+        /// <summary>
+        /// Runs a saved report and stores its output as a new file in the report's folder (SaveInFolder,
+        /// a folder path of the organization, macros filled in). <paramref name="newFileId"/> gets the
+        /// new file's ID. False with ErrorCode/ErrorDescription when the report, its folder or the
+        /// storing fails.
+        /// </summary>
+        public bool ReportRunToFolder(string reportId, ref string newFileId)
+        {
+            Engine.ClearError();
+            if (!int.TryParse(reportId, NumberStyles.Integer, CultureInfo.InvariantCulture, out int id))
+                return Fail(ErrInvalidId, "Invalid report ID " + reportId);
+            ReportBase report = ReportGetDetails(id);
+            if (report == null)
+                return false;
+            if (report.SaveInFolder.Length == 0)
+                report.SaveInFolder = Value("SELECT SaveInFolder FROM reports WHERE ID=@id", P("@id", id));
+            string path = report.SaveInFolder_Parsed.Trim().Trim('/');
+            string folderId = Value("SELECT ID FROM folders WHERE InstID=@i AND TRIM(BOTH '/' FROM FolderPath)=@p", P("@i", User.InstID, "@p", path));
+            if (string.IsNullOrEmpty(folderId))
+                return Fail(ErrFolderNotFound, "Folder " + report.SaveInFolder + " of report " + reportId + " was not found");
+
+            ReportOutputFormats? format = null;
+            string name = string.Empty, fileName = string.Empty, contentType = string.Empty, query = string.Empty;
+            int records = 0;
+            bool more = false;
+            IEnumerable<IEnumerable<ReportRunColumnResultDto>> rows = null;
+            string content = ReportRun(id, ref format, ref name, ref fileName, ref records, ref contentType, false, ref more, ref query, null, 0, 0,
+                string.Empty, true, ref rows);
+            if (content == null)
+                return false;
+            if (m_globs.objEngine.fileEngine.FileSaveBuffer(int.Parse(folderId, CultureInfo.InvariantCulture), string.Empty, string.Empty, "0", "0",
+                    fileName, content.Length, name, string.Empty, content, ref newFileId, false, false) != (int)SILConst.EXIT_SUCCESS)
+                return false;
+            return true;
         }
 
         /// <summary>The report a custom report definition (XML as written by XMLIdentity) describes.</summary>
