@@ -293,7 +293,7 @@ namespace ValvoVex.DMZ.ClassLib
             return t?.Rows.Cast<DataRow>().Select(ContactFromRow).ToList();
         }
 
-        private static SILContact ContactFromRow(DataRow r) => new SILContact { ID = "unreg_" + S(r, "ID"), Name = S(r, "Name"), Email = S(r, "Email") };
+        private static SILContact ContactFromRow(DataRow r) => new SILContact { Identifier = "unreg_" + S(r, "ID"), Name = S(r, "Name"), Email = S(r, "Email") };
 
         public SILContact UserUnregAddrBookGetEntry(string entryId)
         {
