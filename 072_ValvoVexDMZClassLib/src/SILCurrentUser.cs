@@ -125,10 +125,10 @@ namespace ValvoVex.DMZ.ClassLib
 
         public string LastError { get; private set; } = string.Empty;
 
-        /// <summary>A random non-negative number below int.MaxValue.</summary>
-        public int MakeRandomInt()
+        /// <summary>A random number from 0 up to, not including, <paramref name="limit"/>.</summary>
+        public int MakeRandomInt(int limit)
         {
-            return (int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(int.MaxValue);
+            return (int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(limit);
         }
 
         /// <summary>The text of the last error (the COM interface's name of LastError).</summary>
