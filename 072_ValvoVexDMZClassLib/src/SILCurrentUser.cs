@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.Linq;
 using ValvoVex.DMZ.Core;
 using ValvoVex.DMZ.Core.Cryptography;
 using ValvoVex.DMZ.Application.Contracts.FileSystem;
@@ -50,6 +51,100 @@ namespace ValvoVex.DMZ.ClassLib
         public string InstTechEmail => m_inst["TechEmail"];
         public string InstPassLength => m_inst["PassLength"];
         public string InstPassStrength => m_inst["PassStrength"];
+
+        /// <summary>
+        /// The group entries of a directory (objects of the group class under the path, named by the
+        /// mask), keyed by DN, with the attributes of the macro list; the backup server is asked when
+        /// the primary fails. Null when neither answers.
+        /// </summary>
+        public System.Collections.Hashtable LookupLDAPGroups(string primaryPath, string primaryLogin, string primaryPassword, string backupPath,
+            string backupLogin, string backupPassword, string groupObjClass, string membershipField, string mask, System.Collections.ArrayList macroList)
+        {
+            foreach (var server in new[] { new[] { primaryPath, primaryLogin, primaryPassword }, new[] { backupPath, backupLogin, backupPassword } })
+            {
+                if (string.IsNullOrEmpty(server[0]))
+                    continue;
+                try
+                {
+                    var client = new ValvoVex.Net.Ldap.LdapAdminClient(server[0], server[1], server[2], m_globs.objDebug.GetDebug());
+                    client.UserObjClass = groupObjClass;
+                    client.MacroList = macroList;
+                    var groups = string.IsNullOrEmpty(mask) || mask == "*" ? client.SearchForUsersAll() : client.SearchForUsers(mask);
+                    if (groups != null)
+                        return groups;
+                    m_globs.objDebug.Log(LogLev.Warning, "SILCurrentUser.LookupLDAPGroups: " + server[0] + ": " + client.ErrorMessages);
+                }
+                catch (Exception ex)
+                {
+                    m_globs.objDebug.Log(LogLev.Warning, "SILCurrentUser.LookupLDAPGroups: " + server[0] + ": " + ex.Message);
+                }
+            }
+            return null;
+        }
+
+        /// <summary>
+        /// The groups a directory user belongs to through the membership attribute of the user entry:
+        /// group DN to the group name the template makes of the group entry. Names already looked up
+        /// are taken from (and added to) <paramref name="knownGroups"/>.
+        /// </summary>
+        public System.Collections.Hashtable GetLDAPGroupsByUserObj(string primaryPath, string primaryLogin, string primaryPassword, string backupPath,
+            string backupLogin, string backupPassword, string membershipField, string groupNameTemplate, System.Collections.Hashtable user,
+            System.Collections.Hashtable knownGroups)
+        {
+            var groups = new System.Collections.Hashtable();
+            object value = string.IsNullOrEmpty(membershipField) || user == null ? null : user[membershipField.ToLowerInvariant()];
+            System.Collections.IEnumerable dns = value is string one ? new object[] { one } : value as System.Collections.IEnumerable;
+            if (dns == null)
+                return groups;
+            foreach (object o in dns)
+            {
+                string dn = Convert.ToString(o, CultureInfo.InvariantCulture);
+                string name = knownGroups?[dn] as string;
+                if (name == null)
+                {
+                    System.Collections.Hashtable entry = null;
+                    foreach (var server in new[] { new[] { primaryPath, primaryLogin, primaryPassword }, new[] { backupPath, backupLogin, backupPassword } })
+                    {
+                        if (string.IsNullOrEmpty(server[0]))
+                            continue;
+                        try
+                        {
+                            var client = new ValvoVex.Net.Ldap.LdapAdminClient(server[0], server[1], server[2], m_globs.objDebug.GetDebug());
+                            client.MacroList = SILUtility.GetMacroList(groupNameTemplate);
+                            entry = client.GetEntryByDN(dn);
+                            if (entry != null)
+                                break;
+                        }
+                        catch (Exception ex)
+                        {
+                            m_globs.objDebug.Log(LogLev.Warning, "SILCurrentUser.GetLDAPGroupsByUserObj: " + dn + ": " + ex.Message);
+                        }
+                    }
+                    if (entry == null)
+                        continue;
+                    name = m_globs.objUtility.ProcessMacros(groupNameTemplate, entry);
+                    if (knownGroups != null)
+                        knownGroups[dn] = name;
+                }
+                groups[dn] = name;
+            }
+            return groups;
+        }
+
+        /// <summary>
+        /// Whether a directory user's groups (DN to name) let the user in under the group check: rule
+        /// 0 no group may match the masks, rule 1 some group must match them, any other rule lets
+        /// everyone in.
+        /// </summary>
+        public bool LDAPGroupsAllowed(System.Collections.Hashtable groups, int rule, string masks)
+        {
+            if (rule != 0 && rule != 1)
+                return true;
+            var names = (groups ?? new System.Collections.Hashtable()).Values.Cast<object>().Select(n => Convert.ToString(n, CultureInfo.InvariantCulture));
+            return rule == 0
+                ? names.All(n => m_globs.objUtility.ItemAllowedByMask(n, masks, "0"))
+                : names.Any(n => m_globs.objUtility.ItemAllowedByMask(n, masks, "1"));
+        }
 
         /// <summary>The current organization's settings that a program may change for its own run (the note signature).</summary>
         public SILOrgSettings Org => new SILOrgSettings(m_inst);

@@ -278,14 +278,14 @@ namespace ValvoVex.DMZ.ClassLib
             return string.Join(delim, parts);
         }
 
-        /// <summary>The current row of a recordset as a Hashtable of column name to value.</summary>
-        public Hashtable RSRow2Hashtable(IRecordset rs, bool fixNulls)
+        /// <summary>The current row of a recordset as a dictionary of column name to text (with <paramref name="fixNulls"/> a NULL gives "", else null).</summary>
+        public SILDictionary<string, string> RSRow2Hashtable(IRecordset rs, bool fixNulls)
         {
-            var h = new Hashtable(StringComparer.OrdinalIgnoreCase);
+            var h = new SILDictionary<string, string>(string.Empty);
             for (int i = 0; i < rs.Fields.Count; i++)
             {
                 var f = rs.Fields[i];
-                h[f.Name] = fixNulls ? MakeNonNull(f.Value) : f.Value;
+                h[f.Name] = fixNulls || !(f.Value is DBNull) ? MakeNonNull(f.Value) : null;
             }
             return h;
         }

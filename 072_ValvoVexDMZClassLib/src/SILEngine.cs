@@ -614,6 +614,51 @@ namespace ValvoVex.DMZ.ClassLib
             return ChangeUser(username, "DefaultFolderSettings", SILUtility.StrToBool(restrict) ? "1" : "0");
         }
 
+        /// <summary>Puts the user under password aging or exempts them from it (a user signing on through an external source is exempt).</summary>
+        public bool UserChangePasswordAging(string username, bool aging, bool audit)
+        {
+            return ChangeUser(username, "ExemptFromPasswordAging", aging ? "0" : "1");
+        }
+
+        /// <summary>Sets how the user signs on: the authentication method and the external source (authsources ID) it uses.</summary>
+        public bool UserChangeDefaultAuthMethod(string username, string authMethod, string authSourceId, bool audit)
+        {
+            return ChangeUser(username, "AuthMethod", authMethod) && ChangeUser(username, "AuthSourceID", authSourceId);
+        }
+
+        /// <summary>Removes one of the user's sign-on credentials (certinfo row).</summary>
+        public bool UserCertDelete(string username, object certId, bool audit)
+        {
+            m_engine.ClearError();
+            var wrap = m_globs.objWrap;
+            if (!wrap.DoUpdateQuery("DELETE FROM certinfo WHERE ID=@id AND Username=@u",
+                    new Dictionary<string, object> { { "@id", Convert.ToString(certId, CultureInfo.InvariantCulture) }, { "@u", username } }))
+            {
+                m_engine.SetError(1006, "Unable to remove credential " + certId + " of user " + username + ": " + wrap.LastError);
+                return false;
+            }
+            return true;
+        }
+
+        /// <summary>
+        /// The home folder path of a new user: the given template, else the organization's default
+        /// (DefaultHomeFolderPath, else /Home/[FULLNAME]), with the user macros filled in ([USERID],
+        /// [USERNAME] / [LOGINNAME], [FULLNAME] / [REALNAME]).
+        /// </summary>
+        public string UserGetHomeFolderPathTemplate(string loginName, string username, string realName, string template)
+        {
+            string path = template;
+            if (string.IsNullOrEmpty(path))
+                path = m_globs.objUser.Inst["DefaultHomeFolderPath"];
+            if (string.IsNullOrEmpty(path))
+                path = "/Home/[FULLNAME]";
+            path = SILUtility.ProcessSingleMacro(path, "USERID", username);
+            path = SILUtility.ProcessSingleMacro(path, "USERNAME", loginName);
+            path = SILUtility.ProcessSingleMacro(path, "LOGINNAME", loginName);
+            path = SILUtility.ProcessSingleMacro(path, "FULLNAME", realName);
+            return SILUtility.ProcessSingleMacro(path, "REALNAME", realName);
+        }
+
         private bool ChangeUser(string username, string column, string value)
         {
             m_engine.ClearError();

@@ -365,6 +365,143 @@ namespace ValvoVex.DMZ.ClassLib
 
         #endregion
 
+        #region Macros of directory entries
+
+        /// <summary>How ProcessMacros takes an entry's values: trimmed, and only an attribute's first value (else all, joined by ", ").</summary>
+        [Flags]
+        public enum ProcessMacros_UseMask
+        {
+            None = 0,
+            TrimValues = 1,
+            FirstValueOnly = 4,
+        }
+
+        /// <summary>The names of the [macros] in the text, lower case, each once, in order.</summary>
+        public static ArrayList GetMacroList(string text)
+        {
+            var list = new ArrayList();
+            foreach (Match m in Regex.Matches(text ?? string.Empty, @"\[([^\[\]]+)\]"))
+            {
+                string name = m.Groups[1].Value.ToLowerInvariant();
+                if (!list.Contains(name))
+                    list.Add(name);
+            }
+            return list;
+        }
+
+        /// <summary>True when the text is one [macro] and nothing else.</summary>
+        public static bool ValueIsSingleMacro(string text)
+        {
+            return !string.IsNullOrEmpty(text) && Regex.IsMatch(text, @"^\[[^\[\]]+\]$");
+        }
+
+        /// <summary>
+        /// The template with each [macro] replaced by the entry's attribute of that name (any case;
+        /// attribute values may be single values or arrays). A macro the entry lacks gives "".
+        /// </summary>
+        public string ProcessMacros(string template, Hashtable values, ProcessMacros_UseMask mask = ProcessMacros_UseMask.None)
+        {
+            if (string.IsNullOrEmpty(template))
+                return string.Empty;
+            return Regex.Replace(template, @"\[([^\[\]]+)\]", m =>
+            {
+                string name = m.Groups[1].Value;
+                object value = null;
+                if (values != null)
+                    foreach (DictionaryEntry e in values)
+                        if (string.Equals(Convert.ToString(e.Key, CultureInfo.InvariantCulture), name, StringComparison.OrdinalIgnoreCase))
+                        {
+                            value = e.Value;
+                            break;
+                        }
+                IEnumerable<string> parts = value is string || value == null
+                    ? new[] { Convert.ToString(value, CultureInfo.InvariantCulture) ?? string.Empty }
+                    : value is IEnumerable list ? list.Cast<object>().Select(o => Convert.ToString(o, CultureInfo.InvariantCulture)) : new[] { Convert.ToString(value, CultureInfo.InvariantCulture) };
+                if ((mask & ProcessMacros_UseMask.TrimValues) != 0)
+                    parts = parts.Select(p => p.Trim());
+                if ((mask & ProcessMacros_UseMask.FirstValueOnly) != 0)
+                    parts = parts.Take(1);
+                return string.Join(", ", parts);
+            });
+        }
+
+        /// <summary>
+        /// Whether an item (a group name) passes the comma-separated masks (* and ? wildcards, any
+        /// case) under the rule: "0" the masks exclude, "1" only the masks are allowed, any other rule
+        /// allows everything.
+        /// </summary>
+        public bool ItemAllowedByMask(string item, string masks, string rule)
+        {
+            bool matches = (masks ?? string.Empty).Split(',').Select(m => m.Trim()).Where(m => m.Length > 0)
+                .Any(m => Regex.IsMatch(item ?? string.Empty, "^" + Regex.Escape(m).Replace("\\*", ".*").Replace("\\?", ".") + "$", RegexOptions.IgnoreCase));
+            switch (rule)
+            {
+                case "0": return !matches;
+                case "1": return matches;
+                default: return true;
+            }
+        }
+
+        /// <summary>One field (CN, O, ...) of a certificate subject such as "CN=Jane, O=Example" ("" when absent).</summary>
+        public string ExtractFieldFromCertSubject(string subject, string field)
+        {
+            foreach (Match m in Regex.Matches(subject ?? string.Empty, @"(?:^|,)\s*([A-Za-z0-9.]+)\s*=\s*(""(?:[^""]|"""")*""|[^,]*)"))
+                if (string.Equals(m.Groups[1].Value, field, StringComparison.OrdinalIgnoreCase))
+                {
+                    string v = m.Groups[2].Value.Trim();
+                    return v.StartsWith("\"") && v.EndsWith("\"") && v.Length > 1 ? v.Substring(1, v.Length - 2).Replace("\"\"", "\"") : v;
+                }
+            return string.Empty;
+        }
+
+        /// <summary>The certificates held in an entry's attribute (DER values; values that are no certificate are skipped).</summary>
+        public System.Security.Cryptography.X509Certificates.X509Certificate[] GetCertsFromLDAPUserHash(Hashtable user, string field)
+        {
+            var certs = new List<System.Security.Cryptography.X509Certificates.X509Certificate>();
+            object value = null;
+            if (user != null && !string.IsNullOrEmpty(field))
+                value = user[field.ToLowerInvariant()] ?? user[field];
+            IEnumerable values = value is byte[] single ? new object[] { single } : value as IEnumerable;
+            if (values != null && !(value is string))
+                foreach (object v in values)
+                    if (v is byte[] der)
+                    {
+                        try { certs.Add(new System.Security.Cryptography.X509Certificates.X509Certificate(der)); }
+                        catch (System.Security.Cryptography.CryptographicException) { }
+                    }
+            return certs.ToArray();
+        }
+
+        /// <summary>
+        /// A random password for a new user: at least the organization's length (and 12), with upper
+        /// and lower case letters, digits and, for a strength above 0, other characters; never holding
+        /// the username.
+        /// </summary>
+        public string MakeRandomPassword(string username, string length, string strength)
+        {
+            int.TryParse(length, out int len);
+            int.TryParse(strength, out int str);
+            len = Math.Max(len, 12);
+            const string lower = "abcdefghijkmnopqrstuvwxyz", upper = "ABCDEFGHJKLMNPQRSTUVWXYZ", digits = "23456789", other = "!#$%*+-=?@_";
+            string all = lower + upper + digits + (str > 0 ? other : string.Empty);
+            while (true)
+            {
+                var sb = new StringBuilder();
+                sb.Append(lower[(int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(lower.Length)]);
+                sb.Append(upper[(int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(upper.Length)]);
+                sb.Append(digits[(int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(digits.Length)]);
+                if (str > 0)
+                    sb.Append(other[(int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(other.Length)]);
+                while (sb.Length < len)
+                    sb.Append(all[(int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(all.Length)]);
+                string pw = sb.ToString();
+                if (string.IsNullOrEmpty(username) || pw.IndexOf(username, StringComparison.OrdinalIgnoreCase) < 0)
+                    return pw;
+            }
+        }
+
+        #endregion
+
         #region Licence
 
         /// <summary>

@@ -125,7 +125,7 @@ namespace ValvoVex.DMZ.ClassLib
         {
             { "authmethod", "AuthMethod" }, { "defaultfolder", "HomeFolder" }, { "email", "Email" }, { "emailformat", "EmailFormat" },
             { "forcepasswordchange", "MustChangePassword" }, { "language", "LangUser" }, { "notes", "Notes" },
-            { "notification", "ReceivesNotification" }, { "permission", "Permission" }, { "quota", "Quota" }, { "realname", "RealName" },
+            { "notification", "ReceivesNotification" }, { "receivesnotification", "ReceivesNotification" }, { "permission", "Permission" }, { "quota", "Quota" }, { "realname", "RealName" },
         };
 
         public bool UserChangeSetting(ref string userId, ref string settingName, ref string settingValue, bool audit)

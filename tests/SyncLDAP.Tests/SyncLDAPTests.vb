@@ -1,0 +1,60 @@
+Imports MySql.Data.MySqlClient
+
+' Needs this folder's setup.sh: the set-up server (database vvdmz, DSN in the registry) and the private
+' slapd with the users jdoe and JSmith. The rows used here belong to organization 7058.
+Public Class SyncLDAPTests
+
+    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
+        Using cmd As New MySqlCommand(sql, conn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ' An organization signing on through the directory: the user found there gets its name and
+    ' address from the directory, the user no longer there is marked expired by external
+    ' authentication. Adding the directory's new user needs a password hash under the organization's
+    ' key, which the server has not got (the key is hidden): that add is refused plainly and the run
+    ' reports errors instead of writing SyncLDAP.ok.
+    <Fact>
+    Public Sub SyncLDAP_UpdatesUsersFromTheDirectory_AndExpiresThoseNoLongerThere()
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            For Each t In {"log WHERE InstID=7058", "institutions WHERE ID=7058", "users WHERE InstID=7058", "authsources WHERE InstID=7058"}
+                Exec(conn, "DELETE FROM " & t)
+            Next
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,AuthMethod,PassLength) VALUES (7058,'LDAP org','','',100,10,8)")
+            Exec(conn, "INSERT INTO authsources (ID,InstID,Name,SourceType,Priority,Enabled,AutoSyncUserScheduler,AutoCreateUserScheduler,LDAPAuthType,LDAPServerType," &
+                 "PrimaryServer,PrimaryAdminLogin,PrimaryAdminPassword,LDAPUserObjClass,LDAPUsernameField,UserFullname,UserEmail,UserNotes,UserHomeFolder,IgnoreBlankEmail," &
+                 "DefaultUserAuthMethod,LDAPGroupMembershipBehavior,LDAPGroupMembershipLocation,LDAPGroupMaskRule,LDAPGroupCheckMaskRule,ExpireUnauthorizedUsers) VALUES " &
+                 "(705801,7058,'Test directory',2,1,1,1,1,1,0,'ldap://127.0.0.1:3899/ou=people,dc=vvtest,dc=local','cn=admin,dc=vvtest,dc=local','secret'," &
+                 "'inetOrgPerson','uid','[cn]','[mail]','','',0,'10',0,0,1,2,1)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,Status,Deleted,Permission,AuthSourceID,ReceivesNotification,PassHistory,LangUser) VALUES " &
+                 "('sl058doe','jdoe',7058,'Old Name','','active',0,10,705801,0,'','en'),('sl058gone','gone058',7058,'Left Company','gone@x','active',0,10,705801,1,'','en')")
+
+            Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-syncldap")
+            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
+            Directory.CreateDirectory(workDir)
+            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyncLDAP.exe"))
+            psi.WorkingDirectory = workDir
+            psi.UseShellExecute = False
+            psi.RedirectStandardOutput = True
+            psi.RedirectStandardError = True
+            Dim output As String
+            Using p = Process.Start(psi)
+                Dim errText = p.StandardError.ReadToEndAsync()
+                output = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                output &= errText.Result
+            End Using
+
+            Assert.Contains("Found 2 LDAP users", output)
+            Assert.Equal("John Doe|jdoe@vvtest.local|1|active", CStr(Exec(conn, "SELECT CONCAT_WS('|',RealName,Email,ReceivesNotification,Status) FROM users WHERE Username='sl058doe'")))
+            Assert.Equal("accountexpiredea", CStr(Exec(conn, "SELECT Status FROM users WHERE Username='sl058gone'")))
+            Assert.Equal(1L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7058 AND TargetID='sl058gone' AND Parm2='accountexpiredea'")))
+            Assert.Contains("Error creating user 'jsmith' in Org 7058", output)
+            Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM users WHERE InstID=7058 AND LoginName='jsmith'")))
+            Assert.False(File.Exists(Path.Combine(workDir, "SyncLDAP.ok")))
+        End Using
+    End Sub
+
+End Class
