@@ -75,5 +75,14 @@ namespace ValvoVex.DMZ.ClassLib
             Log(level, source + ": " + ex.GetType().Name + ": " + ex.Message);
             Log(LogLev.AllDebug, ex.StackTrace ?? string.Empty);
         }
+
+        /// <summary>An exception with its stack trace, at the given level.</summary>
+        public void LogException(int level, Exception ex) => LogException(level, string.Empty, ex);
+
+        public void LogException(int level, string message, Exception ex)
+        {
+            Log(level, (message == string.Empty ? string.Empty : message + ": ") + ex.GetType().FullName + ": " + ex.Message);
+            Log(level, ex.StackTrace ?? string.Empty);
+        }
     }
 }
