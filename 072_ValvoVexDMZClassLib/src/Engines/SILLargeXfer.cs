@@ -52,8 +52,9 @@ namespace ValvoVex.DMZ.ClassLib
 
         private bool Exec(string sql, Dictionary<string, object> p)
         {
-            if (Conn == null || !Conn.DoExec(sql, p, out string reason))
-                return Fail(1000, "Database error");
+            string reason = "no connection";
+            if (Conn == null || !Conn.DoExec(sql, p, out reason))
+                return Fail(1000, "Database error: " + reason);
             return true;
         }
 
@@ -115,9 +116,9 @@ namespace ValvoVex.DMZ.ClassLib
             DataRow r = ds.Tables[0].Rows[0];
             if (!Exec("UPDATE files SET Deleted=1 WHERE FolderID=@f AND OriginalFilename=@n AND Deleted=0 AND ID<>@id", P("@f", r["FolderID"], "@n", r["OriginalFilename"], "@id", fileId)))
                 return false;
-            if (!Exec("UPDATE files SET Deleted=0, FileSize=@s, Hash=@h, UploadComment=@c, UploadIntegrity=@iv, VirusChecked=@av, CScanName=@cs, DLPViolation=@dlp WHERE ID=@id",
+            if (!Exec("UPDATE files SET Deleted=0, FileSize=@s, Hash=@h, UploadComment=@c, UploadIntegrity=@iv, VirusChecked=@av, CScanName=@cs, DLPViolation=@dlp, DLPMetaData=@dlpText WHERE ID=@id",
                     P("@s", fileSize, "@h", hash ?? string.Empty, "@c", comments ?? string.Empty, "@iv", integrityVerified ? 1 : 0, "@av", avScanned ? 1 : 0,
-                      "@cs", scannerName ?? string.Empty, "@dlp", dlpViolation ?? string.Empty, "@id", fileId)))
+                      "@cs", scannerName ?? string.Empty, "@dlp", string.IsNullOrEmpty(dlpViolation) ? 0 : 1, "@dlpText", dlpViolation ?? string.Empty, "@id", fileId)))
                 return false;
             Exec("UPDATE folders SET LastContentActivityStamp=@now WHERE ID=@f", P("@now", DateTime.Now, "@f", r["FolderID"]));
             Engine.LogAuditLong(AuditLogActions.File.Upload, r["InstID"], User.Username, r["FolderID"], string.Empty, fileId, fileName,
