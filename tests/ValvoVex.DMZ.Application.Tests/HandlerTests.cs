@@ -161,6 +161,23 @@ namespace ValvoVex.DMZ.Application.Tests
         }
 
         [Fact]
+        public void FolderContent_ListsSubfoldersThenFiles_PagedByType()
+        {
+            var s = new Server();
+            int ws = s.AddWorkspace("Mixed");
+            var details = new GetFolderDetailsHandler(s.Engine.folderEngine, s.Engine);
+            Assert.True(new FolderAddHandler(details, s.Engine.folderEngine, s.Engine, s.Globs.objI11N).Handle(new FolderAddRequest(ws) { Name = "Sub" }).IsSuccessful);
+            s.AddFile(ws, "z.txt");
+            s.AddFile(ws, "a.txt");
+            var conn = s.Globs.objWrap.Connection;
+            var content = new FolderContentHandler(conn, conn, s.Engine.folderEngine, s.Globs.objUser, s.Globs.objI11N, new ValvoVex.DMZ.Core.FileLogger("ApplicationTests"))
+                .Handle(new Contracts.Folders.Content.FolderContentRequest { Id = ws, Page = 1, PerPage = 10, SortField = "name", SortDirection = "asc" });
+            Assert.True(content.IsSuccessful, content.Error?.Description);
+            Assert.Equal(new[] { "Sub", "a.txt", "z.txt" }, content.Content.Select(c => c.Name));
+            Assert.Equal(3, content.TotalItems);
+        }
+
+        [Fact]
         public void FolderRights_EndUserSeesASharedFolderOnly()
         {
             var s = new Server();

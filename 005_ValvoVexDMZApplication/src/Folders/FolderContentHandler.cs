@@ -311,7 +311,7 @@ namespace ValvoVex.DMZ.Application.Folders
         /// </summary>
         private SQLBasicBuilder GetFilesSqlBuilder(SILFolder folder, FolderContentUserPermission userPermission)
         {
-            SQLBasicBuilder filesSql = new SQLBasicBuilder(_queryFormatter, _recordsetFactory, SqlTable.Files);
+            SQLBasicBuilder filesSql = new SQLBasicBuilder(_queryFormatter, _recordsetFactory, "folderperms");
             
             filesSql.AddColumnToSelect("files", "Id")
                 .AddAliasColumnToSelect("folderperms", "ID", "ParentId")
