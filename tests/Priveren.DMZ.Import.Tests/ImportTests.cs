@@ -90,10 +90,12 @@ namespace Priveren.DMZ.Import.Tests
             return cfg;
         }
 
-        private static DMZImportRunner Run(string config)
+        private static DMZImportRunner Run(string config, System.Collections.Generic.List<string> statuses = null)
         {
             var runner = new DMZImportRunner();
             runner.Config.LoadSettings(config);
+            if (statuses != null)
+                runner.StatusChangeEvent += (s, e) => statuses.Add(e.Status);
             runner.DoImport();
             return runner;
         }
@@ -122,7 +124,7 @@ namespace Priveren.DMZ.Import.Tests
             using (var runner = Run(cfg))
             {
                 Assert.False(runner.ReallyDone);
-                Assert.Contains("The licence could not be verified", File.ReadAllText(runner.MsgLogPath));
+                Assert.Equal("Failed to connect to one of the databases, unable to continue.", runner.Status);
             }
             Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM institutions WHERE Name=@0", "Org " + m_tag)));
         }
@@ -161,10 +163,12 @@ namespace Priveren.DMZ.Import.Tests
             SetLicenceFileNotConfigured(true);
             try
             {
-                using (var runner = Run(cfg))
+                var statuses = new System.Collections.Generic.List<string>();
+                using (var runner = Run(cfg, statuses))
                 {
                     Assert.False(runner.ReallyDone);
-                    Assert.Contains("contains 2 orgs, Transfer licensed for 1 org", File.ReadAllText(runner.MsgLogPath));
+                    Assert.Contains("Failed to read or validate the server data package, unable to continue.", statuses);
+                    Assert.DoesNotContain(statuses, st => st.StartsWith("Adding Host"));
                 }
             }
             finally

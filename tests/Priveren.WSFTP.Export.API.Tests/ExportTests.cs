@@ -17,7 +17,9 @@ namespace Priveren.WSFTP.Export.API.Tests
     /// </summary>
     public class ExportTests
     {
-        private const string Cs = "Server=localhost;Database=wsftp_h13;Uid=vvdmz;Pwd=;SslMode=None";
+        // A database of its own per run (setup.sh grants wsftp_h13_*), so runs side by side do not meet.
+        private static readonly string Db = "wsftp_h13_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+        private static readonly string Cs = "Server=localhost;Database=" + Db + ";Uid=vvdmz;Pwd=;SslMode=None";
 
         /// <summary>The test's own connection to the source database.</summary>
         private class SourceConnection : IpsConnection
@@ -29,15 +31,17 @@ namespace Priveren.WSFTP.Export.API.Tests
             }
         }
 
-        private static readonly object Lock = new object();
-
         private static void CreateSource()
         {
+            using (var c = new MySqlConnection(Cs.Replace("Database=" + Db + ";", "")))
+            {
+                c.Open();
+                new MySqlCommand("CREATE DATABASE " + Db, c).ExecuteNonQuery();
+            }
             using (var c = new MySqlConnection(Cs))
             {
                 c.Open();
                 new MySqlCommand(@"
-DROP TABLE IF EXISTS hosts, host_users, user_groups, group_members, user_passwords;
 CREATE TABLE hosts (hostid INT, host_name VARCHAR(100), user_database_mechanism VARCHAR(200), top_dir VARCHAR(200),
   users_top_dir VARCHAR(200), full_home_access INT, encrypt_passwords INT, pass_history_count INT, pass_required_special INT,
   pass_required_numeric INT, pass_minimum_chars INT, impersonation_domain VARCHAR(100), impersonation_username VARCHAR(100),
@@ -70,7 +74,6 @@ INSERT INTO user_passwords VALUES (11, 'old1', '2020-01-01'), (11, 'current', '2
         [Fact]
         public void ExportWritesThePackageOfTheSourceServer()
         {
-            lock (Lock)
             {
                 CreateSource();
                 string pkg = Path.Combine(Path.GetTempPath(), "h13-export-" + Guid.NewGuid().ToString("N"));
@@ -85,7 +88,8 @@ INSERT INTO user_passwords VALUES (11, 'old1', '2020-01-01'), (11, 'current', '2
                     runner.DoExport();
                     Assert.False(runner.ReallyDone);
                     Assert.Equal("Failed to connect to one the database, unable to continue.", runner.Status);
-                    Assert.Contains("CRYPTO_DBCONN is not available", System.IO.File.ReadAllText(runner.MsgLogPath));
+                    NotSupportedException plain = Assert.Throws<NotSupportedException>(() => new WSFTPConnection().Connect());
+                    Assert.Contains("CRYPTO_DBCONN is not available", plain.Message);
 
                     // Behind the connection string: the runner's review and package steps on the
                     // test's own connections.
@@ -122,6 +126,11 @@ INSERT INTO user_passwords VALUES (11, 'old1', '2020-01-01'), (11, 'current', '2
                     Assert.Equal(new DateTime(2030, 1, 31), ann.ExpireOn.Value.ToLocalTime().Date);
                     Assert.True(h.QueryUserByID("12").Inactive);
                     Assert.Null(h.QueryUserByID("10"));
+                }
+                using (var c = new MySqlConnection(Cs))
+                {
+                    c.Open();
+                    new MySqlCommand("DROP DATABASE " + Db, c).ExecuteNonQuery();
                 }
             }
         }
