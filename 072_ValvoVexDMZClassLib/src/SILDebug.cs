@@ -1,5 +1,7 @@
 using System;
 using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Crosscutting.Contracts;
+using ValvoVex.DMZ.Crosscutting.Contracts.Settings;
 
 namespace ValvoVex.DMZ.ClassLib
 {
@@ -10,15 +12,26 @@ namespace ValvoVex.DMZ.ClassLib
     public class SILDebug
     {
         private readonly SILGlobals m_globs;
+        private readonly ILogger m_logger;
+        private readonly IConfigurationProvider m_config;
 
         public SILDebug(SILGlobals globs)
         {
             m_globs = globs;
         }
 
+        /// <summary>Logs to the given logger; the debug level comes from the given settings.</summary>
+        public SILDebug(ILogger logger, IConfigurationProvider configurationProvider)
+        {
+            m_logger = logger;
+            m_config = configurationProvider;
+        }
+
         /// <summary>Debug level from the registry (SNICOMLog\Debug), 40 when unset.</summary>
         public int GetDebug()
         {
+            if (m_config != null)
+                return m_config.GetConfiguration<DebugLogSettings>().DebugLevel;
             return RegUtility.GetSILRegIntValue(SystemSettings.REG_KEY_NAME_DEBUGLOGGING, "Debug", 40);
         }
 
@@ -37,14 +50,14 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>Re-reads the debug level into the logger.</summary>
         public void ReadDebugSettings()
         {
-            var logger = m_globs.Logger;
+            var logger = m_logger ?? m_globs?.Logger;
             if (logger is IApplicationLogger appLogger)
                 appLogger.RefreshSettings();
         }
 
         public void Log(LogLev level, string message)
         {
-            var logger = m_globs.Logger;
+            var logger = m_logger ?? m_globs?.Logger;
             if (logger != null)
                 logger.LogMessage(level, message);
             else

@@ -32,7 +32,7 @@ namespace ValvoVex.DMZ.ClassLib
 
         public SILDBWrap objWrap { get; private set; }
         public SILUtility objUtility { get; private set; }
-        public SILDebug objDebug { get; private set; }
+        public SILDebug objDebug { get; set; }
         public SILI11N objI11N { get; private set; }
         public SILEngine objEngine { get; private set; }
         public SILCurrentUser objUser { get; private set; }
