@@ -179,6 +179,30 @@ namespace Priveren.DMZ.Import.Tests
             Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM users WHERE LoginName=@0", "sa" + m_tag)));
         }
 
+        [Fact]
+        public void ImportRejectsAnonymousUsersAndReservedLoginNames()
+        {
+            var summary = new ServerSummary();
+            Host h = summary.AddHost();
+            h.Name = "Org " + m_tag;
+            User guest = h.AddUser("1");
+            guest.Login = "guest";
+            guest.UserRole = UserRole.Role_Guest;
+            User odd = h.AddUser("2");
+            odd.Login = "@!odd";
+            User plain = h.AddUser("3");
+            plain.Login = "plain";
+            using (var runner = new DMZImportRunner())
+            {
+                var vc = new ValidateContext { Logger = runner.MsgLogger, Host = h, Phase = ValidatePhase.Main, Mode = ValidateMode.WarnSkip };
+                foreach (User u in h.Users)
+                    runner.UserValidate(vc, u);
+            }
+            Assert.True(guest.Rejected);
+            Assert.True(odd.Rejected);
+            Assert.False(plain.Rejected);
+        }
+
         /// <summary>Takes away what an import of this test added.</summary>
         public void Dispose()
         {
