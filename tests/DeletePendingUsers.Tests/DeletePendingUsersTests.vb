@@ -61,4 +61,39 @@ Public Class DeletePendingUsersTests
         End Using
     End Sub
 
+
+    ' The licensed-user count comes from the licence, which stays in force: without a licence there is
+    ' no licensed count ("Unlimited"), and only the organization's own limit is checked. At 90 % of it
+    ' the organization's admins who receive notifications get the user count mail (template 42).
+    <Fact>
+    Public Sub DeletePendingUsers_MailsAdminsNearTheOrganizationsUserLimit_WithoutALicensedCount()
+        Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
+        Dim templates = Path.Combine(CStr(sil.GetValue("WebBaseDir")), "templates")
+        Directory.CreateDirectory(templates)
+        File.WriteAllText(Path.Combine(templates, "notification42.xsl"),
+            "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:output method=""text""/>" &
+            "<xsl:template match=""/worksheet"">Users of <xsl:value-of select=""InstitutionName""/>:<xsl:for-each select=""UserCount""> <xsl:value-of select=""HowManyNow""/> of <xsl:value-of select=""HowMany""/></xsl:for-each></xsl:template></xsl:stylesheet>")
+        Dim mailDir = "/var/lib/vvdmz-mail"
+        Dim mailBefore = If(Directory.Exists(mailDir), Directory.GetFiles(mailDir), New String() {})
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            For Each t In {"log WHERE InstID=7149", "institutions WHERE ID=7149", "users WHERE InstID=7149"}
+                Exec(conn, "DELETE FROM " & t)
+            Next
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,FormResponseEmail,MaxTotalUsers) VALUES (7149,'Limited org','','',100,'org7149@dmz.example',2)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,Permission,ReceivesNotification,PassHistory,LangUser) VALUES " &
+                 "('dp149admin','admin149',7149,'Org Admin','admin149@dmz.example',0,'active',0,30,2,'','en')," &
+                 "('dp149user','user149',7149,'Org User','',0,'active',0,10,0,'','en')")
+
+            Dim output = Run()
+
+            Assert.Contains("Licensed Users:Unlimited; Max Total Users:2", output)
+            Dim mails = Directory.GetFiles(mailDir).Except(mailBefore).Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains("admin149@dmz.example")).ToArray()
+            Dim mail = Assert.Single(mails)
+            Dim body = mail.Substring(mail.IndexOf(vbLf & vbLf) + 2)
+            If mail.Contains("Content-Transfer-Encoding: base64") Then body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(body.Replace(vbLf, "").Replace(vbCr, "")))
+            Assert.Equal("Users of Limited org:2 of 2", body.Trim())
+        End Using
+    End Sub
+
 End Class
