@@ -21,3 +21,6 @@ if [ -f "$CT" ]; then
   mysql -u root -e "DROP DATABASE IF EXISTS vvdmz_apptest; CREATE DATABASE vvdmz_apptest"
   MONO_IOMAP=all mono CreateTables.exe "$NONWEB" vvdmz_apptest MySQL "Adm1nPass" "" "$NONWEB/wwwroot" inittables admin >/dev/null 2>&1 || true
 fi
+# Organization keys live in the machine's registry under their organization ID, which other test
+# databases use too: the organizations the tests add here are numbered from 50001.
+mysql -u root vvdmz_apptest -e "INSERT IGNORE INTO institutions (ID, Name) VALUES (50000, 'apptest numbering')"
