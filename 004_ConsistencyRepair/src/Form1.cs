@@ -347,7 +347,7 @@ namespace ConsistencyRepair
                     string errors = string.Empty;
                     // Statements run in file order. A failing one is marked and reported, and the
                     // loop goes on to the next.
-                    if (conn.DoExec(item.Text, null, ref errors))
+                    if (conn.DoExec(item.Text, null, out errors))
                         item.ImageKey = "ok";
                     else
                     {

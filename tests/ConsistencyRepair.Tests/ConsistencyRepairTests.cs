@@ -1,0 +1,128 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Security;
+using System.Windows.Forms;
+using ConsistencyRepair;
+using MySql.Data.MySqlClient;
+using ValvoVex.DMZ.Core.FileSystem.Driver.CrsFile;
+using Xunit;
+
+namespace ConsistencyRepair.Tests
+{
+    // Form1 on the X display of setup.sh (Xvfb :14) applies the fix files that 040 ConsistencyCheck
+    // leaves in <NonWeb>\Scheduler: the SQL lines on the database vvdmz_cr004 after the password
+    // prompt, then the file store commands. The server's settings are in a private Mono registry
+    // store (MONO_REGISTRY_PATH); this process has already read the shared one, so the form runs in
+    // an application domain of its own, which reads the registry afresh.
+    public class ConsistencyRepairTests
+    {
+        static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
+        static readonly string Root = Path.Combine(Bin, "server-004");
+
+        static void WriteKey(string path, params string[] nameValues)
+        {
+            string dir = Path.Combine(Root, "registry", "LocalMachine", path.ToLowerInvariant().Replace('\\', '/'));
+            Directory.CreateDirectory(dir);
+            string xml = "<values>";
+            for (int i = 0; i < nameValues.Length; i += 2)
+                xml += "<value name=\"" + nameValues[i] + "\" type=\"string\">" + SecurityElement.Escape(nameValues[i + 1]) + "</value>";
+            File.WriteAllText(Path.Combine(dir, "values.xml"), xml + "</values>");
+        }
+
+        static string Scalar(MySqlConnection conn, string sql)
+        {
+            using (var cmd = new MySqlCommand(sql, conn)) return Convert.ToString(cmd.ExecuteScalar());
+        }
+
+        // Runs in the form's application domain: shows Form1, presses Start once the fix files are
+        // listed, answers the password prompt with OK (the database user has an empty password) and
+        // closes each message box, noting its caption.
+        static void RunForm()
+        {
+            var captions = new List<string>();
+            var answered = new HashSet<Form>();
+            using (var form = new Form1())
+            {
+                var timer = new Timer { Interval = 100 };
+                timer.Tick += (s, e) =>
+                {
+                    Form[] open = Application.OpenForms.Cast<Form>().ToArray();
+                    if (open.Length == 1 && captions.Contains("Complete"))
+                        form.Close();
+                    foreach (Form dialog in open.Where(f => f != form && answered.Add(f)))
+                    {
+                        if (!(dialog is PasswordPrompt))
+                            captions.Add(dialog.Text);
+                        dialog.DialogResult = DialogResult.OK;
+                    }
+                };
+                form.Shown += (s, e) =>
+                {
+                    timer.Start();
+                    Button start = form.Controls.OfType<Button>().Single(b => b.Text == "Start");
+                    form.BeginInvoke((Action)start.PerformClick);
+                };
+                Application.Run(form);
+            }
+            AppDomain.CurrentDomain.SetData("captions", string.Join("|", captions));
+        }
+
+        [Fact]
+        public void Start_AppliesTheSqlLinesAndTheFileStoreCommands_ThenRemovesTheFixFiles()
+        {
+            if (Directory.Exists(Root)) Directory.Delete(Root, true);
+            string nonWeb = Path.Combine(Root, "nonweb"), files = Path.Combine(nonWeb, "Files"), scheduler = Path.Combine(nonWeb, "Scheduler");
+            WriteKey(@"SOFTWARE\Standard Networks\siLock", "DSN", "vvdmzcr004", "DBEngine", "MySQL", "NonWebBaseDir", nonWeb);
+            WriteKey(@"SOFTWARE\ODBC\ODBC.INI\vvdmzcr004", "Server", "localhost", "Database", "vvdmz_cr004", "UID", "vvdmz");
+            foreach (string dir in new[] { "Logs", "Scheduler", "Files/5001/6", "Files/5001/8" })
+                Directory.CreateDirectory(Path.Combine(nonWeb, dir));
+            File.WriteAllText(Path.Combine(files, "5001/6/123"), "orphan");
+            File.WriteAllText(Path.Combine(files, "5001/6/124"), "misplaced");
+            File.WriteAllText(Path.Combine(files, "5001/8/125"), "in an extra folder");
+
+            using (var conn = new MySqlConnection("Server=localhost;Database=vvdmz_cr004;Uid=vvdmz;Pwd=;SslMode=None;"))
+            {
+                conn.Open();
+                foreach (string sql in new[] {
+                    "DROP TABLE IF EXISTS files",
+                    "CREATE TABLE files (ID int NOT NULL PRIMARY KEY, InstID int, FolderID int)",
+                    "INSERT INTO files VALUES (124, 5001, 6), (126, 5001, 9)" })
+                {
+                    using (var cmd = new MySqlCommand(sql, conn)) cmd.ExecuteNonQuery();
+                }
+                File.WriteAllLines(Path.Combine(scheduler, "ConsistencyCheck.SQL"), new[] {
+                    "UPDATE files SET FolderID=7 WHERE ID=124 AND InstID=5001",
+                    "DELETE FROM files WHERE ID=126 AND InstID=5001" });
+                File.WriteAllLines(Path.Combine(scheduler, "ConsistencyCheck.CRS"), new[] {
+                    "mkdir \"5001|7\"",
+                    "move \"5001|6|124\" \"5001|7|124\"",
+                    "del \"5001|6|123\"",
+                    "rmdir \"5001|8\"" });
+
+                Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"));
+                if (Environment.GetEnvironmentVariable("DISPLAY") == null)
+                    Environment.SetEnvironmentVariable("DISPLAY", ":14");
+                AppDomain domain = AppDomain.CreateDomain("ConsistencyRepair", null, new AppDomainSetup { ApplicationBase = Bin });
+                try
+                {
+                    domain.DoCallBack(RunForm);
+                    Assert.Equal("Complete", domain.GetData("captions"));
+                }
+                finally
+                {
+                    AppDomain.Unload(domain);
+                }
+
+                Assert.Equal("124:7", Scalar(conn, "SELECT GROUP_CONCAT(ID, ':', FolderID) FROM files"));
+                Assert.Equal("misplaced", File.ReadAllText(Path.Combine(files, "5001/7/124")));
+                Assert.False(File.Exists(Path.Combine(files, "5001/6/124")));
+                Assert.False(File.Exists(Path.Combine(files, "5001/6/123")));
+                Assert.False(Directory.Exists(Path.Combine(files, "5001/8")));
+                Assert.False(File.Exists(Path.Combine(scheduler, "ConsistencyCheck.SQL")));
+                Assert.False(File.Exists(Path.Combine(scheduler, "ConsistencyCheck.CRS")));
+            }
+        }
+    }
+}
