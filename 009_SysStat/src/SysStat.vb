@@ -667,6 +667,7 @@ Public Class SysStat
                 ' Determine a PID that matches one of our process name & number guesses ...
                 Dim pc As New PerformanceCounter("Process", "ID Process", basename & instancenumberstr, True)
                 procid = pc.NextValue()
+                If procid = 0 Then Throw New InvalidOperationException("No process instance " & basename & instancenumberstr)
             Catch ex As Exception
                 MyMsg = "Exception caught while trying to determine Transfer process name: " & ex.Message
                 siGlobs.objDebug.Log(LogLev.DevelopmentInfo, $"{NameOf(GetDMZProcessName)}: {MyMsg}")
@@ -718,6 +719,7 @@ Public Class SysStat
                 ' Determine a PID that matches one of our process name & number guesses ...
                 Dim pc As New PerformanceCounter("Process", "ID Process", basename & instancenumberstr, True)
                 procid = pc.NextValue()
+                If procid = 0 Then Throw New InvalidOperationException("No process instance " & basename & instancenumberstr)
             Catch ex As Exception
                 MyMsg = "Exception caught while trying to determine ISAPI process name: " & ex.Message
                 siGlobs.objDebug.Log(LogLev.DevelopmentInfo, $"{NameOf(GetISAPIProcessName)}: {MyMsg}")

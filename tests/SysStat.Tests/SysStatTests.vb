@@ -1,0 +1,49 @@
+Imports MySql.Data.MySqlClient
+
+' Needs the server that tests/ValvoVex.DMZ.ClassLib.Tests/setup.sh prepares (database vvdmz with the
+' tables from 043, its registry settings).
+Public Class SysStatTests
+
+    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
+        Using cmd As New MySqlCommand(sql, conn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Service_WritesAStatsRowEachPass_AndDropsRowsPastTheRetention()
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            Exec(conn, "INSERT INTO sysstats (StatTime,ResilNode) VALUES (TIMESTAMPADD(DAY,-40,NOW()),9009)")
+            Dim lastId = CLng(Exec(conn, "SELECT MAX(ID) FROM sysstats"))
+
+            Dim lockFile = Path.Combine(Path.GetTempPath(), "vvdmz-sysstat-" & Guid.NewGuid().ToString("N") & ".lock")
+            Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & lockFile & " SysStat.exe")
+            psi.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
+            psi.UseShellExecute = False
+            psi.RedirectStandardOutput = True
+            psi.RedirectStandardError = True
+            Dim rows As Long = 0
+            Using p = Process.Start(psi)
+                Dim outText = p.StandardOutput.ReadToEndAsync()
+                Dim errText = p.StandardError.ReadToEndAsync()
+                Dim deadline = Date.Now.AddSeconds(90)
+                While rows = 0 AndAlso Date.Now < deadline AndAlso Not p.HasExited
+                    Threading.Thread.Sleep(1000)
+                    rows = CLng(Exec(conn, "SELECT COUNT(*) FROM sysstats WHERE ID > " & lastId))
+                End While
+                ' The service stops on SIGTERM, as mono-service documents.
+                If Not p.HasExited Then Process.Start("kill", p.Id.ToString()).WaitForExit()
+                Dim stopped = p.WaitForExit(20000)
+                If Not stopped Then p.Kill()
+                Assert.True(rows > 0, outText.Result & errText.Result)
+                Assert.True(stopped, "service did not stop")
+            End Using
+
+            Assert.True(CLng(Exec(conn, "SELECT FilesTotalDB FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")) >= 0)
+            Assert.NotEqual("", CStr(Exec(conn, "SELECT FilesDriveRootPath FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")))
+            Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM sysstats WHERE ResilNode=9009")))
+        End Using
+    End Sub
+
+End Class
