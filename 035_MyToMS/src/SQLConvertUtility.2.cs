@@ -35,7 +35,11 @@ namespace MyToMS
         /// <summary>
         /// Windows authentication
         /// </summary>
-        Windows
+        Windows,
+
+        // Other names the callers use for the same two modes: SQL Server logins, Windows logins.
+        SQL = Server, SQLAUTH = Server, Mixed = Server,
+        WINAUTH = Windows, Integrated = Windows
     }
 
     /// <summary>

@@ -438,7 +438,7 @@ namespace MyToMS
                     OnStatusChange("Creating New Database Login");
                     // Logins are server-level objects, so this step runs against master.
                     ConnectSQLServer(SQLDBToConnectToType.MASTER_DB);
-                    string dbTypeFile = ((m_cfg.DBDialect == ValvoVex.DMZ.Core.Messages.DBDialect.SQLServer)
+                    string dbTypeFile = ((m_cfg.DBDialect == DBDialectType.Default)
                         ? "SQLCreateLoginSQLServer.sql"
                         : "SQLCreateLoginAzureSQL.sql");
                     string createLoginU = TechBase.ReadEntireFile(Path.Combine(m_cfg.DataPath, dbTypeFile));
@@ -752,7 +752,7 @@ namespace MyToMS
                     OnStatusChange("Installing Microsoft OLE DB Driver for SQL Server");
                     FileInfo installer = new FileInfo(Path.Combine(Path.GetDirectoryName(
                         Assembly.GetExecutingAssembly().Location),
-                        ValvoVex.DMZ.Core.Win32.VersionUtility.Is64BitWindows() ? "msoledbsql_x64.msi" : "msoledbsql.msi"));
+                        VersionUtility.Is64BitWindows() ? "msoledbsql_x64.msi" : "msoledbsql.msi"));
                     if (installer.Exists)
                     {
                         Process p = new Process();
