@@ -469,7 +469,7 @@ Partial Public Class SILMachine
                         '	0	none
                         '	1	group admin
                         '	2	user admin 
-                        If Not ListUtility.InList(siGlobs.Arg02, {2, 1, 0}) Then
+                        If Not ListUtility.InList(siGlobs.Arg02, {"2", "1", "0"}) Then
                             'SECURITY
                             siGlobs.Arg02 = 2
                         End If
@@ -495,14 +495,14 @@ Partial Public Class SILMachine
                         '	1  = GROUP, 
                         '	2  = USER)
 
-                        If Not ListUtility.InList(siGlobs.Arg08, {2, 1, 0}) Then
+                        If Not ListUtility.InList(siGlobs.Arg08, {"2", "1", "0"}) Then
                             'SECURITY
                             siGlobs.Arg08 = 2
                         End If
 
                         ' Any Arg03 other than 4 or 19 returns "0" with error 2020, and nothing is
                         ' created. Arg08 has already been coerced to 0, 1 or 2 above.
-                        If ListUtility.InList(siGlobs.Arg03, {4, 19}) Then
+                        If ListUtility.InList(siGlobs.Arg03, {"4", "19"}) Then
                             ' Arg07 carries a folder ID and a path hash. They are split here and
                             ' turned into a SILFolder by FromID.
                             SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg07, strFolderID, strFolderIDAndPathHash)
@@ -532,7 +532,7 @@ Partial Public Class SILMachine
                         '	1	group admin
                         '	2	user admin 
 
-                        If Not ListUtility.InList(siGlobs.Arg03, {2, 1, 0}) Then
+                        If Not ListUtility.InList(siGlobs.Arg03, {"2", "1", "0"}) Then
                             'SECURITY
                             siGlobs.Arg03 = 2
                         End If

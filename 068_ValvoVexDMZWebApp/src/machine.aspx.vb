@@ -207,7 +207,7 @@ Partial Public Class SILMachine
                                     If siGlobs.objEngine.msgEngine.MsgMakeGuestFileValidationCode(accesscode, validpwd) = objGuestPackageInfo.ValidationCode Then
 
                                         ' Since the MY variables are loaded, check that the user still has access
-                                        siGlobs.objEngine.LogAuditLong(AuditLogActions.Security, siGlobs.OrgID,
+                                        siGlobs.objEngine.LogAuditLong(AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID,
                                                            String.Format("{0}:{1}", "Guest", objGuestPackageInfo.EmailAddr), "", "", objGuestPackageInfo.PkgID, "", "", "",
                                                            siGlobs.objUser.IPAddress, 0)
                                         ' The guest identity must be set before InsertSession, so
@@ -219,7 +219,7 @@ Partial Public Class SILMachine
                                         objGuestPackageInfo.SaveToSession()
 
                                     Else  ' password error
-                                        siGlobs.objEngine.LogAuditLong(AuditLogActions.Security, siGlobs.OrgID,
+                                        siGlobs.objEngine.LogAuditLong(AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID,
                                                                "Anonymous", "", "", objGuestPackageInfo.PkgID, "", "", "",
                                                                 siGlobs.objUser.IPAddress, 2025, , , , , "Incorrect password.")
                                         siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
@@ -231,7 +231,7 @@ Partial Public Class SILMachine
                                 Else
                                     'check failed for guest user
                                     '# check for error
-                                    siGlobs.objEngine.LogAuditLong(AuditLogActions.Security, siGlobs.OrgID,
+                                    siGlobs.objEngine.LogAuditLong(AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID,
                                                            "Anonymous", "", "", "", "", "", "",
                                                            siGlobs.objUser.IPAddress, 2976, , , , , siGlobs.objUser.ErrorDescription)
                                     siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
@@ -239,7 +239,7 @@ Partial Public Class SILMachine
                                     bReplyReady = True
                                 End If
                             Else ' Invalid Access Code
-                                siGlobs.objEngine.LogAuditLong(AuditLogActions.Security, siGlobs.OrgID,
+                                siGlobs.objEngine.LogAuditLong(AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID,
                                                                "Anonymous", "", "", "", "", "", "",
                                                                siGlobs.objUser.IPAddress, 2025, , , , , "Invalid package access code.")
                                 siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
@@ -348,7 +348,7 @@ Partial Public Class SILMachine
                                         '# Account is locked because password expired
                                         '# New user messages are handled by the arg11 "newuser" option
                                         If siGlobs.Arg11 = "newuser" _
-                                            AndAlso StrToBool(siGlobs.objWrap.GetValue("SELECT AllowPassChangeRequests FROM Institutions Where ID='" & Replace(siGlobs.OrgID, "'", "''") & "';", "AllowPassChangeRequests")) = False Then
+                                            AndAlso SILUtility.StrToBool(siGlobs.objWrap.GetValue("SELECT AllowPassChangeRequests FROM Institutions Where ID='" & Replace(siGlobs.OrgID, "'", "''") & "';", "AllowPassChangeRequests")) = False Then
                                             '# dmz web app could not redirect user to change password page since no link sent via email due to AllowPassChangeRequests=0
                                             objXMLDoc = MakeXMLReplySkeleton(siGlobs.objUser.ErrorCode, siGlobs.objI11N.GetMsg(20249))
                                         Else

@@ -31,7 +31,7 @@ namespace ValvoVex.DMZ.ClassLib
 
         public int Permission { get; private set; }
 
-        public int InstID { get; private set; }
+        public new int InstID { get; set; }
 
         /// <summary>The current organization's row (column name to text; missing columns give "").</summary>
         public SILDictionary<string, string> Inst => m_inst;

@@ -35,6 +35,14 @@ namespace ValvoVex.DMZ.ClassLib
         public string Opt01 => O(0);
         public string Opt02 => O(1);
         public string Opt03 => O(2);
+        public string Opt04 { get => O(3); set => m_opts[3] = value; }
+        public string Opt05 { get => O(4); set => m_opts[4] = value; }
+        public string Opt06 => O(5);
+        public string Opt07 { get => O(6); set => m_opts[6] = value; }
+        public string Opt08 => O(7);
+
+        /// <summary>Whether refused sign-ons of insecure FTP are recorded ("1", registry LogInsecureFTPFailedSignons).</summary>
+        public string LogInsecureFTPFailedSignons => Core.RegUtility.GetSILRegValueDef("LogInsecureFTPFailedSignons", "0");
 
         /// <summary>The transaction the caller asks for (signon, folderlist ...).</summary>
         public string Transaction { get; set; } = string.Empty;

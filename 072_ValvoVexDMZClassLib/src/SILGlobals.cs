@@ -149,5 +149,11 @@ namespace ValvoVex.DMZ.ClassLib
         {
             return System.Diagnostics.Stopwatch.GetTimestamp() * 1000.0 / System.Diagnostics.Stopwatch.Frequency;
         }
+
+        /// <summary>Processor seconds the process has used, for timing a request.</summary>
+        public double GetProcessCPUSecs()
+        {
+            return System.Diagnostics.Process.GetCurrentProcess().TotalProcessorTime.TotalSeconds;
+        }
     }
 }

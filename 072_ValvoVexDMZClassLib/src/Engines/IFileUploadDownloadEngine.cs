@@ -13,7 +13,7 @@ namespace ValvoVex.DMZ.ClassLib
         void ValidateDownload(string fileId, long logId, string hash, string agentBrand, string agentVersion);
     }
 
-    public class SILFileUploadDownloadEngine : SILSubEngine, IFileUploadDownloadEngine
+    public partial class SILFileUploadDownloadEngine : SILSubEngine, IFileUploadDownloadEngine
     {
         public const int ErrHashMismatch = 3601;
 

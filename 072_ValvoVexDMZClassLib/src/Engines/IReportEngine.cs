@@ -34,7 +34,7 @@ namespace ValvoVex.DMZ.ClassLib
         ReportBase GetReportFromXmlDocument(XmlDocument document);
     }
 
-    public class SILReportEngine : SILSubEngine, IReportEngine
+    public partial class SILReportEngine : SILSubEngine, IReportEngine
     {
         private readonly SILEngine m_engine;
         private readonly SILGlobals m_globs;

@@ -18,7 +18,7 @@ namespace ValvoVex.DMZ.ClassLib
         List<UserDto> UserGroupListMembers(string groupId, ref OutCollectionInfo collectionInfo, int pageNum, int perPage);
     }
 
-    public class SILUserGroupEngine : SILSubEngine, IUserGroupEngine
+    public partial class SILUserGroupEngine : SILSubEngine, IUserGroupEngine
     {
         private readonly SILEngine m_engine;
         private readonly SILGlobals m_globs;

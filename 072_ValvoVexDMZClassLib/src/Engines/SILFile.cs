@@ -5,7 +5,7 @@ using System.Globalization;
 namespace ValvoVex.DMZ.ClassLib
 {
     /// <summary>A file as the engines read it from the files table.</summary>
-    public class SILFile
+    public partial class SILFile
     {
         public string ID { get; set; }
         public string Name { get; set; }

@@ -5,7 +5,7 @@ using System.Globalization;
 namespace ValvoVex.DMZ.ClassLib
 {
     /// <summary>A folder as the engines read it from the folders table, with the current user's rights on it.</summary>
-    public class SILFolder
+    public partial class SILFolder
     {
         /// <summary>Folder types (folders.FolderType).</summary>
         public enum FolderTypes
@@ -50,6 +50,8 @@ namespace ValvoVex.DMZ.ClassLib
         public string SenderReminderTime { get; set; } = "0";
         public int RecipientReminderType { get; set; }
         public string RecipientReminderTime { get; set; } = "0";
+        public int NoDownloadNotificationType { get; set; }
+        public string NoDownloadNotificationTime { get; set; } = "0";
         public int PostUploadNotificationType { get; set; }
         public string ResponseTime { get; set; } = "0";
         public int HideHistory { get; set; }
@@ -120,6 +122,8 @@ namespace ValvoVex.DMZ.ClassLib
                 SenderReminderTime = I("SenderReminderTime").ToString(CultureInfo.InvariantCulture),
                 RecipientReminderType = I("RecipientReminderType"),
                 RecipientReminderTime = I("RecipientReminderTime").ToString(CultureInfo.InvariantCulture),
+                NoDownloadNotificationType = I("NoDownloadNotificationType"),
+                NoDownloadNotificationTime = I("NoDownloadNotificationTime").ToString(CultureInfo.InvariantCulture),
                 PostUploadNotificationType = I("DeliveryReceipt"),
                 HideHistory = I("HideHistory"),
                 Thumbnails = I("Thumbnail"),

@@ -16,7 +16,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// Drafts, and each recipient, in Inbox) has a msgboxes row naming the mailbox and whether it
     /// is new. Attachments are files (in the sender's attachment folder) listed in msgattachments.
     /// </summary>
-    public class SILMsgEngine : SILSubEngine, IMsgEngine
+    public partial class SILMsgEngine : SILSubEngine, IMsgEngine
     {
         private readonly SILEngine m_engine;
         private readonly SILGlobals m_globs;

@@ -43,7 +43,7 @@ namespace ValvoVex.DMZ.ClassLib
     public class SILGroupMsgRecipient : SILMsgRecipient { }
 
     /// <summary>A package body with markup made safe (XHTMLClean) unless it is plain text already.</summary>
-    public class CleanedMessage
+    public partial class CleanedMessage
     {
         public CleanedMessage(string text, bool clean)
         {

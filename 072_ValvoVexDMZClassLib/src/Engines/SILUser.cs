@@ -7,7 +7,7 @@ using ValvoVex.DMZ.Application.Contracts.Users.Enum;
 namespace ValvoVex.DMZ.ClassLib
 {
     /// <summary>A user account as the engines read it from the users table.</summary>
-    public class SILUser : UserDto
+    public partial class SILUser : UserDto
     {
         /// <summary>Secure-note default of new packages (1 = on).</summary>
         public int DefaultSecureNote { get; set; }

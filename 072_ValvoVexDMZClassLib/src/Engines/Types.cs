@@ -60,6 +60,9 @@ namespace ValvoVex.DMZ.ClassLib
     /// <summary>Constants of the stored data.</summary>
     public static class SILConstants
     {
+        /// <summary>Database command timeout (seconds) of the long machine transactions (bundle downloads).</summary>
+        public const int Rapid_SIL_Dialog_DBTimeout = 300;
+
         public enum Booleans
         {
             FALSE = 0,

@@ -1,0 +1,15 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Members the machine interface (068 SILMachine) calls that are not built yet: each one fails
+    /// plainly with NotSupportedException, which the dispatcher answers as an error.
+    /// </summary>
+    public partial class SILEngine
+    {
+        public object LogListNewItems(params object[] args) => throw new System.NotSupportedException("SILEngine.LogListNewItems is not built yet");
+
+        public object MailboxDelete(params object[] args) => throw new System.NotSupportedException("SILEngine.MailboxDelete is not built yet");
+
+        public object MailboxListXMLForUser(params object[] args) => throw new System.NotSupportedException("SILEngine.MailboxListXMLForUser is not built yet");
+    }
+}

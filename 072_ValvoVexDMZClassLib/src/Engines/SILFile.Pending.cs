@@ -1,0 +1,13 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Members the machine interface (068 SILMachine) calls that are not built yet: each one fails
+    /// plainly with NotSupportedException, which the dispatcher answers as an error.
+    /// </summary>
+    public partial class SILFile
+    {
+        public object MiscBitField(params object[] args) => throw new System.NotSupportedException("SILFile.MiscBitField is not built yet");
+
+        public object RepopGivenFile(params object[] args) => throw new System.NotSupportedException("SILFile.RepopGivenFile is not built yet");
+    }
+}

@@ -1,0 +1,11 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Members the machine interface (068 SILMachine) calls that are not built yet: each one fails
+    /// plainly with NotSupportedException, which the dispatcher answers as an error.
+    /// </summary>
+    public partial class SILFileUploadDownloadEngine
+    {
+        public object FileLocalPath(params object[] args) => throw new System.NotSupportedException("SILFileUploadDownloadEngine.FileLocalPath is not built yet");
+    }
+}

@@ -1,0 +1,65 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Members the machine interface (068 SILMachine) calls that are not built yet: each one fails
+    /// plainly with NotSupportedException, which the dispatcher answers as an error.
+    /// </summary>
+    public partial class SILFolderEngine
+    {
+        public object FolderAdd(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderAdd is not built yet");
+
+        public object FolderAddVirtualByPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderAddVirtualByPath is not built yet");
+
+        public object FolderBuildFolderPermsIfNeeded(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderBuildFolderPermsIfNeeded is not built yet");
+
+        public object FolderChangeMaintenanceSettings(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderChangeMaintenanceSettings is not built yet");
+
+        public object FolderChangeSetting(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderChangeSetting is not built yet");
+
+        public object FolderCheckAddRootAS2Folder(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderCheckAddRootAS2Folder is not built yet");
+
+        public object FolderFileList(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileList is not built yet");
+
+        public object FolderFileListDelete(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileListDelete is not built yet");
+
+        public object FolderFindFiles(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFiles is not built yet");
+
+        public object FolderFindFilesInWildcardPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFilesInWildcardPath is not built yet");
+
+        public object FolderGetDetailsXml(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetDetailsXml is not built yet");
+
+        public object FolderGetRelationship(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetRelationship is not built yet");
+
+        public object FolderGetSetting(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetSetting is not built yet");
+
+        public object FolderGroupListXml(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGroupListXml is not built yet");
+
+        public object FolderListAllForType(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListAllForType is not built yet");
+
+        public object FolderListFilesAny(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesAny is not built yet");
+
+        public object FolderListFilesInShort(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesInShort is not built yet");
+
+        public object FolderListNewUploads(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListNewUploads is not built yet");
+
+        public object FolderListNewWebPosts(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListNewWebPosts is not built yet");
+
+        public object FolderListRecursive(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListRecursive is not built yet");
+
+        public object FolderListUploadAllowedQuickXML(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListUploadAllowedQuickXML is not built yet");
+
+        public object FolderRelativePathToID(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRelativePathToID is not built yet");
+
+        public object FolderRename(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRename is not built yet");
+
+        public object FolderUserAdd(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserAdd is not built yet");
+
+        public object FolderUserDelete(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserDelete is not built yet");
+
+        public object FolderUserListXml(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserListXml is not built yet");
+
+        public object FolderUserNiceXMLRelationship(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserNiceXMLRelationship is not built yet");
+
+        public object FolderViewFiles(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderViewFiles is not built yet");
+    }
+}

@@ -1,0 +1,37 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// A guest's package (guest sign-on with a package access code). Not built yet: the guest
+    /// access pages and transactions come with the browser interface; each member fails plainly.
+    /// </summary>
+    public class SILGuestPackageInfo
+    {
+        public SILGuestPackageInfo(SILGlobals globs)
+        {
+        }
+
+        public object LoadPackageInfoFromAccessCode(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.LoadPackageInfoFromAccessCode is not built yet");
+
+        public object LoadFromSession(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.LoadFromSession is not built yet");
+
+        public object SaveToSession(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.SaveToSession is not built yet");
+
+        public object ToXMLString(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.ToXMLString is not built yet");
+
+        public object InstID(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.InstID is not built yet");
+
+        public object EmailAddr(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.EmailAddr is not built yet");
+
+        public object PkgID(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.PkgID is not built yet");
+
+        public object ValidationCode(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.ValidationCode is not built yet");
+
+        public object AccessCode(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.AccessCode is not built yet");
+    }
+
+    /// <summary>Recipients of a package being posted (msgpost). Not built yet; each member fails plainly.</summary>
+    public class SILMsgRecipientList
+    {
+        public object ToXMLString(params object[] args) => throw new System.NotSupportedException("SILMsgRecipientList.ToXMLString is not built yet");
+    }
+}

@@ -1,0 +1,33 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Members the machine interface (068 SILMachine) calls that are not built yet: each one fails
+    /// plainly with NotSupportedException, which the dispatcher answers as an error.
+    /// </summary>
+    public partial class SILOrgEngine
+    {
+        public object InstChangeMOTD(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeMOTD is not built yet");
+
+        public object InstChangeScheme(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeScheme is not built yet");
+
+        public object InstChangeSettings(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeSettings is not built yet");
+
+        public object InstDefaultID(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstDefaultID is not built yet");
+
+        public object InstDeleteHostAccess(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstDeleteHostAccess is not built yet");
+
+        public object InstGetDefaultInstSecInfo(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetDefaultInstSecInfo is not built yet");
+
+        public object InstGetIDFromHostname(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetIDFromHostname is not built yet");
+
+        public object InstGetInstPublicInfoXML(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetInstPublicInfoXML is not built yet");
+
+        public object InstGetSAMLEntitiesXML(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetSAMLEntitiesXML is not built yet");
+
+        public object InstListHostAccess(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstListHostAccess is not built yet");
+
+        public object InstListQuick(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstListQuick is not built yet");
+
+        public object InstSwapHostAccess(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstSwapHostAccess is not built yet");
+    }
+}

@@ -1,0 +1,15 @@
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// Members the machine interface (068 SILMachine) calls that are not built yet: each one fails
+    /// plainly with NotSupportedException, which the dispatcher answers as an error.
+    /// </summary>
+    public partial class SILReportEngine
+    {
+        public object ReportNameToId(params object[] args) => throw new System.NotSupportedException("SILReportEngine.ReportNameToId is not built yet");
+
+        public object ReportRun(params object[] args) => throw new System.NotSupportedException("SILReportEngine.ReportRun is not built yet");
+
+        public object ReportRunCustom(params object[] args) => throw new System.NotSupportedException("SILReportEngine.ReportRunCustom is not built yet");
+    }
+}

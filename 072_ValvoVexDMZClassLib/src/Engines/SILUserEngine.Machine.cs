@@ -1,0 +1,111 @@
+using System.Collections.Generic;
+using System.Data;
+using System.Linq;
+using System.Text;
+using ValvoVex.DMZ.Application.Contracts.Groups;
+using ValvoVex.DMZ.Application.Contracts.Result;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>User transactions of the machine interface.</summary>
+    public partial class SILUserEngine
+    {
+        /// <summary>The user ID (Username) of a login name in the current organization, or "".</summary>
+        public string UserLoginNameToUsername(string loginName)
+        {
+            Engine.ClearError();
+            return Value("SELECT Username FROM users WHERE LoginName=@l AND InstID=@i AND Deleted=0", P("@l", loginName ?? string.Empty, "@i", User.InstID));
+        }
+
+        /// <summary>
+        /// The users an administrator may list, as &lt;User&gt; elements: those of the permission
+        /// kind ("all" for any) whose login name, first or last name contain the searches.
+        /// </summary>
+        public string UserListXml(string kind, string search, string firstName, string lastName, string reserved, string reserved2,
+            string reserved3, string orgId)
+        {
+            string permission = kind == null || kind == "all" ? string.Empty : kind;
+            IEnumerable<SILUser> users = UserList(new OutCollectionInfo(), 1, System.Math.Max(User.UserListLength, 1), "LoginName", true, string.Empty,
+                permission, string.Empty, string.Empty, string.Empty, false, orgId, search, string.Join(" ", new[] { firstName, lastName }.Where(n => !string.IsNullOrEmpty(n))),
+                string.Empty, false);
+            return users == null ? string.Empty : string.Concat(users.Select(u => UserXml(u, false)));
+        }
+
+        /// <summary>The user (one the current user may see) as a &lt;User&gt; element.</summary>
+        public string UserGetDetailsXml(string userId, bool withSettings)
+        {
+            SILUser u = UserGetDetails(userId, true, false);
+            return u == null ? string.Empty : UserXml(u, withSettings);
+        }
+
+        private static string UserXml(SILUser u, bool withSettings)
+        {
+            var sb = new StringBuilder();
+            SILUtility.StartTag(sb, "User");
+            SILUtility.MakeTag(sb, "Username", u.ID);
+            SILUtility.MakeTag(sb, "InstID", u.OrgID);
+            SILUtility.MakeTag(sb, "LoginName", u.LoginName);
+            SILUtility.MakeTag(sb, "RealName", u.Realname);
+            SILUtility.MakeTag(sb, "Email", u.Email);
+            SILUtility.MakeTag(sb, "Permission", (int)u.Permission);
+            SILUtility.MakeTag(sb, "Status", u.Status);
+            if (withSettings)
+            {
+                SILUtility.MakeTag(sb, "Notes", u.Notes);
+                SILUtility.MakeTag(sb, "HomeFolderID", u.HomeFolderID);
+                SILUtility.MakeTag(sb, "MustChangePassword", u.MustChangePassword);
+                SILUtility.MakeTag(sb, "Language", u.Language);
+            }
+            SILUtility.EndTag(sb, "User");
+            return sb.ToString();
+        }
+
+        /// <summary>Adds the user to the group of the current organization (by its ID or its name).</summary>
+        public bool UserGroupMemberAdd(string group, string userId, bool audit)
+        {
+            string groupId = long.TryParse(group, out _) ? group : Engine.userGroupEngine.UserGroupNameToID(group);
+            return UserGroupMemberAdd(groupId, userId);
+        }
+    }
+
+    /// <summary>Group transactions of the machine interface.</summary>
+    public partial class SILUserGroupEngine
+    {
+        /// <summary>The ID of the group of that name in the current organization, or "0".</summary>
+        public string UserGroupNameToID(string name)
+        {
+            Engine.ClearError();
+            string id = Value("SELECT ID FROM groups WHERE Name=@n AND InstID=@i", P("@n", name ?? string.Empty, "@i", User.InstID));
+            return id == string.Empty ? "0" : id;
+        }
+
+        /// <summary>The groups of the organization whose names contain the mask, as &lt;Group&gt; elements.</summary>
+        public string UserGroupListXml(string nameMask, string reserved, string reserved2, string reserved3, string reserved4, string kind, string orgId)
+        {
+            var info = new OutCollectionInfo();
+            List<GroupDto> groups = UserGroupList(ref info, 1, 100000, "Name", true, nameMask, string.Empty, string.Empty);
+            if (groups == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            foreach (GroupDto g in groups)
+            {
+                SILUtility.StartTag(sb, "Group");
+                SILUtility.MakeTag(sb, "ID", g.ID);
+                SILUtility.MakeTag(sb, "InstID", g.InstID);
+                SILUtility.MakeTag(sb, "Name", g.Name);
+                SILUtility.MakeTag(sb, "Description", g.Description);
+                SILUtility.EndTag(sb, "Group");
+            }
+            return sb.ToString();
+        }
+    }
+}
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    public partial class SILUser
+    {
+        /// <summary>The user's organization (the users row's InstID).</summary>
+        public int InstID => OrgID;
+    }
+}
