@@ -89,5 +89,20 @@ namespace ReportErrors.Tests
             Assert.Equal("run 2 log", File.ReadAllText(Path.Combine(LogsDir, task + ".Log")));
             foreach (var f in Directory.GetFiles(LogsDir, task + ".*")) File.Delete(f);
         }
+
+        [Fact]
+        public void ReportErrors_TheTamperCheckReportGoesOutUnderItsOwnSubject_WithTheErrorFileAsTheBody()
+        {
+            Prepare();
+            foreach (var f in Directory.GetFiles(LogsDir, "tampercheck.*")) File.Delete(f);
+            var before = Directory.Exists(MailDir) ? Directory.GetFiles(MailDir) : new string[0];
+            Run("tampercheck", "Breaks found in org 7.", "tamper log");
+
+            string mail = Text(Assert.Single(Directory.GetFiles(MailDir).Except(before).Select(File.ReadAllText),
+                m => m.Contains("Subject: Break(s) detected in ValvoVex Transfer tamper-evident log files")));
+            Assert.Contains("Breaks found in org 7.", mail);
+            Assert.DoesNotContain("schedule task", mail);
+            foreach (var f in Directory.GetFiles(LogsDir, "tampercheck.*")) File.Delete(f);
+        }
     }
 }
