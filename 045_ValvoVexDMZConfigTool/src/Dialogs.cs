@@ -14,7 +14,7 @@ namespace ValvoVex.DMZ.ConfigTool
     /// </summary>
     public class EditorDialog : Form
     {
-        private readonly TableLayoutPanel m_Fields = new TableLayoutPanel { ColumnCount = 2, AutoSize = true, Dock = DockStyle.Top, Padding = new Padding(8) };
+        private readonly TableLayoutPanel m_Fields = new TableLayoutPanel { ColumnCount = 2, AutoSize = true, Padding = new Padding(8) };
         protected readonly Button btnOK = new Button { Text = "OK", DialogResult = DialogResult.None };
         protected readonly Button btnCancel = new Button { Text = "Cancel", DialogResult = DialogResult.Cancel };
 
@@ -23,13 +23,14 @@ namespace ValvoVex.DMZ.ConfigTool
             FormBorderStyle = FormBorderStyle.FixedDialog;
             StartPosition = FormStartPosition.CenterParent;
             MaximizeBox = MinimizeBox = false;
-            AutoSize = true;
-            AutoSizeMode = AutoSizeMode.GrowAndShrink;
-            var buttons = new FlowLayoutPanel { FlowDirection = FlowDirection.RightToLeft, Dock = DockStyle.Bottom, AutoSize = true, Padding = new Padding(8) };
-            buttons.Controls.Add(btnCancel);
+            var content = new FlowLayoutPanel { FlowDirection = FlowDirection.TopDown, AutoSize = true, WrapContents = false };
+            var buttons = new FlowLayoutPanel { AutoSize = true, Padding = new Padding(8) };
             buttons.Controls.Add(btnOK);
-            Controls.Add(m_Fields);
-            Controls.Add(buttons);
+            buttons.Controls.Add(btnCancel);
+            content.Controls.Add(m_Fields);
+            content.Controls.Add(buttons);
+            Controls.Add(content);
+            Load += (s, e) => ClientSize = content.PreferredSize;
             AcceptButton = btnOK;
             CancelButton = btnCancel;
             btnOK.Click += (s, e) =>
