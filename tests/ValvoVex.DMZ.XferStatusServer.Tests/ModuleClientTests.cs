@@ -1,0 +1,103 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Net.Sockets;
+using System.Threading;
+using AutoMapper;
+using Microsoft.Win32;
+using ValvoVex.DMZ.Application.Contracts.TransferStatus;
+using ValvoVex.DMZ.ClassLib;
+using ValvoVex.DMZ.Core;
+using Xunit;
+using ValvoVex.DMZ.Application;
+using ValvoVex.DMZ.Application.TransferStatus.Service;
+using TransferStatusEnum = ValvoVex.DMZ.Application.Contracts.TransferStatus.TransferStatusEnum;
+using TransferDirectionEnum = ValvoVex.DMZ.Application.Contracts.Common.TransferDirectionEnum;
+
+namespace ValvoVex.DMZ.XferStatusServer.Tests
+{
+    /// <summary>
+    /// The status server runs as a service under mono-service. The transfer modules' own client
+    /// (005 ActiveTransfersUpdateService) posts transfers, and 005's TransferStatusService reads
+    /// them back. Mono keeps performance counter categories per process, so the service has none:
+    /// each start and end is recorded and then answered with an internal error, which the
+    /// modules' client catches and carries on from.
+    /// </summary>
+    [Collection("XferStatusServer")]
+    public class ModuleClientTests
+    {
+        private const int OrgId = 9102;
+        private const string Dir = "/tmp/vvxferstatustest";
+        private static readonly string ServiceExe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
+            "../../../../044_ValvoVexDMZXferStatusServer/src/bin/Debug/ValvoVex.DMZ.XferStatusServer.exe"));
+
+        private class ListLogger : ILogger
+        {
+            public LogLev Level { get; set; } = LogLev.AllDebug;
+            public void LogMessage(LogLev level, string message) { }
+        }
+
+        private static bool Listening(int port)
+        {
+            try { using (new TcpClient("127.0.0.1", port)) return true; }
+            catch (SocketException) { return false; }
+        }
+
+        [Fact]
+        public void ModulesPostTransfersAndTheStatusPageReadsThemBack()
+        {
+            string orgKey = @"SOFTWARE\Standard Networks\siLock\Institutions\" + OrgId;
+            Registry.LocalMachine.CreateSubKey(orgKey).Close();
+            Directory.CreateDirectory(Dir);
+            string lockFile = Dir + "/xferstatus.lock";
+            File.Delete(lockFile);
+            var service = Process.Start(new ProcessStartInfo("/usr/bin/mono-service",
+                $"--no-daemon -l:{lockFile} -d:{Path.GetDirectoryName(ServiceExe)} {ServiceExe}") { UseShellExecute = false });
+            try
+            {
+                for (int i = 0; i < 80 && !(Listening(3491) && Listening(3492)); i++) Thread.Sleep(250);
+
+                Mapper.Reset();
+                Mapper.Initialize(cfg => cfg.AddProfile<HandlerModelsMappingConfiguration>());
+                var globals = new SILGlobals();
+                globals.InitGlobals(new ListLogger());
+                var logger = new ListLogger();
+
+                var upload = new ActiveTransfersUpdateService(globals.objI11N, logger);
+                upload.Init(out long uploadId, 0, TransferDirectionEnum.Upload, OrgId, "u1", "carol", "Carol Real", "127.0.0.1",
+                    DateTime.Now, 0, 1000, "f1", "notes.txt", "d1", "/Home/carol", 1, "test", "1", TransferModuleEnum.Ssh);
+                Assert.NotEqual(0, uploadId);
+                upload.Update(uploadId, 600);
+                upload.End(uploadId, DateTime.Now, 0, "OK", true);
+
+                var download = new ActiveTransfersUpdateService(globals.objI11N, logger);
+                download.Init(out long downloadId, 0, TransferDirectionEnum.Download, OrgId, "u2", "dave", "Dave Real", "127.0.0.1",
+                    DateTime.Now, 0, 5000, "f2", "big.iso", "d2", "/Home/dave", 1, "test", "1", TransferModuleEnum.Http);
+
+                var result = new TransferStatusService(globals.objI11N, logger).Get(new GetTransferStatusListRequest(1, 25)
+                {
+                    RecentlyCompletedPeriod = 600, StatusDistributionPeriod = 600, SortField = "UserLoginName", SortDirection = "asc"
+                }, OrgId);
+
+                Assert.True(result.IsSuccessful);
+                var statuses = result.TransferStatuses.ToList();
+                Assert.Equal(new[] { "carol", "dave" }, statuses.Select(s => s.UserLoginName).ToArray());
+                Assert.Equal(TransferStatusEnum.Completed, statuses[0].TransferStatus);
+                Assert.Equal(1000, statuses[0].CurrentBytes);
+                Assert.NotNull(statuses[0].TimeEnded);
+                Assert.Equal(TransferStatusEnum.Active, statuses[1].TransferStatus);
+                Assert.Equal(TransferModuleEnum.Http, statuses[1].ModuleName);
+                Assert.Equal(1, result.StatusDistribution.Completed);
+                Assert.Equal(1, result.StatusDistribution.Active);
+            }
+            finally
+            {
+                if (File.Exists(lockFile))
+                    Process.Start("/bin/kill", File.ReadAllText(lockFile).Trim()).WaitForExit();
+                if (!service.WaitForExit(15000)) service.Kill();
+                Registry.LocalMachine.DeleteSubKey(orgKey, false);
+            }
+        }
+    }
+}
