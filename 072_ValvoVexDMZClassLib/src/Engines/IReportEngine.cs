@@ -95,7 +95,7 @@ namespace ValvoVex.DMZ.ClassLib
             long id = Insert("reports", new Dictionary<string, object>
             {
                 { "InstID", inst }, { "ReportCategory", (int)category }, { "ReportType", (int)type }, { "ReportTitle", title },
-                { "SaveInFolder", report.SaveInFolder }, { "Schedule", int.TryParse(report.Schedule, out int sched) ? sched : 0 }, { "Definition", report.XMLIdentity(true) },
+                { "SaveInFolder", report.SaveInFolder }, { "Schedule", report.Schedule ?? string.Empty }, { "Definition", report.XMLIdentity(true) },
                 { "CreateUsername", User.Username }, { "CreateStamp", DateTime.Now }, { "LastChangeStamp", DateTime.Now },
             });
             return id > 0 ? (int)id : -1;
