@@ -178,6 +178,27 @@ namespace ValvoVex.DMZ.Application.Tests
         }
 
         [Fact]
+        public void FolderMaintenance_AppliedToSubfolders_AndFolderListFindsThemByName()
+        {
+            var s = new Server();
+            int ws = s.AddWorkspace("Archive");
+            var details = new GetFolderDetailsHandler(s.Engine.folderEngine, s.Engine);
+            var sub = new FolderAddHandler(details, s.Engine.folderEngine, s.Engine, s.Globs.objI11N).Handle(new FolderAddRequest(ws) { Name = "Old" });
+            var updated = new ValvoVex.DMZ.Application.Folders.Settings.UpdateFolderMaintenanceSettingsHandler(s.Engine.folderEngine, s.Engine, s.Globs.objI11N).Handle(new UpdateFolderMaintenanceRequest
+            {
+                Id = ws, ApplyToSubfolders = true, DisplayNewFilesForDays = 3,
+                FolderCleanup = new FolderCleanup { IsCleanupEnabled = true, DeleteOldFilesAfterDays = 30, DeleteEmptySubfoldersAfterDays = 7 },
+            });
+            Assert.True(updated.IsSuccessful, updated.Error?.Description);
+            Assert.Equal(30, details.Handle(new FolderRequest { Id = sub.Folder.Id }).Folder.CleanTimeDays);
+
+            var list = new GetFolderListHandler(s.Engine.folderEngine, s.Engine, new Contacts.ContactListHandler(s.Engine.userEngine, s.Engine, s.Globs.objUser))
+                .Handle(new GetFolderListRequest { Page = 1, PerPage = 10, Name = "Old" });
+            Assert.True(list.IsSuccessful, list.Error?.Description);
+            Assert.Equal(new[] { sub.Folder.Id }, list.Folders.Select(f => f.Id));
+        }
+
+        [Fact]
         public void FolderRights_EndUserSeesASharedFolderOnly()
         {
             var s = new Server();
