@@ -5,7 +5,6 @@ using System.Linq;
 using System.Net.Sockets;
 using System.Threading;
 using AutoMapper;
-using Microsoft.Win32;
 using ValvoVex.DMZ.Application.Contracts.TransferStatus;
 using ValvoVex.DMZ.ClassLib;
 using ValvoVex.DMZ.Core;
@@ -47,13 +46,22 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
         [Fact]
         public void ModulesPostTransfersAndTheStatusPageReadsThemBack()
         {
-            string orgKey = @"SOFTWARE\Standard Networks\siLock\Institutions\" + OrgId;
-            Registry.LocalMachine.CreateSubKey(orgKey).Close();
-            Directory.CreateDirectory(Dir);
+            // The service gets a registry of its own (Mono keeps each key as a folder, values in
+            // values.xml): its log folder, and the organization list the installer writes, from
+            // which the per-organization counters are made.
+            string registry = Dir + "/registry";
+            if (Directory.Exists(registry)) Directory.Delete(registry, true);
+            string silRoot = registry + "/LocalMachine/software/standard networks/silock";
+            Directory.CreateDirectory(silRoot + "/institutions/" + OrgId);
+            Directory.CreateDirectory(Dir + "/logs");
+            File.WriteAllText(silRoot + "/values.xml",
+                "<values>\n<value name=\"LogsBaseDir\" type=\"string\">" + Dir + "/logs</value>\n</values>\n");
             string lockFile = Dir + "/xferstatus.lock";
             File.Delete(lockFile);
-            var service = Process.Start(new ProcessStartInfo("/usr/bin/mono-service",
-                $"--no-daemon -l:{lockFile} -d:{Path.GetDirectoryName(ServiceExe)} {ServiceExe}") { UseShellExecute = false });
+            var start = new ProcessStartInfo("/usr/bin/mono-service",
+                $"--no-daemon -l:{lockFile} -d:{Path.GetDirectoryName(ServiceExe)} {ServiceExe}") { UseShellExecute = false };
+            start.EnvironmentVariables["MONO_REGISTRY_PATH"] = registry;
+            var service = Process.Start(start);
             try
             {
                 for (int i = 0; i < 80 && !(Listening(3491) && Listening(3492)); i++) Thread.Sleep(250);
@@ -96,7 +104,6 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
                 if (File.Exists(lockFile))
                     Process.Start("/bin/kill", File.ReadAllText(lockFile).Trim()).WaitForExit();
                 if (!service.WaitForExit(15000)) service.Kill();
-                Registry.LocalMachine.DeleteSubKey(orgKey, false);
             }
         }
     }
