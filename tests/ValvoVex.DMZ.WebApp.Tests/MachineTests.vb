@@ -1,0 +1,194 @@
+Imports System.Diagnostics
+Imports System.Net
+Imports System.Reflection
+Imports System.Runtime.InteropServices
+Imports System.Web
+Imports ValvoVex.DMZ.ClassLib
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' An organization in the server's database (DSN of the registry, as the site uses) with an
+''' administrator, a workspace folder holding one file, and a group; made once per test run.
+''' </summary>
+Public Class SiteData
+    <DllImport(CryptoEngineName.Library, CallingConvention:=CallingConvention.Cdecl)>
+    Private Shared Function StandInSetLicensed(licensed As Integer) As Integer
+    End Function
+
+    Public Const Password As String = "Passw0rd!x"
+    Public ReadOnly OrgId As Integer
+    Public ReadOnly Login As String
+    Public ReadOnly UserId As String
+    Public ReadOnly FolderPath As String
+    Public ReadOnly FileId As String
+    Public ReadOnly KeptFileId As String
+    Public ReadOnly GroupName As String
+
+    Public Sub New()
+        ' The organization key of a new organization needs the crypto engine: the test's own call
+        ' into the engine's stand-in moves it past its licence check.
+        Assert.Equal(0, StandInSetLicensed(1))
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.True(g.DBConnected())
+        g.objUser.ActAsAutomation(0)
+        Dim tag = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim pass = "Pass-" & tag
+        OrgId = g.objEngine.orgEngine.InstAdd("WebApp org " & tag, pass, pass, "tests")
+        Assert.True(OrgId > 0, g.objEngine.ErrorDescription)
+        g.objUser.ActAsAutomation(OrgId)
+        Login = "web" & tag
+        Dim id = "", s = "", b = False
+        Assert.True(g.objEngine.userEngine.UserAdd(Login, id, Password, Password, "0", OrgId, "Web " & tag, Login & "@example.com",
+            "1", 30, "", "", "", s, s, s, b, s, b, b, 0, 0, s, s), g.objEngine.ErrorDescription)
+        UserId = id
+        Assert.True(g.objUser.ActAsUser(UserId))
+        Dim root = g.objEngine.folderEngine.FolderAddRoot()
+        Dim newId = 0, type = 50, parentNumber = 0, inherit = 0, path = "", mail = "", parent = root
+        Dim b1 = True, b2 = False, b3 = False, b4 = False
+        Dim ws = g.objEngine.folderEngine.FolderAdd("Projects", newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Assert.True(ws > 0, g.objEngine.ErrorDescription)
+        FolderPath = g.objWrap.GetValue("SELECT FolderPath FROM folders WHERE ID=" & ws, "FolderPath")
+        FileId = AddFile(g, ws, "plan.txt")
+        KeptFileId = AddFile(g, ws, "kept.txt")
+        GroupName = "Team " & tag
+        Dim groupId = "", vendor = "", desc = "testers"
+        Assert.True(g.objEngine.userGroupEngine.UserGroupAdd(GroupName, desc, groupId, vendor), g.objEngine.ErrorDescription)
+        g.CleanupVariables()
+    End Sub
+
+    Private Function AddFile(g As SILGlobals, folderId As Integer, name As String) As String
+        Dim id = g.objEngine.fileEngine.FileMakeNewID()
+        Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO files (ID, InstID, FolderID, Name, OriginalFilename, FileSize, Deleted, UploadStamp, UploadUsername) VALUES (@id, @i, @f, @n, @n, 5, 0, NOW(), @u)",
+            New Dictionary(Of String, Object) From {{"@id", id}, {"@i", OrgId}, {"@f", folderId}, {"@n", name}, {"@u", UserId}}))
+        Return id
+    End Function
+End Class
+
+''' <summary>
+''' The licence check that guards every machine transaction answering yes: the test's own stand-in,
+''' installed by the test into the globals of its own request (no key is made).
+''' </summary>
+Friend Class LicensedForTest
+    Inherits SILUtility
+
+    Public Sub New(globs As SILGlobals)
+        MyBase.New(globs)
+    End Sub
+
+    Public Overrides Function FeatureIsValid(feature As Integer, ByRef serial As String) As Boolean
+        Return True
+    End Function
+End Class
+
+Public Class MachineTransactionTests
+    Implements IClassFixture(Of SiteData)
+
+    Private ReadOnly m_data As SiteData
+
+    Public Sub New(data As SiteData)
+        m_data = data
+    End Sub
+
+    ''' <summary>
+    ''' Runs one machine.aspx request in this process, signed on with the test user, behind the
+    ''' licence check (the test's stand-in); returns the reply document.
+    ''' </summary>
+    Private Function Machine(transaction As String, Optional password As String = SiteData.Password, Optional licensed As Boolean = True,
+                             Optional args As String() = Nothing) As XmlDocument
+        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
+                    "&password=" & HttpUtility.UrlEncode(password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
+        If args IsNot Nothing Then
+            For i = 0 To args.Length - 1
+                query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
+            Next
+        End If
+        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
+        Dim globs As New SILGlobals()
+        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
+        If licensed Then
+            GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
+        End If
+        Dim m As New SILMachine()
+        GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
+        m.MachineMain()
+        Dim doc As New XmlDocument()
+        doc.LoadXml(m.XMLResult)
+        Return doc
+    End Function
+
+    Private Shared Function Code(doc As XmlDocument) As String
+        Return doc.SelectSingleNode("/siLockResponse/ErrorCode").InnerText
+    End Function
+
+    <Fact>
+    Public Sub Gate_RefusesEveryTransactionWithoutALicence()
+        Dim reply = Machine("folderlist", licensed:=False)
+        Assert.Equal("3400", Code(reply))
+        Assert.Null(reply.SelectSingleNode("/siLockResponse/Payload/Folder"))
+    End Sub
+
+    <Fact>
+    Public Sub Signon_GivesTheUser_AndAWrongPasswordIsRefused()
+        Dim reply = Machine("signon")
+        Assert.Equal("0", Code(reply))
+        Assert.Equal(m_data.Login, reply.SelectSingleNode("//Payload/user/UserLoginName").InnerText)
+        Assert.Equal(CStr(m_data.OrgId), reply.SelectSingleNode("//Payload/user/InstID").InnerText)
+
+        Assert.Equal("2025", Code(Machine("signon", password:="wrong")))
+        Assert.Equal("2025", Code(Machine("folderlist", password:="wrong")))
+    End Sub
+
+    <Fact>
+    Public Sub Folders_ListedAndTheirFiles()
+        Dim list = Machine("folderlist")
+        Assert.Equal("0", Code(list))
+        Assert.Contains(m_data.FolderPath, list.SelectNodes("//Payload/Folder/FolderPath").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+
+        Dim files = Machine("folderlistfilesin", args:={m_data.FolderPath})
+        Assert.Equal("0", Code(files))
+        Assert.Contains(m_data.KeptFileId, files.SelectNodes("//Payload/File/ID").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+
+        Assert.Equal("2850", Code(Machine("folderlistfilesin", args:={"/no/such/folder"})))
+    End Sub
+
+    <Fact>
+    Public Sub Files_DetailsByPath_RenameAndDelete()
+        Dim details = Machine("filepathtodetails", args:={m_data.FolderPath & "/plan.txt"})
+        Assert.Equal("0", Code(details))
+        Assert.Equal(m_data.FileId, details.SelectSingleNode("//Payload/File/ID").InnerText)
+
+        Dim folderId = details.SelectSingleNode("//Payload/File/FolderID").InnerText
+        Assert.Equal("0", Code(Machine("filerename", args:={m_data.FileId, folderId, "plan2.txt"})))
+        Assert.Equal("plan2.txt", Machine("filegetdetails", args:={m_data.FileId}).SelectSingleNode("//Payload/File/OriginalFilename").InnerText)
+
+        Assert.Equal("0", Code(Machine("filedelete", args:={m_data.FileId, folderId})))
+        Assert.Equal("2058", Code(Machine("filegetdetails", args:={m_data.FileId})))
+    End Sub
+
+    <Fact>
+    Public Sub Users_ByLoginNameAndListed()
+        Assert.Equal(m_data.UserId, Machine("userloginnametousername", args:={m_data.Login}).SelectSingleNode("//Payload").InnerText)
+        Dim list = Machine("userlist")
+        Assert.Equal("0", Code(list))
+        Assert.Contains(m_data.Login, list.SelectNodes("//Payload/User/LoginName").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+    End Sub
+
+    <Fact>
+    Public Sub Groups_ByNameAndListed()
+        Dim list = Machine("usergrouplist")
+        Assert.Equal("0", Code(list))
+        Assert.Contains(m_data.GroupName, list.SelectNodes("//Payload/Group/Name").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+        Assert.NotEqual("0", Machine("usergroupnametoid", args:={m_data.GroupName}).SelectSingleNode("//Payload").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub Licence_StateSaysNotLicensed()
+        ' Behind the gate the licence check transaction reads the licence itself: there is none.
+        Dim reply = Machine("liccheck")
+        Assert.Equal("0", Code(reply))
+        Assert.Equal("0", reply.SelectSingleNode("//Payload/License/Licensed").InnerText)
+    End Sub
+End Class

@@ -1,0 +1,52 @@
+Imports System.Diagnostics
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+
+''' <summary>The site (068's src/ folder) served by the IIS stand-in stubs/AspNetHost on a loopback port.</summary>
+Public Class SiteTests
+    Private Shared Function RepoRoot() As String
+        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until File.Exists(Path.Combine(dir.FullName, "Security.sln"))
+            dir = dir.Parent
+        Loop
+        Return dir.FullName
+    End Function
+
+    Private Shared Function Post(port As Integer, body As String) As XmlDocument
+        Using client As New WebClient()
+            client.Headers(HttpRequestHeader.ContentType) = "text/xml"
+            Dim doc As New XmlDocument()
+            doc.LoadXml(client.UploadString($"http://127.0.0.1:{port}/machine.aspx", "<?xml version=""1.0""?><silockrequest>" & body & "<agentbrand>ValvoVex API</agentbrand></silockrequest>"))
+            Return doc
+        End Using
+    End Function
+
+    Private Shared Function Code(doc As XmlDocument) As String
+        Return doc.SelectSingleNode("/siLockResponse/ErrorCode").InnerText
+    End Function
+
+    <Fact>
+    Public Sub Site_AnswersMachineTransactions_ThroughTheHost()
+        Dim root = RepoRoot()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Dim host = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(root, "stubs/AspNetHost/bin/Debug/AspNetHost.exe")}"" {port} ""{Path.Combine(root, "068_ValvoVexDMZWebApp/src")}""") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Try
+            Assert.StartsWith("Serving", host.StandardOutput.ReadLine())
+            ' A pre-sign-on transaction: the server wakes up on its database.
+            Assert.Equal("0", Code(Post(port, "<transaction>wakeup</transaction>")))
+            ' A transaction that local callers make without signing on reaches the dispatcher,
+            ' whose licence check refuses it: there is no licence.
+            Assert.Equal("3400", Code(Post(port, "<transaction>usercheck</transaction><username>nobody</username>")))
+            ' An unknown login name is refused at sign-on.
+            Assert.Equal("2025", Code(Post(port, "<transaction>signon</transaction><username>nobody-" & Guid.NewGuid().ToString("N") & "</username><password>x</password>")))
+        Finally
+            host.Kill()
+            host.WaitForExit()
+        End Try
+    End Sub
+End Class
