@@ -58,6 +58,14 @@ namespace ValvoVex.DMZ.ClassLib
         public const int FTYPE_MAILBOX = 25;
         public const int FTYPE_ORGROOT = 99;
         public const int FTYPE_DRAFT = 26;
+        // Types of the folder model 010 EmailNotify notifies in; no stored data in the tree fixes
+        // their numbers, so they take free ones.
+        public const int MyTable = 80;
+        public const int SenderPickup = 81;
+        public const int InsideEmailArchive = 82;
+        public const int AccessDL = 83;
+        public const int Drop = 84;
+        public const int AccessOnly = 85;
     }
 
     /// <summary>Folder type numbers as an enum (folders.FolderType).</summary>
@@ -78,6 +86,58 @@ namespace ValvoVex.DMZ.ClassLib
         SenderReminder = 1,
         RecipientReminder = 2,
         NoDownloadReminder = 3,
+    }
+
+    /// <summary>foldernotifstamps.ReminderClass by the names 010 EmailNotify uses.</summary>
+    public enum FolderNotifStampClass
+    {
+        SelfNotification = NotificationClass.SenderReminder,
+        RecipientNotification = NotificationClass.RecipientReminder,
+    }
+
+    /// <summary>folders.SenderReminderType of a folder whose upload confirmations are sent in batches (019 NotificationTypeEnum.Batch).</summary>
+    public enum SenderFolderNoteType
+    {
+        NewFilesUpload = 3,
+    }
+
+    /// <summary>folders.RecipientReminderType of a folder whose new-file alerts are sent in batches (019 NotificationTypeEnum.Batch).</summary>
+    public enum RecipientFolderNoteType
+    {
+        NewFilesAvailDL = 3,
+    }
+
+    /// <summary>folders.NotificationStyle: 0 tells every user with access (019 FolderNotificationStyleType.Normal).</summary>
+    public enum VisibilitySetting
+    {
+        HelpDeskAdmin = 0,
+    }
+
+    /// <summary>Bits of institutions.EmailNoteFlags (1 and 16 are the reply and forward bits).</summary>
+    public enum InstitutionNoteFlag
+    {
+        EmailNotificationCheckSenderPostingFilesHaveAntivirus = 1 << 6,
+        EmailNotificationCheckSenderPostingFilesNotVirusInfected = 1 << 7,
+    }
+
+    /// <summary>Bits of files.MiscBitField (bit 3 marks UTF-8 text).</summary>
+    public enum FileFlag
+    {
+        NoDownloadNotifyEligible = 1 << 4,
+        SenderNotifySuppressedBelowQuotaCrossing = 1 << 5,
+    }
+
+    /// <summary>users.Deleted values.</summary>
+    public enum UserDeletedFlag
+    {
+        NotDeleted = 0,
+    }
+
+    /// <summary>Which rights a folder's user list asks for.</summary>
+    public enum PermissionSet
+    {
+        /// <summary>Every user with a folderperms row on the folder.</summary>
+        All = 0,
     }
 
     /// <summary>Kinds of entry in folder permission lists (folderperminfo.EntryType).</summary>

@@ -287,6 +287,17 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
+        /// A folder path in the form the folders table stores ("/A/B": forward slashes, one leading
+        /// slash, no trailing one); an empty path stays empty.
+        /// </summary>
+        public string NormalizeFolderPath(string path, bool reserved)
+        {
+            if (string.IsNullOrWhiteSpace(path))
+                return string.Empty;
+            return "/" + path.Replace('\\', '/').Trim().Trim('/');
+        }
+
+        /// <summary>
         /// The XML turned into text by an XSL template of the template folder (XSLPath, else the
         /// settings' XSLPathRoot; the current language's subfolder first). "" when the template is
         /// missing or fails.

@@ -761,5 +761,52 @@ namespace ValvoVex.DMZ.ClassLib
         public List<FolderAclEntry> FolderGroupList(int folderId) => Entries(folderId, "folderuser.GroupID<>0");
 
         #endregion
+
+        #region Notifications
+
+        /// <summary>
+        /// The folder whose settings and content apply: a virtual folder's target, a folder reached
+        /// through a path (with a path hash) read again, otherwise the folder itself.
+        /// </summary>
+        public SILFolder FolderGetFunctional(SILFolder folder)
+        {
+            if (folder == null)
+                return null;
+            if (folder.IsVirtual())
+                return FolderGetDetails(folder.LinkID);
+            if (folder.PathHash != string.Empty)
+                return FolderGetDetails(folder.ID);
+            return folder;
+        }
+
+        /// <summary>The hash that marks a folder reached through another path: hex SHA-1 of the path in lower case.</summary>
+        public string FolderMakePathHash(string path)
+        {
+            using (var sha = System.Security.Cryptography.SHA1.Create())
+            {
+                byte[] hash = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes((path ?? string.Empty).ToLowerInvariant()));
+                return string.Concat(hash.Select(b => b.ToString("x2", CultureInfo.InvariantCulture)));
+            }
+        }
+
+        /// <summary>
+        /// The users with rights on the folder (folderperms), each with Username, RealName and the
+        /// FolderPath by which the user reaches it; null when the folder is unknown.
+        /// </summary>
+        public List<SILDictionary<string, string>> FolderGetUsersWithPermission(SILFolder folder, PermissionSet permissions)
+        {
+            if (folder == null)
+                return null;
+            DataTable t = Rows("SELECT folderperms.Username, folderperms.FolderPath, users.RealName FROM folderperms " +
+                "INNER JOIN users ON users.Username=folderperms.Username WHERE folderperms.ID=@f AND users.Deleted=0", P("@f", folder.ID));
+            return t?.Rows.Cast<DataRow>().Select(r => new SILDictionary<string, string>(string.Empty)
+            {
+                { "Username", S(r, "Username") },
+                { "RealName", S(r, "RealName") },
+                { "FolderPath", S(r, "FolderPath") == string.Empty ? folder.FolderPath : S(r, "FolderPath") },
+            }).ToList();
+        }
+
+        #endregion
     }
 }
