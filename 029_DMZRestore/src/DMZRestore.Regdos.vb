@@ -35,7 +35,7 @@ Partial Module DMZRestore
                         LicensingRestoreBuffer = reader.ReadLine
 
                         ' get rid of certain entries.
-                        If LicensingRestoreBuffer = "[HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock]" Then
+                        If String.Equals(LicensingRestoreBuffer, "[HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock]", StringComparison.OrdinalIgnoreCase) Then
                             ' Get rid of "DBEngine", "DSN", "MySQLValvovexPW", and "MySQLRootPW" values
                             writer.WriteLine(LicensingRestoreBuffer)
                             ' The main siLock section ends at its first blank line. That line is
@@ -54,8 +54,8 @@ Partial Module DMZRestore
                                     writer.WriteLine(LicensingRestoreBuffer)
                                 End If
                             End While
-                        ElseIf (LicensingRestoreBuffer = "[HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock\MySQL]") _
-                                OrElse (LicensingRestoreBuffer = "[HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock\SQLServer]") Then
+                        ElseIf String.Equals(LicensingRestoreBuffer, "[HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock\MySQL]", StringComparison.OrdinalIgnoreCase) _
+                                OrElse String.Equals(LicensingRestoreBuffer, "[HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock\SQLServer]", StringComparison.OrdinalIgnoreCase) Then
                             ' get rid of entire section
                             Do
                                 If reader.EndOfStream Then

@@ -44,7 +44,7 @@ Public Class DMZBackupRestoreTests
     End Sub
 
     <Fact>
-    Public Sub Backup_ThenWipe_ThenRestore_BringsBackOrganizationsRowsFilesAndSettings()
+    Public Sub Backup_ThenWipe_ThenRestore_BringsBackOrganizationsRowsFilesAndSettings_ButKeepsTheDatabaseSettings()
         If Directory.Exists(Root) Then Directory.Delete(Root, True)
         Dim nonWeb = Path.Combine(Root, "nonweb"), web = Path.Combine(Root, "web"), files = Path.Combine(nonWeb, "Files")
         For Each d In {Path.Combine(nonWeb, "Util"), Path.Combine(web, "images"), Path.Combine(web, "templates"), Path.Combine(Root, "bin")}
@@ -58,6 +58,7 @@ Public Class DMZBackupRestoreTests
         WriteKey("SOFTWARE\Standard Networks\siLock", "DSN", "vvdmzbkp", "DBEngine", "MySQL", "MySQLDir", "/usr",
                  "NonWebBaseDir", nonWeb, "WebBaseDir", web, "SessionTimeout", "30")
         WriteKey("SOFTWARE\Standard Networks\siLock\Options", "Banner", "Say ""hi"" \o/")
+        WriteKey("SOFTWARE\Standard Networks\siLock\SQLServer", "Server", "backed-up-sql")
         WriteKey("SOFTWARE\ODBC\ODBC.INI\vvdmzbkp", "Server", "localhost", "Database", "vvdmz_bkp", "UID", "vvdmz")
         WriteKey("SYSTEM\CurrentControlSet\Services\ValvoVexDMZFTP", "ImagePath", """" & Path.Combine(Root, "prog", "ftpsvc.exe") & """")
 
@@ -77,7 +78,7 @@ Public Class DMZBackupRestoreTests
             Dim dataDir = CStr(Exec(conn, "SELECT @@datadir"))
             Dim archive = Path.Combine(Root, "backup.7z")
 
-            Dim output = Run("mono", Path.Combine(Bin, "DMZBackup.exe") & " --without-certs --with-files --dbdatalocation=" & dataDir & " --output=" & archive)
+            Dim output = Run("mono", Path.Combine(Bin, "DMZBackup.exe") & " --without-certs --with-files --backup-database-settings --dbdatalocation=" & dataDir & " --output=" & archive)
             Assert.True(output.StartsWith("exit 0") AndAlso File.Exists(archive), output)
 
             ' Wipe the server: rows, stored files, logo and a setting.
@@ -90,6 +91,7 @@ Public Class DMZBackupRestoreTests
             WriteKey("SOFTWARE\Standard Networks\siLock", "DSN", "vvdmzbkp", "DBEngine", "MySQL", "MySQLDir", "/usr",
                      "NonWebBaseDir", nonWeb, "WebBaseDir", web)
             Directory.Delete(Path.Combine(Root, "registry", "LocalMachine", "software", "standard networks", "silock", "options"), True)
+            WriteKey("SOFTWARE\Standard Networks\siLock\SQLServer", "Server", "this-servers-sql")
 
             output = Run("mono", Path.Combine(Bin, "DMZRestore.exe") & " " & archive)
             Assert.True(output.StartsWith("exit 0"), output)
@@ -103,6 +105,10 @@ Public Class DMZBackupRestoreTests
             Assert.Contains("SessionTimeout", silValues)
             Dim optionValues = File.ReadAllText(Path.Combine(Root, "registry", "LocalMachine", "software", "standard networks", "silock", "options", "values.xml"))
             Assert.Contains("Say &quot;hi&quot; \o/", optionValues)
+            ' The backup holds the database settings, but without --restore-database-settings the
+            ' server keeps its own.
+            Dim sqlServerValues = File.ReadAllText(Path.Combine(Root, "registry", "LocalMachine", "software", "standard networks", "silock", "sqlserver", "values.xml"))
+            Assert.Contains(">this-servers-sql<", sqlServerValues)
         End Using
     End Sub
 
