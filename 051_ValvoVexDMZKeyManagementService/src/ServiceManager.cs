@@ -4,7 +4,6 @@ using ValvoVex.DMZ.Application.Contracts.Infrastructure;
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.Data;
 using ValvoVex.DMZ.Application.Contracts.KeyManagement;
 using ValvoVex.DMZ.ClassLib;
-using ValvoVex.DMZ.ClassLib.DAL;
 using ValvoVex.DMZ.Core;
 using ValvoVex.DMZ.Core.Win32;
 using ValvoVex.DMZ.Core.Data;

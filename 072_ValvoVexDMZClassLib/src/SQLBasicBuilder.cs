@@ -174,6 +174,13 @@ namespace ValvoVex.DMZ.ClassLib
             return AddAndToWhere((escapeName ? m_formatter.FormatName(column) : column) + "<>" + NewParameter(value));
         }
 
+        /// <summary>Gives a value to a parameter the WHERE text names (formatted by the connection).</summary>
+        public SQLBasicBuilder WithParameter(string name, object value)
+        {
+            m_parameters[name] = value ?? DBNull.Value;
+            return this;
+        }
+
         #endregion
 
         #region ORDER BY
@@ -288,10 +295,22 @@ namespace ValvoVex.DMZ.ClassLib
             return name;
         }
 
+        /// <summary>A parameter named after the column holding the value, or the value quoted as a literal.</summary>
+        protected string ColumnValue(string column, object value, bool asParameter)
+        {
+            if (!asParameter)
+                return m_wrap.Connection.QuoteValue(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+            m_parameters[column] = value ?? DBNull.Value;
+            return m_wrap.Connection.FormatParameterName(column);
+        }
+
         protected void AddWhere(string condition)
         {
             m_where = m_where.Length == 0 ? "(" + condition + ")" : m_where + " AND (" + condition + ")";
         }
+
+        /// <summary>The statement's parameters by name; a caller may set a value again before each run.</summary>
+        public Dictionary<string, object> Parameters => m_parameters;
 
         /// <summary>The statement text (values are parameters).</summary>
         public abstract string GetQuery();
@@ -305,6 +324,16 @@ namespace ValvoVex.DMZ.ClassLib
             if (m_where.Length == 0 && !m_allowNoWhere)
                 throw new SILException("Refusing to run a statement on " + m_table + " without a WHERE clause");
             return m_wrap.DoUpdateQuery(GetQuery(), m_parameters);
+        }
+
+        /// <summary>Runs the statement as Execute() does; the connection's error text comes back in errorMessage.</summary>
+        public bool Execute(ref string errorMessage)
+        {
+            if (m_where.Length == 0 && !m_allowNoWhere)
+                throw new SILException("Refusing to run a statement on " + m_table + " without a WHERE clause");
+            bool ok = m_wrap.Connection.ExecuteQuery(GetQuery(), m_parameters, out string reason);
+            errorMessage = reason;
+            return ok;
         }
     }
 
@@ -329,6 +358,19 @@ namespace ValvoVex.DMZ.ClassLib
             return this;
         }
 
+        /// <summary>
+        /// column = value; asParameter passes the value as a parameter named after the column (Parameters[column]),
+        /// else as a quoted literal.
+        /// </summary>
+        public SqlUpdateBuilder AddColumnValue(string column, object value, bool asParameter)
+        {
+            m_sets.Add(m_wrap.EscapeName(column) + "=" + ColumnValue(column, value, asParameter));
+            return this;
+        }
+
+        /// <summary>column = the database's current time.</summary>
+        public SqlUpdateBuilder AddCurrentTimestampColumn(string column) => AddRawColumnValue(column, "CURRENT_TIMESTAMP");
+
         public SqlUpdateBuilder AddAndColumnEqualsToWhere<T>(string column, T value)
         {
             AddWhere(m_wrap.EscapeName(column) + "=" + NewParameter(value));
@@ -351,6 +393,40 @@ namespace ValvoVex.DMZ.ClassLib
         {
             string sql = "UPDATE " + m_table + " SET " + string.Join(",", m_sets);
             return m_where.Length > 0 ? sql + " WHERE " + m_where : sql;
+        }
+    }
+
+    /// <summary>An INSERT of one row, run on the connection given as formatter and executer.</summary>
+    public class SqlInsertBuilder : SqlExecutableQueryBuilder
+    {
+        private readonly List<string> m_columns = new List<string>();
+        private readonly List<string> m_values = new List<string>();
+
+        public SqlInsertBuilder(IQueryFormatter formatter, IQueryExecuter executer, SqlTable table)
+            : base(new SILDBWrap(null) { Connection = (DbConn)executer }, table.GetTableNameAttribute())
+        {
+            m_allowNoWhere = true;
+        }
+
+        /// <summary>The column with a value; asParameter passes it as a parameter named after the column.</summary>
+        public SqlInsertBuilder AddColumnValue(string column, object value, bool asParameter)
+        {
+            m_columns.Add(m_wrap.EscapeName(column));
+            m_values.Add(ColumnValue(column, value, asParameter));
+            return this;
+        }
+
+        /// <summary>The column set to the database's current time.</summary>
+        public SqlInsertBuilder AddCurrentTimestampColumn(string column)
+        {
+            m_columns.Add(m_wrap.EscapeName(column));
+            m_values.Add("CURRENT_TIMESTAMP");
+            return this;
+        }
+
+        public override string GetQuery()
+        {
+            return "INSERT INTO " + m_table + " (" + string.Join(",", m_columns) + ") VALUES (" + string.Join(",", m_values) + ")";
         }
     }
 

@@ -31,6 +31,17 @@ namespace ValvoVex.DMZ.ClassLib
         [TableName("filetransfers")] XferLog,
         [TableName("filetransfers")] INCLUDE_FILE_TRANSFERS,
         [TableName("xinst")] xinst,
+        [TableName("wfkeymgmtstate")] wfKeyMgmtState,
+        // Tables whose encrypted columns the key rotation (051) rewrites, named by the columns it reads.
+        [TableName("files")] SAVED_SETTINGS,
+        [TableName("filetransfers")] WORKFLOW_HISTORY,
+        [TableName("authsources")] AUTOMATION,
+        [TableName("certinfo")] CERTIFICATES,
+        [TableName("entitlements")] ENTITLEMENTS,
+        [TableName("sessionvars")] LPC_STORAGE,
+        [TableName("users")] LPC_USER,
+        [TableName("settings")] SETTINGS,
+        [TableName("userusedmfacodes")] USED_CODES,
     }
 
     public static class EnumExtensions
