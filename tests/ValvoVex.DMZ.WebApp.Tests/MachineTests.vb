@@ -21,6 +21,7 @@ Public Class SiteData
     Public ReadOnly Login As String
     Public ReadOnly UserId As String
     Public ReadOnly FolderPath As String
+    Public ReadOnly FolderId As Integer
     Public ReadOnly FileId As String
     Public ReadOnly KeptFileId As String
     Public ReadOnly GroupName As String
@@ -50,6 +51,7 @@ Public Class SiteData
         Dim b1 = True, b2 = False, b3 = False, b4 = False
         Dim ws = g.objEngine.folderEngine.FolderAdd("Projects", newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
         Assert.True(ws > 0, g.objEngine.ErrorDescription)
+        FolderId = ws
         FolderPath = g.objWrap.GetValue("SELECT FolderPath FROM folders WHERE ID=" & ws, "FolderPath")
         FileId = AddFile(g, ws, "plan.txt")
         KeptFileId = AddFile(g, ws, "kept.txt")
@@ -83,8 +85,13 @@ Friend Class LicensedForTest
     End Function
 End Class
 
+<CollectionDefinition("Site")>
+Public Class SiteCollection
+    Implements ICollectionFixture(Of SiteData)
+End Class
+
+<Collection("Site")>
 Public Class MachineTransactionTests
-    Implements IClassFixture(Of SiteData)
 
     Private ReadOnly m_data As SiteData
 
