@@ -207,7 +207,7 @@ Module ArchiveMessages
                                         }
                                         zipStream.PutNextEntry(entry)
 
-                                        Dim bytes() As Byte = DirectCast(IIf(MessageMiscBitField, Constants.Utf8Encoding, Constants.AnsiEncoding), System.Text.Encoding).GetBytes(strArchiveCoreXML)
+                                        Dim bytes() As Byte = DirectCast(IIf(MessageMiscBitField, ValvoVex.DMZ.Core.Constants.Utf8Encoding, ValvoVex.DMZ.Core.Constants.AnsiEncoding), System.Text.Encoding).GetBytes(strArchiveCoreXML)
                                         zipStream.Write(bytes, 0, bytes.Length)
                                         zipStream.CloseEntry()
                                         TotalMessages += 1
@@ -770,7 +770,7 @@ Module ArchiveMessages
 
         Try
             Dim Bytes() As Byte = Encryption.DecryptFromFile(objFilePath, fs)
-            Dim encoding As System.Text.Encoding = CType(IIf(Utf8Encoded, Constants.Utf8Encoding, Constants.AnsiEncoding), System.Text.Encoding)
+            Dim encoding As System.Text.Encoding = CType(IIf(Utf8Encoded, ValvoVex.DMZ.Core.Constants.Utf8Encoding, ValvoVex.DMZ.Core.Constants.AnsiEncoding), System.Text.Encoding)
 
             strAchiveCore = encoding.GetString(Bytes)
             myEncodingName = encoding.WebName

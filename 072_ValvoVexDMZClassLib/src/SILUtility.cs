@@ -690,7 +690,7 @@ namespace ValvoVex.DMZ.ClassLib
             if (string.IsNullOrEmpty(value))
                 return string.Empty;
             var key = new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()).GetOrgKey(orgId);
-            return DB_CRYPT_FIELD_PREFIX + ValvoVex.DMZ.Core.Cryptography.Encryption.EncryptString(value, key.KeyString);
+            return DB_CRYPT_FIELD_PREFIX + ValvoVex.DMZ.Core.Cryptography.Encryption.EncryptString(value, Convert.ToBase64String(key.KeyBytes));
         }
 
         /// <summary>Decrypts a field value of the current organization (see DBFieldDecryptByOrg).</summary>
@@ -713,7 +713,7 @@ namespace ValvoVex.DMZ.ClassLib
             if (!value.StartsWith(DB_CRYPT_FIELD_PREFIX, StringComparison.Ordinal))
                 return value;
             var key = new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()).GetOrgKey(orgId);
-            return ValvoVex.DMZ.Core.Cryptography.Encryption.DecryptString(value.Substring(DB_CRYPT_FIELD_PREFIX.Length), key.KeyString);
+            return ValvoVex.DMZ.Core.Cryptography.Encryption.DecryptString(value.Substring(DB_CRYPT_FIELD_PREFIX.Length), Convert.ToBase64String(key.KeyBytes));
         }
 
         /// <summary>
