@@ -11,6 +11,20 @@ Public Class EmailNotifyTests
         End Using
     End Function
 
+    Private Shared Function Run(workDir As String) As String
+        Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EmailNotify.exe"))
+        psi.WorkingDirectory = workDir
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
+        Using p = Process.Start(psi)
+            Dim errText = p.StandardError.ReadToEndAsync()
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return output & errText.Result
+        End Using
+    End Function
+
     <Fact>
     Public Sub EmailNotify_MailsUploadConfirmationNewFileAndNotDownloadedNotices_ToTheUsersDueThem()
         Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
@@ -50,23 +64,14 @@ Public Class EmailNotifyTests
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-emailnotify")
             If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
             Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EmailNotify.exe"))
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
-            Dim output As String
-            Using p = Process.Start(psi)
-                Dim errText = p.StandardError.ReadToEndAsync()
-                output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                output &= errText.Result
-            End Using
-
+            Dim output = Run(workDir)
             Assert.True(File.Exists(Path.Combine(workDir, "EmailNotify.ok")), output)
             Assert.Equal("en010rcp,en010up,en010up", CStr(Exec(conn, "SELECT GROUP_CONCAT(TargetID ORDER BY TargetID) FROM log WHERE InstID=7010 AND Action='file_sentemail'")))
             ' The not-downloaded notice is sent once: the file loses its eligibility bit.
             Assert.Equal(0L, CLng(Exec(conn, "SELECT MiscBitField & 16 FROM files WHERE ID=7010102")))
+            ' The reminder stamps keep a second run from telling anyone of the same files again.
+            Run(workDir)
+            Assert.Equal(3L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7010 AND Action='file_sentemail'")))
         End Using
 
         Threading.Thread.Sleep(500)
