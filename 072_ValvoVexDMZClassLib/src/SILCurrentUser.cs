@@ -327,6 +327,8 @@ namespace ValvoVex.DMZ.ClassLib
             m_inst = inst;
         }
 
+        public string Name => m_inst["Name"];
+
         public string NoteSig
         {
             get => m_inst["NoteSig"];

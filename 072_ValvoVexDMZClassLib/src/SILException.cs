@@ -11,5 +11,12 @@ namespace ValvoVex.DMZ.ClassLib
 
         public int ErrorCode { get; set; }
         public string ErrorDescription => Message;
+
+        /// <summary>Error codes raised by the pages for common failures.</summary>
+        public enum CommonErrorCodes
+        {
+            /// <summary>The signed-on user of the session could not be loaded.</summary>
+            CouldNotVerifyIdentity = 2050
+        }
     }
 }

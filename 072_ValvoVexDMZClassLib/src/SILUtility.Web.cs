@@ -21,6 +21,19 @@ namespace ValvoVex.DMZ.ClassLib
                 + details + "</body></html>";
         }
 
+        /// <summary>The page for an unhandled error (the second form names no page to return to).</summary>
+        public string MakeExceptionPage(Exception ex, string returnPage) => MakeExceptionPage(ex);
+
+        /// <summary>
+        /// Redirects to the URL and ends the request without the ThreadAbortException that
+        /// Response.Redirect raises.
+        /// </summary>
+        public static void RedirectWithoutException(string url, HttpResponse response, HttpApplication application)
+        {
+            response.Redirect(url, false);
+            application?.CompleteRequest();
+        }
+
         /// <summary>Requests are handled in the invariant English culture (dates, numbers).</summary>
         public void SetCultureToEnglish()
         {

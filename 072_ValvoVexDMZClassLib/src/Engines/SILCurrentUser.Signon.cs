@@ -184,6 +184,13 @@ namespace ValvoVex.DMZ.ClassLib
             return user;
         }
 
+        /// <summary>The user of the caller's live session row, or empty.</summary>
+        public string LookupActiveSession(string sessionUsername, string sessionId)
+        {
+            string instId = string.Empty, accessCode = string.Empty;
+            return LookupActiveSession(sessionUsername, sessionId, ref instId, ref accessCode);
+        }
+
         /// <summary>Marks the session row as used now.</summary>
         public void UpdateSession()
         {
