@@ -385,6 +385,7 @@ namespace ValvoVex.DMZ.ClassLib
             None = 0,
             TrimValues = 1,
             FirstValueOnly = 4,
+            All = TrimValues | FirstValueOnly,
         }
 
         /// <summary>The names of the [macros] in the text, lower case, each once, in order.</summary>

@@ -36,8 +36,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object IsGuestAllowedAtHost(params object[] args) => throw new System.NotSupportedException("SILCurrentUser.IsGuestAllowedAtHost is not built yet");
 
-        public object MayXUser(params object[] args) => throw new System.NotSupportedException("SILCurrentUser.MayXUser is not built yet");
-
         public object SSHCertPlusPW(params object[] args) => throw new System.NotSupportedException("SILCurrentUser.SSHCertPlusPW is not built yet");
 
         public object SSHCertRequired(params object[] args) => throw new System.NotSupportedException("SILCurrentUser.SSHCertRequired is not built yet");
