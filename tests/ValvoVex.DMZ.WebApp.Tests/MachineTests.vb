@@ -4,6 +4,7 @@ Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports System.Web
 Imports ValvoVex.DMZ.ClassLib
+Imports ValvoVex.DMZ.Application.Contracts.Reports
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -25,6 +26,7 @@ Public Class SiteData
     Public ReadOnly FileId As String
     Public ReadOnly KeptFileId As String
     Public ReadOnly GroupName As String
+    Public ReadOnly ReportTitle As String
 
     Public Sub New()
         ' The organization key of a new organization needs the crypto engine: the test's own call
@@ -58,6 +60,10 @@ Public Class SiteData
         GroupName = "Team " & tag
         Dim groupId = "", vendor = "", desc = "testers"
         Assert.True(g.objEngine.userGroupEngine.UserGroupAdd(GroupName, desc, groupId, vendor), g.objEngine.ErrorDescription)
+        ReportTitle = "Auditors " & tag
+        Assert.True(g.objEngine.reportEngine.ReportAdd(ReportCategories.UserStatus, ReportTitle, ReportTypes.UserStatusUserListForAuditors, ReportOutputFormats.CSV,
+            "", "", "", False, False, ",", """", 0, "", "", ReportSizeUnits.KB, Nothing, Nothing, Nothing, "", "", "", "", "", "", OrgId, False) > 0,
+            g.objEngine.ErrorDescription)
         g.CleanupVariables()
     End Sub
 
@@ -189,6 +195,14 @@ Public Class MachineTransactionTests
         Assert.Equal("0", Code(list))
         Assert.Contains(m_data.GroupName, list.SelectNodes("//Payload/Group/Name").Cast(Of XmlNode).Select(Function(n) n.InnerText))
         Assert.NotEqual("0", Machine("usergroupnametoid", args:={m_data.GroupName}).SelectSingleNode("//Payload").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub Reports_RunByTitle()
+        Dim reply = Machine("reportrun", args:={m_data.ReportTitle})
+        Assert.Equal("0", Code(reply))
+        Assert.Contains(m_data.Login, reply.SelectSingleNode("//Payload").InnerText)
+        Assert.Equal("2850", Code(Machine("reportrun", args:={"No such report"})))
     End Sub
 
     <Fact>

@@ -6,10 +6,6 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILReportEngine
     {
-        public object ReportNameToId(params object[] args) => throw new System.NotSupportedException("SILReportEngine.ReportNameToId is not built yet");
-
-        public object ReportRun(params object[] args) => throw new System.NotSupportedException("SILReportEngine.ReportRun is not built yet");
-
         public object ReportRunCustom(params object[] args) => throw new System.NotSupportedException("SILReportEngine.ReportRunCustom is not built yet");
     }
 }
