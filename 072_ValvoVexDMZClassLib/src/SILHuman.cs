@@ -24,7 +24,8 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILHuman
     {
-        private const string Page_ = "human.aspx";
+        /// <summary>The page the forms and links go back to: human.aspx, or humancc.aspx for a client certificate.</summary>
+        private string Page_ = "human.aspx";
 
         private SILGlobals siGlobs;
         private string m_status = string.Empty;
@@ -34,6 +35,9 @@ namespace ValvoVex.DMZ.ClassLib
         {
             siGlobs = new SILGlobals();
             siGlobs.InitGlobals(request, response, session, application);
+            string self = Path.GetFileName(request.FilePath ?? string.Empty);
+            if (self.EndsWith(".aspx", StringComparison.OrdinalIgnoreCase))
+                Page_ = self;
             try
             {
                 siGlobs.objUtility.SetCultureToEnglish();
@@ -460,7 +464,7 @@ namespace ValvoVex.DMZ.ClassLib
             return msg == string.Empty ? text : msg;
         }
 
-        private static string Link(string page, string arg06)
+        private string Link(string page, string arg06)
         {
             string link = Page_ + "?Arg12=" + U(page);
             return arg06 == string.Empty ? link : link + "&amp;Arg06=" + U(arg06);
