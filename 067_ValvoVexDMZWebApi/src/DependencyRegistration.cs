@@ -74,7 +74,7 @@ namespace ValvoVex.DMZ.WebApi
             container.RegisterSingleton<IWebApiConfigurationProvider, WebApiConfigurationProvider>();
             container.RegisterSingleton<IResumableUploadConfigurationProvider, ResumableUploadConfigurationProvider>();
 
-            container.RegisterSingleton<IMOVEitTicketTokenConverterFactory, ValvoVexTicketTokenConverterFactory>();
+            container.RegisterSingleton<IValvoVexTicketTokenConverterFactory, ValvoVexTicketTokenConverterFactory>();
             container.RegisterSingleton<IMfaAccessTokenStorage, MfaAccessTokenStorage>();
             container.RegisterSingleton<IRefreshTokenStorage, RefreshTokenDbStorage>();
 
@@ -127,7 +127,7 @@ namespace ValvoVex.DMZ.WebApi
 
             container.RegisterSingleton<IFileSystemFactory>(filesystemFactoryType);
             // Transient, so each consumer gets its own wrapper over the real disk.
-            container.Register<IFileSystem, FileSystem>(IocLifestyleEnum.Transient);
+            container.Register<System.IO.Abstractions.IFileSystem, FileSystem>(IocLifestyleEnum.Transient);
         }
 
         private static void RegisterLegacyObjects(IIocContainer container)

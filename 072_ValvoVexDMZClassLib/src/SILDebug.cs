@@ -92,6 +92,9 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>An exception with its stack trace, at the given level.</summary>
         public void LogException(int level, Exception ex) => LogException(level, string.Empty, ex);
 
+        /// <summary>An exception at error level, prefixed with where it was caught.</summary>
+        public void LogException(string path, Exception ex) => LogException((int)LogLev.Error, path, ex);
+
         public void LogException(int level, string message, Exception ex)
         {
             Log(level, (message == string.Empty ? string.Empty : message + ": ") + ex.GetType().FullName + ": " + ex.Message);

@@ -2,6 +2,7 @@ using System;
 using System.Web;
 using System.Web.SessionState;
 using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Core.Session;
 
 namespace ValvoVex.DMZ.ClassLib
 {
@@ -13,10 +14,10 @@ namespace ValvoVex.DMZ.ClassLib
         public HttpApplicationState MyApplication { get; private set; }
 
         /// <summary>The session values of the caller (null outside a web request).</summary>
-        public SILSession objSession { get; set; }
+        public ISession objSession { get; set; }
 
-        /// <summary>Organization (institution) ID of the request, as text.</summary>
-        public string OrgID { get; set; } = string.Empty;
+        /// <summary>Organization (institution) ID of the request, as text (a field: callers pass it by reference).</summary>
+        public string OrgID = string.Empty;
 
         /// <summary>Name of the page for the log ("Machine:", "Human:" ...).</summary>
         public string AspName { get; set; } = string.Empty;
@@ -57,6 +58,11 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>Sets OrgID from an organization's short name (or its number).</summary>
         public void GetOrgID(string orgName)
         {
+            if (string.IsNullOrEmpty(orgName))
+            {
+                GetOrgID();
+                return;
+            }
             if (IsOrgNumber(orgName))
             {
                 OrgID = orgName;
@@ -86,7 +92,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// Session values of the caller, kept in the ASP.NET session state of the request (InProc on
     /// this host). Values are text; a missing value reads as empty.
     /// </summary>
-    public class SILSession
+    public class SILSession : ISession
     {
         private readonly HttpSessionState m_session;
 
@@ -97,12 +103,34 @@ namespace ValvoVex.DMZ.ClassLib
 
         public string SessionId => m_session?.SessionID ?? string.Empty;
 
-        public string GetValue(string name)
+        public int ItemCount => m_session?.Count ?? 0;
+
+        /// <summary>A user other than Anonymous is signed on in the session.</summary>
+        public bool IsAuthenticated
         {
-            return m_session?[name] as string ?? string.Empty;
+            get
+            {
+                string user = GetValue("MyUsername");
+                return user != string.Empty && user != "Anonymous";
+            }
         }
 
-        public void SetValue(string name, string value)
+        /// <summary>ASP.NET ends expired sessions itself; one that is gone (or none) counts as expired.</summary>
+        public bool IsExpired => m_session == null;
+
+        public int SessionTimeout => m_session?.Timeout ?? 0;
+
+        public string GetValue(string name)
+        {
+            return m_session?[name]?.ToString() ?? string.Empty;
+        }
+
+        public object GetObject(string name)
+        {
+            return m_session?[name];
+        }
+
+        public void SetValue(string name, object value)
         {
             if (m_session != null)
                 m_session[name] = value ?? string.Empty;
@@ -111,6 +139,11 @@ namespace ValvoVex.DMZ.ClassLib
         public void RemoveValue(string name)
         {
             m_session?.Remove(name);
+        }
+
+        public void Clear()
+        {
+            m_session?.Clear();
         }
 
         public void Abandon()

@@ -84,6 +84,7 @@ namespace ValvoVex.DMZ.Crosscutting.ConfigurationProvider
             return new DmzFilesSettings
             {
                 FilesBaseDir = SystemSettings.FilesBaseDir,
+                WebBaseDir = SystemSettings.WebRoot,
                 DisableEncryption = SystemSettings.DisableEncryption
             };
         }

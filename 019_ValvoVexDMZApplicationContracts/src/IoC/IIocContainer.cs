@@ -17,7 +17,9 @@ namespace ValvoVex.DMZ.Application.Contracts.IoC
 
         // Names other parts use for the same values.
         WebRequest = PerWebRequest,
-        Scope = PerWebRequest,
+        // 067 registers its globals factory as Scope and resolves it inside RunAsync, where only
+        // the hybrid (web request or async scope) lifestyle has a scope.
+        Scope = PerWebRequestOrAsync,
         Scoped = PerWebRequest,
         Hybrid = PerWebRequestOrAsync
     }
@@ -60,5 +62,8 @@ namespace ValvoVex.DMZ.Application.Contracts.IoC
         /// Runs the action in an async scope so per-request or async services resolve there.
         /// </summary>
         Task RunAsync(Action a);
+
+        /// <summary>The form of RunAsync an async lambda binds to: its scope ends when the whole action has.</summary>
+        Task RunAsync(Func<Task> a);
     }
 }

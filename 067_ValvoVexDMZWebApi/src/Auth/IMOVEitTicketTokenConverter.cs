@@ -5,7 +5,7 @@ namespace ValvoVex.DMZ.WebApi.Auth
     /// <summary>
     /// Turns an authentication ticket into a string token and back again.
     /// </summary>
-    public interface IMOVEitTicketTokenConverter
+    public interface IValvoVexTicketTokenConverter
     {
         string GetTokenFromTicket(AuthenticationTicket ticket);
         AuthenticationTicket GetTicketFromToken(string refreshToken);

@@ -2,11 +2,11 @@ using ValvoVex.DMZ.ClassLib;
 
 namespace ValvoVex.DMZ.WebApi.Auth
 {
-    public interface IMOVEitTicketTokenConverterFactory
+    public interface IValvoVexTicketTokenConverterFactory
     {
         /// <summary>
         /// Builds a converter bound to the given globals and token scope.
         /// </summary>
-        IMOVEitTicketTokenConverter Create(SILGlobals globals, DataProtectorScope scope);
+        IValvoVexTicketTokenConverter Create(SILGlobals globals, DataProtectorScope scope);
     }
 }

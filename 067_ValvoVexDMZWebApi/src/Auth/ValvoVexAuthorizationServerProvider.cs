@@ -3,7 +3,6 @@ using ValvoVex.DMZ.Application.Contracts.IoC;
 using ValvoVex.DMZ.ClassLib;
 using ValvoVex.DMZ.Core;
 using ValvoVex.DMZ.Core.Session;
-using ValvoVex.DMZ.WebApi.Auth.Exceptions;
 using ValvoVex.DMZ.WebApi.Auth.Session;
 using ValvoVex.DMZ.WebApi.Auth.Signon;
 using ValvoVex.DMZ.WebApi.Auth.Signon.ErrorHeaders;

@@ -7,7 +7,6 @@ using ValvoVex.DMZ.Application.Contracts.Files;
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
 using ValvoVex.DMZ.Application.Contracts.Packages;
 using ValvoVex.DMZ.Application.Contracts.PublicLink;
-using ValvoVex.DMZ.WebApi.Authorization;
 using ValvoVex.DMZ.WebApi.Infrastructure;
 using ValvoVex.DMZ.WebApi.Infrastructure.Swagger;
 using ValvoVex.DMZ.WebApi.Infrastructure.Swagger.Filters;

@@ -24,7 +24,7 @@ namespace ValvoVex.DMZ.WebApi.Controllers
     [RoutePrefix("api/v{version:apiVersion}/folders")]
     [TransferErrorResponse(HttpStatusCode.InternalServerError)]
     [TransferErrorResponse(HttpStatusCode.Forbidden)]
-    public class FoldersController : ApiController
+    public partial class FoldersController : ApiController
     {
         /// <summary>
         /// Two handlers take FolderRequest. They differ only by result type, so the container picks

@@ -2,7 +2,6 @@ using AutoMapper;
 using ValvoVex.DMZ.Application.Contracts.Infrastructure.CQRS;
 using ValvoVex.DMZ.Application.Contracts.Organizations;
 using ValvoVex.DMZ.Application.Contracts.Result;
-using ValvoVex.DMZ.WebApi.Extensions;
 using ValvoVex.DMZ.WebApi.Infrastructure;
 using ValvoVex.DMZ.WebApi.Models.Collection;
 using ValvoVex.DMZ.WebApi.Models.Organizations;
@@ -119,7 +118,7 @@ namespace ValvoVex.DMZ.WebApi.Controllers
 		{
 			// Custom fields are loaded only here and not in the list. The detailed model for a
 			// single organization carries them, and SimpleOrgModel items do not.
-			var request = new OrgInfoRequest(orgRequest.OrgId, loadCustomFields: true);
+			var request = new OrgInfoRequest(orgRequest.OrgId, includeAllFields: true);
 
 			var result = _orgInfoHandler.Handle(request);
 			return _resultConverter.Convert(this, result, r => Mapper.Map<OrgInfoDto, OrgDetailedModel>(r.OrgInfo));

@@ -26,7 +26,7 @@ namespace ValvoVex.DMZ.WebApi.Controllers
     [RoutePrefix("api/v{version:apiVersion}/users")]
     [TransferErrorResponse(HttpStatusCode.InternalServerError)]
     [TransferErrorResponse(HttpStatusCode.Forbidden)]
-    public class UsersController :ApiController
+    public partial class UsersController :ApiController
     {
         #region fields // ================================================================
 

@@ -218,7 +218,7 @@ namespace ValvoVex.DMZ.WebApi.Models
             // OverPostedData has no place on the request and is kept out of the mapping.
             CreateMap<FolderPatchModel, UpdateFolderRequest>()
                 .ForMember(r => r.Id, mci => mci.Ignore())
-                .ForSourceMember(m => m.OverPostedData, mci => mci.Ignore());
+                .ForSourceMember(m => m.OverPostedData, mci => mci.DoNotValidate());
             
 
             // The client's Id and Type name the user or group the entry is for. FolderId is not
@@ -247,23 +247,23 @@ namespace ValvoVex.DMZ.WebApi.Models
             // mapped.
             CreateMap<UpdateFolderCharacterRestrictionsModel, UpdateFolderCharacterRestrictionsRequest>()
                 .ForMember(r => r.Id, mci => mci.Ignore())
-                .ForSourceMember(m => m.OverPostedData, mci => mci.Ignore());
+                .ForSourceMember(m => m.OverPostedData, mci => mci.DoNotValidate());
 
             CreateMap<UpdateFolderNotificationSettingsModel, UpdateFolderNotificationSettingsRequest>()
                 .ForMember(r => r.Id, mci => mci.Ignore())
-                .ForSourceMember(m => m.OverPostedData, mci => mci.Ignore());
+                .ForSourceMember(m => m.OverPostedData, mci => mci.DoNotValidate());
 
             CreateMap<UpdateFolderFileMasksSettingsModel, UpdateFolderFileMasksRequest>()
                 .ForMember(r => r.Id, mci => mci.Ignore())
-                .ForSourceMember(m => m.OverPostedData, mci => mci.Ignore());
+                .ForSourceMember(m => m.OverPostedData, mci => mci.DoNotValidate());
 
             CreateMap<UpdateFolderMaintenanceSettingsModel, UpdateFolderMaintenanceRequest>()
                 .ForMember(r => r.Id, mci => mci.Ignore())
-                .ForSourceMember(m => m.OverPostedData, mci => mci.Ignore());
+                .ForSourceMember(m => m.OverPostedData, mci => mci.DoNotValidate());
 
             CreateMap<UpdateFolderMiscellaneousSettingsModel, UpdateFolderMiscellaneousRequest>()
                 .ForMember(r => r.Id, mci => mci.Ignore())
-                .ForSourceMember(m => m.OverPostedData, mci => mci.Ignore());
+                .ForSourceMember(m => m.OverPostedData, mci => mci.DoNotValidate());
 
         }
 
@@ -288,7 +288,7 @@ namespace ValvoVex.DMZ.WebApi.Models
                 .ForMember(r => r.Id,
                     mci => mci.Ignore())
                 .ForSourceMember(m => m.OverPostedData,
-                    mci => mci.Ignore());
+                    mci => mci.DoNotValidate());
 
             CreateMap<FileSetIsNewForUserModel, SetIsNewForUserRequest>();
             CreateMap<CreateFilePublicLinkModel, CreateFilePublicLinkRequest>();
@@ -306,7 +306,7 @@ namespace ValvoVex.DMZ.WebApi.Models
                     mci => mci.Ignore())
                 .ForSourceMember(
                     m => m.OverPostedData,
-                    mci => mci.Ignore());
+                    mci => mci.DoNotValidate());
 
             // The enum-typed dto members feed the model's Status, and Realname feeds FullName.
             CreateMap<UserDto, SimpleUserModel>()
@@ -325,7 +325,7 @@ namespace ValvoVex.DMZ.WebApi.Models
                     mci => mci.MapFrom(dto => dto.EmailFormatEnum))
                 .ForMember(model => model.DisplaySettings,
                     mci =>
-                        mci.ResolveUsing(
+                        mci.MapFrom(
                             fa =>
                                 new DisplaySettingsModel
                                 {

@@ -12,7 +12,7 @@ using ValvoVex.DMZ.Core.Win32;
 namespace ValvoVex.DMZ.ClassLib
 {
     /// <summary>The message catalogue as the request handlers take it (objI11N).</summary>
-    public abstract class SILGetMsg
+    public abstract class SILGetMsg : ISILGetMsg
     {
         public string GetMsg(int msgNum) => ((ISILGetMsg)this).GetMsg(msgNum);
 

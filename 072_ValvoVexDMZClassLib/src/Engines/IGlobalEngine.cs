@@ -16,6 +16,8 @@ namespace ValvoVex.DMZ.ClassLib
 
         void SetError(int code, string description);
 
+        bool SendMFAVerificationCodeNotification(bool resend);
+
         void LogAuditLong(Enum action, object instId, string username, object folderId, string folderPath,
             object fileId, string fileName, string targetId, string targetName, string ipAddress, int errorNumber,
             string parm1 = "", string parm2 = "", string parm3 = "", object parm4 = null, string message = "",

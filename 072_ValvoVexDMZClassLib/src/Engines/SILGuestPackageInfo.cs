@@ -6,7 +6,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public class SILGuestPackageInfo
     {
-        public SILGuestPackageInfo(SILGlobals globs)
+        public SILGuestPackageInfo(ref SILGlobals globs)
         {
         }
 
@@ -20,7 +20,7 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object InstID(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.InstID is not built yet");
 
-        public object EmailAddr(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.EmailAddr is not built yet");
+        public string EmailAddr => throw new System.NotSupportedException("SILGuestPackageInfo.EmailAddr is not built yet");
 
         public object PkgID(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.PkgID is not built yet");
 

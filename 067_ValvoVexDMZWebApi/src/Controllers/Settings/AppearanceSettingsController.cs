@@ -7,6 +7,7 @@ using ValvoVex.DMZ.WebApi.Infrastructure;
 using ValvoVex.DMZ.WebApi.Infrastructure.Swagger;
 using ValvoVex.DMZ.WebApi.Models.Settings.Appearance.Brand;
 using System.Net;
+using System.Net.Http;
 using System.Threading.Tasks;
 using System.Web.Http;
 using System.Web.Http.Description;

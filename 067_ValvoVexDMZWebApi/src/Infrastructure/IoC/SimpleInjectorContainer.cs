@@ -115,6 +115,14 @@ namespace ValvoVex.DMZ.WebApi.Infrastructure.IoC
             }
         }
 
+        public async Task RunAsync(Func<Task> a)
+        {
+            using (AsyncScopedLifestyle.BeginScope(_container))
+            {
+                await Task.Run(a);
+            }
+        }
+
         public IDependencyResolver GetResolver()
         {
             return new SimpleInjectorWebApiDependencyResolver(_container);

@@ -1,6 +1,4 @@
 using System.Collections.Generic;
-using ValvoVex.DMZ.Application.Contracts.Packages.Models;
-using ValvoVex.DMZ.Application.Contracts.Packages.Models.Entities;
 
 namespace ValvoVex.DMZ.WebApi.Models.Packages
 {

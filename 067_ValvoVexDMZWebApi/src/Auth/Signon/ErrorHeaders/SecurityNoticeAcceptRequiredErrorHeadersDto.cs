@@ -1,0 +1,21 @@
+using ValvoVex.DMZ.WebApi.Models.Auth;
+
+namespace ValvoVex.DMZ.WebApi.Auth.Signon.ErrorHeaders
+{
+    public class SecurityNoticeAcceptRequiredErrorHeadersDto : SignonErrorHeadersDto
+    {
+        public string MfaAccessCode { get; set; }
+        public SignonUserInfoHeaderDto SignonUserInfoHeader { get; set; }
+
+        public override RequestTokenError GetErrorModel()
+        {
+            return new RequestTokenMfaError
+            {
+                Error = Error,
+                ErrorCode = ErrorCode,
+                ErrorDescription = ErrorDescription,
+                MfaAccessToken = MfaAccessCode
+            };
+        }
+    }
+}
