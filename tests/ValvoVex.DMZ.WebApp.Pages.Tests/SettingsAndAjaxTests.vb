@@ -1,0 +1,67 @@
+''' <summary>testsettings, ThinPoll, ColorSchemePreview, viewaddrbook and ajax: at their paths on the running site, and signed on.</summary>
+Public Class SettingsAndAjaxTests
+    Implements IClassFixture(Of PagesData), IClassFixture(Of SiteHost)
+
+    Private ReadOnly m_data As PagesData
+    Private ReadOnly m_site As SiteHost
+
+    Public Sub New(data As PagesData, site As SiteHost)
+        m_data = data
+        m_site = site
+    End Sub
+
+    <Fact>
+    Public Sub Pages_AnswerAtTheirPaths()
+        Assert.Contains("<ErrorCode>100</ErrorCode>", m_site.Get("ThinPoll.aspx"))
+        ' The scheme the database set-up made (SCHEMES 100) with its stylesheet.
+        Dim preview = m_site.Get("ColorSchemePreview.aspx?arg1=100&arg2=0")
+        Assert.Contains("<title>Default</title>", preview)
+        Assert.Contains("stylesheet_Default.css", preview)
+        ' Nobody signed on: no test runs, the address book stays empty.
+        Assert.Contains("Error Code: 2050", m_site.Get("testsettings.aspx?transaction=testsyslog"))
+        Dim type As String = Nothing
+        Assert.Equal("""""", m_site.Get("ajax.aspx?transaction=useraddressbooklist", type))
+        Assert.StartsWith("application/json", type)
+    End Sub
+
+    Private Function TestSettings(browser As Browser, query As String) As String
+        Dim c = browser.Context("testsettings.aspx", query)
+        Return New SILTestSettings().ReturnTestResultsHTML(c.Request, c.Response, c.Session, Nothing, Nothing)
+    End Function
+
+    <Fact>
+    Public Sub TestSettings_NeedsAnAdministrator_AndTheSessionsCsrfToken()
+        Dim user As New Browser()
+        user.Signon(m_data, m_data.UserLogin)
+        Dim token = user.Value("CsrfToken")
+        Assert.Contains("Error Code: 2020", TestSettings(user, "transaction=testextauth&Arg01=nosuchtest&csrftoken=" & token))
+
+        Dim admin As New Browser()
+        admin.Signon(m_data, m_data.AdminLogin)
+        token = admin.Value("CsrfToken")
+        Assert.Contains("Error Code: 2050", TestSettings(admin, "transaction=testextauth&Arg01=nosuchtest&csrftoken=wrong"))
+        Assert.DoesNotContain("Error Code", TestSettings(admin, "transaction=testextauth&Arg01=nosuchtest&csrftoken=" & token))
+        ' The syslog test is for system administrators only.
+        Assert.Contains("Error Code: 2020", TestSettings(admin, "transaction=testsyslog&Arg02=127.0.0.1&csrftoken=" & token))
+    End Sub
+
+    Private Function Ajax(browser As Browser, query As String) As Newtonsoft.Json.Linq.JToken
+        Dim c = browser.Context("ajax.aspx", query)
+        Return Newtonsoft.Json.Linq.JToken.Parse(New WebApp.SILAjax().GetResponse(c.Request, c.Response, c.Session, Nothing))
+    End Function
+
+    <Fact>
+    Public Sub Ajax_AddressBookOfTheSignedOnUser_NotOfOthers()
+        Dim user As New Browser()
+        Assert.Equal("", Ajax(user, "transaction=useraddressbooklist").ToString())
+        user.Signon(m_data, m_data.UserLogin)
+        Dim book = CType(Ajax(user, "transaction=useraddressbooklist"), Newtonsoft.Json.Linq.JArray)
+        Assert.Contains(m_data.AdminLogin & "@example.com", book.Select(Function(e) CStr(e("email"))))
+        Assert.All(book, Sub(e) Assert.Equal("user", CStr(e("type"))))
+        ' An end user may not read the administrator's book; the administrator may read the user's.
+        Assert.Equal("", Ajax(user, "transaction=useraddressbooklist&Arg01=" & m_data.AdminId).ToString())
+        Dim admin As New Browser()
+        admin.Signon(m_data, m_data.AdminLogin)
+        Assert.IsType(Of Newtonsoft.Json.Linq.JArray)(Ajax(admin, "transaction=useraddressbooklist&Arg01=" & m_data.UserId))
+    End Sub
+End Class
