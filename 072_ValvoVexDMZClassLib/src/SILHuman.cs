@@ -18,7 +18,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// The browser interface of the site (human.aspx, humancc.aspx): one request, one page. The
     /// request names what it wants with "transaction" (signon, signoff, upload, download,
     /// passchange) or, as the links of notification mails and of the other pages do, with Arg12
-    /// (msghistory, msgattchview, showstatus ...); Arg06 and Arg07 carry the folder, file or
+    /// (msghistory, msgattchview, instkeymanagement, showstatus ...); Arg06 and Arg07 carry the folder, file or
     /// package the page is about, OrgID the organization. The pages are plain HTML written from
     /// the engines' answers; a download writes the file itself and gives back no page.
     /// </summary>
@@ -75,6 +75,8 @@ namespace ValvoVex.DMZ.ClassLib
                         return Download();
                     case "passchange":
                         return PassChange();
+                    case "instkeyresume":
+                        return KeyManagement(siGlobs.Arg06, true);
                 }
                 return ShowPage(page);
             }
@@ -172,6 +174,8 @@ namespace ValvoVex.DMZ.ClassLib
                     return MessageView(siGlobs.Arg07);
                 case "passchange":
                     return PassChangeForm(string.Empty);
+                case "instkeymanagement":
+                    return KeyManagement(siGlobs.Arg06, false);
                 default:
                     // Home (and showstatus, which only shows the status kept in the session).
                     return FolderView((int)siGlobs.objUser.HomeFolderID);

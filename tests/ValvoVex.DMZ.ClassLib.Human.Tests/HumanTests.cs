@@ -30,6 +30,7 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
         public int HomeId { get; }
         public string HomePath { get; }
         public string SenderId { get; }
+        public string AdminLogin { get; }
 
         public SiteData()
         {
@@ -47,6 +48,8 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
             Login = "hu" + tag;
             UserId = AddUser(g, Login, UserPermissionType.User);
             SenderId = AddUser(g, "sender" + tag, UserPermissionType.User);
+            AdminLogin = "admin" + tag;
+            AddUser(g, AdminLogin, UserPermissionType.Admin);
             string root = g.objEngine.folderEngine.FolderAddRoot();
             int newId = 0, type = 50, parentNumber = 0, inherit = 0;
             string path = "", mail = "", parent = root;
@@ -143,8 +146,8 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
 
         private string Human(string query) => Human(query, out _);
 
-        private string Signon(string password = SiteData.Password) =>
-            Human("transaction=signon&OrgID=" + m_data.OrgId + "&username=" + m_data.Login + "&password=" + HttpUtility.UrlEncode(password));
+        private string Signon(string password = SiteData.Password, string login = null) =>
+            Human("transaction=signon&OrgID=" + m_data.OrgId + "&username=" + (login ?? m_data.Login) + "&password=" + HttpUtility.UrlEncode(password));
 
         [Fact]
         public void Signon_ShowsTheHomeFolder_AWrongPasswordTheFormAgain_SignoffEndsTheSession()
@@ -207,6 +210,20 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
             Assert.Contains("statusError", Signon());
             Assert.Contains(HttpUtility.HtmlEncode(m_data.HomePath), Signon("N3w-Passw0rd!"));
             Human("transaction=passchange&Arg01=N3w-Passw0rd!&Arg02=" + HttpUtility.UrlEncode(SiteData.Password) + "&Arg03=" + HttpUtility.UrlEncode(SiteData.Password));
+        }
+
+        [Fact]
+        public void KeyManagementLinkOfTheSystemCheck_IsForTheOrganizationsAdministrators()
+        {
+            string link = "Arg12=instkeymanagement&Arg06=" + m_data.OrgId;
+            Signon();
+            Assert.Contains("Only administrators", Human(link));
+            Human("transaction=signoff");
+            Signon(login: m_data.AdminLogin);
+            string page = Human(link);
+            Assert.DoesNotContain("Only administrators", page);
+            // The rotation state, or why the key management service gave none.
+            Assert.True(page.Contains("Key rotation:") || page.Contains("statusError"), page);
         }
     }
 }
