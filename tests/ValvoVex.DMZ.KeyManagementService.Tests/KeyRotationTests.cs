@@ -1,0 +1,143 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Net.Sockets;
+using System.Runtime.InteropServices;
+using System.Text;
+using System.Threading;
+using Thrift.Protocol;
+using Thrift.Transport;
+using ValvoVex.DMZ.Application.Contracts.FileSystem;
+using ValvoVex.DMZ.ClassLib;
+using ValvoVex.DMZ.Core;
+using ValvoVex.DMZ.Core.Cryptography;
+using ValvoVex.DMZ.Core.FileSystem.Local;
+using ValvoVex.DMZ.KeyManagementService.Api;
+using Xunit;
+
+namespace ValvoVex.DMZ.KeyManagementService.Tests
+{
+    /// <summary>
+    /// A rotation needs the organization's keys, which the crypto engine gives only when licensed, so the
+    /// service runs in the test process behind the check through the test's own call into the stand-in,
+    /// and is driven through its Thrift API. The organization has a key, one encrypted file and two
+    /// encrypted database values; after the rotation both read back under the new key.
+    /// </summary>
+    [Collection("KeyManagementService")]
+    public class KeyRotationTests
+    {
+        private const int OrgId = 9052;
+        private const int FolderId = 905201;
+
+        // The crypto engine stand-in starts unlicensed; the test moves it past the check itself.
+        [DllImport(CryptoEngineName.Library, CallingConvention = CallingConvention.Cdecl)]
+        private static extern int StandInSetLicensed(int licensed);
+
+        private class NoLog : ILogger
+        {
+            public LogLev Level { get; set; }
+            public void LogMessage(LogLev level, string message) { }
+        }
+
+        private static KeyRotationResponse Call(Func<KeyManagementApi.Client, KeyRotationResponse> call)
+        {
+            using (var client = new KeyManagementApi.Client(new TBinaryProtocol(new TSocket(new TcpClient("127.0.0.1", TestServer.Port)))))
+                return call(client);
+        }
+
+        private static KeyRotationResponse WaitFor(KeyRotationResponseState state)
+        {
+            KeyRotationResponse status = null;
+            for (int i = 0; i < 240 && status?.State != state; i++)
+            {
+                if (status != null) Thread.Sleep(250);
+                status = Call(c => c.GetStatus(OrgId));
+            }
+            return status;
+        }
+
+        private static byte[] Stored(Application.Contracts.FileSystem.IFileSystem fileSystem, DataFilePath file)
+        {
+            using (var stored = fileSystem.OpenRead(file))
+            using (var bytes = new MemoryStream())
+            {
+                stored.CopyTo(bytes);
+                return bytes.ToArray();
+            }
+        }
+
+        private static string Column(string sql)
+        {
+            var mysql = Process.Start(new ProcessStartInfo("mysql", "-u root -N vvdmz -e \"" + sql + "\"")
+                { UseShellExecute = false, RedirectStandardOutput = true });
+            string value = mysql.StandardOutput.ReadToEnd().Trim();
+            mysql.WaitForExit();
+            return value;
+        }
+
+        [Fact]
+        public void RotationStartsPausedResumesAndReEncryptsFilesAndValuesUnderTheNewKey()
+        {
+            // First the rows out and the test's own registry in (TestServer), then the organization's key.
+            TestServer.CleanUp(OrgId);
+            Assert.Equal(0, StandInSetLicensed(1));
+            CryptographyCommon.SetLicenseKey("test-placeholder");
+            var keys = new OrgKeyRegistryProvider(new RegUtilityServiceWrapper());
+            var oldKey = keys.SetOrgKey(OrgId, "old organization passphrase");
+
+            byte[] secret = Encoding.UTF8.GetBytes("database secret");
+            string guid = Core.Cryptography.Encryption.EncryptBytesForDatabase(secret, OrgId, true);
+            string password = Core.Cryptography.Encryption.EncryptBytesForDatabase(secret, OrgId, true);
+            TestServer.Sql($"INSERT INTO settings (InstID, GUID) VALUES ({OrgId}, '{guid}');" +
+                $" INSERT INTO entitlements (InstID, Password) VALUES ({OrgId}, '{password}');" +
+                $" INSERT INTO folders (ID, InstID, Name, FolderPath) VALUES ({FolderId}, {OrgId}, 'Rotation', '/Rotation');" +
+                $" INSERT INTO files (ID, InstID, FolderID, OriginalFilename, FileSize, UploadStamp) VALUES ({FolderId}, {OrgId}, {FolderId}, 'notes.txt', 5000, DATE_SUB(NOW(), INTERVAL 1 HOUR));");
+            var fileSystem = new LocalFileSystemFactory(new NoLog(), new DefaultConfigurationProvider()).Create();
+            var file = new DataFilePath(OrgId, FolderId, FolderId.ToString());
+            fileSystem.CreateDirectoryIfNotExists(file.Folder);
+            byte[] content = Encoding.UTF8.GetBytes(string.Concat(Enumerable.Repeat("file content ", 385)));
+            Core.Cryptography.Encryption.EncryptToFile(file, content, fileSystem);
+            byte[] oldCipher = Stored(fileSystem, file);
+
+            var globals = new SILGlobals();
+            globals.InitGlobals(new NoLog());
+            var service = new ServiceManager(globals, new NoLog());
+            service.Start();
+            TestServer.WaitForPort();
+            try
+            {
+                Assert.Equal(KeyRotationResponseState.EstimateInProgress, Call(c => c.BeginEstimate(OrgId)).State);
+                var estimate = WaitFor(KeyRotationResponseState.EstimateAvailable).EstimateDetails;
+                Assert.Equal(1, estimate.TotalEncryptedFiles);
+                Assert.Equal(2, estimate.TotalEncryptedDatabaseFields);
+
+                // A rotation outside any schedule starts paused; resuming runs it.
+                Assert.Equal(KeyRotationResponseState.RotationPaused,
+                    Call(c => c.BeginRotation(OrgId, "new organization passphrase", new KeyRotationSchedule())).State);
+                Assert.Equal(KeyRotationResponseState.RotationPaused, Call(c => c.PauseRotation(OrgId)).State);
+                Call(c => c.ResumeRotation(OrgId));
+                var done = WaitFor(KeyRotationResponseState.RotationComplete).RotationDetails;
+                Assert.Equal(1, done.CompletedEncryptedFiles);
+                Assert.Equal(2, done.CompletedEncryptedDatabaseFields);
+                Assert.Empty(done.FailedEncryptedFiles);
+                Assert.Empty(done.FailedEncryptedFields);
+            }
+            finally
+            {
+                service.Stop();
+            }
+
+            var newKey = keys.GetOrgKey(OrgId);
+            Assert.NotEqual(oldKey.IdString, newKey.IdString);
+            string newGuid = Column($"SELECT GUID FROM settings WHERE InstID={OrgId}");
+            Assert.NotEqual(guid, newGuid);
+            Assert.Equal(secret, Core.Cryptography.Encryption.DecryptBytesForDatabase(newGuid, OrgId));
+            Assert.False(oldCipher.SequenceEqual(Stored(fileSystem, file)));
+            Assert.Equal(content, Core.Cryptography.Encryption.DecryptFromFile(file, fileSystem));
+
+            fileSystem.DeleteFolderWithContents(new Application.Contracts.FileSystem.DataFolderPath(OrgId));
+            TestServer.CleanUp(OrgId);
+        }
+    }
+}
