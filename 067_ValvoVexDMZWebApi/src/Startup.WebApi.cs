@@ -9,7 +9,7 @@ namespace ValvoVex.DMZ.WebApi
     {
         /// <summary>
         /// Web API of the REST interface: attribute routes under api/v{version:apiVersion}/, the
-        /// catch-all 404 route after them, JSON only, Web API CORS where the registry asks for it,
+        /// catch-all 404 route after all others, JSON only, Web API CORS where the registry asks for it,
         /// exceptions passed on to the OWIN exception middleware, and the Swagger documents.
         /// </summary>
         private HttpConfiguration ConfigureWebApi()
@@ -17,13 +17,14 @@ namespace ValvoVex.DMZ.WebApi
             var config = new HttpConfiguration();
 
             config.MapHttpAttributeRoutes(BuildVersionConstraintResolver());
-            RegisterErrorControllerRoute(config);
 
             ConfigureMediaFormatters(config);
             _corsConfiguration.ConfigureHttpForCors(config);
             config.Services.Replace(typeof(IExceptionHandler), new ValvoVexApiExceptionHandler());
 
             SwaggerConfiguration.Configure(config);
+            // Last, so that it answers only the api paths no route above matched.
+            RegisterErrorControllerRoute(config);
             return config;
         }
     }

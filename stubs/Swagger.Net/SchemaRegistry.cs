@@ -62,7 +62,8 @@ namespace Swagger.Net
             }
 
             Type item = ItemType(type);
-            if (item != null)
+            // A type that enumerates itself (JToken) is described as an object, not as an endless array.
+            if (item != null && item != type)
             {
                 return new Schema { type = "array", items = GetOrRegister(item) };
             }
