@@ -239,6 +239,18 @@ namespace ValvoVex.DMZ.WebApi.Tests
             Assert.Equal("invalid_grant", (string)answer.Body["error"]);
         }
 
+        /// <summary>The custom grants refuse plainly (the server stays up): otp for a user without multi-factor sign-on, session without its cookie.</summary>
+        [Fact]
+        public void OtpGrantWithoutMfa_AndSessionGrantWithoutCookie_Are400()
+        {
+            var api = new Api();
+            var otp = api.Send("POST", "/api/v1/token", $"grant_type=otp&username={api.Login}&password={Api.Password}&orgid={api.OrgId}&otp=123456");
+            Assert.Equal(400, otp.Status);
+            Assert.Equal("invalid_grant", (string)otp.Body["error"]);
+            Assert.Equal(400, api.Send("POST", "/api/v1/token", "grant_type=session").Status);
+            Assert.Equal(200, api.Send("GET", "/api/v1/users/self", token: api.SignOn()).Status);
+        }
+
         [Fact]
         public void AccessToken_ExpiresAfterTheSessionTimeout_AndRefreshGivesNewTokensOnce()
         {

@@ -238,19 +238,19 @@ namespace ValvoVex.DMZ.WebApi.Auth
         public override async Task GrantCustomExtension(OAuthGrantCustomExtensionContext context)
         {
             // Non-password grants are dispatched by grant_type. Any other value is rejected.
-            await _container.RunAsync(() =>
+            await _container.RunAsync(async () =>
             {
                 if (IsSessionGrantType(context))
                 {
-                    GrantSessionToken(context);
+                    await GrantSessionToken(context);
                 }
                 else if (IsOtpGrantType(context))
                 {
-                    GrantOtpToken(context);
+                    await GrantOtpToken(context);
                 }
                 else if (IsCodeGrantType(context))
                 {
-                    GrantAuthorizationCodeToken(context);
+                    await GrantAuthorizationCodeToken(context);
                 }
                 else
                 {
@@ -306,7 +306,7 @@ namespace ValvoVex.DMZ.WebApi.Auth
             return new AuthenticationTicket(new ClaimsIdentity(context.Options.AuthenticationType), GetTicketProperties());
         }
 
-        private async void GrantSessionToken(OAuthGrantCustomExtensionContext context)
+        private async Task GrantSessionToken(OAuthGrantCustomExtensionContext context)
         {
             var(logger, storage, globsFactory, _) = ResolveDependencies(_container);
 
@@ -375,7 +375,7 @@ namespace ValvoVex.DMZ.WebApi.Auth
             context.SetError("invalid_grant");
         }
 
-        private async void GrantAuthorizationCodeToken(OAuthGrantCustomExtensionContext context)
+        private async Task GrantAuthorizationCodeToken(OAuthGrantCustomExtensionContext context)
         {
             var (logger, storage, globsFactory, _) = ResolveDependencies(_container);
 
@@ -440,7 +440,7 @@ namespace ValvoVex.DMZ.WebApi.Auth
             context.Validated(ticket);
         }
 
-        private async void GrantOtpToken(OAuthGrantCustomExtensionContext context)
+        private async Task GrantOtpToken(OAuthGrantCustomExtensionContext context)
         {
             var (logger, storage, globsFactory, mfaAccessTokenStorage) = ResolveDependencies(_container);
 
