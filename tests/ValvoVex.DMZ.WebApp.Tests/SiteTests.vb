@@ -44,6 +44,16 @@ Public Class SiteTests
             Assert.Equal("3400", Code(Post(port, "<transaction>usercheck</transaction><username>nobody</username>")))
             ' An unknown login name is refused at sign-on.
             Assert.Equal("2025", Code(Post(port, "<transaction>signon</transaction><username>nobody-" & Guid.NewGuid().ToString("N") & "</username><password>x</password>")))
+            ' The REST API runs inside the site through its OWIN start: without a token it refuses.
+            Dim status = 0
+            Try
+                Using client As New WebClient()
+                    client.DownloadString($"http://127.0.0.1:{port}/api/v1/folders")
+                End Using
+            Catch ex As WebException When ex.Response IsNot Nothing
+                status = CInt(CType(ex.Response, HttpWebResponse).StatusCode)
+            End Try
+            Assert.Equal(401, status)
         Finally
             host.Kill()
             host.WaitForExit()
