@@ -54,6 +54,13 @@ Public Class SiteTests
                 status = CInt(CType(ex.Response, HttpWebResponse).StatusCode)
             End Try
             Assert.Equal(401, status)
+            ' The monitor handler sends a caller without a signed-on session to the sign-on page.
+            Dim monitor = CType(WebRequest.Create($"http://127.0.0.1:{port}/monitor"), HttpWebRequest)
+            monitor.AllowAutoRedirect = False
+            Using reply = CType(monitor.GetResponse(), HttpWebResponse)
+                Assert.Equal(HttpStatusCode.Found, reply.StatusCode)
+                Assert.EndsWith("/human.aspx", reply.Headers("Location"))
+            End Using
         Finally
             host.Kill()
             host.WaitForExit()

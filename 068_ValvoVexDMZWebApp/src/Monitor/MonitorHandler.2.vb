@@ -29,7 +29,7 @@ Namespace Monitor
 
                 Globals.objUtility.XSLPath = Core.SystemSettings.XSLPathRoot
 
-                Globals.objDebug.Log(SILDebug.LogLevel.NetFlow, "-------------------- Monitor Handler starting --------------------")
+                Globals.objDebug.Log(LogLevel.NetFlow, "-------------------- Monitor Handler starting --------------------")
 
                 Dim myAbsolutePath = Globals.MyRequest.CurrentExecutionFilePath
                 Dim MyPath_Info = Globals.MyRequest.PathInfo
@@ -38,10 +38,10 @@ Namespace Monitor
                 Dim basePath As String = myAbsolutePath.Substring(0, myAbsolutePath.LastIndexOf("/"c) + 1)
 
                 'Detect the user's browser info
-                GetIncomingAgentInfo()
+                Globals.GetIncomingAgentInfo()
 
                 'If not already set, get OrgID either from query parameter or user login server context 
-                GetOrgID(UrlOrgID)
+                Globals.GetOrgID(UrlOrgID)
 
                 'Authenticate the user if they have not already been logged in 
                 Dim UserSession As String = Globals.objUser.LookupActiveSession(Globals.objSession.GetValue("MyUsername"), Globals.objSession.SessionId())
