@@ -19,6 +19,9 @@ Public Class ArchiveLogTests
 
     ''' <summary>Organization 7017 keeps 30 days of log; its log table gets one 40-day-old and one 5-day-old row.</summary>
     Private Shared Sub PrepareOrg(local As MySqlConnection, logs As MySqlConnection, archiveFirst As Integer)
+        ' Rows that other tests left for organizations since removed would go to organization 0's log
+        ' folder, which the set-up has not got (its inittables stops at the licence).
+        Exec(local, "DELETE FROM log WHERE InstID NOT IN (SELECT ID FROM institutions)")
         Exec(logs, "DELETE FROM log WHERE InstID=7017")
         Exec(local, "DELETE FROM institutions WHERE ID=7017")
         Exec(local, "DELETE FROM folders WHERE InstID=7017")
