@@ -33,6 +33,7 @@ namespace ValvoVex.DMZ.ClassLib
                 {
                     sb.Append("<form method=\"post\" action=\"").Append(Page_).Append("\">");
                     Hidden(sb, "transaction", "instkeyresume");
+                    Hidden(sb, "csrftoken", siGlobs.objUtility.GetCT());
                     Hidden(sb, "Arg06", orgId.ToString(CultureInfo.InvariantCulture));
                     sb.Append("<p><input type=\"submit\" value=\"Resume\"></p></form>");
                 }

@@ -41,10 +41,9 @@ namespace ValvoVex.DMZ.ClassLib
             try
             {
                 siGlobs.objUtility.SetCultureToEnglish();
-                siGlobs.GetIncomingMachineVariables();
-                siGlobs.InitVariables(true);
                 // A request redirected here (certtouser.aspx) left its arguments in the session.
-                siGlobs.LoadArgumentsFromSessionIfNeeded();
+                siGlobs.GetIncomingVariables(true);
+                siGlobs.InitVariables(true);
                 siGlobs.AspName = "Human:";
                 siGlobs.objUser.ComputeIpAddress();
                 siGlobs.GetOrgID();
@@ -67,6 +66,13 @@ namespace ValvoVex.DMZ.ClassLib
                     return Signoff(signedOn);
                 if (!signedOn)
                     return SignonForm(page);
+                if (transaction != string.Empty && siGlobs.objUtility.GetCT() != siGlobs.CsrfTokenIncoming)
+                {
+                    // As on the site's other pages: a transaction must carry the session's form token.
+                    siGlobs.objDebug.Log(50, "Human: invalid CsrfToken value; will not run the transaction.");
+                    m_status = Status("Error", Msg(20271, "The request was refused: it did not come from a page of this session."));
+                    return ShowPage(string.Empty);
+                }
                 switch (transaction)
                 {
                     case "upload":
@@ -105,6 +111,8 @@ namespace ValvoVex.DMZ.ClassLib
                 return false;
             siGlobs.objUser.SetIPAddress(siGlobs.objSession.GetValue("MyIPAddress"));
             siGlobs.objUser.UpdateSession();
+            if (siGlobs.objUtility.GetCT() == string.Empty)
+                siGlobs.objSession.SetValue("CsrfToken", Guid.NewGuid().ToString("N"));
             return true;
         }
 
@@ -113,6 +121,7 @@ namespace ValvoVex.DMZ.ClassLib
             if (siGlobs.objUser.SignonWithCredentials(siGlobs.LoginName, siGlobs.Password, false, siGlobs.OrgID, "", 1, -1))
             {
                 siGlobs.objSession.SetValue("MyUsername", siGlobs.objUser.Username);
+                siGlobs.objSession.SetValue("CsrfToken", Guid.NewGuid().ToString("N"));
                 siGlobs.objUser.LogSignon(siGlobs.objUser.Username, "", false);
                 if (siGlobs.objUser.IsRequiredChangePassword())
                     return PassChangeForm(Status("Info", "You must change your password before you go on."));
@@ -215,7 +224,7 @@ namespace ValvoVex.DMZ.ClassLib
                     sb.Append("<tr><td><a href=\"").Append(Link("filedetails", f.ID)).Append("\">").Append(H(f.OriginalFilename)).Append("</a></td>");
                     sb.Append("<td>").Append(f.FileSize).Append("</td><td>").Append(H(SILUtility.MakeStandardTimeDate(f.UploadStamp))).Append("</td>");
                     sb.Append("<td>").Append(H(f.UploadUsername)).Append("</td>");
-                    sb.Append("<td><a href=\"").Append(Page_).Append("?transaction=download&amp;Arg06=").Append(U(f.ID)).Append("\">Download</a></td></tr>");
+                    sb.Append("<td><a href=\"").Append(Page_).Append("?transaction=download&amp;csrftoken=").Append(U(siGlobs.objUtility.GetCT())).Append("&amp;Arg06=").Append(U(f.ID)).Append("\">Download</a></td></tr>");
                 }
                 sb.Append("</table>");
             }
@@ -223,6 +232,7 @@ namespace ValvoVex.DMZ.ClassLib
             {
                 sb.Append("<h3>Upload</h3><form method=\"post\" enctype=\"multipart/form-data\" action=\"").Append(Page_).Append("\">");
                 Hidden(sb, "transaction", "upload");
+                Hidden(sb, "csrftoken", siGlobs.objUtility.GetCT());
                 Hidden(sb, "Arg06", folderId.ToString(CultureInfo.InvariantCulture));
                 sb.Append("<p><input type=\"file\" name=\"file\"></p><p><label>Comment <input type=\"text\" name=\"Arg07\"></label></p>");
                 sb.Append("<p><input type=\"submit\" value=\"Upload\"></p></form>");
@@ -256,7 +266,7 @@ namespace ValvoVex.DMZ.ClassLib
             Row(sb, "Comment", H(f.UploadComment));
             Row(sb, "Downloads", f.DownloadCount.ToString(CultureInfo.InvariantCulture));
             Row(sb, "Hash", H(f.Hash));
-            sb.Append("</table><p><a href=\"").Append(Page_).Append("?transaction=download&amp;Arg06=").Append(U(f.ID)).Append("\">Download</a></p>");
+            sb.Append("</table><p><a href=\"").Append(Page_).Append("?transaction=download&amp;csrftoken=").Append(U(siGlobs.objUtility.GetCT())).Append("&amp;Arg06=").Append(U(f.ID)).Append("\">Download</a></p>");
             return MakePage(f.OriginalFilename, sb.ToString());
         }
 
@@ -291,7 +301,7 @@ namespace ValvoVex.DMZ.ClassLib
             Row(sb, "Sent", H(SILUtility.MakeStandardTimeDate(m.TimeStamp)));
             sb.Append("</table><pre>").Append(H(m.Body)).Append("</pre><h3>Files</h3><ul>");
             foreach (SILFile f in m.Attachments)
-                sb.Append("<li><a href=\"").Append(Page_).Append("?transaction=download&amp;Arg06=").Append(U(f.ID)).Append("&amp;Arg07=").Append(U(msgId))
+                sb.Append("<li><a href=\"").Append(Page_).Append("?transaction=download&amp;csrftoken=").Append(U(siGlobs.objUtility.GetCT())).Append("&amp;Arg06=").Append(U(f.ID)).Append("&amp;Arg07=").Append(U(msgId))
                   .Append("\">").Append(H(f.OriginalFilename)).Append("</a> (").Append(f.FileSize).Append(" bytes)</li>");
             sb.Append("</ul>");
             return MakePage(m.Subject, sb.ToString());
@@ -302,6 +312,7 @@ namespace ValvoVex.DMZ.ClassLib
             var sb = new StringBuilder(status);
             sb.Append("<h2>Change Password</h2><form method=\"post\" action=\"").Append(Page_).Append("\">");
             Hidden(sb, "transaction", "passchange");
+            Hidden(sb, "csrftoken", siGlobs.objUtility.GetCT());
             sb.Append("<p><label>Current password <input type=\"password\" name=\"Arg01\"></label></p>");
             sb.Append("<p><label>New password <input type=\"password\" name=\"Arg02\"></label></p>");
             sb.Append("<p><label>New password again <input type=\"password\" name=\"Arg03\"></label></p>");

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Web;
 using System.Web.Hosting;
 using System.Web.SessionState;
@@ -149,6 +150,9 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
         private string Signon(string password = SiteData.Password, string login = null) =>
             Human("transaction=signon&OrgID=" + m_data.OrgId + "&username=" + (login ?? m_data.Login) + "&password=" + HttpUtility.UrlEncode(password));
 
+        /// <summary>The session's form token a page carries (its forms and download links send it back).</summary>
+        private static string Token(string page) => Regex.Match(page, "name=\"csrftoken\" value=\"([0-9a-f]+)\"").Groups[1].Value;
+
         [Fact]
         public void Signon_ShowsTheHomeFolder_AWrongPasswordTheFormAgain_SignoffEndsTheSession()
         {
@@ -168,22 +172,28 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
         }
 
         [Fact]
-        public void Upload_IsListedInTheFolder_AndDownloadGivesItsContent()
+        public void Upload_IsListedInTheFolder_AndDownloadGivesItsContent_OnlyWithTheFormToken()
         {
-            Signon();
+            string token = Token(Signon());
+            Assert.NotEqual(string.Empty, token);
             const string boundary = "----h19boundary";
             string name = "report-" + Guid.NewGuid().ToString("N").Substring(0, 6) + ".txt";
-            string body = "--" + boundary + "\r\nContent-Disposition: form-data; name=\"transaction\"\r\n\r\nupload\r\n" +
+            Func<string, string> body = t => "--" + boundary + "\r\nContent-Disposition: form-data; name=\"transaction\"\r\n\r\nupload\r\n" +
+                          "--" + boundary + "\r\nContent-Disposition: form-data; name=\"csrftoken\"\r\n\r\n" + t + "\r\n" +
                           "--" + boundary + "\r\nContent-Disposition: form-data; name=\"Arg06\"\r\n\r\n" + m_data.HomeId + "\r\n" +
                           "--" + boundary + "\r\nContent-Disposition: form-data; name=\"file\"; filename=\"" + name + "\"\r\nContent-Type: text/plain\r\n\r\nquarterly figures\r\n" +
                           "--" + boundary + "--\r\n";
-            string listed = Human("", out _, "multipart/form-data; boundary=" + boundary, Encoding.UTF8.GetBytes(body));
+            string refused = Human("", out _, "multipart/form-data; boundary=" + boundary, Encoding.UTF8.GetBytes(body("0123")));
+            Assert.Contains("statusError", refused);
+            Assert.DoesNotContain(name, refused);
+
+            string listed = Human("", out _, "multipart/form-data; boundary=" + boundary, Encoding.UTF8.GetBytes(body(token)));
             Assert.Contains("statusInfo", listed);
             Assert.Contains(name, listed);
 
-            int at = listed.IndexOf("transaction=download&amp;Arg06=", listed.IndexOf(name, StringComparison.Ordinal), StringComparison.Ordinal);
-            string fileId = listed.Substring(at + "transaction=download&amp;Arg06=".Length, 9);
-            Assert.Equal(string.Empty, Human("transaction=download&Arg06=" + fileId, out string written));
+            Match link = new Regex("transaction=download&amp;(csrftoken=[0-9a-f]+&amp;Arg06=[0-9]+)\">Download").Match(listed, listed.IndexOf(name, StringComparison.Ordinal));
+            Assert.True(link.Success);
+            Assert.Equal(string.Empty, Human("transaction=download&" + HttpUtility.HtmlDecode(link.Groups[1].Value), out string written));
             Assert.EndsWith("quarterly figures", written);
         }
 
@@ -203,13 +213,13 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
         [Fact]
         public void PasswordChange_NeedsTheCurrentPassword()
         {
-            Signon();
-            Assert.Contains("statusError", Human("transaction=passchange&Arg01=wrong&Arg02=N3w-Passw0rd!&Arg03=N3w-Passw0rd!"));
-            Assert.Contains("statusInfo", Human("transaction=passchange&Arg01=" + HttpUtility.UrlEncode(SiteData.Password) + "&Arg02=N3w-Passw0rd!&Arg03=N3w-Passw0rd!"));
+            string token = "&csrftoken=" + Token(Signon());
+            Assert.Contains("statusError", Human("transaction=passchange&Arg01=wrong&Arg02=N3w-Passw0rd!&Arg03=N3w-Passw0rd!" + token));
+            Assert.Contains("statusInfo", Human("transaction=passchange&Arg01=" + HttpUtility.UrlEncode(SiteData.Password) + "&Arg02=N3w-Passw0rd!&Arg03=N3w-Passw0rd!" + token));
             Human("transaction=signoff");
             Assert.Contains("statusError", Signon());
-            Assert.Contains(HttpUtility.HtmlEncode(m_data.HomePath), Signon("N3w-Passw0rd!"));
-            Human("transaction=passchange&Arg01=N3w-Passw0rd!&Arg02=" + HttpUtility.UrlEncode(SiteData.Password) + "&Arg03=" + HttpUtility.UrlEncode(SiteData.Password));
+            token = "&csrftoken=" + Token(Signon("N3w-Passw0rd!"));
+            Assert.Contains("statusInfo", Human("transaction=passchange&Arg01=N3w-Passw0rd!&Arg02=" + HttpUtility.UrlEncode(SiteData.Password) + "&Arg03=" + HttpUtility.UrlEncode(SiteData.Password) + token));
         }
 
         [Fact]
