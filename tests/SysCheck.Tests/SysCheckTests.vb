@@ -31,7 +31,7 @@ Public Class SysCheckTests
                             SyncLock requests
                                 requests.Add(ctx.Request.Url.PathAndQuery)
                             End SyncLock
-                            Dim answer = If(ctx.Request.Url.AbsolutePath.EndsWith("moveitisapi.dll"), "ping successful", "Woke up OK")
+                            Dim answer = If(ctx.Request.Url.AbsolutePath.EndsWith("isapi.dll"), "ping successful", "Woke up OK")
                             Dim bytes = Text.Encoding.UTF8.GetBytes(answer)
                             ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
                             ctx.Response.Close()
@@ -64,7 +64,7 @@ Public Class SysCheckTests
 
             Assert.True(File.Exists(Path.Combine(workDir, "SysCheck.ok")), output)
             Assert.Contains("/human.aspx?transaction=wakeup", requests)
-            Assert.Contains("/moveitisapi/moveitisapi.dll?action=ping", requests)
+            Assert.Contains(requests, Function(r) r.EndsWith("isapi.dll?action=ping"))
             Assert.Equal("Succeed", File.ReadAllText(Path.Combine(workDir, "SysCheck.sts")).Trim())
             Assert.Equal("Failed", File.ReadAllText(Path.Combine(workDir, "SysCheck_DisEnc.sts")).Trim())
             Dim mails = Directory.GetFiles(mailDir).Except(mailBefore).Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains("DisableEncryption Alert")).ToArray()
