@@ -264,7 +264,7 @@ Public Class SILDownloadReport
             ContentType = "text/csv"
         ElseIf OutputFormat = ReportOutputFormats.Xml Then
             ContentType = "text/xml"
-        ElseIf OutputFormat = ReportOutputFormats.Html OrElse OutputFormat = CType(3, ReportOutputFormats) Then
+        ElseIf OutputFormat = ReportOutputFormats.HTMLNAKED OrElse OutputFormat = CType(3, ReportOutputFormats) Then
             ContentType = "text/html"
         Else
             ContentType = "text/plain"

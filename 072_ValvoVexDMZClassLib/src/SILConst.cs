@@ -25,6 +25,19 @@ namespace ValvoVex.DMZ.ClassLib
         DL_Info = 40,
         DL_Detail = 50,
         DL_All = 60,
+        // Names the site's pages log with, on the same scale.
+        Debug_Lev0_Customer_Error = 10,
+        Debug_Lev2_Write_Calls_And_Failures = 20,
+        Debug_Lev3_Read_Calls_And_Failures = 30,
+        Debug_Lev5_Detail_Logic_Flow = 50,
+        Debug_Lev6_Maximum_Detail = 60,
+        Level20_AppError = 20,
+        Level20_VerboseErrormessages = 20,
+        Level30_TaskFailure = 30,
+        Level50_APIInfo = 50,
+        Level50_ProcessDiagnostic = 50,
+        Level60_Diagnostic = 60,
+        Level60_VariableDetail = 60,
     }
 
     /// <summary>Log levels of the older crypto layer, on the LogLev scale.</summary>

@@ -79,5 +79,39 @@ namespace ValvoVex.DMZ.ClassLib
                 clean[e.Key] = e.Value is string s ? XHTMLClean(s) : e.Value;
             return ProcessMacros(template, clean, mask);
         }
+
+        /// <summary>
+        /// A Content-Disposition value for the file name: the plain name (quotes and line breaks
+        /// taken out, non-ASCII as '_') and the name in UTF-8 (RFC 5987) for browsers that read it.
+        /// </summary>
+        public static string MakeContentDispositionAttachmentValue(string fileName, string disposition)
+        {
+            string name = CRLFClean(fileName ?? string.Empty).Replace("\"", string.Empty);
+            var plain = new System.Text.StringBuilder();
+            foreach (char c in name)
+                plain.Append(c < 32 || c > 126 ? '_' : c);
+            return disposition + "; filename=\"" + plain + "\"; filename*=UTF-8''" + Uri.EscapeDataString(name);
+        }
+
+        /// <summary>
+        /// The text without carriage returns and line feeds (for headers and file names): taken
+        /// out, or each replaced by a space when <paramref name="remove"/> is false.
+        /// </summary>
+        public static string CRLFClean(string text, bool remove = true)
+        {
+            string by = remove ? string.Empty : " ";
+            return (text ?? string.Empty).Replace("\r", by).Replace("\n", by);
+        }
+
+        /// <summary>The number with thousands separators (1,234,567); a fraction keeps its digits.</summary>
+        public static string CommaNotateNumber(object number)
+        {
+            string text = Convert.ToString(number, System.Globalization.CultureInfo.InvariantCulture) ?? string.Empty;
+            if (!decimal.TryParse(text, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out decimal value))
+                return text;
+            int at = text.IndexOf('.');
+            int digits = at < 0 ? 0 : text.Length - at - 1;
+            return value.ToString("N" + digits, System.Globalization.CultureInfo.InvariantCulture);
+        }
     }
 }

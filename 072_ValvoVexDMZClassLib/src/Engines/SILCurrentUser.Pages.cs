@@ -97,5 +97,8 @@ namespace ValvoVex.DMZ.ClassLib
 
         /// <summary>Path of the user's home folder (filled by fillInfo).</summary>
         public string HomeFolderPath { get; set; } = string.Empty;
+
+        /// <summary>An organization administrator or higher (the signed-on user by its own permission).</summary>
+        public bool IsOrgAdminOrHigher() => this is SILCurrentUser current ? current.IsOrgAdminOrHigher() : Permission >= UserPermissionType.Admin;
     }
 }
