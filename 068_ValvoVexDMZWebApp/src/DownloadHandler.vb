@@ -35,7 +35,7 @@ Public Class DownloadHandler
     'Multi or single file download handler
 
     Private _features As IFeatureDiscoveryService = New ValvoVex.DMZ.Crosscutting.FeatureDiscoveryService.FeatureDiscoveryService()
-    Private _activeTransferUpdateService As IActiveTransfersUpdateService
+    Private _activeTransferUpdateService As MultiFileActiveTransfersUpdateService
     Private _downloadId As String
 
     Public Overrides Sub ProcessRequest(ByVal context As HttpContext)

@@ -42,6 +42,10 @@ namespace ValvoVex.DMZ.ClassLib
         [TableName("users")] LPC_USER,
         [TableName("settings")] SETTINGS,
         [TableName("userusedmfacodes")] USED_CODES,
+        /// <summary>A download of several files as one zip (its hash), as the download handler records it.</summary>
+        [TableName("downloadhash")] MultipleDownload,
+        /// <summary>The files of such a download.</summary>
+        [TableName("filedownloadhash")] MultipleDownloadFile,
     }
 
     public static class EnumExtensions

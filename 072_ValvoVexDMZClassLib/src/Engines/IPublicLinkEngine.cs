@@ -22,7 +22,7 @@ namespace ValvoVex.DMZ.ClassLib
             int pageNum, int perPage, string sortBy, bool sortAscending);
     }
 
-    public class SILPublicLinkEngine : SILSubEngine, IPublicLinkEngine
+    public partial class SILPublicLinkEngine : SILSubEngine, IPublicLinkEngine
     {
         private readonly SILEngine m_engine;
         private readonly SILGlobals m_globs;
