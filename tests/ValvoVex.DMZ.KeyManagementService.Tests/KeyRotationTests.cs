@@ -77,7 +77,7 @@ namespace ValvoVex.DMZ.KeyManagementService.Tests
         }
 
         [Fact]
-        public void RotationStartsPausedResumesAndReEncryptsFilesAndValuesUnderTheNewKey()
+        public void RotationWithoutScheduleReEncryptsFilesAndValuesUnderTheNewKey()
         {
             // First the rows out and the test's own registry in (TestServer), then the organization's key.
             TestServer.CleanUp(OrgId);
@@ -112,11 +112,8 @@ namespace ValvoVex.DMZ.KeyManagementService.Tests
                 Assert.Equal(1, estimate.TotalEncryptedFiles);
                 Assert.Equal(2, estimate.TotalEncryptedDatabaseFields);
 
-                // A rotation outside any schedule starts paused; resuming runs it.
-                Assert.Equal(KeyRotationResponseState.RotationPaused,
-                    Call(c => c.BeginRotation(OrgId, "new organization passphrase", new KeyRotationSchedule())).State);
-                Assert.Equal(KeyRotationResponseState.RotationPaused, Call(c => c.PauseRotation(OrgId)).State);
-                Call(c => c.ResumeRotation(OrgId));
+                // A rotation without a schedule runs at once.
+                Call(c => c.BeginRotation(OrgId, "new organization passphrase", new KeyRotationSchedule()));
                 var done = WaitFor(KeyRotationResponseState.RotationComplete).RotationDetails;
                 Assert.Equal(1, done.CompletedEncryptedFiles);
                 Assert.Equal(2, done.CompletedEncryptedDatabaseFields);

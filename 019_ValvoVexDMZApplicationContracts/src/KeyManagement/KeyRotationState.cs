@@ -20,7 +20,8 @@ namespace ValvoVex.DMZ.Application.Contracts.KeyManagement
         EstimatingEncryption = EstimateInProgress,
         EstimatedEncryption = EstimateAvailable,
         EncryptingOnSchedule = RotationInProgress,
-        Paused = RotationPaused,
+        // The schedule's state inside its window (or with no schedule): the rotation runs.
+        Paused = RotationInProgress,
         PausedOffSchedule = RotationPaused,
         OffHours = RotationOffSchedule,
         PausedOnSchedule = RotationOffSchedule,
