@@ -36,6 +36,8 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
         public SiteData()
         {
             Assert.Equal(0, StandInSetLicensed(1));
+            // What the site's start-up (067) sets up: the key management client's reply mapping.
+            AutoMapper.Mapper.Initialize(cfg => cfg.AddProfile<ValvoVex.DMZ.KeyManagementServiceClient.KeyManagementServiceClientMappingConfiguration>());
             var g = new SILGlobals("HumanTests");
             g.InitGlobals(null);
             g.InitVariables(false);
