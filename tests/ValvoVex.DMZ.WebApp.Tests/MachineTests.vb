@@ -151,6 +151,7 @@ Public Class MachineTransactionTests
         Assert.Equal(CStr(m_data.OrgId), reply.SelectSingleNode("//Payload/user/InstID").InnerText)
 
         Assert.Equal("2025", Code(Machine("signon", password:="wrong")))
+        Assert.Equal("True", Machine("signoff").SelectSingleNode("//Payload").InnerText)
         Assert.Equal("2025", Code(Machine("folderlist", password:="wrong")))
     End Sub
 
@@ -160,6 +161,7 @@ Public Class MachineTransactionTests
         Assert.Equal("0", Code(list))
         Assert.Contains(m_data.FolderPath, list.SelectNodes("//Payload/Folder/FolderPath").Cast(Of XmlNode).Select(Function(n) n.InnerText))
 
+        Assert.Equal(CStr(m_data.FolderId), Machine("folderpathtoid", args:={m_data.FolderPath}).SelectSingleNode("//Payload").InnerText)
         Dim files = Machine("folderlistfilesin", args:={m_data.FolderPath})
         Assert.Equal("0", Code(files))
         Assert.Contains(m_data.KeptFileId, files.SelectNodes("//Payload/File/ID").Cast(Of XmlNode).Select(Function(n) n.InnerText))
