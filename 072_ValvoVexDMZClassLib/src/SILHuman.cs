@@ -66,9 +66,10 @@ namespace ValvoVex.DMZ.ClassLib
                     return Signoff(signedOn);
                 if (!signedOn)
                     return SignonForm(page);
-                if (transaction != string.Empty && siGlobs.objUtility.GetCT() != siGlobs.CsrfTokenIncoming)
+                if (transaction != string.Empty && transaction != "showstatus" && siGlobs.objUtility.GetCT() != siGlobs.CsrfTokenIncoming)
                 {
-                    // As on the site's other pages: a transaction must carry the session's form token.
+                    // As on the site's other pages: a transaction must carry the session's form token
+                    // (showstatus, where the single sign-on handlers send the user back, only shows).
                     siGlobs.objDebug.Log(50, "Human: invalid CsrfToken value; will not run the transaction.");
                     m_status = Status("Error", Msg(20271, "The request was refused: it did not come from a page of this session."));
                     return ShowPage(string.Empty);
