@@ -170,6 +170,19 @@ Public Class MachineTransactionTests
     End Sub
 
     <Fact>
+    Public Sub Folders_AddedByPath_DetailsAndRename()
+        Dim path = m_data.FolderPath & "/Sub" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.Equal("0", Code(Machine("folderaddbypath", args:={path, "1"})))
+        Dim details = Machine("foldergetdetails", args:={path})
+        Assert.Equal("0", Code(details))
+        Assert.Equal(path, details.SelectSingleNode("//Payload/Folder/FolderPath").InnerText)
+
+        Assert.Equal("True", Machine("folderrename", args:={path, "Renamed" & path.Substring(path.Length - 6)}).SelectSingleNode("//Payload").InnerText)
+        Assert.Equal("2850", Code(Machine("foldergetdetails", args:={path})))
+        Assert.Equal("0", Code(Machine("foldergetdetails", args:={m_data.FolderPath & "/Renamed" & path.Substring(path.Length - 6)})))
+    End Sub
+
+    <Fact>
     Public Sub Files_DetailsByPath_RenameAndDelete()
         Dim details = Machine("filepathtodetails", args:={m_data.FolderPath & "/plan.txt"})
         Assert.Equal("0", Code(details))

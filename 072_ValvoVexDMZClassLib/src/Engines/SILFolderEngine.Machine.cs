@@ -70,6 +70,31 @@ namespace ValvoVex.DMZ.ClassLib
             return files == null ? string.Empty : string.Concat(files.Select(SILFileEngine.FileXml));
         }
 
+        /// <summary>The folder's details as a &lt;Folder&gt; element.</summary>
+        public string FolderGetDetailsXml(SILFolder folder)
+        {
+            return FolderXml(folder);
+        }
+
+        /// <summary>Gives the folder a new name (its path and those of its subfolders follow).</summary>
+        public bool FolderRename(SILFolder folder, string newName, bool reserved, int reserved2, object reserved3)
+        {
+            return FolderChangeKeys(folder.ID, newName, null, true);
+        }
+
+        /// <summary>The details of the folder of that ID (one the user may see), or "".</summary>
+        public string FolderGetDetailsXml(int folderId)
+        {
+            SILFolder folder = FolderGetDetails(folderId);
+            return folder == null ? string.Empty : FolderXml(folder);
+        }
+
+        /// <summary>Gives the folder of that ID a new name.</summary>
+        public bool FolderRename(int folderId, string newName, bool reserved, int reserved2, object reserved3)
+        {
+            return FolderChangeKeys(folderId, newName, null, true);
+        }
+
         internal static string FolderXml(SILFolder f)
         {
             var sb = new StringBuilder();

@@ -26,8 +26,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object FolderFindFilesInWildcardPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFilesInWildcardPath is not built yet");
 
-        public object FolderGetDetailsXml(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetDetailsXml is not built yet");
-
         public object FolderGetRelationship(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetRelationship is not built yet");
 
         public object FolderGetSetting(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetSetting is not built yet");
@@ -49,8 +47,6 @@ namespace ValvoVex.DMZ.ClassLib
         public object FolderListUploadAllowedQuickXML(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListUploadAllowedQuickXML is not built yet");
 
         public object FolderRelativePathToID(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRelativePathToID is not built yet");
-
-        public object FolderRename(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRename is not built yet");
 
         public object FolderUserAdd(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserAdd is not built yet");
 
