@@ -210,6 +210,7 @@ Public Class MachineTransactionTests
         Assert.Equal("0", Code(list))
         Assert.Contains(m_data.GroupName, list.SelectNodes("//Payload/Group/Name").Cast(Of XmlNode).Select(Function(n) n.InnerText))
         Assert.NotEqual("0", Machine("usergroupnametoid", args:={m_data.GroupName}).SelectSingleNode("//Payload").InnerText)
+        Assert.Equal("True", Machine("usergroupmemberadd", args:={m_data.GroupName, m_data.Login}).SelectSingleNode("//Payload").InnerText)
     End Sub
 
     <Fact>
