@@ -27,6 +27,7 @@ Public Class SiteData
     Public ReadOnly KeptFileId As String
     Public ReadOnly GroupName As String
     Public ReadOnly ReportTitle As String
+    Public ReadOnly PackageSubject As String
 
     Public Sub New()
         ' The organization key of a new organization needs the crypto engine: the test's own call
@@ -60,6 +61,8 @@ Public Class SiteData
         GroupName = "Team " & tag
         Dim groupId = "", vendor = "", desc = "testers"
         Assert.True(g.objEngine.userGroupEngine.UserGroupAdd(GroupName, desc, groupId, vendor), g.objEngine.ErrorDescription)
+        PackageSubject = "Plan " & tag
+        Assert.NotEqual("0", g.objEngine.msgEngine.MsgPost(PackageSubject, "to:user:" & UserId, "", New CleanedMessage("See the plan.", False), "", 0, "", False, 0, 0, "", False, 0))
         ReportTitle = "Auditors " & tag
         Assert.True(g.objEngine.reportEngine.ReportAdd(ReportCategories.UserStatus, ReportTitle, ReportTypes.UserStatusUserListForAuditors, ReportOutputFormats.CSV,
             "", "", "", False, False, ",", """", 0, "", "", ReportSizeUnits.KB, Nothing, Nothing, Nothing, "", "", "", "", "", "", OrgId, False) > 0,
@@ -211,6 +214,17 @@ Public Class MachineTransactionTests
         Assert.Contains(m_data.GroupName, list.SelectNodes("//Payload/Group/Name").Cast(Of XmlNode).Select(Function(n) n.InnerText))
         Assert.NotEqual("0", Machine("usergroupnametoid", args:={m_data.GroupName}).SelectSingleNode("//Payload").InnerText)
         Assert.Equal("True", Machine("usergroupmemberadd", args:={m_data.GroupName, m_data.Login}).SelectSingleNode("//Payload").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub Packages_MailboxesAndTheInbox()
+        Dim boxes = Machine("mailboxlistall")
+        Assert.Equal("0", Code(boxes))
+        Dim inbox = boxes.SelectNodes("//Payload/Mailbox").Cast(Of XmlNode).Single(Function(n) n.SelectSingleNode("Name").InnerText = "Inbox")
+        Dim list = Machine("msglist", args:={inbox.SelectSingleNode("FolderPath").InnerText})
+        Assert.Equal("0", Code(list))
+        Assert.Contains(m_data.PackageSubject, list.SelectNodes("//Payload/Messages/Message/Subject").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+        Assert.Equal("2850", Code(Machine("msglist", args:={m_data.FolderPath})))
     End Sub
 
     <Fact>

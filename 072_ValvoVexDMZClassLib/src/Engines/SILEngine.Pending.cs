@@ -10,6 +10,5 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object MailboxDelete(params object[] args) => throw new System.NotSupportedException("SILEngine.MailboxDelete is not built yet");
 
-        public object MailboxListXMLForUser(params object[] args) => throw new System.NotSupportedException("SILEngine.MailboxListXMLForUser is not built yet");
     }
 }

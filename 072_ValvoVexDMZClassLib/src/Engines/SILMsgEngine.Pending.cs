@@ -30,8 +30,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object MsgINLISTTrash(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgINLISTTrash is not built yet");
 
-        public object MsgList(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgList is not built yet");
-
         public object MsgListNew(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgListNew is not built yet");
 
         public object MsgMakeGuestFileValidationCode(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgMakeGuestFileValidationCode is not built yet");
