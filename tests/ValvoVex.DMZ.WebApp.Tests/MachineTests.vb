@@ -186,6 +186,20 @@ Public Class MachineTransactionTests
     End Sub
 
     <Fact>
+    Public Sub FolderAccess_AddedListedAndTakenAway()
+        Assert.Equal("True", Machine("folderaccessadduser", args:={m_data.FolderPath, m_data.Login, "RW"}).SelectSingleNode("//Payload").InnerText)
+        Dim access = Machine("folderlistaccess", args:={m_data.FolderPath})
+        Assert.Equal("0", Code(access))
+        Dim entry = access.SelectSingleNode("//Payload/FolderUser[Username='" & m_data.UserId & "']")
+        Assert.Equal("1", entry.SelectSingleNode("Relationship_ReadFiles").InnerText)
+        Assert.Equal("1", entry.SelectSingleNode("Relationship_WriteFiles").InnerText)
+
+        Assert.Equal("True", Machine("folderaccessdeleteuser", args:={m_data.FolderPath, m_data.Login}).SelectSingleNode("//Payload").InnerText)
+        Assert.Null(Machine("folderlistaccess", args:={m_data.FolderPath}).SelectSingleNode("//Payload/FolderUser[Username='" & m_data.UserId & "']"))
+        Assert.Equal("2850", Code(Machine("folderaccessadduser", args:={m_data.FolderPath, "nobody-here", "R"})))
+    End Sub
+
+    <Fact>
     Public Sub Files_DetailsByPath_RenameAndDelete()
         Dim details = Machine("filepathtodetails", args:={m_data.FolderPath & "/plan.txt"})
         Assert.Equal("0", Code(details))

@@ -95,6 +95,61 @@ namespace ValvoVex.DMZ.ClassLib
             return FolderChangeKeys(folderId, newName, null, true);
         }
 
+        /// <summary>
+        /// Gives the user rights on the folder (reached with its path hash), added to those it has;
+        /// the machine form of FolderUserAdd (its fifth argument, the caller's Arg04, is not used).
+        /// </summary>
+        public bool FolderUserAdd(string folderId, string pathHash, string userId, int permissions, string reserved, bool reserved2,
+            bool audit, bool overwrite, bool sendPassword, object tempPassword, object notificationMessage, int sharePermissions)
+        {
+            return FolderUserAdd(folderId, userId, permissions, ValvoVex.DMZ.Application.Contracts.Folders.Acls.OverrideBehaviourType.AddToInherited,
+                false, audit, overwrite, sendPassword, null, string.Empty, sharePermissions);
+        }
+
+        /// <summary>Takes the access entry of the user or group ("user"/"group") away from the folder reached with its path hash.</summary>
+        public bool FolderUserDelete(string folderId, string pathHash, string entityId, string entityType)
+        {
+            if (!int.TryParse(folderId, NumberStyles.Integer, CultureInfo.InvariantCulture, out int id))
+                return Fail(ErrInvalidId, "Invalid folder ID " + folderId);
+            return FolderUserDelete(id, entityId, entityType);
+        }
+
+        /// <summary>The users with access entries on the folder: &lt;FolderUser&gt; with Username and their rights as Relationship_* flags.</summary>
+        public string FolderUserListXml(int folderId) => AccessXml(folderId, false);
+
+        /// <summary>The groups with access entries on the folder: &lt;FolderGroup&gt; with Name and their rights.</summary>
+        public string FolderGroupListXml(int folderId) => AccessXml(folderId, true);
+
+        private string AccessXml(int folderId, bool groups)
+        {
+            if (FolderGetDetails(folderId) == null)
+                return string.Empty;
+            DataTable t = Rows("SELECT folderuser.Username, folderuser.Relationship, groups.Name FROM folderuser LEFT JOIN groups ON groups.ID=folderuser.GroupID " +
+                               "WHERE folderuser.FolderID=@f AND folderuser.GroupID" + (groups ? "<>0" : "=0") + " ORDER BY folderuser.ID", P("@f", folderId));
+            if (t == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            string tag = groups ? "FolderGroup" : "FolderUser";
+            foreach (DataRow r in t.Rows)
+            {
+                long rel = L(r, "Relationship");
+                SILUtility.StartTag(sb, tag);
+                if (groups)
+                    SILUtility.MakeTag(sb, "Name", S(r, "Name"));
+                else
+                    SILUtility.MakeTag(sb, "Username", S(r, "Username"));
+                SILUtility.MakeTag(sb, "Relationship_Admin", Flag(rel, 25));
+                SILUtility.MakeTag(sb, "Relationship_DeleteFiles", Flag(rel, 23));
+                SILUtility.MakeTag(sb, "Relationship_ListFiles", Flag(rel, 22));
+                SILUtility.MakeTag(sb, "Relationship_Interest", Flag(rel, 0));
+                SILUtility.MakeTag(sb, "Relationship_ReadFiles", Flag(rel, 20));
+                SILUtility.MakeTag(sb, "Relationship_WriteFiles", Flag(rel, 21));
+                SILUtility.MakeTag(sb, "Relationship_XSubs", Flag(rel, 2));
+                SILUtility.EndTag(sb, tag);
+            }
+            return sb.ToString();
+        }
+
         internal static string FolderXml(SILFolder f)
         {
             var sb = new StringBuilder();

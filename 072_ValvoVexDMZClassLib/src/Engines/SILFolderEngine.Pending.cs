@@ -30,8 +30,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object FolderGetSetting(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetSetting is not built yet");
 
-        public object FolderGroupListXml(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGroupListXml is not built yet");
-
         public object FolderListAllForType(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListAllForType is not built yet");
 
         public object FolderListFilesAny(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesAny is not built yet");
@@ -47,12 +45,6 @@ namespace ValvoVex.DMZ.ClassLib
         public object FolderListUploadAllowedQuickXML(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListUploadAllowedQuickXML is not built yet");
 
         public object FolderRelativePathToID(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRelativePathToID is not built yet");
-
-        public object FolderUserAdd(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserAdd is not built yet");
-
-        public object FolderUserDelete(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserDelete is not built yet");
-
-        public object FolderUserListXml(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserListXml is not built yet");
 
         public object FolderUserNiceXMLRelationship(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserNiceXMLRelationship is not built yet");
 
