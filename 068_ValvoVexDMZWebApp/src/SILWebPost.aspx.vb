@@ -54,7 +54,7 @@ Public Class SILWebPost
 
         TempValue = SILUtility.XHTMLClean(siGlobs.MyRequest.QueryString.Get(TempName), True)
         siGlobs.objDebug.Log(60, FuncName & "MyRequest.QueryString(" & TempName & ")=" & TempValue)
-        Select Case LCase(Mid(TempName, 8))
+        Select Case LCase(Mid(TempName, TempName.IndexOfAny({":"c, "_"c}) + 2))
           Case "instid", "orgid"
             TempInstID = TempValue
           Case "foldername"
@@ -83,7 +83,7 @@ Public Class SILWebPost
 
         TempValue = SILUtility.XHTMLClean(siGlobs.MyRequest.Form.Get(TempName), True)
         siGlobs.objDebug.Log(60, FuncName & "MyRequest.Form(" & TempName & ")=" & TempValue)
-        Select Case LCase(Mid(TempName, 8))
+        Select Case LCase(Mid(TempName, TempName.IndexOfAny({":"c, "_"c}) + 2))
           Case "instid", "orgid"
             TempInstID = TempValue
           Case "foldername"
@@ -244,7 +244,7 @@ Public Class SILWebPost
             If DestFolderIDs.Count Then
               objTran = New T_Webpost2XML(siGlobs)
 
-              If objTran.Translate = 40 Then 'OK
+              If objTran.Translate = ErrNum.NoErr Then 'OK
                 MyFileText = objTran.BufferOut
 
                 siGlobs.objDebug.LogLarge(60, "Translated XML: " & MyFileText)

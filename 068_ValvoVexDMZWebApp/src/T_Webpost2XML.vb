@@ -44,7 +44,7 @@ Public Class T_Webpost2XML
             instr_Key = siGlobs.MyRequest.QueryString.GetKey(intIdx1)
             astr_Temp = siGlobs.MyRequest.QueryString.GetValues(instr_Key)
 
-            If ((LCase(Mid(instr_Key, 1, 7)) <> "silock:") And (LCase(Mid(instr_Key, 1, 7)) <> "valvovex_")) Then
+            If ((LCase(Mid(instr_Key, 1, 7)) <> "silock:") And (LCase(Mid(instr_Key, 1, 9)) <> "valvovex_")) Then
                 instr_LCaseKey = LCase(instr_Key)
                 If (Not (astr_Temp Is Nothing)) Then
                     int_Uboint_Temp1 = UBound(astr_Temp)
@@ -68,7 +68,7 @@ Public Class T_Webpost2XML
             instr_Key = siGlobs.MyRequest.Form.GetKey(intIdx1)
             astr_Temp = siGlobs.MyRequest.Form.GetValues(instr_Key)
             If (astr_Temp IsNot Nothing) Then
-                If ((LCase(Mid(instr_Key, 1, 7)) <> "silock:") And (LCase(Mid(instr_Key, 1, 7)) <> "valvovex_")) Then
+                If ((LCase(Mid(instr_Key, 1, 7)) <> "silock:") And (LCase(Mid(instr_Key, 1, 9)) <> "valvovex_")) Then
                     instr_LCaseKey = LCase(instr_Key)
                     int_Uboint_Temp1 = UBound(astr_Temp)
                     For intIdx2 As Integer = 0 To int_Uboint_Temp1

@@ -204,7 +204,7 @@ namespace ValvoVex.DMZ.ClassLib
     }
 
     /// <summary>Random numbers and organization keys (objCrypt).</summary>
-    public class SILCrypt : siLockCRYPTLib.siLockCryptAPI
+    public partial class SILCrypt : siLockCRYPTLib.siLockCryptAPI
     {
         private readonly SILGlobals m_globs;
         private DataFilePath m_encryptFile;

@@ -30,6 +30,7 @@ namespace ValvoVex.DMZ.ClassLib
             MyResponse = response;
             MyApplication = application;
             objSession = new SILSession(session);
+            objUser.ComputeIpAddress();
         }
 
         /// <summary>The globals of a handler, whose session comes wrapped.</summary>

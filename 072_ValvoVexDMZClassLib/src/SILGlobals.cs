@@ -142,7 +142,7 @@ namespace ValvoVex.DMZ.ClassLib
     }
 
     /// <summary>System helpers (objSNIUtil).</summary>
-    public class SILSNIUtil
+    public partial class SILSNIUtil
     {
         /// <summary>Milliseconds of a monotonic clock, for timing a run.</summary>
         public double GetTickCount()

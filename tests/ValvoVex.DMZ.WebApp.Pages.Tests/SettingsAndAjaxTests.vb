@@ -22,6 +22,10 @@ Public Class SettingsAndAjaxTests
         Dim type As String = Nothing
         Assert.Equal("""""", m_site.Get("ajax.aspx?transaction=useraddressbooklist", type))
         Assert.StartsWith("application/json", type)
+        ' A graph or a report needs a signed-on user; a web post names its organization.
+        Assert.Contains("statusError", m_site.Get("ViewGraph.aspx?Arg01=cpugraph"))
+        Assert.StartsWith("An error occurred: 2050", m_site.Get("DownloadReport.aspx?Arg01=1"))
+        Assert.Contains("Invalid or blank Inst ID", m_site.Get("webpost.aspx"))
     End Sub
 
     Private Function TestSettings(browser As Browser, query As String) As String

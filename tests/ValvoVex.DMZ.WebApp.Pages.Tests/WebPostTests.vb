@@ -1,0 +1,59 @@
+''' <summary>webpost.aspx: a web form posted from an allowed host lands as a file in the organization's web post folder.</summary>
+Public Class WebPostTests
+    Implements IClassFixture(Of PagesData)
+
+    Private ReadOnly m_data As PagesData
+
+    Public Sub New(data As PagesData)
+        m_data = data
+    End Sub
+
+    Private Shared Function Db() As SILGlobals
+        Dim g As New SILGlobals("WebAppPagesTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Return g
+    End Function
+
+    ''' <summary>A form posted by a browser from the loopback host; what the page wrote and where it sent the poster.</summary>
+    Private Shared Function Post(form As String, ByRef location As String) As String
+        Dim browser As New Browser()
+        Dim c = browser.Context("webpost.aspx", "", "application/x-www-form-urlencoded", Text.Encoding.UTF8.GetBytes(form))
+        Try
+            Call New WebApp.SILWebPost().Main(c.Request, c.Response, c.Session, Nothing)
+        Catch ex As Threading.ThreadAbortException
+            Threading.Thread.ResetAbort()
+        End Try
+        location = c.Response.RedirectLocation
+        Return browser.Written(c)
+    End Function
+
+    <Fact>
+    Public Sub Form_FromAnAllowedHost_IsStoredInItsFolder_ADeniedHostIsRefused()
+        Dim g = Db()
+        ' A web post folder of the organization, and its host permits for web posts: loopback may post.
+        g.objUser.ActAsAutomation(m_data.OrgId)
+        Dim newId = 0, type = 19, parentNumber = 0, inherit = 0, path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot()
+        Dim b1 = True, b2 = False, b3 = False, b4 = False
+        Dim folderId = g.objEngine.folderEngine.FolderAdd("Forms " & m_data.Tag, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Assert.True(folderId > 0, g.objEngine.ErrorDescription)
+        Assert.True(g.objWrap.DoUpdateQuery("DELETE FROM hostpermits WHERE InstID=@i AND PermitID=1", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
+        Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO hostpermits (InstID, PermitID, Host, Rule, Priority, Comment) VALUES (@i, 1, '127.0.0.*', 1, 1, 'tests')",
+            New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
+        Dim location As String = Nothing
+        Dim accepted = Post("silock:orgid=" & m_data.OrgId & "&silock:folderid=" & folderId & "&name=Ann+Smith&topic=Order+42", location)
+        Dim fileId = g.objWrap.GetValue("SELECT ID FROM files WHERE FolderID=" & folderId, "ID")
+        Assert.True(fileId <> "", accepted)
+        ' The post is kept as the XML of the form's fields.
+        Dim size = CLng(g.objWrap.GetValue("SELECT FileSize FROM files WHERE ID='" & fileId & "'", "FileSize"))
+        Assert.Equal(CLng(Text.Encoding.UTF8.GetByteCount("<name>Ann Smith</name><topic>Order 42</topic>")), size)
+
+        ' A host the permits deny may not post; a folder that is no web post folder takes nothing.
+        Assert.True(g.objWrap.DoUpdateQuery("UPDATE hostpermits SET Rule=0 WHERE InstID=@i AND PermitID=1", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
+        Assert.Contains("Not allowing webposts from host", Post("silock:orgid=" & m_data.OrgId & "&silock:folderid=" & folderId & "&name=Bob", location))
+        Assert.True(g.objWrap.DoUpdateQuery("UPDATE hostpermits SET Rule=1 WHERE InstID=@i AND PermitID=1", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
+        Assert.Contains("Invalid Folder ID", Post("silock:orgid=" & m_data.OrgId & "&silock:folderid=" & parent & "&name=Bob", location))
+        Assert.Equal("1", g.objWrap.GetValue("SELECT COUNT(*) FROM files WHERE FolderID=" & folderId, "COUNT(*)"))
+        g.CleanupVariables()
+    End Sub
+End Class
