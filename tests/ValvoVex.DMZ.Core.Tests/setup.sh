@@ -16,3 +16,5 @@ CREATE USER IF NOT EXISTS 'vvcoretest'@'localhost' IDENTIFIED BY '';
 GRANT ALL PRIVILEGES ON vvcore_test.* TO 'vvcoretest'@'localhost';
 FLUSH PRIVILEGES;
 SQL
+# Azurite for the Azure Blob file system tests (026, and 032's conversion).
+bash "$(dirname "$0")/azurite.sh"
