@@ -149,9 +149,18 @@ Public Class SiteHost
     End Sub
 
     ''' <summary>GET of a path of the site: status code, content type and body.</summary>
-    Public Function [Get](pathAndQuery As String, Optional ByRef contentType As String = Nothing, Optional ByRef status As Integer = 0) As String
+    Public Function [Get](pathAndQuery As String, Optional ByRef contentType As String = Nothing, Optional ByRef status As Integer = 0,
+                          Optional form As String = Nothing, Optional ByRef location As String = Nothing) As String
         Dim request = CType(System.Net.WebRequest.Create($"http://127.0.0.1:{Port}/{pathAndQuery}"), System.Net.HttpWebRequest)
         request.AllowAutoRedirect = False
+        If form IsNot Nothing Then
+            request.Method = "POST"
+            request.ContentType = "application/x-www-form-urlencoded"
+            Using body = request.GetRequestStream()
+                Dim bytes = Text.Encoding.UTF8.GetBytes(form)
+                body.Write(bytes, 0, bytes.Length)
+            End Using
+        End If
         Dim response As System.Net.HttpWebResponse
         Try
             response = CType(request.GetResponse(), System.Net.HttpWebResponse)
@@ -161,6 +170,7 @@ Public Class SiteHost
         Using response
             status = CInt(response.StatusCode)
             contentType = response.ContentType
+            location = response.Headers("Location")
             Using reader As New StreamReader(response.GetResponseStream())
                 Return reader.ReadToEnd()
             End Using

@@ -26,6 +26,11 @@ Public Class SettingsAndAjaxTests
         Assert.Contains("statusError", m_site.Get("ViewGraph.aspx?Arg01=cpugraph"))
         Assert.StartsWith("An error occurred: 2050", m_site.Get("DownloadReport.aspx?Arg01=1"))
         Assert.Contains("Invalid or blank Inst ID", m_site.Get("webpost.aspx"))
+        ' apilink.aspx (052) hands a REST session on to the browser interface.
+        Dim status = 0, location As String = Nothing
+        m_site.Get("apilink.aspx?Arg12=filelist", Nothing, status, "SessionId=abc123def456", location)
+        Assert.Equal(302, status)
+        Assert.Contains("human.aspx?Arg12=filelist", location)
     End Sub
 
     Private Function TestSettings(browser As Browser, query As String) As String
