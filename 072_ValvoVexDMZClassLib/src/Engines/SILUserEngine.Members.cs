@@ -1,0 +1,160 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Linq;
+using System.Text;
+using ValvoVex.DMZ.Core;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>
+    /// User transactions of the machine interface: the registered address book (useruser rows),
+    /// group memberships as XML, the home folder and the e-mail address.
+    /// </summary>
+    public partial class SILUserEngine
+    {
+        /// <summary>The user, when the current user may manage it; null with the engine error set.</summary>
+        private SILUser Managed(string userId) => UserGetDetails(userId, true, false);
+
+        /// <summary>Adds an entry ("user:" and a user ID, or "group:" and a group) to the user's address book.</summary>
+        public bool UserAddAddrBookEntry(string userId, string entry, string reserved)
+        {
+            Engine.ClearError();
+            if (Managed(userId) == null)
+                return false;
+            return Engine.userGroupEngine.AddAddrBookEntry(userId, "0", entry);
+        }
+
+        /// <summary>Removes a "user" (user ID) or "group" (ID or name) entry from the user's address book.</summary>
+        public bool UserDeleteAddrBookEntry(string userId, string name, string type)
+        {
+            Engine.ClearError();
+            if (Managed(userId) == null)
+                return false;
+            return Engine.userGroupEngine.DeleteAddrBookEntry(userId, "0", name, type);
+        }
+
+        /// <summary>The user's address book entries: &lt;User&gt; and &lt;Group&gt; elements.</summary>
+        public string UserListAddressBook(string userId, bool reserved, bool reserved2)
+        {
+            Engine.ClearError();
+            if (Managed(userId) == null)
+                return string.Empty;
+            DataTable t = Rows("SELECT useruser.OtherUsername, useruser.OtherGroupID, users.LoginName, users.RealName, users.Email, groups.Name AS GroupName " +
+                "FROM useruser LEFT JOIN users ON users.Username=useruser.OtherUsername LEFT JOIN " + Conn.EscapeName("groups") + " ON groups.ID=useruser.OtherGroupID " +
+                "WHERE useruser.Username=@u AND useruser.PermType=@t ORDER BY users.LoginName, groups.Name",
+                P("@u", userId, "@t", SILUserGroupEngine.PermTypeAddress));
+            if (t == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            foreach (DataRow r in t.Rows)
+            {
+                if (S(r, "OtherUsername").Length > 0)
+                {
+                    SILUtility.StartTag(sb, "User");
+                    SILUtility.MakeTag(sb, "Username", S(r, "OtherUsername"));
+                    SILUtility.MakeTag(sb, "LoginName", S(r, "LoginName"));
+                    SILUtility.MakeTag(sb, "RealName", S(r, "RealName"));
+                    SILUtility.MakeTag(sb, "Email", S(r, "Email"));
+                    SILUtility.EndTag(sb, "User");
+                }
+                else
+                {
+                    SILUtility.StartTag(sb, "Group");
+                    SILUtility.MakeTag(sb, "ID", S(r, "OtherGroupID"));
+                    SILUtility.MakeTag(sb, "Name", S(r, "GroupName"));
+                    SILUtility.EndTag(sb, "Group");
+                }
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>
+        /// The address book the user sends from (organization users and own unregistered entries)
+        /// matching the search, as &lt;Entry&gt; elements; the kind "user" or "unreg" keeps only those, "all" both.
+        /// </summary>
+        public string UserListUserAddressBookXML(string userId, string search, string sortBy, string sortDirection, string kind)
+        {
+            List<SILDictionary<string, string>> entries = UserListUserAddressBook(userId, search, sortBy, sortDirection, null);
+            var sb = new StringBuilder();
+            foreach (SILDictionary<string, string> e in entries.Where(e => kind == "all" || string.IsNullOrEmpty(kind) || e["Type"] == kind))
+            {
+                SILUtility.StartTag(sb, "Entry");
+                foreach (string field in new[] { "Type", "ID", "Name", "Email", "LoginName" })
+                    SILUtility.MakeTag(sb, field, e[field]);
+                SILUtility.EndTag(sb, "Entry");
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>A new temporary user joins the groups the current user is a member of.</summary>
+        public bool UserTempAddToMyGroups(string tempUserId, string reserved)
+        {
+            Engine.ClearError();
+            DataTable t = Rows("SELECT GroupID FROM groupuser WHERE Username=@u", P("@u", User.Username));
+            if (t == null)
+                return false;
+            return t.Rows.Cast<DataRow>().All(r => UserGroupMemberAdd(S(r, "GroupID"), tempUserId));
+        }
+
+        public string UserListMemberGroupsXml(string userId, bool reserved) => GroupsXml(userId, true);
+
+        public string UserListNotMemberGroups(string userId, bool reserved) => GroupsXml(userId, false);
+
+        /// <summary>The groups of the user's organization it is (or is not) a member of, as &lt;Group&gt; elements.</summary>
+        private string GroupsXml(string userId, bool member)
+        {
+            Engine.ClearError();
+            SILUser user = Managed(userId);
+            if (user == null)
+                return string.Empty;
+            DataTable t = Rows("SELECT ID, InstID, Name, Description FROM " + Conn.EscapeName("groups") + " WHERE InstID=@i AND ID " + (member ? "IN" : "NOT IN") +
+                " (SELECT GroupID FROM groupuser WHERE Username=@u) ORDER BY Name", P("@i", user.OrgID, "@u", userId));
+            if (t == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            foreach (DataRow r in t.Rows)
+            {
+                SILUtility.StartTag(sb, "Group");
+                foreach (string field in new[] { "ID", "InstID", "Name", "Description" })
+                    SILUtility.MakeTag(sb, field, S(r, field));
+                SILUtility.EndTag(sb, "Group");
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>The ID of the user's home folder (users.HomeFolder) when that folder exists, else "".</summary>
+        public string UserGetHomeFolderID(string userId)
+        {
+            Engine.ClearError();
+            SILUser user = Managed(userId);
+            if (user == null || user.HomeFolderID <= 0)
+                return string.Empty;
+            return Value("SELECT ID FROM folders WHERE ID=@f AND InstID=@i", P("@f", user.HomeFolderID, "@i", user.OrgID));
+        }
+
+        /// <summary>The user's home folder as a &lt;Folder&gt; element.</summary>
+        public string UserGetHomeFolder(string userId)
+        {
+            string folderId = UserGetHomeFolderID(userId);
+            if (folderId.Length == 0)
+            {
+                if (Engine.ErrorCode == 0)
+                    Fail(ErrFolderNotFound, "User " + userId + " has no home folder");
+                return string.Empty;
+            }
+            return Engine.folderEngine.FolderGetDetailsXml(int.Parse(folderId));
+        }
+
+        /// <summary>Changes the user's e-mail address.</summary>
+        public bool UserChangeEmail(string userId, string email, string reserved, string audit)
+        {
+            Engine.ClearError();
+            if (Managed(userId) == null)
+                return false;
+            if (string.IsNullOrEmpty(email) || !SILUtility.isValidEmail(email))
+                return Fail(ErrBadValue, "Invalid e-mail address " + email);
+            return Exec("UPDATE users SET Email=@e, LastChangeStamp=@now WHERE Username=@u", P("@e", email, "@now", Now, "@u", userId));
+        }
+    }
+}
