@@ -9,7 +9,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// Debug logging of the programs (objDebug): messages go to the logger handed to
     /// SILGlobals.InitGlobals, else to Core's LogUtility. Levels are on the LogLev scale (10 errors .. 60 all).
     /// </summary>
-    public class SILDebug
+    public partial class SILDebug
     {
         private readonly SILGlobals m_globs;
         private readonly ILogger m_logger;

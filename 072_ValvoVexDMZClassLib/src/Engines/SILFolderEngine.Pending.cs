@@ -16,8 +16,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object FolderChangeSetting(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderChangeSetting is not built yet");
 
-        public object FolderCheckAddRootAS2Folder(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderCheckAddRootAS2Folder is not built yet");
-
         public object FolderFileList(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileList is not built yet");
 
         public object FolderFileListDelete(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileListDelete is not built yet");

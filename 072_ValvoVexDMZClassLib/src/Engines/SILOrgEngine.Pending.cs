@@ -12,8 +12,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object InstChangeSettings(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeSettings is not built yet");
 
-        public object InstDefaultID(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstDefaultID is not built yet");
-
         public object InstDeleteHostAccess(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstDeleteHostAccess is not built yet");
 
         public object InstGetDefaultInstSecInfo(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetDefaultInstSecInfo is not built yet");
