@@ -68,6 +68,28 @@ namespace ValvoVex.DMZ.ClassLib
             return list;
         }
 
+        /// <summary>Whether the text is a whole number from min to max inclusive.</summary>
+        public bool isValidValueInRange(string value, long min, long max) =>
+            long.TryParse(value, NumberStyles.None, CultureInfo.InvariantCulture, out long n) && n >= min && n <= max;
+
+        /// <summary>
+        /// A recipient entry "role:type:name" as { role, type, name }; "type:name" is a TO entry and
+        /// a bare name a TO user.
+        /// </summary>
+        public string[] SplitUserlistEntry(string entry)
+        {
+            string[] parts = (entry ?? string.Empty).Split(new[] { ':' }, 3);
+            if (parts.Length == 3)
+                return parts;
+            if (parts.Length == 2)
+                return new[] { "to", parts[0], parts[1] };
+            return new[] { "to", "user", parts[0] };
+        }
+
+        /// <summary>The encoding of a file's text: UTF-8 when bit 3 of its MiscBitField is set, else ANSI.</summary>
+        public Encoding MiscBitFieldToCharset(object miscBitField) =>
+            BitIsSet(Convert.ToInt64(miscBitField, CultureInfo.InvariantCulture), 3) ? ValvoVex.DMZ.Core.Constants.Utf8Encoding : ValvoVex.DMZ.Core.Constants.AnsiEncoding;
+
         /// <summary>Each entry as an element named by its key.</summary>
         public string HashTable2XML(SILDictionary<string, string> values)
         {

@@ -159,9 +159,10 @@ namespace ValvoVex.DMZ.ClassLib
             return string.Join(delim, values.Select(v => quote + v + quote));
         }
 
+        /// <summary>The entries joined by the delimiter; no list (msgpost without target folders) joins to "".</summary>
         public static string ListJoin(IEnumerable<string> list, string delim)
         {
-            return string.Join(delim, list);
+            return list == null ? string.Empty : string.Join(delim, list);
         }
 
         public static string ListJoinAndQuote(IEnumerable list, string delim, string quote)

@@ -29,9 +29,28 @@ namespace ValvoVex.DMZ.ClassLib
         public object AccessCode(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.AccessCode is not built yet");
     }
 
-    /// <summary>Recipients of a package being posted (msgpost). Not built yet; each member fails plainly.</summary>
-    public class SILMsgRecipientList
+    /// <summary>Recipients of a package being posted (msgpost): users and groups of the organization with their roles.</summary>
+    public class SILMsgRecipientList : System.Collections.Generic.List<SILMsgRecipient>
     {
-        public object ToXMLString(params object[] args) => throw new System.NotSupportedException("SILMsgRecipientList.ToXMLString is not built yet");
+        /// <summary>Each recipient as &lt;to&gt;, &lt;cc&gt; or &lt;bcc&gt; with its type, ID and name.</summary>
+        public string ToXMLString()
+        {
+            var sb = new System.Text.StringBuilder();
+            foreach (SILMsgRecipient r in this)
+                sb.Append(RecipientXml(r, r.Role == MsgRecipientRole.Cc ? "cc" : r.Role == MsgRecipientRole.Bcc ? "bcc" : "to", r.Name));
+            return sb.ToString();
+        }
+
+        internal static string RecipientXml(SILMsgRecipient r, string role, string name)
+        {
+            bool group = r is SILGroupMsgRecipient;
+            var sb = new System.Text.StringBuilder();
+            SILUtility.StartTag(sb, role);
+            SILUtility.MakeTag(sb, "type", group ? "group" : "user");
+            SILUtility.MakeTag(sb, group ? "id" : "username", r.ID);
+            SILUtility.MakeTag(sb, group ? "name" : "realname", name ?? string.Empty);
+            SILUtility.EndTag(sb, role);
+            return sb.ToString();
+        }
     }
 }

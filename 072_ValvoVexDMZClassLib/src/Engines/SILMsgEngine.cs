@@ -59,7 +59,7 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         private string SaveMessage(string subject, string recipients, string parentId, string body, string attachments, int noReply,
-            string composerType, bool deliveryReceipts, int maxDownloads, int expirationHours, bool isSecure, int classificationTypeId, string kind)
+            string composerType, bool deliveryReceipts, int maxDownloads, int expirationHours, bool isSecure, int classificationTypeId, string kind, string sender = null)
         {
             if (User.Permission < (int)UserPermissionType.TemporaryUser)
             {
@@ -68,7 +68,7 @@ namespace ValvoVex.DMZ.ClassLib
             }
             long id = Insert("messages", new Dictionary<string, object>
             {
-                { "InstID", User.InstID }, { "Sender", User.Username }, { "Subject", subject ?? string.Empty }, { "Body", body ?? string.Empty },
+                { "InstID", User.InstID }, { "Sender", sender ?? User.Username }, { "Subject", subject ?? string.Empty }, { "Body", body ?? string.Empty },
                 { "ParentID", parentId ?? string.Empty }, { "SendStamp", DateTime.Now }, { "MaxDownloads", maxDownloads }, { "ExpireAfter", expirationHours },
                 { "DeliveryReceipt", deliveryReceipts ? 1 : 0 }, { "Secure", isSecure ? 1 : 0 }, { "Recalled", 0 }, { "Kind", kind },
                 { "ClassificationType", classificationTypeId }, { "NoReply", noReply }, { "ComposerType", composerType ?? string.Empty }, { "Recipients", recipients ?? string.Empty },
@@ -188,10 +188,14 @@ namespace ValvoVex.DMZ.ClassLib
             return m;
         }
 
-        public SILMsgInfo MsgGetMessageObj(string msgId, string mailboxId = "", string action = "", bool markRead = false)
+        public SILMsgInfo MsgGetMessageObj(string msgId, string mailboxId = "", string action = "", bool markRead = false) =>
+            MessageOf(User.Username, msgId, mailboxId, markRead);
+
+        /// <summary>The package as the owner's mailbox holds it (the signed-on user, or a user it may act for).</summary>
+        private SILMsgInfo MessageOf(string owner, string msgId, string mailboxId, bool markRead)
         {
             Engine.ClearError();
-            var parms = P("@m", msgId ?? string.Empty, "@me", User.Username);
+            var parms = P("@m", msgId ?? string.Empty, "@me", owner);
             string where = "WHERE messages.ID=@m AND msgboxes.Username=@me AND msgboxes.Deleted=0";
             if (!string.IsNullOrEmpty(mailboxId))
             {
@@ -207,7 +211,7 @@ namespace ValvoVex.DMZ.ClassLib
             }
             SILMsgInfo m = FromRow(r, true);
             if (markRead && m.IsNew)
-                Exec("UPDATE msgboxes SET IsNew=0 WHERE MsgID=@m AND Username=@me", P("@m", msgId, "@me", User.Username));
+                Exec("UPDATE msgboxes SET IsNew=0 WHERE MsgID=@m AND Username=@me", P("@m", msgId, "@me", owner));
             return m;
         }
 

@@ -55,6 +55,26 @@ namespace ValvoVex.DMZ.ClassLib
 
         public string Text { get; }
 
+        /// <summary>The cleaned text, as the notification and the package store it.</summary>
+        public string Value => Text;
+
+        /// <summary>Whether the text holds only characters an XML reply can carry (the cleaned text is then safe to send on).</summary>
+        public bool IsSafe
+        {
+            get
+            {
+                try
+                {
+                    System.Xml.XmlConvert.VerifyXmlChars(Original);
+                    return true;
+                }
+                catch (System.Xml.XmlException)
+                {
+                    return false;
+                }
+            }
+        }
+
         public override string ToString() => Text;
     }
 }
