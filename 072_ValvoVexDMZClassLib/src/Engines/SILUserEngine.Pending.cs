@@ -30,5 +30,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object UserSetMsgSettings(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserSetMsgSettings is not built yet");
 
+        public object UserCertCreate(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserCertCreate is not built yet");
     }
 }

@@ -1,0 +1,45 @@
+''' <summary>ViewFile.aspx: an image file shown inline to a user who may download it.</summary>
+Public Class ViewFileTests
+    Implements IClassFixture(Of PagesData)
+
+    Private ReadOnly m_data As PagesData
+
+    Public Sub New(data As PagesData)
+        m_data = data
+    End Sub
+
+    Private Shared Function View(browser As Browser, query As String, ByRef contentType As String) As Byte()
+        Dim c = browser.Context("ViewFile.aspx", query)
+        Dim v As New WebApp.SILView()
+        v.Main(c.Request, c.Response, c.Session, Nothing, Nothing)
+        contentType = v.ContentType
+        Return v.MemStream.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Image_IsShownToItsFolderOwner_NotToAnotherUser()
+        ' An image in a folder of the administrator (the file store needs the crypto engine: the fixture's licence call).
+        Dim g As New SILGlobals("WebAppPagesTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.True(g.objUser.ActAsUser(m_data.AdminId))
+        Dim newId = 0, type = 50, parentNumber = 0, inherit = 0, path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot()
+        Dim b1 = True, b2 = False, b3 = False, b4 = False
+        Dim folderId = g.objEngine.folderEngine.FolderAdd("Pictures " & m_data.Tag, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Assert.True(folderId > 0, g.objEngine.ErrorDescription)
+        Dim fileId = ""
+        Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "logo.png", 0, "", "", "PNG-CONTENT", fileId, False, False))
+        g.CleanupVariables()
+
+        Dim admin As New Browser()
+        admin.Signon(m_data, m_data.AdminLogin)
+        Dim type1 As String = Nothing
+        Assert.Equal("PNG-CONTENT", Text.Encoding.UTF8.GetString(View(admin, "Arg01=" & fileId & "&Arg02=2", type1)))
+        Assert.Equal("image/png", type1)
+
+        ' An end user without rights in that folder sees the error page instead.
+        Dim user As New Browser()
+        user.Signon(m_data, m_data.UserLogin)
+        Assert.Empty(View(user, "Arg01=" & fileId & "&Arg02=2", type1))
+    End Sub
+End Class
