@@ -27,8 +27,6 @@ namespace ValvoVex.DMZ.Application.Contracts.Files
         public string ContentType { get; set; } = "application/octet-stream";
 
         // Names the Web API controllers read for the values above.
-        public string FileName => Filename;
-
         public long? ContentLength => FileSize;
 
         /// <summary>

@@ -115,7 +115,7 @@ namespace ValvoVex.DMZ.WebApi.Controllers
             var downloadResult = _reportDownloadHandler.Handle(request);
 
             // The response is built in a callback passed to the converter rather than up front.
-            // The attachment disposition tells the client to save the body under FileName instead
+            // The attachment disposition tells the client to save the body under Filename instead
             // of displaying it.
             return _resultConverter.Convert(this, downloadResult, () =>
             {
@@ -126,7 +126,7 @@ namespace ValvoVex.DMZ.WebApi.Controllers
                         Headers =
                         {
                             ContentType = new System.Net.Http.Headers.MediaTypeHeaderValue(downloadResult.ContentType),
-                            ContentDisposition = new System.Net.Http.Headers.ContentDispositionHeaderValue("attachment") { FileName = downloadResult.FileName },
+                            ContentDisposition = new System.Net.Http.Headers.ContentDispositionHeaderValue("attachment") { FileName = downloadResult.Filename },
                             ContentLength = downloadResult.ContentLength
                         }
                     }
