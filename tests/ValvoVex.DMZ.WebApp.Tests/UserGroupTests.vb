@@ -13,8 +13,13 @@ Public Class UserGroupTransactionTests
     End Sub
 
     Private Function Machine(transaction As String, ParamArray args As String()) As XmlDocument
+        Return MachineAs(transaction, "&password=" & HttpUtility.UrlEncode(SiteData.Password), args)
+    End Function
+
+    ' One machine.aspx request of the test user with the given credentials part of the query.
+    Private Function MachineAs(transaction As String, credentials As String, ParamArray args As String()) As XmlDocument
         Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
-                    "&password=" & HttpUtility.UrlEncode(SiteData.Password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
+                    credentials & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
         For i = 0 To args.Length - 1
             query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
         Next
@@ -28,6 +33,20 @@ Public Class UserGroupTransactionTests
         Dim doc As New XmlDocument()
         doc.LoadXml(m.XMLResult)
         Return doc
+    End Function
+
+    ' A value of the server database, or a change to it (the test's own SQL).
+    Private Shared Function Db(sql As String) As String
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Try
+            If sql.StartsWith("SELECT") Then Return g.objWrap.GetValue(sql, "V")
+            Assert.True(g.objWrap.DoUpdateQuery(sql, Nothing))
+            Return ""
+        Finally
+            g.CleanupVariables()
+        End Try
     End Function
 
     Private Shared Function Payload(doc As XmlDocument) As String
@@ -67,5 +86,34 @@ Public Class UserGroupTransactionTests
         Assert.Null(Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/Group"))
         Assert.Equal("3116", Code(Machine("userdeleteaddrbookentry", m_data.Login, m_data.GroupName, "group")))
         Assert.Equal("True", Payload(Machine("usergroupdeleteaddrbookentry", m_data.GroupName, m_data.Login, "user")))
+    End Sub
+
+    <Fact>
+    Public Sub PasswordChangeCode_SignsOnOnce()
+        Db("UPDATE institutions SET AllowPassChangeRequests=1, PassChangeRequestMaxAge=60 WHERE ID=" & m_data.OrgId)
+        Assert.Equal("0", Code(MachineAs("passchangerequest", "")))
+        Dim changeCode = Db("SELECT Code AS V FROM pendingrequests WHERE Username='" & m_data.UserId & "' ORDER BY ID DESC LIMIT 1")
+        Assert.Equal(32, changeCode.Length)
+
+        Dim reply = MachineAs("signon", "&pxc=" & changeCode)
+        Assert.Equal("0", Code(reply))
+        Assert.Equal(m_data.Login, reply.SelectSingleNode("//Payload/user/UserLoginName").InnerText)
+        Db("UPDATE users SET MustChangePassword=0 WHERE Username='" & m_data.UserId & "'")
+        Assert.Equal("2025", Code(MachineAs("signon", "&pxc=" & changeCode)))
+        Assert.Equal("2025", Code(MachineAs("signon", "&pxc=wrong-code")))
+    End Sub
+
+    <Fact>
+    Public Sub UserCheck_FollowsTheRemoteAccessRules()
+        Dim check = Machine("usercheck", "", "web")
+        Assert.Equal("0", Code(check))
+        Assert.Equal("1", check.SelectSingleNode("//Payload/InterfaceAllowed").InnerText)
+        ' An administrators' rule (permit 3) denying the loopback address the test request comes from.
+        Db("INSERT INTO hostpermits (InstID, PermitID, Host, Rule, Priority, Comment) VALUES (" & m_data.OrgId & ", 3, '127.0.0.*', 0, 1, 'test')")
+        Try
+            Assert.Equal("2977", Code(Machine("usercheck", "", "web")))
+        Finally
+            Db("DELETE FROM hostpermits WHERE InstID=" & m_data.OrgId & " AND Comment='test'")
+        End Try
     End Sub
 End Class

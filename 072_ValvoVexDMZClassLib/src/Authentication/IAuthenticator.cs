@@ -3,6 +3,11 @@ namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
     /// <summary>A sign-on by something other than a password (SAML assertion, password change code).</summary>
     public interface IAuthenticator
     {
+        /// <summary>The user (users.Username) the sign-on proves, or "" when it proves none.</summary>
+        string Username { get; }
+
+        /// <summary>Why the sign-on proves no user.</summary>
+        string FailureReason { get; }
     }
 
     /// <summary>
@@ -15,15 +20,42 @@ namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
         {
             throw new System.NotSupportedException("SAMLAuthenticator is not built yet");
         }
+
+        public string Username => string.Empty;
+
+        public string FailureReason => "SAML sign-on is not built yet";
     }
 
-    /// <summary>Sign-on with a password change code. Not built yet; making one fails plainly.</summary>
+    /// <summary>
+    /// Sign-on with a password change code: the pendingrequests row of that code in the
+    /// organization, not older than the organization's PassChangeRequestMaxAge (minutes, 0 = no
+    /// limit), names the user.
+    /// </summary>
     public class PasswordChangeAuthenticator : IAuthenticator
     {
         public PasswordChangeAuthenticator(SILGlobals globs, string orgId, string code)
         {
-            throw new System.NotSupportedException("PasswordChangeAuthenticator is not built yet");
+            Username = string.Empty;
+            FailureReason = "Unknown or expired password change code";
+            if (string.IsNullOrEmpty(code) || globs.objWrap.Connection == null)
+                return;
+            System.Data.DataSet ds = globs.objWrap.Connection.DoRead_DS(
+                "SELECT pendingrequests.Username, pendingrequests.RequestStamp, institutions.PassChangeRequestMaxAge FROM pendingrequests " +
+                "INNER JOIN institutions ON institutions.ID=pendingrequests.InstID WHERE pendingrequests.Code=@c AND pendingrequests.InstID=@i",
+                new System.Collections.Generic.Dictionary<string, object> { { "@c", code }, { "@i", orgId ?? string.Empty } }, out string reason);
+            if (ds == null || ds.Tables.Count == 0 || ds.Tables[0].Rows.Count == 0)
+                return;
+            System.Data.DataRow r = ds.Tables[0].Rows[0];
+            int.TryParse(SILDBWrap.MakeNonNull(r["PassChangeRequestMaxAge"]), out int maxAge);
+            if (maxAge > 0 && (r["RequestStamp"] is System.DBNull || ((System.DateTime)r["RequestStamp"]).AddMinutes(maxAge) < System.DateTime.Now))
+                return;
+            Username = SILDBWrap.MakeNonNull(r["Username"]);
+            FailureReason = string.Empty;
         }
+
+        public string Username { get; }
+
+        public string FailureReason { get; }
     }
 }
 

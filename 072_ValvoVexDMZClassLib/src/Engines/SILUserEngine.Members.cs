@@ -156,5 +156,53 @@ namespace ValvoVex.DMZ.ClassLib
                 return Fail(ErrBadValue, "Invalid e-mail address " + email);
             return Exec("UPDATE users SET Email=@e, LastChangeStamp=@now WHERE Username=@u", P("@e", email, "@now", Now, "@u", userId));
         }
+
+        /// <summary>
+        /// A user who forgot the password asks for a change (before signing on): when the
+        /// organization allows requests and the login has an e-mail address, a one-use code is
+        /// stored (pendingrequests) and mailed to the user; signing on with it (pxc) lets the user
+        /// set a new password. The caller's reply says nothing of the outcome.
+        /// </summary>
+        public bool UserProcessPassChangeRequest(string loginName, string reserved)
+        {
+            Engine.ClearError();
+            DataRow r = Row("SELECT users.Username, users.Email, users.RealName, institutions.BaseURL, institutions.TechEmail FROM users INNER JOIN institutions ON institutions.ID=users.InstID " +
+                "WHERE users.LoginName=@l AND users.InstID=@i AND users.Deleted=0 AND institutions.AllowPassChangeRequests=1", P("@l", loginName ?? string.Empty, "@i", User.InstID));
+            if (r == null || !SILUtility.isValidEmail(S(r, "Email")))
+                return false;
+            const string chars = "ABCDEFGHJKLMNPQRSTUVWXYZabcdefghijkmnopqrstuvwxyz23456789";
+            var code = new StringBuilder();
+            for (int i = 0; i < 32; i++)
+                code.Append(chars[(int)ValvoVex.DMZ.Core.Cryptography.RNG.GenerateRandomInt(chars.Length)]);
+            if (Insert("pendingrequests", new Dictionary<string, object>
+                    { { "InstID", User.InstID }, { "Username", S(r, "Username") }, { "RequestStamp", DateTime.Now }, { "Code", code.ToString() } }) <= 0)
+                return false;
+            string from = S(r, "TechEmail");
+            if (!SILUtility.isValidEmail(from))
+                from = RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
+            string link = S(r, "BaseURL").Length > 0 ? S(r, "BaseURL").TrimEnd('/') + "/?pxc=" + code : string.Empty;
+            try
+            {
+                using (var message = new System.Net.Mail.MailMessage(from, S(r, "Email")))
+                {
+                    message.Subject = "Password change request";
+                    message.Body = "A password change was requested for " + loginName + ".\r\n\r\nPassword change code: " + code +
+                                   (link.Length > 0 ? "\r\n" + link : string.Empty) + "\r\n\r\nIf you did not ask for it, ignore this message.";
+                    SILEngine.SendMail(message);
+                }
+            }
+            catch (Exception ex)
+            {
+                return Fail(SILEngine.ERR_SMTP_SEND, "Unable to send the password change code: " + ex.Message);
+            }
+            return true;
+        }
+
+        /// <summary>The password change code is used up (it signs on once).</summary>
+        public bool UserDeletePasswordChangeConfirmation(string code)
+        {
+            Engine.ClearError();
+            return Exec("DELETE FROM pendingrequests WHERE Code=@c", P("@c", code ?? string.Empty));
+        }
     }
 }

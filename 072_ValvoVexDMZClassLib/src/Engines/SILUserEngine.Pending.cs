@@ -14,8 +14,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object UserCheckClientCert(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserCheckClientCert is not built yet");
 
-        public object UserDeletePasswordChangeConfirmation(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserDeletePasswordChangeConfirmation is not built yet");
-
         public object UserGetCertKeyDetails(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserGetCertKeyDetails is not built yet");
 
         public object UserGetListOfUsersWithEmailAddress(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserGetListOfUsersWithEmailAddress is not built yet");
@@ -23,8 +21,6 @@ namespace ValvoVex.DMZ.ClassLib
         public object UserGetMsgSettingsXML(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserGetMsgSettingsXML is not built yet");
 
         public object UserKeyAdd(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserKeyAdd is not built yet");
-
-        public object UserProcessPassChangeRequest(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserProcessPassChangeRequest is not built yet");
 
         public object UserSendImmediateWelcomeMessage(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserSendImmediateWelcomeMessage is not built yet");
 
