@@ -54,6 +54,18 @@ Public Class SettingsAndAjaxTests
         Assert.Contains("Error Code: 2020", TestSettings(admin, "transaction=testsyslog&Arg02=127.0.0.1&csrftoken=" & token))
     End Sub
 
+    <Fact>
+    Public Sub AddressBookWindow_ForTheSignedOnUserOnly()
+        Dim browser As New Browser()
+        Dim c = browser.Context("viewaddrbook.aspx", "")
+        Assert.DoesNotContain("<ul", New WebApp.SILViewAddrBook().GetHTML(c.Request, c.Response, c.Session, Nothing))
+        browser.Signon(m_data, m_data.UserLogin)
+        c = browser.Context("viewaddrbook.aspx", "Arg01=" & m_data.UserId)
+        Dim page = New WebApp.SILViewAddrBook().GetHTML(c.Request, c.Response, c.Session, Nothing)
+        Assert.Contains(m_data.UserLogin & " name", page)
+        Assert.Contains("ajax.aspx?transaction=useraddressbooklist&amp;Arg01=" & m_data.UserId, page)
+    End Sub
+
     Private Function Ajax(browser As Browser, query As String) As Newtonsoft.Json.Linq.JToken
         Dim c = browser.Context("ajax.aspx", query)
         Return Newtonsoft.Json.Linq.JToken.Parse(New WebApp.SILAjax().GetResponse(c.Request, c.Response, c.Session, Nothing))
