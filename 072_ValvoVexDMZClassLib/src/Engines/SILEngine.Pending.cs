@@ -8,7 +8,5 @@ namespace ValvoVex.DMZ.ClassLib
     {
         public object LogListNewItems(params object[] args) => throw new System.NotSupportedException("SILEngine.LogListNewItems is not built yet");
 
-        public object MailboxDelete(params object[] args) => throw new System.NotSupportedException("SILEngine.MailboxDelete is not built yet");
-
     }
 }

@@ -292,5 +292,31 @@ namespace ValvoVex.DMZ.ClassLib
             SILUtility.EndTag(sb, "Messages");
             return sb.ToString();
         }
+
+        /// <summary>
+        /// Deletes a mailbox its owner made (not Inbox, Sent, Drafts, Templates, Trash or the
+        /// attachment mailbox); the packages in it go to the owner's Trash.
+        /// </summary>
+        internal bool DeleteMailbox(string mailboxId)
+        {
+            Engine.ClearError();
+            DataRow f = Row("SELECT ID, Owner, SystemType FROM folders WHERE ID=@id AND FolderType=@t", P("@id", mailboxId ?? string.Empty, "@t", FolderTypes.FTYPE_MAILBOX));
+            if (f == null)
+                return Engine.ErrorCode == 0 && Fail(ErrUserNotFound, "Mailbox " + mailboxId + " was not found");
+            string owner = S(f, "Owner");
+            if (I(f, "SystemType") != 0)
+                return Fail(ErrForbidden, "A system mailbox cannot be deleted");
+            if (!User.MayXUser(owner, User.InstID, "sendas", 10))
+                return Fail(ErrForbidden, "Not allowed to delete mailbox " + mailboxId);
+            return Exec("UPDATE msgboxes SET MailboxID=@t WHERE MailboxID=@b", P("@t", Boxes.BoxId(owner, MailboxEngine.Trash), "@b", mailboxId))
+                && Exec("DELETE FROM folders WHERE ID=@b", P("@b", mailboxId));
+        }
+    }
+
+    public partial class SILEngine
+    {
+        /// <summary>Deletes a mailbox made by its owner; its packages go to the owner's Trash.</summary>
+        public bool MailboxDelete(string mailboxId, bool reserved, bool reserved2, string reserved3, bool reserved4, object reserved5, object reserved6) =>
+            msgEngine.DeleteMailbox(mailboxId);
     }
 }

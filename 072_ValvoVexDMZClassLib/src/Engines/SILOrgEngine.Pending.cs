@@ -12,8 +12,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object InstChangeSettings(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeSettings is not built yet");
 
-        public object InstDeleteHostAccess(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstDeleteHostAccess is not built yet");
-
         public object InstGetDefaultInstSecInfo(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetDefaultInstSecInfo is not built yet");
 
         public object InstGetIDFromHostname(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetIDFromHostname is not built yet");
@@ -22,10 +20,5 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object InstGetSAMLEntitiesXML(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetSAMLEntitiesXML is not built yet");
 
-        public object InstListHostAccess(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstListHostAccess is not built yet");
-
-        public object InstListQuick(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstListQuick is not built yet");
-
-        public object InstSwapHostAccess(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstSwapHostAccess is not built yet");
     }
 }

@@ -1,0 +1,99 @@
+using System;
+using System.Data;
+using System.Globalization;
+using System.Text;
+
+namespace ValvoVex.DMZ.ClassLib
+{
+    /// <summary>Organization transactions of the machine interface: remote access rules (host permits) and the organization list.</summary>
+    public partial class SILOrgEngine
+    {
+        /// <summary>
+        /// The organization's remote access rules of the permit type ("all": every type) as
+        /// &lt;HostPermit&gt; elements, in priority order within each type.
+        /// </summary>
+        public string InstListHostAccess(int instid, string permitType)
+        {
+            Engine.ClearError();
+            if (!MaySee(instid))
+            {
+                Fail(ErrForbidden, "Not allowed to see organization " + instid);
+                return string.Empty;
+            }
+            bool all = string.IsNullOrEmpty(permitType) || permitType.Equals("all", StringComparison.OrdinalIgnoreCase);
+            DataTable t = Rows("SELECT * FROM hostpermits WHERE InstID=@i" + (all ? string.Empty : " AND PermitID=@p") + " ORDER BY PermitID, Priority",
+                P("@i", instid, "@p", permitType));
+            if (t == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            foreach (DataRow r in t.Rows)
+            {
+                SILUtility.StartTag(sb, "HostPermit");
+                foreach (string col in new[] { "ID", "InstID", "PermitID", "Host", "Rule", "Priority", "Comment" })
+                    SILUtility.MakeTag(sb, col, S(r, col));
+                SILUtility.EndTag(sb, "HostPermit");
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>Removes a rule; the rules after it in its permit type move up one place.</summary>
+        public bool InstDeleteHostAccess(int instid, int id)
+        {
+            Engine.ClearError();
+            if (!MayChange(instid))
+                return false;
+            DataRow r = Row("SELECT PermitID, Priority FROM hostpermits WHERE InstID=@i AND ID=@id", P("@i", instid, "@id", id));
+            if (r == null)
+                return Engine.ErrorCode == 0 && Fail(ErrUserNotFound, "Remote access rule " + id + " was not found");
+            return Exec("DELETE FROM hostpermits WHERE InstID=@i AND ID=@id", P("@i", instid, "@id", id))
+                && Exec("UPDATE hostpermits SET Priority=Priority-1 WHERE InstID=@i AND PermitID=@p AND Priority>@pr", P("@i", instid, "@p", I(r, "PermitID"), "@pr", I(r, "Priority")));
+        }
+
+        /// <summary>
+        /// Swaps a rule's place with another rule of its permit type: the one named by ID, or
+        /// the one before ("up") or after ("down") it.
+        /// </summary>
+        public bool InstSwapHostAccess(int instid, int id, string other)
+        {
+            Engine.ClearError();
+            if (!MayChange(instid))
+                return false;
+            DataRow a = Row("SELECT ID, PermitID, Priority FROM hostpermits WHERE InstID=@i AND ID=@id", P("@i", instid, "@id", id));
+            DataRow b = null;
+            if (a != null)
+            {
+                string o = (other ?? string.Empty).Trim();
+                if (o.Equals("up", StringComparison.OrdinalIgnoreCase) || o.Equals("down", StringComparison.OrdinalIgnoreCase))
+                    b = Row("SELECT ID, PermitID, Priority FROM hostpermits WHERE InstID=@i AND PermitID=@p AND Priority=@pr",
+                        P("@i", instid, "@p", I(a, "PermitID"), "@pr", I(a, "Priority") + (o.Equals("up", StringComparison.OrdinalIgnoreCase) ? -1 : 1)));
+                else
+                    b = Row("SELECT ID, PermitID, Priority FROM hostpermits WHERE InstID=@i AND PermitID=@p AND CAST(ID AS CHAR)=@o",
+                        P("@i", instid, "@p", I(a, "PermitID"), "@o", o));
+            }
+            if (a == null || b == null)
+                return Engine.ErrorCode == 0 && Fail(ErrUserNotFound, "No remote access rule to swap " + id + " with");
+            return Exec("UPDATE hostpermits SET Priority=@pr WHERE ID=@id", P("@pr", I(b, "Priority"), "@id", I(a, "ID")))
+                && Exec("UPDATE hostpermits SET Priority=@pr WHERE ID=@id", P("@pr", I(a, "Priority"), "@id", I(b, "ID")));
+        }
+
+        /// <summary>Every organization (read only) as &lt;Institution&gt; with its ID, name and whether it is the default.</summary>
+        public string InstListQuick(string reserved, string reserved2, string reserved3, string reserved4)
+        {
+            Engine.ClearError();
+            DataTable t = Rows("SELECT ID, Name, ShortName, DefaultInst FROM institutions ORDER BY Name");
+            if (t == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            foreach (DataRow r in t.Rows)
+            {
+                SILUtility.StartTag(sb, "Institution");
+                SILUtility.MakeTag(sb, "ID", S(r, "ID"));
+                SILUtility.MakeTag(sb, "Name", S(r, "Name"));
+                SILUtility.MakeTag(sb, "ShortName", S(r, "ShortName"));
+                SILUtility.MakeTag(sb, "DefaultInst", I(r, "DefaultInst").ToString(CultureInfo.InvariantCulture));
+                SILUtility.EndTag(sb, "Institution");
+            }
+            return sb.ToString();
+        }
+    }
+}

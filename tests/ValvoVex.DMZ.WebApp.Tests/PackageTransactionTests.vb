@@ -1,0 +1,75 @@
+Imports System.Reflection
+Imports System.Web
+Imports ValvoVex.DMZ.ClassLib
+
+''' <summary>Package transactions of machine.aspx (msgpost, msgread, msgmove, ...) behind the licence check (the test's stand-in).</summary>
+<Collection("Site")>
+Public Class PackageTransactionTests
+
+    Private ReadOnly m_data As SiteData
+
+    Public Sub New(data As SiteData)
+        m_data = data
+    End Sub
+
+    Friend Function Machine(transaction As String, ParamArray args As String()) As XmlDocument
+        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
+                    "&password=" & HttpUtility.UrlEncode(SiteData.Password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
+        For i = 0 To args.Length - 1
+            query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
+        Next
+        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
+        Dim globs As New SILGlobals()
+        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
+        GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
+        Dim m As New SILMachine()
+        GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
+        m.MachineMain()
+        Dim doc As New XmlDocument()
+        doc.LoadXml(m.XMLResult)
+        Return doc
+    End Function
+
+    Friend Shared Function Code(doc As XmlDocument) As String
+        Return doc.SelectSingleNode("/siLockResponse/ErrorCode").InnerText
+    End Function
+
+    Friend Function BoxPath(name As String) As String
+        Return Machine("mailboxlistall").SelectNodes("//Payload/Mailbox").Cast(Of XmlNode).
+            Single(Function(n) n.SelectSingleNode("Name").InnerText = name).SelectSingleNode("FolderPath").InnerText
+    End Function
+
+End Class
+
+''' <summary>Remote access rules of the organization through machine.aspx (hostpermit*), behind the licence check.</summary>
+<Collection("Site")>
+Public Class HostPermitTransactionTests
+
+    Private ReadOnly m_data As SiteData
+
+    Public Sub New(data As SiteData)
+        m_data = data
+    End Sub
+
+    Private Function Hosts(machine As Func(Of String, String(), XmlDocument)) As String()
+        Return machine("hostpermitlist", {CStr(m_data.OrgId)}).SelectNodes("//Payload/HostPermit[PermitID='0']/Host").Cast(Of XmlNode).Select(Function(n) n.InnerText).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub HostPermits_AddedSwappedAndDeleted()
+        Dim t As New PackageTransactionTests(m_data)
+        Dim machine As Func(Of String, String(), XmlDocument) = Function(tr, a) t.Machine(tr, a)
+        Dim org = CStr(m_data.OrgId)
+        Assert.Equal("0", PackageTransactionTests.Code(machine("hostpermitadd", {org, "1", "10.1.1.*", "0", "", "first"})))
+        Assert.Equal("0", PackageTransactionTests.Code(machine("hostpermitadd", {org, "0", "10.2.2.*", "0", "", "second"})))
+        Assert.Equal({"10.1.1.*", "10.2.2.*"}, Hosts(machine))
+        Dim firstId = machine("hostpermitlist", {org}).SelectSingleNode("//Payload/HostPermit[Host='10.1.1.*']/ID").InnerText
+        Assert.Equal("True", machine("hostpermitswap", {org, firstId, "down"}).SelectSingleNode("//Payload").InnerText)
+        Assert.Equal({"10.2.2.*", "10.1.1.*"}, Hosts(machine))
+        Assert.Equal("True", machine("hostpermitdelete", {org, firstId}).SelectSingleNode("//Payload").InnerText)
+        Assert.Equal({"10.2.2.*"}, Hosts(machine))
+        ' Nothing comes after the last rule to swap it with.
+        Dim lastId = machine("hostpermitlist", {org}).SelectSingleNode("//Payload/HostPermit[Host='10.2.2.*']/ID").InnerText
+        Assert.Equal("2020", PackageTransactionTests.Code(machine("hostpermitswap", {org, lastId, "down"})))
+    End Sub
+End Class
