@@ -120,7 +120,7 @@ Public Class SILCertToUser
                         Dim Username As String = CStr(adoRS("Username").Value)
                         ' The thumbprint row is written only when this user has no row with the
                         ' same thumbprint, so repeat visits do not insert duplicates.
-                        Dim theRecord As ADORecordset = siGlobs.objWrap.DoReadQueryRow("SELECT ID FROM certinfo WHERE Username='" + SqlEscape(Username) + "' AND CertData='" + certHashString + "' AND DataType='" + CertDataType.CertThumbprint.ToString() + "' AND CertType='" + CertType.WebClientCert.ToString() + "';", True)
+                        Dim theRecord As SILDictionary(Of String, String) = siGlobs.objWrap.DoReadQueryRow("SELECT ID FROM certinfo WHERE Username='" + SqlEscape(Username) + "' AND CertData='" + certHashString + "' AND DataType='" + CertDataType.CertThumbprint.ToString() + "' AND CertType='" + CertType.WebClientCert.ToString() + "';", True)
                         If theRecord Is Nothing Then
                             Dim newCertID As String = ""
                             siGlobs.objUtility.MakeNewCertID(newCertID)
@@ -158,7 +158,7 @@ Public Class SILCertToUser
                         siGlobs.objDebug.Log(DebugLevel.DEBUGINFO, MethodName + ": Found username matching client cert SAN in database: '" & LoginName & "', orgID '" & OrgID & "'")
                         ' This check keeps the stored thumbprint to one row per user, as in the CN
                         ' branch.
-                        Dim theRecord As ADORecordset = siGlobs.objWrap.DoReadQueryRow("SELECT ID FROM certinfo WHERE Username='" + SqlEscape(Username) + "' AND CertData='" + certHashString + "' AND DataType='" + CertDataType.CertThumbprint.ToString() + "' AND CertType='" + CertType.WebClientCert.ToString() + "';", True)
+                        Dim theRecord As SILDictionary(Of String, String) = siGlobs.objWrap.DoReadQueryRow("SELECT ID FROM certinfo WHERE Username='" + SqlEscape(Username) + "' AND CertData='" + certHashString + "' AND DataType='" + CertDataType.CertThumbprint.ToString() + "' AND CertType='" + CertType.WebClientCert.ToString() + "';", True)
                         If theRecord Is Nothing Then
                             Dim newCertID As String = ""
                             siGlobs.objUtility.MakeNewCertID(newCertID)

@@ -31,6 +31,10 @@ Public Class SettingsAndAjaxTests
         m_site.Get("apilink.aspx?Arg12=filelist", Nothing, status, "SessionId=abc123def456", location)
         Assert.Equal(302, status)
         Assert.Contains("human.aspx?Arg12=filelist", location)
+        ' certtouser.aspx: a browser without a client certificate goes on to the browser interface.
+        m_site.Get("certtouser.aspx", Nothing, status, Nothing, location)
+        Assert.Equal(302, status)
+        Assert.EndsWith("human.aspx", location)
     End Sub
 
     Private Function TestSettings(browser As Browser, query As String) As String

@@ -8,5 +8,6 @@ namespace ValvoVex.DMZ.ClassLib
     {
         public object LogListNewItems(params object[] args) => throw new System.NotSupportedException("SILEngine.LogListNewItems is not built yet");
 
+        public object FindLDAPUserWithCertAndBackupServer(params object[] args) => throw new System.NotSupportedException("SILEngine.FindLDAPUserWithCertAndBackupServer is not built yet");
     }
 }
