@@ -10,12 +10,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object FolderAddVirtualByPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderAddVirtualByPath is not built yet");
 
-        public object FolderBuildFolderPermsIfNeeded(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderBuildFolderPermsIfNeeded is not built yet");
-
-        public object FolderChangeMaintenanceSettings(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderChangeMaintenanceSettings is not built yet");
-
-        public object FolderChangeSetting(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderChangeSetting is not built yet");
-
         public object FolderFileList(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileList is not built yet");
 
         public object FolderFileListDelete(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileListDelete is not built yet");
@@ -23,12 +17,6 @@ namespace ValvoVex.DMZ.ClassLib
         public object FolderFindFiles(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFiles is not built yet");
 
         public object FolderFindFilesInWildcardPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFilesInWildcardPath is not built yet");
-
-        public object FolderGetRelationship(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetRelationship is not built yet");
-
-        public object FolderGetSetting(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderGetSetting is not built yet");
-
-        public object FolderListAllForType(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListAllForType is not built yet");
 
         public object FolderListFilesAny(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesAny is not built yet");
 
@@ -43,8 +31,6 @@ namespace ValvoVex.DMZ.ClassLib
         public object FolderListUploadAllowedQuickXML(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListUploadAllowedQuickXML is not built yet");
 
         public object FolderRelativePathToID(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRelativePathToID is not built yet");
-
-        public object FolderUserNiceXMLRelationship(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderUserNiceXMLRelationship is not built yet");
 
         public object FolderViewFiles(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderViewFiles is not built yet");
     }
