@@ -116,4 +116,35 @@ Public Class UserGroupTransactionTests
             Db("DELETE FROM hostpermits WHERE InstID=" & m_data.OrgId & " AND Comment='test'")
         End Try
     End Sub
+
+    ' A client certificate (self-signed, CN "h24 client") and an SSH key made for this test, with
+    ' the thumbprint and MD5 fingerprint openssl and ssh-keygen give for them.
+    Private Const ClientCert As String = "MIIBfzCCASWgAwIBAgIURrgCJ2HozKuJi+dqTzG4L4Ky4MEwCgYIKoZIzj0EAwIwFTETMBEGA1UEAwwKaDI0IGNsaWVudDAeFw0yNjEyMTUwMTAyMjVaFw0zNjEyMTIwMTAyMjVaMBUxEzARBgNVBAMMCmgyNCBjbGllbnQwWTATBgcqhkjOPQIBBggqhkjOPQMBBwNCAAR7FBlpL9TI4btVjn3IP/mdCXTflpnObiH4OCcVU974kyvsSXHnwQg/nrRH995tSdjGgEir6rUCvbVZD4s/eHw9o1MwUTAdBgNVHQ4EFgQUr5CZvWux1hY+dgYWUbFi0h1sUXcwHwYDVR0jBBgwFoAUr5CZvWux1hY+dgYWUbFi0h1sUXcwDwYDVR0TAQH/BAUwAwEB/zAKBggqhkjOPQQDAgNIADBFAiAODVbZI+kWpUZ35CgayXr2if5khg6rfmmDCDyfNRe64AIhAPl+8AajPUQ+cjN2y7pR0SFF2fiSrXLeUlLh1Fd/F5g7"
+    Private Const ClientCertThumbprint As String = "F0269E6DC726717FE9F7CC8A188986C264D1F732"
+    Private Const SshKey As String = "ssh-ed25519 AAAAC3NzaC1lZDI1NTE5AAAAIEFH794q1t0OUL4Vq9kFV+W3pFYTYeuSUbv6HBGf5DbJ t"
+    Private Const SshKeyFingerprint As String = "fb:f3:21:70:61:9d:5d:ff:27:fa:19:ff:0b:e2:f0:03"
+
+    <Fact>
+    Public Sub CertificatesAndKeys_ImportedListedAndCheckedAtSignon()
+        Assert.Equal(ClientCertThumbprint, Machine("usercertimport", m_data.Login, ClientCert).SelectSingleNode("//Payload/Cert/CertData").InnerText)
+        Assert.Equal(SshKeyFingerprint, Machine("userkeyimport", m_data.Login, SshKey).SelectSingleNode("//Payload/Cert/CertData").InnerText)
+        Dim list = Machine("usercertkeylist", m_data.Login).SelectNodes("//Payload/Cert/CertData").Cast(Of XmlNode).Select(Function(n) n.InnerText).ToList()
+        Assert.Contains(ClientCertThumbprint, list)
+        Assert.Contains(SshKeyFingerprint, list)
+        Assert.Equal("3108", Code(Machine("userkeyimport", m_data.Login, "ssh-rsa not-a-key")))
+
+        ' The file transfer server's key check: the user's key signs on (a password as well, the
+        ' default); an unknown key is refused where the organization requires a key.
+        Dim check = Machine("sshkeycheck", "", SshKeyFingerprint)
+        Assert.Equal("0", Code(check))
+        Assert.Equal("1", check.SelectSingleNode("//Payload/PWRequired").InnerText)
+        Assert.Equal(32, check.SelectSingleNode("//Payload/Challenge").InnerText.Length)
+        Db("UPDATE institutions SET DefaultSSHCertRequired=1 WHERE ID=" & m_data.OrgId)
+        Try
+            Assert.Equal("2414", Code(Machine("sshkeycheck", "", "00:11:22:33:44:55:66:77:88:99:aa:bb:cc:dd:ee:ff")))
+        Finally
+            Db("UPDATE institutions SET DefaultSSHCertRequired=0 WHERE ID=" & m_data.OrgId)
+        End Try
+        Assert.Equal("0", Code(Machine("clientcertcheck", "", "h24 client", ClientCertThumbprint, "h24 client")))
+    End Sub
 End Class

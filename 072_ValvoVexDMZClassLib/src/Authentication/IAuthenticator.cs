@@ -61,9 +61,19 @@ namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
 
 namespace ValvoVex.DMZ.ClassLib.Authentication
 {
-    /// <summary>Challenges of the file transfer servers' sign-on. Not built yet; each member fails plainly.</summary>
+    /// <summary>Challenges of the file transfer servers' sign-on.</summary>
     public static class ServiceAuthenticator
     {
-        public static string CreateChallenge(string sessionId) => throw new System.NotSupportedException("ServiceAuthenticator.CreateChallenge is not built yet");
+        /// <summary>
+        /// A new challenge for the session: 32 random hex digits, which the caller keeps in that
+        /// session (MyChallenge) for the server's answer.
+        /// </summary>
+        public static string CreateChallenge(string sessionId)
+        {
+            var bytes = new byte[16];
+            using (var rng = System.Security.Cryptography.RandomNumberGenerator.Create())
+                rng.GetBytes(bytes);
+            return System.BitConverter.ToString(bytes).Replace("-", string.Empty);
+        }
     }
 }

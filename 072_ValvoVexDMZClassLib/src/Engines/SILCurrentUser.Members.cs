@@ -37,6 +37,15 @@ namespace ValvoVex.DMZ.ClassLib
         public int InstMessagesCleanType => ToInt(Inst["MessagesCleanType"]);
 
         /// <summary>
+        /// Whether the file transfer servers need the user's SSH key or client certificate (1) and
+        /// a password as well (1): the organization's defaults.
+        /// </summary>
+        public int SSHCertRequired => ToInt(Inst["DefaultSSHCertRequired"]);
+        public int SSHCertPlusPW => Inst["DefaultSSHCertPlusPW"] == string.Empty ? 1 : ToInt(Inst["DefaultSSHCertPlusPW"]);
+        public int FTPCertRequired => ToInt(Inst["DefaultFTPCertRequired"]);
+        public int FTPCertPlusPW => Inst["DefaultFTPCertPlusPW"] == string.Empty ? 1 : ToInt(Inst["DefaultFTPCertPlusPW"]);
+
+        /// <summary>
         /// Finds the organization of a login name and acts as that user (no session): in the given
         /// organization when one is named, else in the one organization that has the login. An
         /// unknown login leaves no current user (Username "") in the named organization; the

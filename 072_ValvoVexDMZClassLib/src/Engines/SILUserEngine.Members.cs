@@ -204,5 +204,37 @@ namespace ValvoVex.DMZ.ClassLib
             Engine.ClearError();
             return Exec("DELETE FROM pendingrequests WHERE Code=@c", P("@c", code ?? string.Empty));
         }
+
+        /// <summary>
+        /// The users a sender (the given user, or the current user when empty) may address, as
+        /// &lt;Users&gt; with a &lt;User&gt; (Type, ID, Name, Email, LoginName) per address book entry.
+        /// </summary>
+        public string MsgUserListXML(string owner, bool reserved, string reserved2)
+        {
+            string userId = string.IsNullOrEmpty(owner) ? User.Username : owner;
+            var sb = new StringBuilder();
+            SILUtility.StartTag(sb, "Users");
+            foreach (SILDictionary<string, string> e in UserListUserAddressBook(userId, string.Empty, "Name", "asc", null))
+            {
+                SILUtility.StartTag(sb, "User");
+                foreach (string field in new[] { "Type", "ID", "Name", "Email", "LoginName" })
+                    SILUtility.MakeTag(sb, field, e[field]);
+                SILUtility.EndTag(sb, "User");
+            }
+            SILUtility.EndTag(sb, "Users");
+            return sb.ToString();
+        }
+
+        /// <summary>The active users of the organization with that e-mail address: user ID to login name.</summary>
+        public SILDictionary<string, string> UserGetListOfUsersWithEmailAddress(string email, int instId, bool reserved, bool reserved2)
+        {
+            Engine.ClearError();
+            var users = new SILDictionary<string, string>(string.Empty);
+            DataTable t = Rows("SELECT Username, LoginName FROM users WHERE InstID=@i AND Email=@e AND Deleted=0 AND Status='active' ORDER BY LoginName",
+                P("@i", instId, "@e", email ?? string.Empty));
+            foreach (DataRow r in t?.Rows.Cast<DataRow>() ?? Enumerable.Empty<DataRow>())
+                users[S(r, "Username")] = S(r, "LoginName");
+            return users;
+        }
     }
 }
