@@ -271,6 +271,103 @@ namespace ValvoVex.DMZ.ClassLib
             return sb.ToString();
         }
 
+        /// <summary>One of the user's drafts or templates as &lt;Message&gt; (msgloaddrafttemplate); empty with the error set for any other package.</summary>
+        public string MsgGetDraftTemplate(string msgId)
+        {
+            Engine.ClearError();
+            if (Count("SELECT COUNT(*) FROM messages INNER JOIN msgboxes ON msgboxes.MsgID=messages.ID WHERE messages.ID=@m AND msgboxes.Username=@me AND msgboxes.Deleted=0 AND messages.Kind IN ('draft','template')",
+                    P("@m", msgId ?? string.Empty, "@me", User.Username)) == 0)
+            {
+                if (Engine.ErrorCode == 0)
+                    Fail(ErrUserNotFound, "No draft or template " + msgId);
+                return string.Empty;
+            }
+            return MsgGetMessage(msgId, false, string.Empty, User.Username, false, false, false, false, false);
+        }
+
+        /// <summary>
+        /// The users the signed-on user may send packages as (itself; an administrator also the
+        /// other users of its organization) as &lt;User&gt; elements.
+        /// </summary>
+        public string MsgGetSendAsUserXML(string reserved, bool reserved2)
+        {
+            Engine.ClearError();
+            DataTable t = Rows("SELECT Username, LoginName, RealName, Email FROM users WHERE InstID=@i AND Deleted=0 ORDER BY LoginName", P("@i", User.InstID));
+            if (t == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            foreach (DataRow r in t.Rows.Cast<DataRow>().Where(r => User.MayXUser(S(r, "Username"), User.InstID, "sendas", 10)))
+            {
+                SILUtility.StartTag(sb, "User");
+                foreach (string col in new[] { "Username", "LoginName", "RealName", "Email" })
+                    SILUtility.MakeTag(sb, col, S(r, col));
+                SILUtility.EndTag(sb, "User");
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>
+        /// For the sender: each user the package went to and whether that user has opened it,
+        /// as &lt;Receipt&gt; elements.
+        /// </summary>
+        public string MsgGetSendReceiptXML(string msgId, string reserved, string reserved2, bool reserved3)
+        {
+            Engine.ClearError();
+            if (Value("SELECT Sender FROM messages WHERE ID=@m", P("@m", msgId ?? string.Empty)) != User.Username)
+            {
+                if (Engine.ErrorCode == 0)
+                    Fail(ErrForbidden, "Only the sender sees the receipts of package " + msgId);
+                return string.Empty;
+            }
+            DataTable t = Rows("SELECT msgboxes.Username, msgboxes.IsNew, users.LoginName, users.RealName FROM msgboxes LEFT JOIN users ON users.Username=msgboxes.Username " +
+                               "WHERE msgboxes.MsgID=@m AND msgboxes.Username<>@me ORDER BY users.LoginName", P("@m", msgId, "@me", User.Username));
+            if (t == null)
+                return string.Empty;
+            var sb = new StringBuilder();
+            foreach (DataRow r in t.Rows)
+            {
+                SILUtility.StartTag(sb, "Receipt");
+                SILUtility.MakeTag(sb, "Username", S(r, "Username"));
+                SILUtility.MakeTag(sb, "LoginName", S(r, "LoginName"));
+                SILUtility.MakeTag(sb, "RealName", S(r, "RealName"));
+                SILUtility.MakeTag(sb, "Read", I(r, "IsNew") == 0 ? "1" : "0");
+                SILUtility.EndTag(sb, "Receipt");
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>The package being written (subject line, then the body), kept in the user's file in the temporary folder.</summary>
+        public bool MsgSaveToTempFile(string subject, string body)
+        {
+            string name = new string(("msgbody-" + User.Username).Select(c => System.IO.Path.GetInvalidFileNameChars().Contains(c) ? '_' : c).ToArray()) + ".txt";
+            try
+            {
+                System.IO.File.WriteAllText(System.IO.Path.Combine(System.IO.Path.GetTempPath(), name), (subject ?? string.Empty) + "\n" + (body ?? string.Empty), Encoding.UTF8);
+                return true;
+            }
+            catch (Exception ex) when (ex is System.IO.IOException || ex is UnauthorizedAccessException)
+            {
+                return Fail(ErrDatabase, "The package could not be saved: " + ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// The notification a recipient gets of a new package (msgpost with the notification body
+        /// asked for): who sent it, its subject and body and where to read it; HTML for format 1,
+        /// else text.
+        /// </summary>
+        public string MsgGetNewPackageNotification(string msgId, string subject, string parentId, SILMsgRecipientList toList, bool reserved,
+            string body, int format, string sender)
+        {
+            DataRow s = Row("SELECT RealName, Email FROM users WHERE Username=@u", P("@u", string.IsNullOrEmpty(sender) ? User.Username : sender));
+            string from = s == null ? sender : S(s, "RealName") + (S(s, "Email").Length > 0 ? " (" + S(s, "Email") + ")" : string.Empty);
+            string url = Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/human.aspx?Arg12=msgview&Arg06=" + Uri.EscapeDataString(msgId ?? string.Empty);
+            if (format == 1)
+                return "<p>" + SILUtility.XHTMLClean(from) + " has sent you a package.</p><p>Subject: " + SILUtility.XHTMLClean(subject) + "</p><div>" + (body ?? string.Empty) +
+                       "</div><p><a href=\"" + SILUtility.XHTMLClean(url) + "\">Read the package</a></p>";
+            return from + " has sent you a package.\r\nSubject: " + subject + "\r\n\r\n" + SILUtility.XHTMLUnClean(body) + "\r\n\r\nRead it at " + url + "\r\n";
+        }
+
         private static string MessagesXml(IEnumerable<SILMsgInfo> messages)
         {
             var sb = new StringBuilder();

@@ -6,23 +6,12 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILMsgEngine
     {
-        public object MsgGetDraftTemplate(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgGetDraftTemplate is not built yet");
-
         public object MsgGetGuestAccessCodeFromEmailMsgID(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgGetGuestAccessCodeFromEmailMsgID is not built yet");
 
         public object MsgGetMessageForGuestXml(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgGetMessageForGuestXml is not built yet");
 
-        public object MsgGetNewPackageNotification(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgGetNewPackageNotification is not built yet");
-
-        public object MsgGetSendAsUserXML(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgGetSendAsUserXML is not built yet");
-
-        public object MsgGetSendReceiptXML(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgGetSendReceiptXML is not built yet");
-
         public object MsgMakeGuestFileValidationCode(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgMakeGuestFileValidationCode is not built yet");
 
         public object MsgPostForGuest(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgPostForGuest is not built yet");
-
-        public object MsgSaveToTempFile(params object[] args) => throw new System.NotSupportedException("SILMsgEngine.MsgSaveToTempFile is not built yet");
-
     }
 }

@@ -2,6 +2,7 @@ using System;
 using System.Data;
 using System.Globalization;
 using System.Text;
+using System.Xml;
 
 namespace ValvoVex.DMZ.ClassLib
 {
@@ -94,6 +95,65 @@ namespace ValvoVex.DMZ.ClassLib
                 SILUtility.EndTag(sb, "Institution");
             }
             return sb.ToString();
+        }
+
+        /// <summary>The organization whose base URL names the host (sitegetorginfo without an ID); "" when none does.</summary>
+        public string InstGetIDFromHostname(string hostname)
+        {
+            Engine.ClearError();
+            DataTable t = Rows("SELECT ID, BaseURL FROM institutions ORDER BY ID");
+            if (t == null)
+                return string.Empty;
+            foreach (DataRow r in t.Rows)
+            {
+                string url = S(r, "BaseURL");
+                string host = Uri.TryCreate(url.Contains("://") ? url : "https://" + url, UriKind.Absolute, out Uri u) ? u.Host : url;
+                if (host.Length > 0 && host.Equals(hostname ?? string.Empty, StringComparison.OrdinalIgnoreCase))
+                    return S(r, "ID");
+            }
+            return string.Empty;
+        }
+
+        /// <summary>What anyone may know of an organization (before sign-on): &lt;Organization&gt; with its ID, name and languages; empty when there is none.</summary>
+        public XmlElement InstGetInstPublicInfoXML(string orgId, XmlDocument doc, string language)
+        {
+            XmlElement org = doc.CreateElement("Organization");
+            var info = string.IsNullOrEmpty(orgId) ? null : InstGetInstPublicInfo(orgId, string.Empty);
+            if (info == null)
+                return org;
+            foreach (var kv in new[] { Tuple.Create("ID", info.Id), Tuple.Create("Name", info.Name), Tuple.Create("Languages", info.Language) })
+                org.AppendChild(doc.CreateElement(kv.Item1)).InnerText = kv.Item2 ?? string.Empty;
+            return org;
+        }
+
+        /// <summary>The single sign-on identity providers of the signed-on user's organization as &lt;SAMLEntities&gt;&lt;IdP&gt;...</summary>
+        public XmlElement InstGetSAMLEntitiesXML(bool reserved, bool reserved2, XmlDocument doc)
+        {
+            Engine.ClearError();
+            XmlElement list = doc.CreateElement("SAMLEntities");
+            DataTable t = Rows("SELECT ID, Name, IdPID FROM fedidps WHERE InstID=@i ORDER BY Name", P("@i", User.InstID));
+            if (t == null)
+                return list;
+            foreach (DataRow r in t.Rows)
+            {
+                XmlElement idp = doc.CreateElement("IdP");
+                idp.AppendChild(doc.CreateElement("ID")).InnerText = S(r, "ID");
+                idp.AppendChild(doc.CreateElement("Name")).InnerText = S(r, "Name");
+                idp.AppendChild(doc.CreateElement("EntityID")).InnerText = S(r, "IdPID");
+                list.AppendChild(idp);
+            }
+            return list;
+        }
+
+        /// <summary>The organization's colour scheme: one of its own schemes, or 0 for the standard one.</summary>
+        public bool InstChangeScheme(int orgId, int schemeId)
+        {
+            Engine.ClearError();
+            if (!MayChange(orgId))
+                return false;
+            if (schemeId != 0 && Count("SELECT COUNT(*) FROM schemes WHERE ID=@s AND InstID=@i", P("@s", schemeId, "@i", orgId)) == 0)
+                return Engine.ErrorCode == 0 && Fail(ErrUserNotFound, "Scheme " + schemeId + " was not found");
+            return Exec("UPDATE institutions SET SchemeID=@s WHERE ID=@i", P("@s", schemeId, "@i", orgId));
         }
     }
 }

@@ -8,17 +8,8 @@ namespace ValvoVex.DMZ.ClassLib
     {
         public object InstChangeMOTD(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeMOTD is not built yet");
 
-        public object InstChangeScheme(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeScheme is not built yet");
-
         public object InstChangeSettings(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeSettings is not built yet");
 
         public object InstGetDefaultInstSecInfo(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetDefaultInstSecInfo is not built yet");
-
-        public object InstGetIDFromHostname(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetIDFromHostname is not built yet");
-
-        public object InstGetInstPublicInfoXML(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetInstPublicInfoXML is not built yet");
-
-        public object InstGetSAMLEntitiesXML(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetSAMLEntitiesXML is not built yet");
-
     }
 }
