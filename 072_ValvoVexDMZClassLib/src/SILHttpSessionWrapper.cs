@@ -6,7 +6,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// The web session of a request as the globals see it: the ASP.NET session state (null where a
     /// handler runs without one) beside the globals of the request.
     /// </summary>
-    public class SILHttpSessionWrapper
+    public partial class SILHttpSessionWrapper
     {
         public SILHttpSessionWrapper(SILGlobals globals, HttpSessionState session)
         {

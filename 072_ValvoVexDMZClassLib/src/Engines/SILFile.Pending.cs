@@ -7,7 +7,5 @@ namespace ValvoVex.DMZ.ClassLib
     public partial class SILFile
     {
         public object MiscBitField(params object[] args) => throw new System.NotSupportedException("SILFile.MiscBitField is not built yet");
-
-        public object RepopGivenFile(params object[] args) => throw new System.NotSupportedException("SILFile.RepopGivenFile is not built yet");
     }
 }
