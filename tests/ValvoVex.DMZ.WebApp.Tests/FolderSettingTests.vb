@@ -12,23 +12,8 @@ Public Class FolderSettingTests
         m_data = data
     End Sub
 
-    ' The payload of one machine.aspx request of the test user.
     Private Function Machine(transaction As String, ParamArray args As String()) As XmlNode
-        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) & "&password=" & HttpUtility.UrlEncode(SiteData.Password) &
-                    "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
-        For i = 0 To args.Length - 1
-            query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
-        Next
-        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
-        Dim globs As New SILGlobals()
-        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
-        GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
-        Dim m As New SILMachine()
-        GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
-        m.MachineMain()
-        Dim doc As New XmlDocument()
-        doc.LoadXml(m.XMLResult)
-        Return doc.SelectSingleNode("/siLockResponse/Payload")
+        Return MachinePayload.Of(m_data, transaction, args)
     End Function
 
     <Fact>
@@ -57,3 +42,24 @@ Public Class FolderSettingTests
         Assert.Empty(Machine("folderlistallfortype", "128").SelectNodes("Folder"))
     End Sub
 End Class
+
+''' <summary>One machine.aspx request of the test user behind the licence check (the test's stand-in): its payload.</summary>
+Friend Module MachinePayload
+    Public Function [Of](data As SiteData, transaction As String, ParamArray args As String()) As XmlNode
+        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(data.Login) & "&password=" & HttpUtility.UrlEncode(SiteData.Password) &
+                    "&agentbrand=ValvoVex+API&orgid=" & data.OrgId
+        For i = 0 To args.Length - 1
+            query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
+        Next
+        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
+        Dim globs As New SILGlobals()
+        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
+        GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
+        Dim m As New SILMachine()
+        GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
+        m.MachineMain()
+        Dim doc As New XmlDocument()
+        doc.LoadXml(m.XMLResult)
+        Return doc.SelectSingleNode("/siLockResponse/Payload")
+    End Function
+End Module

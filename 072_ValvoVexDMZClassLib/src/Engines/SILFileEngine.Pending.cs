@@ -6,13 +6,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILFileEngine
     {
-        public object FileAddComment(params object[] args) => throw new System.NotSupportedException("SILFileEngine.FileAddComment is not built yet");
-
-        public object FileCountNew(params object[] args) => throw new System.NotSupportedException("SILFileEngine.FileCountNew is not built yet");
-
         public object FileINLISTReadBuffer(params object[] args) => throw new System.NotSupportedException("SILFileEngine.FileINLISTReadBuffer is not built yet");
-
-        public object FileListNewSince(params object[] args) => throw new System.NotSupportedException("SILFileEngine.FileListNewSince is not built yet");
 
         public object FileReadRaw(params object[] args) => throw new System.NotSupportedException("SILFileEngine.FileReadRaw is not built yet");
     }
