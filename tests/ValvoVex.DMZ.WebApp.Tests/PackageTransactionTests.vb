@@ -39,6 +39,25 @@ Public Class PackageTransactionTests
             Single(Function(n) n.SelectSingleNode("Name").InnerText = name).SelectSingleNode("FolderPath").InnerText
     End Function
 
+    <Fact>
+    Public Sub Packages_PostedReadAndMoved()
+        Dim subject = "Report " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim posted = Machine("msgpost", subject, "to:user:" & m_data.Login, "", "Numbers & notes")
+        Assert.True(Code(posted) = "0" AndAlso posted.SelectSingleNode("//Payload/Message/MsgXML/msg/head/address/to/username") IsNot Nothing, posted.OuterXml)
+        Dim id = posted.SelectSingleNode("//Payload/Message/ID").InnerText
+        Assert.Equal(m_data.UserId, posted.SelectSingleNode("//Payload/Message/MsgXML/msg/head/address/to/username").InnerText)
+
+        Dim read = Machine("msgread", id)
+        Assert.True(Code(read) = "0" AndAlso read.SelectSingleNode("//Payload/Message/MsgXML/msg/body") IsNot Nothing, read.OuterXml)
+        Assert.Equal(subject, read.SelectSingleNode("//Payload/Message/Subject").InnerText)
+        Assert.Equal("Numbers & notes", read.SelectSingleNode("//Payload/Message/MsgXML/msg/body").InnerText)
+
+        Assert.Equal("0", Code(Machine("msgmove", id, BoxPath("Inbox"), BoxPath("Trash"))))
+        Assert.Contains(id, Machine("msglist", BoxPath("Trash")).SelectNodes("//Payload/Messages/Message/ID").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+        ' Drafts is no place to move a received package to, and nobody of that name receives one.
+        Assert.Equal("2850", Code(Machine("msgmove", id, BoxPath("Trash"), BoxPath("Drafts"))))
+        Assert.Equal("2020", Code(Machine("msgpost", subject, "to:user:nobody-" & subject, "", "x")))
+    End Sub
 End Class
 
 ''' <summary>Remote access rules of the organization through machine.aspx (hostpermit*), behind the licence check.</summary>
