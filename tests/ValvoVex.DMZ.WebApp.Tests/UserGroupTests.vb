@@ -147,4 +147,15 @@ Public Class UserGroupTransactionTests
         End Try
         Assert.Equal("0", Code(Machine("clientcertcheck", "", "h24 client", ClientCertThumbprint, "h24 client")))
     End Sub
+
+    <Fact>
+    Public Sub MsgSettings_SetAndRead()
+        Assert.Equal("0", Code(Machine("msgsetsettings", "1", "0", "48", "5")))
+        Dim settings = Machine("msggetsettings")
+        Assert.Equal("1", settings.SelectSingleNode("//Payload/MsgSettings/DefaultSecureNote").InnerText)
+        Assert.Equal("48", settings.SelectSingleNode("//Payload/MsgSettings/DefaultCustomMsgExpiration").InnerText)
+        Assert.Equal("5", settings.SelectSingleNode("//Payload/MsgSettings/DefaultCustomDownloadLimit").InnerText)
+        Assert.Equal("3108", Code(Machine("msgsetsettings", "2", "0", "48", "5")))
+        Assert.Equal("0", Code(Machine("msgsetsettings", "0", "0", "0", "0")))
+    End Sub
 End Class

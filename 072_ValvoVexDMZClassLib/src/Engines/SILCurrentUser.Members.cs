@@ -133,20 +133,24 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
-        /// Remembers in the session the user a package is sent as (its ID, e-mail address and
-        /// whether it receives notifications), when that is another user than the one remembered.
+        /// Remembers in the session the user a package is sent as (its ID, e-mail address, whether
+        /// it receives notifications, its own download limit and expiration of packages), when
+        /// that is another user than the one remembered.
         /// </summary>
         public void SetSendAsUserInfoIfNec(string userId)
         {
             var session = m_globs.objSession;
             if (session == null || string.Equals(session.GetValue("SendAsUsername"), userId, StringComparison.OrdinalIgnoreCase))
                 return;
-            DataTable t = Query("SELECT Username, Email, ReceivesNotification FROM users WHERE Username=@u AND Deleted=0", Parms("@u", userId ?? string.Empty));
+            DataTable t = Query("SELECT Username, Email, ReceivesNotification, DefaultCustomDownloadLimit, DefaultCustomMsgExpiration FROM users WHERE Username=@u AND Deleted=0",
+                Parms("@u", userId ?? string.Empty));
             if (t == null || t.Rows.Count == 0)
                 return;
             session.SetValue("SendAsUsername", SILDBWrap.MakeNonNull(t.Rows[0]["Username"]));
             session.SetValue("SendAsUserEmail", SILDBWrap.MakeNonNull(t.Rows[0]["Email"]));
             session.SetValue("SendAsUserReceivesNotification", SILDBWrap.MakeNonNull(t.Rows[0]["ReceivesNotification"], "0"));
+            session.SetValue("SendAsUserDefaultCustomDownloadLimit", SILDBWrap.MakeNonNull(t.Rows[0]["DefaultCustomDownloadLimit"], "0"));
+            session.SetValue("SendAsUserDefaultCustomMsgExpiration", SILDBWrap.MakeNonNull(t.Rows[0]["DefaultCustomMsgExpiration"], "0"));
         }
 
         /// <summary>

@@ -236,5 +236,79 @@ namespace ValvoVex.DMZ.ClassLib
                 users[S(r, "Username")] = S(r, "LoginName");
             return users;
         }
+
+        /// <summary>Package defaults of a user (users columns) and the most the user may set for expiration and downloads.</summary>
+        private static readonly string[] MsgSettingColumns = { "DefaultSecureNote", "DefaultMsgDelivRcpt", "DefaultCustomMsgExpiration", "DefaultCustomDownloadLimit" };
+
+        /// <summary>The current user's package defaults as &lt;MsgSettings&gt;, with the limits of the custom values.</summary>
+        public string UserGetMsgSettingsXML()
+        {
+            Engine.ClearError();
+            DataRow r = Row("SELECT " + string.Join(", ", MsgSettingColumns) + " FROM users WHERE Username=@u", P("@u", User.Username));
+            if (r == null)
+            {
+                if (Engine.ErrorCode == 0)
+                    Fail(ErrUserNotFound, "User " + User.Username + " was not found");
+                return string.Empty;
+            }
+            var sb = new StringBuilder();
+            SILUtility.StartTag(sb, "MsgSettings");
+            foreach (string column in MsgSettingColumns)
+                SILUtility.MakeTag(sb, column, I(r, column));
+            SILUtility.MakeTag(sb, "MaxCustomMsgExpiration", User.MaxCustomMsgExpiration);
+            SILUtility.MakeTag(sb, "MaxCustomDownloadLimit", User.MaxCustomDownloadLimit);
+            SILUtility.EndTag(sb, "MsgSettings");
+            return sb.ToString();
+        }
+
+        /// <summary>
+        /// Sets the current user's package defaults: secure note and delivery receipt (0 or 1),
+        /// expiration in hours and download limit (0 = the organization's default; at most the limits).
+        /// </summary>
+        public bool UserSetMsgSettings(string secureNote, string deliveryReceipt, string expirationHours, string downloadLimit)
+        {
+            Engine.ClearError();
+            string[] values = { secureNote, deliveryReceipt, expirationHours, downloadLimit };
+            int[] max = { 1, 1, User.MaxCustomMsgExpiration, User.MaxCustomDownloadLimit };
+            var parms = P("@u", User.Username, "@now", Now);
+            for (int i = 0; i < values.Length; i++)
+            {
+                if (!int.TryParse(values[i], out int v) || v < 0 || v > max[i])
+                    return Fail(ErrBadValue, "Invalid value " + values[i] + " for " + MsgSettingColumns[i] + " (0 to " + max[i] + ")");
+                parms["@v" + i] = v;
+            }
+            return Exec("UPDATE users SET " + string.Join(", ", MsgSettingColumns.Select((c, i) => c + "=@v" + i)) + ", LastChangeStamp=@now WHERE Username=@u", parms);
+        }
+
+        /// <summary>
+        /// Mails a new (temporary) user its login and password, in the organization's language
+        /// when given: where to sign on (the organization's BaseURL) and as whom.
+        /// </summary>
+        public bool UserSendImmediateWelcomeMessage(string userId, string password, string email, string langCode)
+        {
+            Engine.ClearError();
+            DataRow r = Row("SELECT users.LoginName, institutions.Name, institutions.BaseURL, institutions.TechEmail FROM users INNER JOIN institutions ON institutions.ID=users.InstID WHERE users.Username=@u",
+                P("@u", userId ?? string.Empty));
+            if (r == null)
+                return Engine.ErrorCode == 0 && Fail(ErrUserNotFound, "User " + userId + " was not found");
+            if (!SILUtility.isValidEmail(email))
+                return Fail(ErrBadValue, "Invalid e-mail address " + email);
+            string from = SILUtility.isValidEmail(S(r, "TechEmail")) ? S(r, "TechEmail") : RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
+            try
+            {
+                using (var message = new System.Net.Mail.MailMessage(from, email))
+                {
+                    message.Subject = "Welcome to " + S(r, "Name");
+                    message.Body = "An account was made for you at " + S(r, "Name") + ".\r\n\r\nSign on at: " + S(r, "BaseURL") +
+                                   "\r\nLogin: " + S(r, "LoginName") + "\r\nPassword: " + password + "\r\n";
+                    SILEngine.SendMail(message);
+                }
+            }
+            catch (Exception ex)
+            {
+                return Fail(SILEngine.ERR_SMTP_SEND, "Unable to send the welcome message to " + email + ": " + ex.Message);
+            }
+            return true;
+        }
     }
 }

@@ -9,12 +9,6 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object UserChangeDetails(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserChangeDetails is not built yet");
 
-        public object UserGetMsgSettingsXML(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserGetMsgSettingsXML is not built yet");
-
-        public object UserSendImmediateWelcomeMessage(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserSendImmediateWelcomeMessage is not built yet");
-
-        public object UserSetMsgSettings(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserSetMsgSettings is not built yet");
-
         public object UserCertCreate(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserCertCreate is not built yet");
     }
 }
