@@ -11,19 +11,23 @@ namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
     }
 
     /// <summary>
-    /// Sign-on with a SAML assertion. Not built yet: SAML single sign-on comes with the sign-in
-    /// stand-ins of the browser interface; making one fails plainly.
+    /// Sign-on with a SAML assertion (machine.aspx samlsignon). Accepting one needs the SAML library
+    /// of the single sign-on service to verify the identity provider's signature, and that service
+    /// stands in plainly here: every assertion is refused with that reason (the sign-on answers 2025).
     /// </summary>
     public class SAMLAuthenticator : IAuthenticator
     {
         public SAMLAuthenticator(SILGlobals globs, System.Xml.XmlElement assertion, bool reserved)
         {
-            throw new System.NotSupportedException("SAMLAuthenticator is not built yet");
+            string issuer = assertion?.GetElementsByTagName("Issuer", "urn:oasis:names:tc:SAML:2.0:assertion").Count > 0
+                ? assertion.GetElementsByTagName("Issuer", "urn:oasis:names:tc:SAML:2.0:assertion")[0].InnerText : string.Empty;
+            FailureReason = "SAML assertion" + (issuer.Length > 0 ? " of " + issuer : string.Empty) +
+                            " refused: SAML single sign-on is not available (the SAML service stands in plainly)";
         }
 
         public string Username => string.Empty;
 
-        public string FailureReason => "SAML sign-on is not built yet";
+        public string FailureReason { get; }
     }
 
     /// <summary>
