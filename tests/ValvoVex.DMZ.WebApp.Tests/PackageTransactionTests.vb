@@ -13,14 +13,27 @@ Public Class PackageTransactionTests
     End Sub
 
     Friend Function Machine(transaction As String, ParamArray args As String()) As XmlDocument
+        Return Run(transaction, args, False)
+    End Function
+
+    ''' <summary>One request with a session of its own (what the guest sign-on keeps there stays for that request).</summary>
+    Friend Function MachineWithSession(transaction As String, ParamArray args As String()) As XmlDocument
+        Return Run(transaction, args, True)
+    End Function
+
+    Private Function Run(transaction As String, args As String(), withSession As Boolean) As XmlDocument
         Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
                     "&password=" & HttpUtility.UrlEncode(SiteData.Password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
         For i = 0 To args.Length - 1
             query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
         Next
         Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
+        If withSession Then
+            SessionState.SessionStateUtility.AddHttpSessionStateToContext(context, New SessionState.HttpSessionStateContainer("s" & Guid.NewGuid().ToString("N"),
+                New SessionState.SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionState.SessionStateMode.InProc, False))
+        End If
         Dim globs As New SILGlobals()
-        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
+        globs.InitGlobals(context.Request, context.Response, context.Session, Nothing)
         GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
         Dim m As New SILMachine()
         GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
@@ -57,6 +70,27 @@ Public Class PackageTransactionTests
         ' Drafts is no place to move a received package to, and nobody of that name receives one.
         Assert.Equal("2850", Code(Machine("msgmove", id, BoxPath("Trash"), BoxPath("Drafts"))))
         Assert.Equal("2020", Code(Machine("msgpost", subject, "to:user:nobody-" & subject, "", "x")))
+    End Sub
+
+    <Fact>
+    Public Sub GuestPackages_SentToAnAddress_OpenedByItsAccessCode()
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.True(g.objWrap.DoUpdateQuery("UPDATE institutions SET AllowSendToUnregRecip=1 WHERE ID=@i", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
+        Dim guest = "guest-" & Guid.NewGuid().ToString("N").Substring(0, 6) & "@example.com"
+        Dim posted = Machine("msgpost", "For our guest", "to:user:" & guest, "", "Welcome")
+        Assert.True(Code(posted) = "0", posted.OuterXml)
+        Dim id = posted.SelectSingleNode("//Payload/Message/ID").InnerText
+        Dim accessCode = g.objWrap.GetValue("SELECT AccessCode FROM guestmsgaccess WHERE Email='" & guest & "'", "AccessCode")
+        g.CleanupVariables()
+
+        Assert.Equal("2025", Code(Machine("guestsignon", accessCode, "wrong")))
+        Dim signedOn = MachineWithSession("guestsignon", accessCode, "")
+        Assert.True(Code(signedOn) = "0", signedOn.OuterXml)
+        Assert.Equal(id, signedOn.SelectSingleNode("//Payload/GuestPackage/PkgID").InnerText)
+        Assert.Equal(guest, signedOn.SelectSingleNode("//Payload/GuestPackage/EmailAddr").InnerText)
+        Assert.Equal("Welcome", signedOn.SelectSingleNode("//Payload/Message/MsgXML/msg/body").InnerText)
     End Sub
 End Class
 

@@ -1,32 +1,83 @@
+using System.Data;
+using System.Globalization;
+using ValvoVex.DMZ.Application.Contracts.Packages;
+
 namespace ValvoVex.DMZ.ClassLib
 {
     /// <summary>
-    /// A guest's package (guest sign-on with a package access code). Not built yet: the guest
-    /// access pages and transactions come with the browser interface; each member fails plainly.
+    /// A guest's package (guest sign-on with a package access code): the guestmsgaccess row of the
+    /// code (the package, the guest's e-mail address and the validation code of its password)
+    /// and the package's organization. The signed-on guest's package is kept in the session.
     /// </summary>
     public class SILGuestPackageInfo
     {
+        private const string SessionKey = "GuestPackageAccessCode";
+        private readonly SILGlobals m_globs;
+
         public SILGuestPackageInfo(ref SILGlobals globs)
         {
+            m_globs = globs;
         }
 
-        public object LoadPackageInfoFromAccessCode(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.LoadPackageInfoFromAccessCode is not built yet");
+        public string AccessCode { get; private set; } = string.Empty;
 
-        public object LoadFromSession(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.LoadFromSession is not built yet");
+        /// <summary>The package's ID; "0" when no package is loaded.</summary>
+        public string PkgID { get; private set; } = "0";
 
-        public object SaveToSession(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.SaveToSession is not built yet");
+        public int InstID { get; private set; }
 
-        public object ToXMLString(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.ToXMLString is not built yet");
+        public string EmailAddr { get; private set; } = string.Empty;
 
-        public object InstID(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.InstID is not built yet");
+        public string ValidationCode { get; private set; } = string.Empty;
 
-        public string EmailAddr => throw new System.NotSupportedException("SILGuestPackageInfo.EmailAddr is not built yet");
+        /// <summary>Loads the package the access code opens; false when no package has that code.</summary>
+        public bool LoadPackageInfoFromAccessCode(string accessCode)
+        {
+            AccessCode = string.Empty;
+            PkgID = "0";
+            InstID = 0;
+            EmailAddr = string.Empty;
+            ValidationCode = string.Empty;
+            if (string.IsNullOrEmpty(accessCode) || m_globs.objWrap?.Connection == null)
+                return false;
+            DataSet ds = m_globs.objWrap.Connection.DoRead_DS(
+                "SELECT guestmsgaccess.MsgID, guestmsgaccess.Email, guestmsgaccess.ValidationCode, messages.InstID FROM guestmsgaccess INNER JOIN messages ON messages.ID=guestmsgaccess.MsgID WHERE guestmsgaccess.AccessCode=@c AND messages.Recalled=0",
+                new System.Collections.Generic.Dictionary<string, object> { { "@c", accessCode } }, out string reason);
+            if (!string.IsNullOrEmpty(reason) || ds == null || ds.Tables.Count == 0 || ds.Tables[0].Rows.Count == 0)
+                return false;
+            DataRow r = ds.Tables[0].Rows[0];
+            AccessCode = accessCode;
+            PkgID = SILDBWrap.MakeNonNull(r["MsgID"], "0");
+            InstID = int.Parse(SILDBWrap.MakeNonNull(r["InstID"], "0"), CultureInfo.InvariantCulture);
+            EmailAddr = SILDBWrap.MakeNonNull(r["Email"]);
+            ValidationCode = SILDBWrap.MakeNonNull(r["ValidationCode"]);
+            return true;
+        }
 
-        public object PkgID(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.PkgID is not built yet");
+        /// <summary>The signed-on guest's package, from the access code the session keeps; false (PkgID "0") when it keeps none.</summary>
+        public bool LoadFromSession()
+        {
+            string code = m_globs.objSession?.GetValue(SessionKey) ?? string.Empty;
+            return LoadPackageInfoFromAccessCode(code);
+        }
 
-        public object ValidationCode(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.ValidationCode is not built yet");
+        /// <summary>Keeps the package's access code in the session of the signed-on guest.</summary>
+        public void SaveToSession()
+        {
+            m_globs.objSession?.SetValue(SessionKey, AccessCode);
+        }
 
-        public object AccessCode(params object[] args) => throw new System.NotSupportedException("SILGuestPackageInfo.AccessCode is not built yet");
+        /// <summary>The package as &lt;GuestPackage&gt; with its ID, organization and the guest's address.</summary>
+        public string ToXMLString()
+        {
+            var sb = new System.Text.StringBuilder();
+            SILUtility.StartTag(sb, "GuestPackage");
+            SILUtility.MakeTag(sb, "PkgID", PkgID);
+            SILUtility.MakeTag(sb, "InstID", InstID);
+            SILUtility.MakeTag(sb, "EmailAddr", EmailAddr);
+            SILUtility.EndTag(sb, "GuestPackage");
+            return sb.ToString();
+        }
     }
 
     /// <summary>Recipients of a package being posted (msgpost): users and groups of the organization with their roles.</summary>
@@ -43,11 +94,11 @@ namespace ValvoVex.DMZ.ClassLib
 
         internal static string RecipientXml(SILMsgRecipient r, string role, string name)
         {
-            bool group = r is SILGroupMsgRecipient;
+            bool group = r is SILGroupMsgRecipient, unreg = r is SILUnregMsgRecipient;
             var sb = new System.Text.StringBuilder();
             SILUtility.StartTag(sb, role);
-            SILUtility.MakeTag(sb, "type", group ? "group" : "user");
-            SILUtility.MakeTag(sb, group ? "id" : "username", r.ID);
+            SILUtility.MakeTag(sb, "type", group ? "group" : unreg ? "unreg" : "user");
+            SILUtility.MakeTag(sb, group ? "id" : unreg ? "email" : "username", r.ID);
             SILUtility.MakeTag(sb, group ? "name" : "realname", name ?? string.Empty);
             SILUtility.EndTag(sb, role);
             return sb.ToString();

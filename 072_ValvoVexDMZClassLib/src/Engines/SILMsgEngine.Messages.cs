@@ -34,6 +34,8 @@ namespace ValvoVex.DMZ.ClassLib
             foreach (var r in ParseRecipients(recipients))
             {
                 SILMsgRecipient found = r.Item2 == "group" ? FindGroup(r.Item3) : FindUser(r.Item3);
+                if (found == null && r.Item2 != "group" && SILUtility.isValidEmail(r.Item3) && MaySendToUnregistered())
+                    found = new SILUnregMsgRecipient { ID = r.Item3, Name = r.Item3 };
                 if (found == null)
                     return Fail(ErrUserNotFound, "Recipient " + r.Item3 + " was not found");
                 found.Role = r.Item1;
@@ -53,6 +55,10 @@ namespace ValvoVex.DMZ.ClassLib
                 P("@i", User.InstID, "@u", id ?? string.Empty));
             return r == null ? null : new SILUserMsgRecipient { ID = S(r, "Username"), Name = S(r, "RealName") };
         }
+
+        /// <summary>The organization lets its users send packages to addresses that are no users (guests).</summary>
+        private bool MaySendToUnregistered() =>
+            Value("SELECT AllowSendToUnregRecip FROM institutions WHERE ID=@i", P("@i", User.InstID)) == "1";
 
         private SILMsgRecipient FindGroup(string id)
         {
@@ -79,9 +85,10 @@ namespace ValvoVex.DMZ.ClassLib
                 Fail(ErrBadValue, "A package needs at least one recipient");
                 return "0";
             }
-            string recipients = string.Join(",", all.Select(r => RoleName(r.Role) + ":" + (r is SILGroupMsgRecipient ? "group" : "user") + ":" + r.ID));
-            var users = all.SelectMany(r => UsersOf(r is SILGroupMsgRecipient ? "group" : "user", r.ID)).Distinct().ToList();
-            if (users.Count == 0)
+            string recipients = string.Join(",", all.Select(r => RoleName(r.Role) + ":" + (r is SILGroupMsgRecipient ? "group" : r is SILUnregMsgRecipient ? "unreg" : "user") + ":" + r.ID));
+            var users = all.Where(r => !(r is SILUnregMsgRecipient)).SelectMany(r => UsersOf(r is SILGroupMsgRecipient ? "group" : "user", r.ID)).Distinct().ToList();
+            var guests = all.OfType<SILUnregMsgRecipient>().Select(r => r.ID).Distinct(StringComparer.OrdinalIgnoreCase).ToList();
+            if (users.Count == 0 && guests.Count == 0)
             {
                 Fail(ErrUserNotFound, "None of the recipients is a user of the organization");
                 return "0";
@@ -105,7 +112,9 @@ namespace ValvoVex.DMZ.ClassLib
             Deliver(id, sender, MailboxEngine.Sent, false);
             foreach (string u in users)
                 Deliver(id, u, MailboxEngine.Inbox, true);
-            Engine.LogAuditLong(AuditLogActions.Message.Post, User.InstID, sender, 0, string.Empty, 0, subject ?? string.Empty, id, string.Join(",", users), User.IPAddress, 0);
+            foreach (string email in guests)
+                AddGuestAccess(id, email);
+            Engine.LogAuditLong(AuditLogActions.Message.Post, User.InstID, sender, 0, string.Empty, 0, subject ?? string.Empty, id, string.Join(",", users.Concat(guests)), User.IPAddress, 0);
             return id;
         }
 
@@ -126,8 +135,11 @@ namespace ValvoVex.DMZ.ClassLib
         {
             owner = string.IsNullOrEmpty(owner) ? User.Username : owner;
             SILMsgInfo m = MessageOf(owner, msgId, mailboxId, markRead);
-            if (m == null)
-                return string.Empty;
+            return m == null ? string.Empty : MessageXml(m, owner);
+        }
+
+        private string MessageXml(SILMsgInfo m, string owner)
+        {
             var sb = new StringBuilder();
             SILUtility.StartTag(sb, "Message");
             SILUtility.MakeTag(sb, "ID", m.Id);
@@ -169,7 +181,7 @@ namespace ValvoVex.DMZ.ClassLib
             return sb.ToString();
         }
 
-        private string NameOf(SILMsgRecipient r) => r is SILGroupMsgRecipient
+        private string NameOf(SILMsgRecipient r) => r is SILUnregMsgRecipient ? r.ID : r is SILGroupMsgRecipient
             ? Value("SELECT Name FROM groups WHERE ID=@g", P("@g", r.ID))
             : Value("SELECT RealName FROM users WHERE Username=@u", P("@u", r.ID));
 

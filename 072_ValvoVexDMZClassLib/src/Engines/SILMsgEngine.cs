@@ -164,7 +164,7 @@ namespace ValvoVex.DMZ.ClassLib
                 ParentId = S(r, "ParentID"),
                 MailboxId = S(r, "MailboxID"),
                 NoReply = (NoReplyEnum)I(r, "NoReply"),
-                From = new SILUser { ID = S(r, "SenderID"), LoginName = S(r, "LoginName"), Realname = S(r, "RealName"), Email = S(r, "Email"), OrgID = I(r, "SenderInst"), Permission = (UserPermissionType)I(r, "SenderPermission") },
+                From = new SILUser { ID = S(r, "SenderID").Length > 0 ? S(r, "SenderID") : S(r, "Sender"), LoginName = S(r, "LoginName"), Realname = S(r, "RealName"), Email = S(r, "Email"), OrgID = I(r, "SenderInst"), Permission = (UserPermissionType)I(r, "SenderPermission") },
             };
             if (I(r, "ClassificationType") != 0)
             {
