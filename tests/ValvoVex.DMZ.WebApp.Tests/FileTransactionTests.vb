@@ -8,33 +8,20 @@ Public Class FileTransactionTests
         m_data = data
     End Sub
 
-    Private Shared Function Db(sql As String) As String
-        Dim g As New ValvoVex.DMZ.ClassLib.SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
-        Try
-            If sql.StartsWith("SELECT") Then Return g.objWrap.GetValue(sql, "V")
-            Assert.True(g.objWrap.DoUpdateQuery(sql, Nothing))
-            Return ""
-        Finally
-            g.CleanupVariables()
-        End Try
-    End Function
-
     <Fact>
     Public Sub NewFiles_Counted_ListedSinceATime_AndCommented()
         Dim before = CInt(MachinePayload.Of(m_data, "usergetnewcounts").SelectSingleNode("NewFilesCount").InnerText)
-        Db("INSERT INTO newfiles (InstID, FolderID, FileID, Username) VALUES (" & m_data.OrgId & "," & m_data.FolderId & "," & m_data.KeptFileId & ",'" & m_data.UserId & "')")
+        MachinePayload.Db("INSERT INTO newfiles (InstID, FolderID, FileID, Username) VALUES (" & m_data.OrgId & "," & m_data.FolderId & "," & m_data.KeptFileId & ",'" & m_data.UserId & "')")
         Assert.Equal(before + 1, CInt(MachinePayload.Of(m_data, "usergetnewcounts").SelectSingleNode("NewFilesCount").InnerText))
 
         Dim since = MachinePayload.Of(m_data, "folderlistalluploadedsince", Date.Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss"))
         Assert.Contains(m_data.KeptFileId, since.SelectNodes("File/ID").Cast(Of XmlNode).Select(Function(n) n.InnerText))
         Assert.Empty(MachinePayload.Of(m_data, "folderlistalluploadedsince", Date.Now.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss")).SelectNodes("File"))
 
-        Db("UPDATE files SET UploadComment='' WHERE ID=" & m_data.KeptFileId)
+        MachinePayload.Db("UPDATE files SET UploadComment='' WHERE ID=" & m_data.KeptFileId)
         Assert.Equal("True", MachinePayload.Of(m_data, "fileaddcomment", m_data.KeptFileId, "Checked").InnerText)
         Assert.Equal("True", MachinePayload.Of(m_data, "fileaddcomment", m_data.KeptFileId, "Signed").InnerText)
-        Assert.Equal("Checked" & vbCrLf & "Signed", Db("SELECT UploadComment AS V FROM files WHERE ID=" & m_data.KeptFileId))
+        Assert.Equal("Checked" & vbCrLf & "Signed", MachinePayload.Db("SELECT UploadComment AS V FROM files WHERE ID=" & m_data.KeptFileId))
         Assert.Equal("False", MachinePayload.Of(m_data, "fileaddcomment", "999999999", "x").InnerText)
     End Sub
 End Class

@@ -62,4 +62,18 @@ Friend Module MachinePayload
         doc.LoadXml(m.XMLResult)
         Return doc.SelectSingleNode("/siLockResponse/Payload")
     End Function
+
+    ' A value of the server database, or a change to it (the test's own SQL).
+    Public Function Db(sql As String) As String
+        Dim g As New ValvoVex.DMZ.ClassLib.SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Try
+            If sql.StartsWith("SELECT") Then Return g.objWrap.GetValue(sql, "V")
+            Assert.True(g.objWrap.DoUpdateQuery(sql, Nothing))
+            Return ""
+        Finally
+            g.CleanupVariables()
+        End Try
+    End Function
 End Module

@@ -12,23 +12,15 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object FolderFileList(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileList is not built yet");
 
-        public object FolderFileListDelete(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileListDelete is not built yet");
-
-        public object FolderFindFiles(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFiles is not built yet");
-
         public object FolderFindFilesInWildcardPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFilesInWildcardPath is not built yet");
 
         public object FolderListFilesAny(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesAny is not built yet");
-
-        public object FolderListFilesInShort(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesInShort is not built yet");
 
         public object FolderListNewUploads(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListNewUploads is not built yet");
 
         public object FolderListNewWebPosts(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListNewWebPosts is not built yet");
 
         public object FolderListRecursive(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListRecursive is not built yet");
-
-        public object FolderListUploadAllowedQuickXML(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListUploadAllowedQuickXML is not built yet");
 
         public object FolderRelativePathToID(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRelativePathToID is not built yet");
 

@@ -1,0 +1,36 @@
+''' <summary>Machine transactions over the files of several folders (find, short list, writable folders, deleting a selection), behind the licence check.</summary>
+<Collection("Site")>
+Public Class FolderFileTests
+
+    Private ReadOnly m_data As SiteData
+
+    Public Sub New(data As SiteData)
+        m_data = data
+    End Sub
+
+    Private Function Ids(payload As XmlNode, path As String) As IEnumerable(Of String)
+        Return payload.SelectNodes(path).Cast(Of XmlNode).Select(Function(n) n.InnerText).ToList()
+    End Function
+
+    <Fact>
+    Public Sub FilesFound_Listed_AndASelectionDeleted()
+        Assert.Contains(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderfindfiles", "KEPT*", "", "0"), "Result/ID"))
+        Assert.Contains(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderfindfiles", "k?pt.txt", m_data.FolderPath.Replace("/", "//"), "0"), "Result/ID"))
+        Assert.Empty(Ids(MachinePayload.Of(m_data, "folderfindfiles", "kept*", "/no*", "0"), "Result/ID"))
+        Assert.Empty(Ids(MachinePayload.Of(m_data, "folderfindfiles", "kept%", "", "0"), "Result/ID"))
+        Assert.Contains(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderlistfilesinshort", m_data.FolderPath), "File/ID"))
+        Assert.Contains(m_data.FolderPath, Ids(MachinePayload.Of(m_data, "folderlistwritable"), "Folder/FolderPath"))
+
+        Dim subPath = m_data.FolderPath & "/Old" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim subId = MachinePayload.Of(m_data, "folderaddbypath", subPath).InnerText
+        Assert.True(CLng(subId) > 0)
+        Dim fileId = CStr(CLng(MachinePayload.Db("SELECT MAX(ID)+1 AS V FROM files")))
+        MachinePayload.Db("INSERT INTO files (ID, InstID, FolderID, Name, OriginalFilename, FileSize, Deleted, UploadStamp, UploadUsername) VALUES (" &
+                          fileId & "," & m_data.OrgId & "," & m_data.FolderId & ",'old.txt','old.txt',3,0,NOW(),'" & m_data.UserId & "')")
+        ' A folder that is not there: refused (no payload of success).
+        Assert.NotEqual("True", MachinePayload.Of(m_data, "folderfilelistdelete", "", "999999999")?.InnerText)
+        Assert.Equal("True", MachinePayload.Of(m_data, "folderfilelistdelete", fileId, subId).InnerText)
+        Assert.DoesNotContain(fileId, Ids(MachinePayload.Of(m_data, "folderfindfiles", "old.txt", m_data.FolderPath, "0"), "Result/ID"))
+        Assert.Equal("0", MachinePayload.Of(m_data, "folderpathtoid", subPath).InnerText)
+    End Sub
+End Class
