@@ -158,4 +158,14 @@ Public Class UserGroupTransactionTests
         Assert.Equal("3108", Code(Machine("msgsetsettings", "2", "0", "48", "5")))
         Assert.Equal("0", Code(Machine("msgsetsettings", "0", "0", "0", "0")))
     End Sub
+
+    <Fact>
+    Public Sub UserDetails_ChangedAndHomeFolderRead()
+        Dim name = "Web " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.Equal("True", Payload(Machine("userchangedetails", m_data.Login, "", name, "", "", "", m_data.FolderPath)))
+        Assert.Equal(name, Machine("usergetdetails", m_data.Login).SelectSingleNode("//Payload/User/RealName").InnerText)
+        Assert.Equal(CStr(m_data.FolderId), Machine("usergethomefolder", m_data.Login).SelectSingleNode("//Payload/Folder/ID").InnerText)
+        Assert.Equal("2020", Code(Machine("userchangedetails", m_data.Login, "", "", "", "", "", "/no/such/folder")))
+        Assert.Equal("3108", Code(Machine("userchangeemail", m_data.Login, "not-an-address")))
+    End Sub
 End Class

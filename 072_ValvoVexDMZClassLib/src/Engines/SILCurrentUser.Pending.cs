@@ -6,8 +6,6 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILCurrentUser
     {
-
         public object IsAllowedFromInterface(params object[] args) => throw new System.NotSupportedException("SILCurrentUser.IsAllowedFromInterface is not built yet");
-
     }
 }

@@ -310,5 +310,53 @@ namespace ValvoVex.DMZ.ClassLib
             }
             return true;
         }
+
+        /// <summary>
+        /// Changes a user's details, in the order UserAdd takes them: login name (unique in the
+        /// organization), real name, e-mail address, whether it receives notifications, notes,
+        /// language and home folder (by path). An empty value leaves that detail as it is.
+        /// </summary>
+        public bool UserChangeDetails(string userId, string loginName, string realName, string email, string receivesNotification,
+            string notes, string langCode, string homeFolderPath, string reserved, bool audit, int reserved2)
+        {
+            Engine.ClearError();
+            SILUser user = Managed(userId);
+            if (user == null)
+                return false;
+            var changes = new Dictionary<string, object>();
+            if (!string.IsNullOrEmpty(loginName) && loginName != user.LoginName)
+            {
+                if (Count("SELECT COUNT(*) FROM users WHERE InstID=@i AND LoginName=@l AND Deleted=0", P("@i", user.OrgID, "@l", loginName)) > 0)
+                    return Fail(ErrAlreadyExists, "Login name " + loginName + " is taken");
+                changes["LoginName"] = loginName;
+            }
+            if (!string.IsNullOrEmpty(realName))
+                changes["RealName"] = realName;
+            if (!string.IsNullOrEmpty(email))
+            {
+                if (!SILUtility.isValidEmail(email))
+                    return Fail(ErrBadValue, "Invalid e-mail address " + email);
+                changes["Email"] = email;
+            }
+            if (!string.IsNullOrEmpty(receivesNotification))
+                changes["ReceivesNotification"] = SILUtility.StrToBool(receivesNotification) ? 1 : 0;
+            if (!string.IsNullOrEmpty(notes))
+                changes["Notes"] = notes;
+            if (!string.IsNullOrEmpty(langCode))
+                changes["LangUser"] = User.CheckUserLangCode(langCode);
+            if (!string.IsNullOrEmpty(homeFolderPath))
+            {
+                string folderId = Engine.folderEngine.FolderPathToID(homeFolderPath, null, false, false);
+                if (string.IsNullOrEmpty(folderId) || folderId == "0")
+                    return Fail(ErrFolderNotFound, "Folder " + homeFolderPath + " was not found");
+                changes["HomeFolder"] = folderId;
+            }
+            if (changes.Count == 0)
+                return true;
+            var parms = P("@u", userId, "@now", Now);
+            foreach (var c in changes)
+                parms["@" + c.Key] = c.Value;
+            return Exec("UPDATE users SET " + string.Join(", ", changes.Keys.Select(k => k + "=@" + k)) + ", LastChangeStamp=@now WHERE Username=@u", parms);
+        }
     }
 }

@@ -6,9 +6,6 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILUserEngine
     {
-
-        public object UserChangeDetails(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserChangeDetails is not built yet");
-
         public object UserCertCreate(params object[] args) => throw new System.NotSupportedException("SILUserEngine.UserCertCreate is not built yet");
     }
 }
