@@ -125,4 +125,13 @@ Public Class HostPermitTransactionTests
         Dim lastId = machine("hostpermitlist", {org}).SelectSingleNode("//Payload/HostPermit[Host='10.2.2.*']/ID").InnerText
         Assert.Equal("2020", PackageTransactionTests.Code(machine("hostpermitswap", {org, lastId, "down"})))
     End Sub
+
+    <Fact>
+    Public Sub Log_NewItemsOfTheOrganization()
+        Dim t As New PackageTransactionTests(m_data)
+        Dim reply = t.Machine("loglistnewitems", DateTime.Now.AddMinutes(1).ToString("s"))
+        Assert.Equal("0", PackageTransactionTests.Code(reply))
+        Assert.Contains(m_data.UserId, reply.SelectNodes("//Payload/LogItem/Username").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+        Assert.Empty(t.Machine("loglistnewitems", "2000-01-01T00:00:00").SelectNodes("//Payload/LogItem"))
+    End Sub
 End Class

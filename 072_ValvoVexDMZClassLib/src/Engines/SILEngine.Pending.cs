@@ -6,8 +6,6 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILEngine
     {
-        public object LogListNewItems(params object[] args) => throw new System.NotSupportedException("SILEngine.LogListNewItems is not built yet");
-
         public object FindLDAPUserWithCertAndBackupServer(params object[] args) => throw new System.NotSupportedException("SILEngine.FindLDAPUserWithCertAndBackupServer is not built yet");
     }
 }

@@ -155,5 +155,49 @@ namespace ValvoVex.DMZ.ClassLib
                 return Engine.ErrorCode == 0 && Fail(ErrUserNotFound, "Scheme " + schemeId + " was not found");
             return Exec("UPDATE institutions SET SchemeID=@s WHERE ID=@i", P("@s", schemeId, "@i", orgId));
         }
+
+        private const string LogListStampKey = "LogListNewItemsStamp";
+
+        /// <summary>
+        /// The log entries of the administrator's organization (every organization's for a system
+        /// administrator) after those the last call in this session gave, up to the time given
+        /// (now when none is), as &lt;LogItem&gt; elements, the latest 1000 at most. The time given
+        /// is where the next call begins.
+        /// </summary>
+        internal string LogListNewItems(string until)
+        {
+            Engine.ClearError();
+            if (User.Permission < (int)ValvoVex.DMZ.Application.Contracts.Users.Enum.UserPermissionType.Admin)
+            {
+                Fail(ErrForbidden, "Only administrators may read the log");
+                return string.Empty;
+            }
+            if (!DateTime.TryParse(until, CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime end))
+                end = DateTime.Now;
+            DateTime.TryParse(Globs.objSession?.GetValue(LogListStampKey), CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime start);
+            bool all = User.Permission >= SILCurrentUser.PERMISSION_SYSADMIN;
+            DataTable t = Rows("SELECT * FROM (SELECT * FROM log WHERE LogTime>@s AND LogTime<=@e" + (all ? string.Empty : " AND InstID=@i") + " ORDER BY LogTime DESC, ID DESC LIMIT 1000) newest ORDER BY LogTime, ID",
+                P("@s", start, "@e", end, "@i", User.InstID));
+            if (t == null)
+                return string.Empty;
+            Globs.objSession?.SetValue(LogListStampKey, end.ToString("s", CultureInfo.InvariantCulture));
+            var sb = new StringBuilder();
+            foreach (DataRow r in t.Rows)
+            {
+                SILUtility.StartTag(sb, "LogItem");
+                SILUtility.MakeTag(sb, "ID", S(r, "ID"));
+                SILUtility.MakeTag(sb, "LogTime", SILUtility.MakeStandardTimeDate(D(r, "LogTime")));
+                foreach (string col in new[] { "Action", "InstID", "Username", "FolderID", "FolderPath", "FileID", "FileName", "TargetID", "TargetName", "IPAddress", "Error", "Message", "XferSize" })
+                    SILUtility.MakeTag(sb, col, S(r, col));
+                SILUtility.EndTag(sb, "LogItem");
+            }
+            return sb.ToString();
+        }
+    }
+
+    public partial class SILEngine
+    {
+        /// <summary>New log entries since the last call of the session, up to the time given (loglistnewitems).</summary>
+        public string LogListNewItems(string until) => orgEngine.LogListNewItems(until);
     }
 }
