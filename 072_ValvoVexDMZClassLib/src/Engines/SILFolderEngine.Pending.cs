@@ -6,10 +6,6 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILFolderEngine
     {
-        public object FolderAdd(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderAdd is not built yet");
-
-        public object FolderAddVirtualByPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderAddVirtualByPath is not built yet");
-
         public object FolderFileList(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileList is not built yet");
 
         public object FolderFindFilesInWildcardPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFilesInWildcardPath is not built yet");
