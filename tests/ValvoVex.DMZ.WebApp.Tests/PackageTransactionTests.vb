@@ -127,6 +127,21 @@ Public Class HostPermitTransactionTests
     End Sub
 
     <Fact>
+    Public Sub Organization_MessageOfTheDayAndSecurityBanner()
+        Dim t As New PackageTransactionTests(m_data)
+        Assert.Equal("True", t.Machine("instchangemotd", CStr(m_data.OrgId), "Backup tonight").SelectSingleNode("//Payload").InnerText)
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.Equal("Backup tonight", g.objWrap.GetValue("SELECT MOTD FROM institutions WHERE ID=" & m_data.OrgId, "MOTD"))
+        Assert.True(g.objWrap.DoUpdateQuery("UPDATE institutions SET SecurityBanner=@b WHERE ID=@i", New Dictionary(Of String, Object) From {{"@b", "Authorized use only"}, {"@i", m_data.OrgId}}))
+        g.CleanupVariables()
+        Assert.Equal("Authorized use only", t.Machine("sitegetsecbanner", CStr(m_data.OrgId)).SelectSingleNode("//Payload").InnerText)
+        ' Another organization's message is not the user's to change.
+        Assert.Equal("False", t.Machine("instchangemotd", CStr(m_data.OrgId + 100000), "x").SelectSingleNode("//Payload").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub Log_NewItemsOfTheOrganization()
         Dim t As New PackageTransactionTests(m_data)
         Dim reply = t.Machine("loglistnewitems", DateTime.Now.AddMinutes(1).ToString("s"))

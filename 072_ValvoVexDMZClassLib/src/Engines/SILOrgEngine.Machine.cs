@@ -156,6 +156,26 @@ namespace ValvoVex.DMZ.ClassLib
             return Exec("UPDATE institutions SET SchemeID=@s WHERE ID=@i", P("@s", schemeId, "@i", orgId));
         }
 
+        /// <summary>The organization's message of the day; its stamp is the time of the change.</summary>
+        public bool InstChangeMOTD(int orgId, string motd)
+        {
+            Engine.ClearError();
+            if (!MayChange(orgId))
+                return false;
+            if (!InstIdExists(orgId, false))
+                return Engine.ErrorCode == 0 && Fail(ErrUserNotFound, "Organization " + orgId + " was not found");
+            return Exec("UPDATE institutions SET MOTD=@m, MOTDStamp=@now WHERE ID=@i", P("@m", motd ?? string.Empty, "@now", DateTime.Now, "@i", orgId));
+        }
+
+        /// <summary>The security banner shown before sign-on: the organization's, or the default organization's for 0.</summary>
+        public string InstGetDefaultInstSecInfo(int orgId)
+        {
+            Engine.ClearError();
+            return orgId == 0
+                ? Value("SELECT SecurityBanner FROM institutions WHERE DefaultInst=1 ORDER BY ID LIMIT 1")
+                : Value("SELECT SecurityBanner FROM institutions WHERE ID=@i", P("@i", orgId));
+        }
+
         private const string LogListStampKey = "LogListNewItemsStamp";
 
         /// <summary>

@@ -6,10 +6,6 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILOrgEngine
     {
-        public object InstChangeMOTD(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeMOTD is not built yet");
-
         public object InstChangeSettings(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstChangeSettings is not built yet");
-
-        public object InstGetDefaultInstSecInfo(params object[] args) => throw new System.NotSupportedException("SILOrgEngine.InstGetDefaultInstSecInfo is not built yet");
     }
 }
