@@ -9,7 +9,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// code (the package, the guest's e-mail address and the validation code of its password)
     /// and the package's organization. The signed-on guest's package is kept in the session.
     /// </summary>
-    public class SILGuestPackageInfo
+    public partial class SILGuestPackageInfo
     {
         private const string SessionKey = "GuestPackageAccessCode";
         private readonly SILGlobals m_globs;
@@ -65,6 +65,16 @@ namespace ValvoVex.DMZ.ClassLib
         public void SaveToSession()
         {
             m_globs.objSession?.SetValue(SessionKey, AccessCode);
+        }
+
+        /// <summary>Takes over another loaded package (its code, package, organization, address and validation code).</summary>
+        public void CopyFromPackageInfo(SILGuestPackageInfo other)
+        {
+            AccessCode = other.AccessCode;
+            PkgID = other.PkgID;
+            InstID = other.InstID;
+            EmailAddr = other.EmailAddr;
+            ValidationCode = other.ValidationCode;
         }
 
         /// <summary>The package as &lt;GuestPackage&gt; with its ID, organization and the guest's address.</summary>
