@@ -23,7 +23,7 @@ Public Class DownloadHandlerTests
     End Sub
 
     ''' <summary>A file of the given content in the test folder, sent as the client SDK sends it (one lump with its SHA-1).</summary>
-    Private Function Upload(name As String, content As Byte()) As String
+    Friend Function Upload(name As String, content As Byte()) As String
         Dim parms As String
         Using sha As SHA1 = SHA1.Create()
             parms = "SHA1=" & String.Concat(sha.ComputeHash(content).Select(Function(b) b.ToString("x2"))) & ";"

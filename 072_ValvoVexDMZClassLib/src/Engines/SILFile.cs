@@ -57,6 +57,7 @@ namespace ValvoVex.DMZ.ClassLib
                 DLPViolation = S("DLPViolation"),
                 DLPMetaData = I("DLPMetaData"),
                 IsNew = I("IsNew") != 0,
+                MiscBitField = I("MiscBitField"),
             };
             if (r.Table.Columns.Contains("UploadStamp") && r["UploadStamp"] is DateTime dt)
                 f.UploadStamp = dt;

@@ -8,6 +8,5 @@ namespace ValvoVex.DMZ.ClassLib
     {
         public object FileINLISTReadBuffer(params object[] args) => throw new System.NotSupportedException("SILFileEngine.FileINLISTReadBuffer is not built yet");
 
-        public object FileReadRaw(params object[] args) => throw new System.NotSupportedException("SILFileEngine.FileReadRaw is not built yet");
     }
 }
