@@ -60,7 +60,7 @@ Public Class SILGuestAccess
       ' non-numeric value makes Integer.Parse throw, which the outer handler turns into the
       ' exception page.
       If siGlobs.objSession.GetValue("MyPermission") <> String.Empty Then
-        If Integer.Parse(siGlobs.objSession.GetValue("MyPermission")) >= Core.UserPermissionType.User Then
+        If Integer.Parse(siGlobs.objSession.GetValue("MyPermission")) >= UserPermissionType.User Then
           siGlobs.objDebug.Log(LogEventSeverity.Major, "Found existing registered user session; clearing for guest use....")
           siGlobs.objUser.ClearSession()
         End If
@@ -210,7 +210,7 @@ Public Class SILGuestAccess
           If (m_temppkginfo.LoadPackageInfoFromAccessCode(m_accesscode) = False) Then
             SetWarningStatus(siGlobs.objI11N.GetMsg(MsgID.E29001_INVALID_PKG_ACCESS_CODE))
             m_accesscode = String.Empty
-            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2025_Invalid_Package_Access_Code, "", "", "", "", "Invalid package access code.", "", "", "", 0, "", "", "", "")
+            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2025_Invalid_Package_Access_Code, "", "", "", "", "Invalid package access code.", "", "", "", 0, "", "", "", "")
             siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
             Throw New Exception("Invalid package access code")
           End If
@@ -229,7 +229,7 @@ Public Class SILGuestAccess
           If (CheckIfAllowedAtHost() = False) Then
             SetWarningStatus(siGlobs.objI11N.GetMsg(MsgID.E29001_INVALID_PKG_ACCESS_CODE))
             m_accesscode = String.Empty
-            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2976_Not_Allowed_To_Access, "", "", "", "", siGlobs.objUser.ErrorDescription, "", "", "", 0, "", "", "", "")
+            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2976_Not_Allowed_To_Access, "", "", "", "", siGlobs.objUser.ErrorDescription, "", "", "", 0, "", "", "", "")
             siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
             Throw New Exception("Not allowed to access this host")
           End If
@@ -242,7 +242,7 @@ Public Class SILGuestAccess
 
         If (CheckIfAllowedAtHost() = False) Then
           SetWarningStatus(siGlobs.objI11N.GetMsg(MsgID.E29002_NO_SECURE_SSL_CONNECTION))
-          siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2976_Not_Allowed_To_Access, "", "", "", "", siGlobs.objUser.ErrorDescription, "", "", "", 0, "", "", "", "")
+          siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2976_Not_Allowed_To_Access, "", "", "", "", siGlobs.objUser.ErrorDescription, "", "", "", 0, "", "", "", "")
           siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
           Throw New Exception("Not allowed to access this host")
         End If
@@ -253,14 +253,14 @@ Public Class SILGuestAccess
           'It needs to be set and correct
           m_validationcode = siGlobs.Arg07
           If (m_validationcode = m_pkginfo.ValidationCode) Then
-            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", m_pkginfo.EmailAddr), "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, Core.AuditLogMessages.E0, "", "", "", "", "", "", "", "", 0, "", "", "", "")
+            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", m_pkginfo.EmailAddr), "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, Core.AuditLogMessages.E0, "", "", "", "", "", "", "", "", 0, "", "", "", "")
 
           ElseIf (m_validationcode = String.Empty) Then
             'Could be a oneclickaccess link
             If (siGlobs.objEngine.msgEngine.MsgMakeGuestFileValidationCode(m_accesscode, siGlobs.Arg01) <> m_pkginfo.ValidationCode) Then
               'Nope
               SetWarningStatus(siGlobs.objI11N.GetMsg(MsgID.E29002_NO_SECURE_SSL_CONNECTION))
-              siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2025_Invalid_Package_Access_Code, "", "", "", "", "Incorrect password.", "", "", "", 0, "", "", "", "")
+              siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID, "Anonymous", "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2025_Invalid_Package_Access_Code, "", "", "", "", "Incorrect password.", "", "", "", 0, "", "", "", "")
               siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
               Throw New Exception("Incorrect password")
             Else
@@ -268,14 +268,14 @@ Public Class SILGuestAccess
 
               'Save this value for later
               m_validationcode = m_pkginfo.ValidationCode
-              siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", m_pkginfo.EmailAddr), "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, Core.AuditLogMessages.E0, "", "", "", "", "", "", "", "", 0, "", "", "", "")
+              siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", m_pkginfo.EmailAddr), "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, Core.AuditLogMessages.E0, "", "", "", "", "", "", "", "", 0, "", "", "", "")
             End If
           Else
             'Bad password
             m_validationcode = String.Empty
 
             SetWarningStatus(siGlobs.objI11N.GetMsg(MsgID.E29002_NO_SECURE_SSL_CONNECTION))
-            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2025_Invalid_Package_Access_Code, "", "", "", "", "Incorrect validation code.", "", "", "", 0, "", "", "", "")
+            siGlobs.objEngine.LogAuditLong(Core.AuditLogActions.Security.GuestPackageAuthentication, siGlobs.OrgID, "Anonymous", "", "", m_pkginfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, AuditLogMessages.E2025_Invalid_Package_Access_Code, "", "", "", "", "Incorrect validation code.", "", "", "", 0, "", "", "", "")
             siGlobs.objUser.LogAccessFail("Anonymous", siGlobs.OrgID, siGlobs.objUser.IPAddress)
             Throw New Exception("Incorrect validation code")
           End If

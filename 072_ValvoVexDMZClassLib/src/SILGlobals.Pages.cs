@@ -6,7 +6,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// <summary>Request values and reply headers of the site's pages (testsettings, viewaddrbook, ViewGraph, DownloadReport ...).</summary>
     public partial class SILGlobals
     {
-        public string Opt09 => O(8);
+        public string Opt09 { get => O(8); set => m_opts[8] = value; }
         public string Opt10 => O(9);
         public string Opt11 => O(10);
         public string Opt12 => O(11);

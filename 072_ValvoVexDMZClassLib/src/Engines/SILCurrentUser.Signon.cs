@@ -160,6 +160,7 @@ namespace ValvoVex.DMZ.ClassLib
                 "VALUES (@s, @i, @u, @now, @t, @ip, @n, 0, @l)",
                 Parms("@s", SessionId, "@i", InstID, "@u", Username, "@now", DateTime.Now, "@t", 20, "@ip", IPAddress,
                     "@n", m_globs.ResiliencyNode, "@l", string.IsNullOrEmpty(accessCode) ? loginName : accessCode));
+            m_globs.objSession.SetValue("MyUsername", Username);
             m_globs.objSession.SetValue("MyInstID", InstID.ToString(CultureInfo.InvariantCulture));
             m_globs.objSession.SetValue("MyIPAddress", IPAddress);
             m_globs.objSession.SetValue("MyInterfaceCode", interfaceType.ToString(CultureInfo.InvariantCulture));

@@ -1,0 +1,43 @@
+''' <summary>guestaccess.aspx: a guest opens the package sent to its address by the package's access code.</summary>
+Public Class GuestAccessTests
+    Implements IClassFixture(Of PagesData)
+
+    Private ReadOnly m_data As PagesData
+
+    Public Sub New(data As PagesData)
+        m_data = data
+    End Sub
+
+    Private Shared Function Page(browser As Browser, query As String) As String
+        Dim c = browser.Context("guestaccess.aspx", query)
+        Return New WebApp.SILGuestAccess().GetHTML(c.Request, c.Response, c.Session, Nothing)
+    End Function
+
+    <Fact>
+    Public Sub Guest_OpensThePackageByItsAccessCode_AWrongCodeIsAskedAgain()
+        Dim g As New SILGlobals("WebAppPagesTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.True(g.objUser.ActAsUser(m_data.UserId))
+        Dim subject = "Plans " & m_data.Tag
+        Dim toList As New SILMsgRecipientList()
+        toList.Add(New SILUnregMsgRecipient With {.ID = "guest-" & m_data.Tag & "@example.com"})
+        Dim id = g.objEngine.msgEngine.MsgPost(subject, toList, "", New CleanedMessage("See you", True), "", "0", "", "0", "0", "0", "", "",
+                                               False, False, False, Nothing, False, Nothing, "", 0)
+        Assert.True(id <> "0", g.objEngine.ErrorDescription)
+        Dim code = g.objWrap.GetValue("SELECT AccessCode FROM guestmsgaccess WHERE MsgID=" & id, "AccessCode")
+        g.CleanupVariables()
+
+        ' The code signs the guest on to answer the package; the guest's session then shows it.
+        Dim guest As New Browser()
+        Dim html = Page(guest, "transaction=msgpassword&Arg06=" & code)
+        Assert.True(html.Contains("Answer to: " & subject), html)
+        html = Page(guest, "Arg06=" & code)
+        Assert.True(html.Contains("<h1 class=""subject"">" & subject & "</h1>"), html)
+
+        Dim stranger As New Browser()
+        html = Page(stranger, "transaction=msgpassword&Arg06=wrong" & code)
+        Assert.DoesNotContain(subject, html)
+        Assert.Contains("name=""Arg06""", html)
+    End Sub
+End Class
