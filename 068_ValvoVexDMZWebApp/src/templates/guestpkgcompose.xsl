@@ -13,7 +13,7 @@
       <input type="hidden" name="Opt09" value="{TempPackageID}"/>
       <input type="hidden" name="csrftoken" value="{CsrfToken}"/>
       <p>Subject: <input type="text" name="Arg01" value="{PassThrough/Arg01}"/></p>
-      <p><textarea name="Arg04"><xsl:value-of select="PassThrough/Arg04"/></textarea></p>
+      <p><textarea name="Arg04"><xsl:value-of select="PassThrough/Arg04" disable-output-escaping="yes"/></textarea></p>
       <xsl:if test="ClassificationTypes/ClassificationType">
         <p>Classification: <select name="Opt04"><option value="0"></option>
           <xsl:for-each select="ClassificationTypes/ClassificationType"><option value="{ID}"><xsl:value-of select="Value"/></option></xsl:for-each>
