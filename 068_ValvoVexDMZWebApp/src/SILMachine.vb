@@ -132,7 +132,7 @@ Partial Public Class SILMachine
 		End If
 		If ErrorCode = 0 Then
 			siGlobs.objEngine.ClearError()
-			Challenge = Authentication.ServiceAuthenticator.CreateChallenge(siGlobs.objSession.SessionId)
+			Challenge = ClassLib.Authentication.ServiceAuthenticator.CreateChallenge(siGlobs.objSession.SessionId)
 			Reply = SILUtility.MakeTag("Challenge", Challenge) & SILUtility.MakeTag("PWRequired", SILUtility.BoolToStr(PasswordOptional))
 			siGlobs.objSession.SetValue("MyChallenge", Challenge)
 		End If
@@ -220,7 +220,7 @@ Partial Public Class SILMachine
 			End If
 		End If
 		If ErrorCode = 0 Then
-			Challenge = Authentication.ServiceAuthenticator.CreateChallenge(siGlobs.objSession.SessionId)
+			Challenge = ClassLib.Authentication.ServiceAuthenticator.CreateChallenge(siGlobs.objSession.SessionId)
 			Reply = SILUtility.MakeTag("Challenge", Challenge) & SILUtility.MakeTag("PWRequired", KeyOK)
 			siGlobs.objSession.SetValue("MyChallenge", Challenge)
 		End If

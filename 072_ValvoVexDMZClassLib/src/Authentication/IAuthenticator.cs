@@ -8,6 +8,18 @@ namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
 
         /// <summary>Why the sign-on proves no user.</summary>
         string FailureReason { get; }
+
+        /// <summary>Success when the sign-on proves a user.</summary>
+        AuthStatus StatusCode { get; }
+
+        /// <summary>Why the sign-on proves no user (as FailureReason).</summary>
+        string StatusDescription { get; }
+
+        public enum AuthStatus
+        {
+            Success = 0,
+            Failure = 1
+        }
     }
 
     /// <summary>
@@ -25,9 +37,29 @@ namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
                             " refused: SAML single sign-on is not available (the SAML service stands in plainly)";
         }
 
+        /// <summary>As the SAML handlers make it (with the parties and whether the signature was verified): refused as well.</summary>
+        public SAMLAuthenticator(SILGlobals globs, System.Xml.XmlElement assertion, SPInformation sp, IdPInformation idp, bool signatureVerified)
+            : this(globs, assertion, signatureVerified)
+        {
+        }
+
+        private SAMLAuthenticator(string reason) { FailureReason = reason ?? string.Empty; }
+
+        /// <summary>A refused sign-on with the handler's reason.</summary>
+        public static SAMLAuthenticator MakeFailureAuthenticator(string reason) => new SAMLAuthenticator(reason);
+
         public string Username => string.Empty;
 
+        public string LoginName => string.Empty;
+
+        /// <summary>When the assertion stops being valid; none is accepted, so never.</summary>
+        public System.DateTime GetAssertionExpiration() => System.DateTime.MinValue;
+
         public string FailureReason { get; }
+
+        public IAuthenticator.AuthStatus StatusCode => IAuthenticator.AuthStatus.Failure;
+
+        public string StatusDescription => FailureReason;
     }
 
     /// <summary>
@@ -60,6 +92,10 @@ namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
         public string Username { get; }
 
         public string FailureReason { get; }
+
+        public IAuthenticator.AuthStatus StatusCode => Username.Length > 0 ? IAuthenticator.AuthStatus.Success : IAuthenticator.AuthStatus.Failure;
+
+        public string StatusDescription => FailureReason;
     }
 }
 

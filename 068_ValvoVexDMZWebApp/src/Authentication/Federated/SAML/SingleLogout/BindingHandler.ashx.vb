@@ -58,7 +58,7 @@ Public MustInherit Class BindingHandler
 
     Protected Sub setRelayState(ByVal RelayState As String)
         m_relaystate = RelayState
-        If Not Not String.IsNullOrEmpty(RelayState) Then
+        If String.IsNullOrEmpty(RelayState) Then
             RelayState = String.Empty
         End If
         m_relaystatequeryhash = HttpUtility.ParseQueryString(RelayState)

@@ -15,11 +15,11 @@ Namespace Authentication.Federated.SAML.SingleLogout
         Protected m_globals As SILGlobals
         Protected m_sp As SPInformation
         Protected m_idp As IdPInformation
-        Protected m_nameidxml As Xml.XmlElement
+        Protected m_nameidxml As System.Xml.XmlElement
         Protected m_sessionindex As String
         Protected m_isprincipal As Boolean
 
-        Public Sub New(ByVal siGlobs As SILGlobals, ByVal IdPID As String, ByVal NameIDXml As Xml.XmlElement, ByVal SessionIndex As String, Optional ByVal IsPrincipal As Boolean = True)
+        Public Sub New(ByVal siGlobs As SILGlobals, ByVal IdPID As String, ByVal NameIDXml As System.Xml.XmlElement, ByVal SessionIndex As String, Optional ByVal IsPrincipal As Boolean = True)
             m_globals = siGlobs
             m_sp = siGlobs.objEngine.orgEngine.InstGetSAMLSP()
 
@@ -40,7 +40,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
 
                         Dim LReq As LogoutRequest = BuildLogoutRequest(dest)
 
-                        Dim elem As Xml.XmlElement = LReq.ToXml()
+                        Dim elem As System.Xml.XmlElement = LReq.ToXml()
 
                         Dim certinfo = m_sp.getFirstSigningCertificate(True)
                         Dim Certificate As X509Certificate2 = Nothing
