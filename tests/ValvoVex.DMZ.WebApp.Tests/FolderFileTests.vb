@@ -33,4 +33,15 @@ Public Class FolderFileTests
         Assert.DoesNotContain(fileId, Ids(MachinePayload.Of(m_data, "folderfindfiles", "old.txt", m_data.FolderPath, "0"), "Result/ID"))
         Assert.Equal("0", MachinePayload.Of(m_data, "folderpathtoid", subPath).InnerText)
     End Sub
+
+    <Fact>
+    Public Sub NewUploads_AndAFolderByID()
+        Dim since = Date.Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss")
+        Assert.Contains(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderlistnewuploads", since), "File/ID"))
+        ' The test folder is no web post folder.
+        Assert.DoesNotContain(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderlistnewwebposts", since), "File/ID"))
+        Dim view = MachinePayload.Of(m_data, "folderview", CStr(m_data.FolderId), "kept")
+        Assert.Equal(m_data.FolderPath, view.SelectSingleNode("Folder/FolderPath").InnerText)
+        Assert.Equal({m_data.KeptFileId}, Ids(view, "File/ID"))
+    End Sub
 End Class

@@ -31,13 +31,17 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>The files the user may list that were uploaded at or after the given time, as &lt;File&gt; elements (oldest first).</summary>
-        public string FileListNewSince(DateTime since)
+        public string FileListNewSince(DateTime since) => FileListNewSince(since, 0);
+
+        /// <summary>As FileListNewSince, only in folders of the given type when one (not 0) is given.</summary>
+        internal string FileListNewSince(DateTime since, int folderType)
         {
             Engine.ClearError();
-            var parms = new Dictionary<string, object> { { "@since", since.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) } };
+            var parms = new Dictionary<string, object> { { "@since", since.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) }, { "@type", folderType } };
             DataTable t = Rows("SELECT files.*, users.RealName AS UploadUserRealname, folders.FolderPath, " +
                                "(SELECT COUNT(*) FROM newfiles WHERE newfiles.FileID=files.ID AND newfiles.Username=@me) AS IsNew " +
-                               ListableFrom(parms) + " AND files.UploadStamp>=@since ORDER BY files.UploadStamp, files.ID", parms);
+                               ListableFrom(parms) + " AND files.UploadStamp>=@since" + (folderType != 0 ? " AND folders.FolderType=@type" : string.Empty) +
+                               " ORDER BY files.UploadStamp, files.ID", parms);
             return t == null ? string.Empty : string.Concat(t.Rows.Cast<DataRow>().Select(r => FileXml(SILFile.FromRow(r, S(r, "FolderPath")))));
         }
 

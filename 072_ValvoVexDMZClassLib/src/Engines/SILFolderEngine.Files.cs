@@ -113,5 +113,33 @@ namespace ValvoVex.DMZ.ClassLib
             }
             return bool.TrueString;
         }
+
+        /// <summary>
+        /// The files uploaded since the time (a date the server reads, in sinceStamp) to the folders the
+        /// user may list, as &lt;File&gt; elements; an unreadable time is refused.
+        /// </summary>
+        public string FolderListNewUploads(string sinceStamp, string reserved, string reserved2, string reserved3, string reserved4, int reserved5) =>
+            NewSince(sinceStamp, 0);
+
+        /// <summary>As FolderListNewUploads, only the files posted to web post folders.</summary>
+        public string FolderListNewWebPosts(string sinceStamp, string reserved, string reserved2, string reserved3) =>
+            NewSince(sinceStamp, FolderTypes.FTYPE_WEBPOST);
+
+        private string NewSince(string sinceStamp, int folderType)
+        {
+            if (!DateTime.TryParse(sinceStamp, out DateTime since))
+            {
+                Fail(ErrBadValue, "Invalid date stamp " + sinceStamp);
+                return string.Empty;
+            }
+            return Engine.fileEngine.FileListNewSince(since, folderType);
+        }
+
+        /// <summary>The folder with this ID (its details) and its files whose names contain the mask, as &lt;Folder&gt; then &lt;File&gt; elements.</summary>
+        public string FolderViewFiles(int folderId, string nameMask, string reserved, string reserved2, string reserved3)
+        {
+            SILFolder folder = FolderGetDetails(folderId);
+            return folder == null ? string.Empty : FolderXml(folder) + FolderListFilesInXml(folder, false, nameMask, string.Empty, string.Empty);
+        }
     }
 }

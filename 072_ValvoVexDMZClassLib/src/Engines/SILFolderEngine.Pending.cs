@@ -12,14 +12,9 @@ namespace ValvoVex.DMZ.ClassLib
 
         public object FolderListFilesAny(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesAny is not built yet");
 
-        public object FolderListNewUploads(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListNewUploads is not built yet");
-
-        public object FolderListNewWebPosts(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListNewWebPosts is not built yet");
-
         public object FolderListRecursive(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListRecursive is not built yet");
 
         public object FolderRelativePathToID(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRelativePathToID is not built yet");
 
-        public object FolderViewFiles(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderViewFiles is not built yet");
     }
 }
