@@ -43,5 +43,10 @@ Public Class FolderFileTests
         Dim view = MachinePayload.Of(m_data, "folderview", CStr(m_data.FolderId), "kept")
         Assert.Equal(m_data.FolderPath, view.SelectSingleNode("Folder/FolderPath").InnerText)
         Assert.Equal({m_data.KeptFileId}, Ids(view, "File/ID"))
+        Assert.Equal({m_data.KeptFileId}, Ids(MachinePayload.Of(m_data, "folderfilelist", m_data.FolderPath, "kept"), "File/ID"))
+        ' The files of the folder, and with "1" those of the folders below it too.
+        Dim parent = m_data.FolderPath.Substring(0, m_data.FolderPath.LastIndexOf("/"c))
+        Assert.DoesNotContain(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderlistfilesany", parent, "0"), "File/ID"))
+        Assert.Contains(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderlistfilesany", parent, "1"), "File/ID"))
     End Sub
 End Class

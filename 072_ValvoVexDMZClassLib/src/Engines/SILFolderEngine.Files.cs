@@ -141,5 +141,39 @@ namespace ValvoVex.DMZ.ClassLib
             SILFolder folder = FolderGetDetails(folderId);
             return folder == null ? string.Empty : FolderXml(folder) + FolderListFilesInXml(folder, false, nameMask, string.Empty, string.Empty);
         }
+
+        /// <summary>
+        /// The files the user may download in the folder at the path and, when allLayers is "1", in
+        /// every folder below it (also where the user may not see the folders between), as &lt;File&gt;
+        /// elements; newOnly gives only files new to the user.
+        /// </summary>
+        public string FolderListFilesAny(bool newOnly, string folderPath, string allLayers, string reserved, string reserved2)
+        {
+            Engine.ClearError();
+            string id = Value("SELECT ID FROM folders WHERE InstID=@inst AND LOWER(FolderPath)=LOWER(@p)", P("@inst", User.InstID, "@p", NormalizePath(folderPath)));
+            if (!int.TryParse(id, NumberStyles.Integer, CultureInfo.InvariantCulture, out int folderId))
+            {
+                Fail(ErrFolderNotFound, "Folder " + folderPath + " was not found");
+                return string.Empty;
+            }
+            List<int> ids = SILUtility.StrToBool(allLayers) ? SubtreeIds(folderId) : new List<int> { folderId };
+            var parms = new Dictionary<string, object> { { "@me", User.Username }, { "@inst", User.InstID } };
+            string sql = "SELECT files.*, users.RealName AS UploadUserRealname, folders.FolderPath, " +
+                         "(SELECT COUNT(*) FROM newfiles WHERE newfiles.FileID=files.ID AND newfiles.Username=@me) AS IsNew " +
+                         "FROM files LEFT JOIN users ON users.Username=files.UploadUsername INNER JOIN folders ON folders.ID=files.FolderID " +
+                         "WHERE files.Deleted=0 AND files.InstID=@inst AND files.FolderID IN (" + string.Join(",", ids) + ")";
+            if (User.Permission < (int)UserPermissionType.Admin)
+                sql += " AND (folders.Owner=@me OR EXISTS (SELECT 1 FROM folderperms WHERE folderperms.ID=files.FolderID AND folderperms.Username=@me AND (folderperms.Permission & " + (1L << 20) + ")<>0))";
+            if (newOnly)
+                sql += " AND EXISTS (SELECT 1 FROM newfiles WHERE newfiles.FileID=files.ID AND newfiles.Username=@me)";
+            DataTable t = Rows(sql + " ORDER BY folders.FolderPath, files.OriginalFilename", parms);
+            return t == null ? string.Empty : string.Concat(t.Rows.Cast<DataRow>().Select(r => SILFileEngine.FileXml(SILFile.FromRow(r, S(r, "FolderPath")))));
+        }
+
+        /// <summary>The files of the folder whose names contain the mask, as &lt;File&gt; elements (as folderlistfilesin gives them).</summary>
+        public string FolderFileList(string folderId, SILFolder folder, string nameMask, string reserved, string kind, object reserved2, object reserved3)
+        {
+            return FolderListFilesInXml(folder, false, nameMask, string.Empty, string.Empty);
+        }
     }
 }

@@ -6,11 +6,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// </summary>
     public partial class SILFolderEngine
     {
-        public object FolderFileList(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFileList is not built yet");
-
         public object FolderFindFilesInWildcardPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFilesInWildcardPath is not built yet");
-
-        public object FolderListFilesAny(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListFilesAny is not built yet");
 
         public object FolderListRecursive(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListRecursive is not built yet");
 
