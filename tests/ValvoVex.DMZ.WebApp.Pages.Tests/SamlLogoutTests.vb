@@ -1,0 +1,27 @@
+''' <summary>The SAML single logout handlers at their paths on the running site, for an organization without SAML configured.</summary>
+Public Class SamlLogoutTests
+    Implements IClassFixture(Of SiteHost)
+
+    Private ReadOnly m_site As SiteHost
+
+    Public Sub New(site As SiteHost)
+        m_site = site
+    End Sub
+
+    <Fact>
+    Public Sub SingleLogout_WithoutSamlConfigured_RefusesPlainly()
+        ' No message posted: nothing to log out.
+        Assert.Equal("Invalid SAML logout request", m_site.Get("0/SAML/SLO/HTTP-Post", form:=""))
+        ' A well-formed logout request (redirect binding: deflated, base64) from an identity provider the organization does not know.
+        Dim destination = $"http://127.0.0.1:{m_site.Port}/0/SAML/SLO/HTTP-Redirect"
+        Dim xml = "<samlp:LogoutRequest xmlns:samlp=""urn:oasis:names:tc:SAML:2.0:protocol"" xmlns:saml=""urn:oasis:names:tc:SAML:2.0:assertion"" " &
+                  $"ID=""_r1"" Version=""2.0"" Destination=""{destination}""><saml:Issuer>https://idp.example/</saml:Issuer><saml:NameID>alice</saml:NameID></samlp:LogoutRequest>"
+        Dim deflated As New MemoryStream()
+        Using deflate As New Compression.DeflateStream(deflated, Compression.CompressionMode.Compress, True)
+            Dim bytes = Text.Encoding.UTF8.GetBytes(xml)
+            deflate.Write(bytes, 0, bytes.Length)
+        End Using
+        Assert.Equal("Could not determine SAML Identity Provider to respond to: Unrecognized SAML Identity Provider entity ID &#39;https://idp.example/&#39;",
+                     m_site.Get("0/SAML/SLO/HTTP-Redirect?SAMLRequest=" & Uri.EscapeDataString(Convert.ToBase64String(deflated.ToArray()))))
+    End Sub
+End Class
