@@ -408,6 +408,11 @@ namespace ValvoVex.DMZ.ClassLib
             m_allowNoWhere = true;
         }
 
+        public SqlInsertBuilder(SILDBWrap wrap, SqlTable table) : base(wrap, table.GetTableNameAttribute())
+        {
+            m_allowNoWhere = true;
+        }
+
         /// <summary>The column with a value; asParameter passes it as a parameter named after the column.</summary>
         public SqlInsertBuilder AddColumnValue(string column, object value, bool asParameter)
         {

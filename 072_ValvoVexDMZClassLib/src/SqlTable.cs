@@ -46,6 +46,8 @@ namespace ValvoVex.DMZ.ClassLib
         [TableName("downloadhash")] MultipleDownload,
         /// <summary>The files of such a download.</summary>
         [TableName("filedownloadhash")] MultipleDownloadFile,
+        /// <summary>The authorization codes a native client's SAML sign-on (PKCE) is given.</summary>
+        [TableName("pkceauthorizationcode")] PkceAuthorizationCode,
     }
 
     public static class EnumExtensions

@@ -71,7 +71,7 @@ Namespace Authentication.Federated.SAML.SingleSignon
             Next
         End Sub
 
-        Protected Sub AuthenticateSAMLResponse(ByVal responsexml As Xml.XmlElement, Optional ByVal SignatureVerified As Boolean = False)
+        Protected Sub AuthenticateSAMLResponse(ByVal responsexml As System.Xml.XmlElement, Optional ByVal SignatureVerified As Boolean = False)
 
             Dim myauthenticator As IAuthenticator = Nothing
             Dim myassertion As Object = Nothing
