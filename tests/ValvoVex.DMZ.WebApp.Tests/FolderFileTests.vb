@@ -49,4 +49,16 @@ Public Class FolderFileTests
         Assert.DoesNotContain(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderlistfilesany", parent, "0"), "File/ID"))
         Assert.Contains(m_data.KeptFileId, Ids(MachinePayload.Of(m_data, "folderlistfilesany", parent, "1"), "File/ID"))
     End Sub
+
+    <Fact>
+    Public Sub FoldersListed_WithTheirFilesAndSubfolders_ToADepth()
+        Dim subPath = m_data.FolderPath & "/Deep" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.True(CLng(MachinePayload.Of(m_data, "folderaddbypath", subPath).InnerText) > 0)
+        ' The ID list in its escaped form (as the dispatcher also reads it).
+        Dim list = "&lt;list&gt;&lt;id&gt;" & m_data.FolderId & "&lt;/id&gt;&lt;/list&gt;"
+        Dim one = MachinePayload.Of(m_data, "folderlistrecursive", list, "1", "kept")
+        Assert.Equal({m_data.KeptFileId}, Ids(one, "Folder/File/ID"))
+        Assert.Empty(Ids(one, "Folder/Folder/FolderPath"))
+        Assert.Contains(subPath, Ids(MachinePayload.Of(m_data, "folderlistrecursive", list, "2", "kept"), "Folder/Folder/FolderPath"))
+    End Sub
 End Class

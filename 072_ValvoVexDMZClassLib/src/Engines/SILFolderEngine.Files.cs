@@ -175,5 +175,41 @@ namespace ValvoVex.DMZ.ClassLib
         {
             return FolderListFilesInXml(folder, false, nameMask, string.Empty, string.Empty);
         }
+
+        /// <summary>
+        /// The first <paramref name="count"/> folders of the list (IDs), each as a &lt;Folder&gt; with its
+        /// details, its files whose names contain the search text and, down to the given depth (all
+        /// levels when none is given), its subfolders in the same form. Folders the user may not
+        /// see are left out.
+        /// </summary>
+        public string FolderListRecursive(string[] folderIds, int count, string depth, string search)
+        {
+            Engine.ClearError();
+            int levels = ToInt(depth, 0);
+            var sb = new StringBuilder();
+            foreach (string id in (folderIds ?? new string[0]).Take(count))
+                AppendRecursive(sb, ToInt(id, 0), levels <= 0 ? int.MaxValue : levels, search ?? string.Empty);
+            return sb.ToString();
+        }
+
+        private void AppendRecursive(StringBuilder sb, int folderId, int levels, string search)
+        {
+            SILFolder folder = FolderGetDetails(folderId);
+            if (folder == null)
+                return;
+            string details = FolderXml(folder);
+            sb.Append(details, 0, details.Length - "</Folder>".Length);
+            if (Has(folder.Relationship, 22))
+                sb.Append(FolderListFilesInXml(folder, false, search, string.Empty, string.Empty));
+            if (levels > 1)
+            {
+                DataTable t = Rows("SELECT ID FROM folders WHERE ParentID=@p ORDER BY Name", P("@p", folderId));
+                if (t != null)
+                    foreach (DataRow r in t.Rows)
+                        AppendRecursive(sb, I(r, "ID"), levels - 1, search);
+            }
+            sb.Append("</Folder>");
+            Engine.ClearError();
+        }
     }
 }

@@ -8,8 +8,6 @@ namespace ValvoVex.DMZ.ClassLib
     {
         public object FolderFindFilesInWildcardPath(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderFindFilesInWildcardPath is not built yet");
 
-        public object FolderListRecursive(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderListRecursive is not built yet");
-
         public object FolderRelativePathToID(params object[] args) => throw new System.NotSupportedException("SILFolderEngine.FolderRelativePathToID is not built yet");
 
     }
