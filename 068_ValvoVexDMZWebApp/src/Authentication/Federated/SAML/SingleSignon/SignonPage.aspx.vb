@@ -153,8 +153,8 @@ Public Class SignonPage
 
                     ' Get certificate and private key for signing.
                     Dim certInfo As CertificateInformation = spinfo.getFirstSigningCertificate(True)
-                    Dim cert As Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
-                    Dim priv As Security.Cryptography.AsymmetricAlgorithm = Nothing
+                    Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
+                    Dim priv As System.Security.Cryptography.AsymmetricAlgorithm = Nothing
 
                     ' Without a signing certificate, cert and priv stay Nothing and the request is
                     ' sent unsigned.

@@ -1,4 +1,4 @@
-namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
+namespace ValvoVex.DMZ.ClassLib.Authentication.Federated
 {
     /// <summary>SAML 2.0 values the sign-on page compares endpoints with.</summary>
     public static class Saml20Constants

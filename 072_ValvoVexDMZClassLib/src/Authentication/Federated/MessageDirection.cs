@@ -1,9 +1,9 @@
-namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.SAML
+namespace ValvoVex.DMZ.ClassLib.Authentication.Federated
 {
     /// <summary>The direction of a SAML message; an outbound one is an outstanding sign-on request.</summary>
     public enum MessageDirection
     {
         Inbound = 0,
-        Outbound = SAMLWebMessageReference.SAMLMessageReferenceType.OutstandingLoginRequest
+        Outbound = SAML.SAMLWebMessageReference.SAMLMessageReferenceType.OutstandingLoginRequest
     }
 }
