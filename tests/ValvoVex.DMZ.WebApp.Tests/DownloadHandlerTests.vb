@@ -84,6 +84,13 @@ Public Class DownloadHandlerTests
         Using md5 As MD5 = MD5.Create()
             Assert.Equal(String.Concat(md5.ComputeHash(bytes).Select(Function(b) b.ToString("x2"))),
                          g.objWrap.GetValue("SELECT DownloadHash FROM downloadhash WHERE DownloadID='" & downloadId & "'", "DownloadHash").ToLowerInvariant())
+            ' The client checks what it received against the stored hash (the REST API's download validation).
+            g.objUser.ActAsAutomation(m_data.OrgId)
+            Assert.True(g.objUser.ActAsUser(m_data.UserId))
+            g.objEngine.fileUploadDownloadEngine.ValidateDownload(downloadId, String.Concat(md5.ComputeHash(bytes).Select(Function(b) b.ToString("x2"))), "", "")
+            Assert.Equal(0, g.objEngine.ErrorCode)
+            g.objEngine.fileUploadDownloadEngine.ValidateDownload(downloadId, New String("0"c, 32), "", "")
+            Assert.Equal(3601, g.objEngine.ErrorCode)
         End Using
         g.CleanupVariables()
     End Sub

@@ -76,12 +76,12 @@ namespace ValvoVex.DMZ.ClassLib
             return (int)SILConst.EXIT_SUCCESS;
         }
 
-        /// <summary>A download of several files: every file's hash recorded for the download must match.</summary>
+        /// <summary>A download of several files: the hash recorded for the download (of the zip the handler sent) must match.</summary>
         public void ValidateDownload(string downloadId, string hash, string agentBrand, string agentVersion)
         {
             Engine.ClearError();
-            DataTable t = Rows("SELECT filedownloadhash.Hash FROM filedownloadhash INNER JOIN downloadhash ON downloadhash.DownloadID=filedownloadhash.DownloadID " +
-                               "WHERE filedownloadhash.DownloadID=@d AND downloadhash.Username=@u", P("@d", downloadId ?? string.Empty, "@u", User.Username));
+            DataTable t = Rows("SELECT downloadhash.DownloadHash AS Hash FROM downloadhash " +
+                               "WHERE downloadhash.DownloadID=@d AND downloadhash.Username=@u", P("@d", downloadId ?? string.Empty, "@u", User.Username));
             if (t == null)
                 return;
             if (t.Rows.Count == 0)
