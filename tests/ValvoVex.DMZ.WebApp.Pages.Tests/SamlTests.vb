@@ -1,5 +1,5 @@
-''' <summary>The SAML single logout handlers at their paths on the running site, for an organization without SAML configured.</summary>
-Public Class SamlLogoutTests
+''' <summary>The SAML metadata and single logout handlers at their paths on the running site, for an organization without SAML configured.</summary>
+Public Class SamlTests
     Implements IClassFixture(Of SiteHost)
 
     Private ReadOnly m_site As SiteHost
@@ -10,6 +10,9 @@ Public Class SamlLogoutTests
 
     <Fact>
     Public Sub SingleLogout_WithoutSamlConfigured_RefusesPlainly()
+        Dim status = 0
+        Assert.Equal("SAML is not configured for this organization", m_site.Get("0/SAML/Metadata.xml", status:=status))
+        Assert.Equal(404, status)
         ' No message posted: nothing to log out.
         Assert.Equal("Invalid SAML logout request", m_site.Get("0/SAML/SLO/HTTP-Post", form:=""))
         ' A well-formed logout request (redirect binding: deflated, base64) from an identity provider the organization does not know.
