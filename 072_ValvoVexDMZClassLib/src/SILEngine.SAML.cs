@@ -15,23 +15,26 @@ namespace ValvoVex.DMZ.ClassLib
 
         public SILSessionEngine sessionEngine => m_sessionEngine ?? (m_sessionEngine = new SILSessionEngine(m_globs));
 
-        /// <summary>Keeps the ID of a SAML message sent (expiring at <paramref name="expires"/>, never when MinValue).</summary>
+        /// <summary>
+        /// Keeps the ID and type of a SAML message sent, with its expiry (MinValue: the time sent);
+        /// TableCleanup deletes it an hour after that.
+        /// </summary>
         public bool SAMLSaveMessageReference(string messageId, int type, DateTime expires)
         {
             ClearError();
-            return SamlExec("INSERT INTO samlmsgs (MessageID, ExpireTime) VALUES (@m, @e)",
-                new Dictionary<string, object> { { "@m", messageId ?? string.Empty }, { "@e", expires == DateTime.MinValue ? (object)DBNull.Value : expires } });
+            return SamlExec("INSERT INTO samlmsgs (MessageID, ExpireTime, MessageType) VALUES (@m, @e, @t)",
+                new Dictionary<string, object> { { "@m", messageId ?? string.Empty }, { "@e", expires == DateTime.MinValue ? DateTime.Now : expires }, { "@t", type } });
         }
 
-        /// <summary>True when a SAML message of that ID was sent and has not expired (samlmsgs keeps no type: any outstanding message).</summary>
+        /// <summary>True when a SAML message of that ID and type was sent and is still kept.</summary>
         public bool SAMLMessageReferenceExists(string messageId, int type, bool reserved)
         {
             ClearError();
             DbConn conn = m_globs.objWrap.Connection;
             if (conn == null || string.IsNullOrEmpty(messageId))
                 return false;
-            DataSet ds = conn.DoRead_DS("SELECT COUNT(*) FROM samlmsgs WHERE MessageID=@m AND (ExpireTime IS NULL OR ExpireTime>@n)",
-                new Dictionary<string, object> { { "@m", messageId }, { "@n", DateTime.Now } }, out string reason);
+            DataSet ds = conn.DoRead_DS("SELECT COUNT(*) FROM samlmsgs WHERE MessageID=@m AND MessageType=@t",
+                new Dictionary<string, object> { { "@m", messageId }, { "@t", type } }, out string reason);
             return string.IsNullOrEmpty(reason) && ds != null && ds.Tables.Count > 0 && ds.Tables[0].Rows.Count > 0 &&
                 Convert.ToInt64(ds.Tables[0].Rows[0][0]) > 0;
         }
@@ -39,7 +42,8 @@ namespace ValvoVex.DMZ.ClassLib
         public bool SAMLDeleteMessageReference(string messageId, int type)
         {
             ClearError();
-            return SamlExec("DELETE FROM samlmsgs WHERE MessageID=@m", new Dictionary<string, object> { { "@m", messageId ?? string.Empty } });
+            return SamlExec("DELETE FROM samlmsgs WHERE MessageID=@m AND MessageType=@t",
+                new Dictionary<string, object> { { "@m", messageId ?? string.Empty }, { "@t", type } });
         }
 
         /// <summary>

@@ -57,11 +57,12 @@ namespace ValvoVex.DMZ.ClassLib
                     else
                         idp.SigningCertificates.Add(info);
                 }
-                // The endpoints rows name no service: they are the identity provider's sign-on service.
-                DataTable endpoints = Rows("SELECT Binding, Location FROM fedidpendpoints WHERE IdPID=@d ORDER BY ID", P("@d", idp.DatabaseID));
+                // ServiceType: the metadata element of the endpoint (SingleSignOnService or SingleLogoutService).
+                DataTable endpoints = Rows("SELECT Binding, Location, ServiceType FROM fedidpendpoints WHERE IdPID=@d ORDER BY ID", P("@d", idp.DatabaseID));
                 foreach (DataRow e in endpoints?.Rows.Cast<DataRow>() ?? new DataRow[0])
                     if (Uri.TryCreate(S(e, "Location"), UriKind.Absolute, out Uri location))
-                        idp.SingleSignonEndpoints.Add(new EndpointInformation { EndPoint = location, Binding = EndpointInformation.BindingOf(S(e, "Binding")) });
+                        (S(e, "ServiceType") == "SingleLogoutService" ? idp.SingleLogoutEndpoints : idp.SingleSignonEndpoints)
+                            .Add(new EndpointInformation { EndPoint = location, Binding = EndpointInformation.BindingOf(S(e, "Binding")) });
                 list.Add(idp);
             }
             return list;
