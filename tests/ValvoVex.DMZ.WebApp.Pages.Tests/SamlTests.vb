@@ -6,6 +6,16 @@ Public Class SamlTests
 
     Public Sub New(site As SiteHost)
         m_site = site
+        ' The host announces itself before its listener starts: wait until the port takes a connection.
+        For attempt = 1 To 100
+            Try
+                Using client As New System.Net.Sockets.TcpClient("127.0.0.1", site.Port)
+                End Using
+                Exit For
+            Catch ex As System.Net.Sockets.SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
     End Sub
 
     <Fact>
