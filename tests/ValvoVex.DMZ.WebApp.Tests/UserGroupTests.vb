@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports System.Web
+Imports ValvoVex.DMZ.Application.Contracts.Reports
 Imports ValvoVex.DMZ.ClassLib
 
 ''' <summary>Group and user address book transactions of machine.aspx, behind the licence check (the test's stand-in).</summary>
@@ -81,6 +82,16 @@ Public Class UserGroupTransactionTests
         Assert.Equal("True", Payload(Machine("usergroupaddaddrbookentry", m_data.GroupName, "user:" & m_data.Login, "0")))
         Assert.Equal("True", Payload(Machine("useraddaddrbookentry", m_data.Login, "group:" & m_data.GroupName, "0")))
         Assert.Equal(m_data.GroupName, Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/Group/Name").InnerText)
+        ' The address books report (030) finds the entry the transaction wrote.
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        g.objUser.ActAsAutomation(m_data.OrgId)
+        Dim title = "Books " & m_data.GroupName
+        Assert.True(g.objEngine.reportEngine.ReportAdd(ReportCategories.UserStatus, title, ReportTypes.UserStatusAddressBooks, ReportOutputFormats.CSV,
+            "", "", "", False, False, ",", """", 0, "", "", ReportSizeUnits.KB, Nothing, Nothing, Nothing, "", "", "", "", "", "", m_data.OrgId, False) > 0)
+        g.CleanupVariables()
+        Assert.Contains(m_data.GroupName, Payload(Machine("reportrun", title)))
 
         Assert.Equal("True", Payload(Machine("userdeleteaddrbookentry", m_data.Login, m_data.GroupName, "group")))
         Assert.Null(Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/Group"))

@@ -18,7 +18,7 @@ namespace ValvoVex.DMZ.ClassLib
         private const int RelationshipGroupAdmin = 2;
 
         /// <summary>useruser.PermType of an address book entry.</summary>
-        internal const int PermTypeAddress = 0;
+        internal const string PermTypeAddress = "address";
 
         /// <summary>Group settings the callers may change and the groups column each is stored in.</summary>
         private static readonly Dictionary<string, string> SettingColumns = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
