@@ -23,7 +23,11 @@ namespace ValvoVex.DMZ.ClassLib
         /// folders it matches (// stands for the path separator, * in it for any part of a name);
         /// newOnly "1" gives only files new to the user.
         /// </summary>
-        public string FolderFindFiles(string mask, string folderPath, string newOnly, string reserved, string reserved2, string reserved3)
+        public string FolderFindFiles(string mask, string folderPath, string newOnly, string reserved, string reserved2, string reserved3) =>
+            FindFiles(mask, folderPath, newOnly, false);
+
+        /// <summary>FolderFindFiles; with partWise a * or ? of the folder path stays within one folder name.</summary>
+        private string FindFiles(string mask, string folderPath, string newOnly, bool partWise)
         {
             Engine.ClearError();
             var parms = new Dictionary<string, object>
@@ -40,6 +44,12 @@ namespace ValvoVex.DMZ.ClassLib
             {
                 sql += " AND LOWER(folders.FolderPath) LIKE LOWER(@path)";
                 parms["@path"] = MaskToLike(NormalizePath(folderPath.Replace("//", "/")));
+                if (partWise)
+                {
+                    // As many separators as the path has: no wildcard can stand for one.
+                    sql += " AND LENGTH(folders.FolderPath)-LENGTH(REPLACE(folders.FolderPath,'/',''))=@parts";
+                    parms["@parts"] = NormalizePath(folderPath.Replace("//", "/")).Count(c => c == '/');
+                }
             }
             if (SILUtility.StrToBool(newOnly))
                 sql += " AND EXISTS (SELECT 1 FROM newfiles WHERE newfiles.FileID=files.ID AND newfiles.Username=@me)";
