@@ -142,6 +142,19 @@ Public Class HostPermitTransactionTests
     End Sub
 
     <Fact>
+    Public Sub Organization_SettingsChangedByName()
+        Dim t As New PackageTransactionTests(m_data)
+        Assert.Equal("True", t.Machine("instchangesettings", "TechName", "Ops desk", "PassLength", "12", "", "").SelectSingleNode("//Payload").InnerText)
+        ' An unknown name, or a user limit, changes nothing.
+        Assert.Equal("False", t.Machine("instchangesettings", "TechName", "x", "MaxTotalUsers", "9999", "", "").SelectSingleNode("//Payload").InnerText)
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.Equal("Ops desk|12", g.objWrap.GetValue("SELECT CONCAT(TechName, '|', PassLength) AS V FROM institutions WHERE ID=" & m_data.OrgId, "V"))
+        g.CleanupVariables()
+    End Sub
+
+    <Fact>
     Public Sub Log_NewItemsOfTheOrganization()
         Dim t As New PackageTransactionTests(m_data)
         Dim reply = t.Machine("loglistnewitems", DateTime.Now.AddMinutes(1).ToString("s"))

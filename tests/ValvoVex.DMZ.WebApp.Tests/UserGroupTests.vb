@@ -126,6 +126,17 @@ Public Class UserGroupTransactionTests
         Finally
             Db("DELETE FROM hostpermits WHERE InstID=" & m_data.OrgId & " AND Comment='test'")
         End Try
+
+        ' SSH and FTP are open to the user; FTP without TLS only where the FTP server allows it for the caller's address.
+        Assert.Equal("1", Machine("usercheck", "", "ssh").SelectSingleNode("//Payload/InterfaceAllowed").InnerText)
+        Assert.Equal("1", Machine("usercheck", "", "ftp").SelectSingleNode("//Payload/SecureRequired").InnerText)
+        ValvoVex.DMZ.Core.RegUtility.SetSILRegValue("siLockFTPServer", "AllowNonSecure", "1")
+        ValvoVex.DMZ.Core.RegUtility.SetSILRegValue("siLockFTPServer", "NonSecureIPs", "0.0.0.0|10.1.1.1;0.0.0.0|127.0.0.*")
+        Try
+            Assert.Equal("0", Machine("usercheck", "", "ftp").SelectSingleNode("//Payload/SecureRequired").InnerText)
+        Finally
+            ValvoVex.DMZ.Core.RegUtility.SetSILRegValue("siLockFTPServer", "AllowNonSecure", "0")
+        End Try
     End Sub
 
     ' A client certificate (self-signed, CN "h24 client") and an SSH key made for this test, with

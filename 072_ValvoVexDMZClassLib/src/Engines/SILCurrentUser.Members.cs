@@ -89,6 +89,27 @@ namespace ValvoVex.DMZ.ClassLib
             return allowed;
         }
 
+        /// <summary>
+        /// Whether the user the check found may come in through a file transfer interface (usercheck
+        /// of the FTP and SSH servers): 4 SSH and 3 FTP are open to every user of the organization;
+        /// 2, FTP without TLS, only when the FTP server allows non-secure FTP (siLockFTPServer
+        /// AllowNonSecure) and one of its non-secure entries ("ServerIP|ClientIPs;...", NonSecureIPs)
+        /// includes the caller's address.
+        /// </summary>
+        public bool IsAllowedFromInterface(int interfaceCode)
+        {
+            if (Username.Length == 0)
+                return false;
+            if (interfaceCode != 2)
+                return true;
+            if (RegUtility.GetSILRegValueDef("siLockFTPServer", "AllowNonSecure", "0") != "1")
+                return false;
+            return RegUtility.GetSILRegValueDef("siLockFTPServer", "NonSecureIPs", string.Empty)
+                .Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)
+                .Select(entry => entry.Split('|'))
+                .Any(fields => fields.Length > 1 && fields[1].Split(',').Any(mask => m_globs.objUtility.isIPincluded(IPAddress, mask)));
+        }
+
         /// <summary>Whether a guest (package recipient) may sign on from the caller's address: the end users' rules. Refused: ErrorCode 2977.</summary>
         public bool IsGuestAllowedAtHost()
         {

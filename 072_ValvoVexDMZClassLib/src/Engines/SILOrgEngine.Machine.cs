@@ -167,6 +167,31 @@ namespace ValvoVex.DMZ.ClassLib
             return Exec("UPDATE institutions SET MOTD=@m, MOTDStamp=@now WHERE ID=@i", P("@m", motd ?? string.Empty, "@now", DateTime.Now, "@i", orgId));
         }
 
+        /// <summary>
+        /// Changes up to three settings of the organization, given as name/value pairs (an empty name
+        /// is skipped): each name is a column of the organization's row; its ID, the default mark and
+        /// the user limits (InstUpdateMaximumUsers, system administrators only) are not settings.
+        /// An unknown name changes nothing.
+        /// </summary>
+        public bool InstChangeSettings(int orgId, string name1, string value1, string name2, string value2, string name3, string value3)
+        {
+            Engine.ClearError();
+            DataTable columns = Rows("SELECT * FROM institutions WHERE 1=0");
+            if (columns == null)
+                return false;
+            var values = new System.Collections.Generic.Dictionary<string, object>();
+            foreach (var pair in new[] { new[] { name1, value1 }, new[] { name2, value2 }, new[] { name3, value3 } })
+            {
+                if (string.IsNullOrEmpty(pair[0]))
+                    continue;
+                DataColumn column = columns.Columns[pair[0]];
+                if (column == null || column.ColumnName.InList("ID", "DefaultInst", "MaxTotalUsers", "MaxEndUsers", "MaxTempUsers"))
+                    return Fail(ErrBadValue, "Unknown organization setting " + pair[0]);
+                values[column.ColumnName] = pair[1] ?? string.Empty;
+            }
+            return values.Count > 0 && SetInst(orgId, values);
+        }
+
         /// <summary>The security banner shown before sign-on: the organization's, or the default organization's for 0.</summary>
         public string InstGetDefaultInstSecInfo(int orgId)
         {
