@@ -579,7 +579,10 @@ namespace ValvoVex.DMZ.ClassLib
             return ChangeUser(username, "ExpirationPolicy", policyId);
         }
 
-        /// <summary>Adds a sign-on credential of the user; type "4" is the SSH key fingerprint.</summary>
+        /// <summary>
+        /// Adds a sign-on credential of the user: a certinfo row of CertType 1 (the user's) whose
+        /// DataType is the given type (1 certificate thumbprint, 2 certificate CN, 4 SSH key fingerprint).
+        /// </summary>
         public bool UserCertAdd(ref string username, ref string certType, ref string certData, bool audit)
         {
             m_engine.ClearError();
@@ -591,8 +594,10 @@ namespace ValvoVex.DMZ.ClassLib
                 return false;
             }
             bool ssh = certType == "4";
-            if (!wrap.DoUpdateQuery("INSERT INTO certinfo (InstID, Username, CertType, CertData, DataType, LoginName, SSHFingerprint, RootCert, Timestamp) VALUES (@i, @u, @t, @d, 0, @l, @f, 0, @now)",
-                    new Dictionary<string, object> { { "@i", user["InstID"] }, { "@u", username }, { "@t", certType }, { "@d", ssh ? string.Empty : certData ?? string.Empty },
+            string id = string.Empty;
+            m_globs.objUtility.MakeNewCertID(ref id);
+            if (!wrap.DoUpdateQuery("INSERT INTO certinfo (ID, InstID, Username, CertType, CertData, DataType, LoginName, SSHFingerprint, RootCert, Timestamp) VALUES (@id, @i, @u, 1, @d, @t, @l, @f, 0, @now)",
+                    new Dictionary<string, object> { { "@id", id }, { "@i", user["InstID"] }, { "@u", username }, { "@t", certType }, { "@d", certData ?? string.Empty },
                         { "@l", user["LoginName"] }, { "@f", ssh ? certData ?? string.Empty : string.Empty }, { "@now", DateTime.Now } })
                 || (ssh && !ChangeUser(username, "SSHFingerprint", certData)))
             {
