@@ -150,7 +150,7 @@ Public Class UserGroupTransactionTests
     Public Sub CertificatesAndKeys_ImportedListedAndCheckedAtSignon()
         Assert.Equal(ClientCertThumbprint, Machine("usercertimport", m_data.Login, ClientCert).SelectSingleNode("//Payload/Cert/CertData").InnerText)
         Assert.Equal(SshKeyFingerprint, Machine("userkeyimport", m_data.Login, SshKey).SelectSingleNode("//Payload/Cert/CertData").InnerText)
-        Dim list = Machine("usercertkeylist", m_data.Login).SelectNodes("//Payload/Cert/CertData").Cast(Of XmlNode).Select(Function(n) n.InnerText).ToList()
+        Dim list = Machine("usercertkeylist", m_data.Login).SelectNodes("//Payload/UserCerts/Cert/CertData").Cast(Of XmlNode).Select(Function(n) n.InnerText).ToList()
         Assert.Contains(ClientCertThumbprint, list)
         Assert.Contains(SshKeyFingerprint, list)
         Assert.Equal("3108", Code(Machine("userkeyimport", m_data.Login, "ssh-rsa not-a-key")))

@@ -77,15 +77,16 @@ namespace ValvoVex.DMZ.ClassLib
             return CertXml(Row("SELECT * FROM certinfo WHERE ID=@id", P("@id", id)));
         }
 
-        /// <summary>The user's client certificates and SSH keys (verified and not) as &lt;Cert&gt; elements.</summary>
+        /// <summary>The user's client certificates and SSH keys (verified and not) as &lt;Cert&gt; elements in &lt;UserCerts&gt;, as the SDK reads them.</summary>
         public string UserGetCertKeyDetails(string userId)
         {
             Engine.ClearError();
             if (Managed(userId) == null)
                 return string.Empty;
-            DataTable t = Rows("SELECT * FROM certinfo WHERE Username=@u AND CertType IN (@t1, @t3) ORDER BY Timestamp, ID",
+            DataTable t = Rows("SELECT certinfo.*, users.RealName FROM certinfo LEFT JOIN users ON users.Username=certinfo.Username " +
+                "WHERE certinfo.Username=@u AND certinfo.CertType IN (@t1, @t3) ORDER BY certinfo.Timestamp, certinfo.ID",
                 P("@u", userId, "@t1", CertTypeUser, "@t3", CertTypeUnverifiedKey));
-            return t == null ? string.Empty : string.Concat(t.Rows.Cast<DataRow>().Select(CertXml));
+            return t == null ? string.Empty : "<UserCerts>" + string.Concat(t.Rows.Cast<DataRow>().Select(CertXml)) + "</UserCerts>";
         }
 
         /// <summary>
@@ -200,7 +201,7 @@ namespace ValvoVex.DMZ.ClassLib
                 return string.Empty;
             var sb = new StringBuilder();
             SILUtility.StartTag(sb, "Cert");
-            foreach (string field in new[] { "ID", "CertType", "DataType", "CertData" })
+            foreach (string field in new[] { "ID", "InstID", "Username", "LoginName", "RealName", "CertType", "DataType", "CertData" })
                 SILUtility.MakeTag(sb, field, S(r, field));
             SILUtility.MakeTag(sb, "Verified", I(r, "CertType") == CertTypeUser ? 1 : 0);
             SILUtility.MakeTag(sb, "Timestamp", D(r, "Timestamp") == DateTime.MinValue ? string.Empty : SILUtility.MakeStandardTimeDate(D(r, "Timestamp")));
