@@ -5,12 +5,6 @@ Imports MySql.Data.MySqlClient
 ' used here belong to organization 7017.
 Public Class ArchiveLogTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     Private Shared Function Open(db As String) As MySqlConnection
         Dim conn As New MySqlConnection("Server=localhost;Database=" & db & ";Uid=vvdmz;Pwd=;SslMode=None;")
         conn.Open()
@@ -30,28 +24,12 @@ Public Class ArchiveLogTests
         Exec(logs, "INSERT INTO log (LogTime,Action,InstID,Username) VALUES (TIMESTAMPADD(DAY,-40,NOW()),'user_signon',7017,'old'),(TIMESTAMPADD(DAY,-5,NOW()),'user_signon',7017,'new')")
     End Sub
 
-    Private Shared Function RunArchiveLog(workDir As String, args As String) As String
-        If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-        Directory.CreateDirectory(workDir)
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ArchiveLog.exe") & """ " & args)
-        psi.WorkingDirectory = workDir
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
-        Using p = Process.Start(psi)
-            Dim errText = p.StandardError.ReadToEndAsync()
-            Dim output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return output & errText.Result
-        End Using
-    End Function
-
     <Fact>
     Public Sub ArchiveLog_DeletesLogRowsOlderThanTheHistoryTime()
         Using local = Open("vvdmz")
             PrepareOrg(local, local, 0)
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-archivelog")
-            Dim output = RunArchiveLog(workDir, "")
+            Dim output = TestProgram.RunInFreshFolder(workDir, "ArchiveLog.exe")
             Assert.True(File.Exists(Path.Combine(workDir, "ArchiveLog.ok")), output)
             Assert.Equal("new", CStr(Exec(local, "SELECT GROUP_CONCAT(Username) FROM log WHERE InstID=7017")))
         End Using
@@ -65,7 +43,7 @@ Public Class ArchiveLogTests
             Exec(local, "DELETE FROM log WHERE InstID=7017")
             Exec(local, "INSERT INTO log (LogTime,Action,InstID,Username) VALUES (TIMESTAMPADD(DAY,-40,NOW()),'user_signon',7017,'localold')")
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-archivelog-remote")
-            Dim output = RunArchiveLog(workDir, "-remoteserver localhost -remoteengine MySQL -remotedb vvdmz_remote -remoteuser vvdmzremote -remotepw remotepw")
+            Dim output = TestProgram.RunInFreshFolder(workDir, "ArchiveLog.exe", "-remoteserver localhost -remoteengine MySQL -remotedb vvdmz_remote -remoteuser vvdmzremote -remotepw remotepw")
             Assert.True(File.Exists(Path.Combine(workDir, "ArchiveLog.ok")), output)
             Assert.Equal("new", CStr(Exec(remote, "SELECT GROUP_CONCAT(Username) FROM log WHERE InstID=7017")))
             ' The local log table is not the one archived.
@@ -80,7 +58,7 @@ Public Class ArchiveLogTests
         Using local = Open("vvdmz")
             PrepareOrg(local, local, 1)
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-archivelog-nolicence")
-            Dim output = RunArchiveLog(workDir, "")
+            Dim output = TestProgram.RunInFreshFolder(workDir, "ArchiveLog.exe")
             Assert.False(File.Exists(Path.Combine(workDir, "ArchiveLog.ok")), output)
             Assert.Contains("Could Not Save File", output)
             Assert.Equal(2L, CLng(Exec(local, "SELECT COUNT(*) FROM log WHERE InstID=7017")))

@@ -109,20 +109,7 @@ Public Class ArchiveMessagesTests
         Dim g = SetUp(org, msgFolder, pkgFolder, ids)
         ' A process of its own: the crypto engine there starts behind its licence check.
         Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-archivemessages-unlicensed")
-        If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-        Directory.CreateDirectory(workDir)
-        Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ArchiveMessages.exe"))
-        psi.WorkingDirectory = workDir
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
-        Dim output As String
-        Using p = Process.Start(psi)
-            Dim errText = p.StandardError.ReadToEndAsync()
-            output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            output &= errText.Result
-        End Using
+        Dim output = TestProgram.RunInFreshFolder(workDir, "ArchiveMessages.exe")
 
         Assert.False(File.Exists(Path.Combine(workDir, "ArchiveMessages.ok")), output)
         Assert.Equal(3L, CLng(g.objWrap.GetValue("SELECT COUNT(*) AS n FROM files WHERE FolderID=" & msgFolder, "n")))

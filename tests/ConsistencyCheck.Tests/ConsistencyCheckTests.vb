@@ -5,12 +5,6 @@ Imports ValvoVex.DMZ.Core
 ' file store in the registry). The rows and files used here belong to organization 7040.
 Public Class ConsistencyCheckTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     <Fact>
     Public Sub ConsistencyCheck_WritesRepairsForAFileRowWithoutItsFile_AndForAStrayFile()
         Dim folderDir = Path.Combine(SystemSettings.FilesBaseDir, "7040", "704001")
@@ -34,20 +28,7 @@ Public Class ConsistencyCheckTests
                  "(70400101,7040,704001,'gone.txt',7,TIMESTAMPADD(DAY,-2,NOW()),31,31,0),(70400102,7040,704001,'here.txt',7,TIMESTAMPADD(DAY,-2,NOW()),31,31,0)")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-consistencycheck")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ConsistencyCheck.exe"))
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
-            Dim output As String
-            Using p = Process.Start(psi)
-                Dim errText = p.StandardError.ReadToEndAsync()
-                output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                output &= errText.Result
-            End Using
+            Dim output = TestProgram.RunInFreshFolder(workDir, "ConsistencyCheck.exe")
 
             Assert.True(File.Exists(Path.Combine(workDir, "ConsistencyCheck.ok")), output)
             Dim sql = File.ReadAllText(Path.Combine(workDir, "ConsistencyCheck.SQL"))

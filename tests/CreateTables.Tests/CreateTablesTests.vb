@@ -45,17 +45,7 @@ Public Class CreateTablesTests
     End Function
 
     Private Shared Function RunCreateTablesProcess(mode As String) As String
-        Dim psi As New ProcessStartInfo("mono", String.Join(" ", {"CreateTables.exe", NonWebDir, "vvdmz_test", "MySQL", "Adm1nPass!", """""", Path.Combine(NonWebDir, "wwwroot"), mode, "admin"}))
-        psi.WorkingDirectory = BinDir
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
-        Using p = Process.Start(psi)
-            Dim errText = p.StandardError.ReadToEndAsync()
-            Dim outText = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return outText & errText.Result
-        End Using
+        Return TestProgram.RunMono(BinDir, "CreateTables.exe", String.Join(" ", {NonWebDir, "vvdmz_test", "MySQL", "Adm1nPass!", """""", Path.Combine(NonWebDir, "wwwroot"), mode, "admin"}))
     End Function
 
     <Fact>

@@ -9,38 +9,19 @@ Public Class DMZBackupRestoreTests
     Shared ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
     Shared ReadOnly Root As String = Path.Combine(Bin, "server-038")
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     Private Shared Function Run(file As String, args As String) As String
         Dim psi As New ProcessStartInfo(file, args)
         psi.WorkingDirectory = Root
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
         psi.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Root, "registry")
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("PATH") = Path.Combine(Root, "bin") & ":" & Environment.GetEnvironmentVariable("PATH")
-        Using p = Process.Start(psi)
-            Dim errText = p.StandardError.ReadToEndAsync()
-            Dim output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return "exit " & p.ExitCode & vbLf & output & errText.Result
-        End Using
+        Dim exitCode As Integer
+        Dim output = TestProgram.Run(psi, exitCode)
+        Return "exit " & exitCode & vbLf & output
     End Function
 
-    ' Mono keeps each key as a folder (lower-case names) with its values in values.xml.
     Private Shared Sub WriteKey(key As String, ParamArray nameValues As String())
-        Dim dir = Path.Combine(Root, "registry", "LocalMachine", key.ToLowerInvariant().Replace("\", "/"))
-        Directory.CreateDirectory(dir)
-        Dim xml = "<values>"
-        For i = 0 To nameValues.Length - 1 Step 2
-            xml &= "<value name=""" & nameValues(i) & """ type=""string"">" & Security.SecurityElement.Escape(nameValues(i + 1)) & "</value>"
-        Next
-        File.WriteAllText(Path.Combine(dir, "values.xml"), xml & "</values>")
+        TestProgram.WriteRegistryKey(Path.Combine(Root, "registry"), key, nameValues)
     End Sub
 
     <Fact>

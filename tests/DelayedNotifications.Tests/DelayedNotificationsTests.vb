@@ -4,12 +4,6 @@ Imports MySql.Data.MySqlClient
 ' registry, the SMTP sink on 127.0.0.1:2599 storing mail in /var/lib/vvdmz-mail). Organization 7066.
 Public Class DelayedNotificationsTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     <Fact>
     Public Sub DelayedNotifications_SendsTheDueReceiptsToTheSender_AndKeepsThoseNotYetDue()
         Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
@@ -41,20 +35,7 @@ Public Class DelayedNotificationsTests
                  "('706603',706603,'dn066recip',NOW(),TIMESTAMPADD(HOUR,1,NOW()))")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-delayednotifications")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DelayedNotifications.exe"))
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
-            Dim output As String
-            Using p = Process.Start(psi)
-                Dim errText = p.StandardError.ReadToEndAsync()
-                output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                output &= errText.Result
-            End Using
+            Dim output = TestProgram.RunInFreshFolder(workDir, "DelayedNotifications.exe")
 
             Assert.True(File.Exists(Path.Combine(workDir, "DelayedNotifications.ok")), output)
             Dim mails = Directory.GetFiles(mailDir).Except(mailBefore).Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains("sender066@dmz.example")).ToArray()

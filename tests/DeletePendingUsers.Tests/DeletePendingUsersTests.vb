@@ -4,29 +4,11 @@ Imports MySql.Data.MySqlClient
 ' registry, the SMTP sink on 127.0.0.1:2599). The rows used here belong to organization 7049.
 Public Class DeletePendingUsersTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     Private Shared Function Run() As String
         Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-deletependingusers")
-        If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-        Directory.CreateDirectory(workDir)
-        Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DeletePendingUsers.exe"))
-        psi.WorkingDirectory = workDir
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
-        Using p = Process.Start(psi)
-            Dim errText = p.StandardError.ReadToEndAsync()
-            Dim output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            output &= errText.Result
-            If File.Exists(Path.Combine(workDir, "DeletePendingUsers.ok")) Then output &= "[ok] " & File.ReadAllText(Path.Combine(workDir, "DeletePendingUsers.ok"))
-            Return output
-        End Using
+        Dim output = TestProgram.RunInFreshFolder(workDir, "DeletePendingUsers.exe")
+        If File.Exists(Path.Combine(workDir, "DeletePendingUsers.ok")) Then output &= "[ok] " & File.ReadAllText(Path.Combine(workDir, "DeletePendingUsers.ok"))
+        Return output
     End Function
 
     <Fact>

@@ -5,26 +5,6 @@ Imports MySql.Data.MySqlClient
 ' /var/lib/vvdmz-mail). The rows used here belong to organization 7010.
 Public Class EmailNotifyTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
-    Private Shared Function Run(workDir As String) As String
-        Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EmailNotify.exe"))
-        psi.WorkingDirectory = workDir
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
-        Using p = Process.Start(psi)
-            Dim errText = p.StandardError.ReadToEndAsync()
-            Dim output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return output & errText.Result
-        End Using
-    End Function
-
     <Fact>
     Public Sub EmailNotify_MailsUploadConfirmationNewFileAndNotDownloadedNotices_ToTheUsersDueThem()
         Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
@@ -62,15 +42,13 @@ Public Class EmailNotifyTests
             Exec(conn, "INSERT INTO folderperms (ID,Username,FolderPath,Permission) VALUES (7010001,'en010rcp','/Shared',1),(7010001,'en010up','/Shared',1),(7010001,'en010off','/Shared',1),(7010002,'en010up','/Drop',1)")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-emailnotify")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim output = Run(workDir)
+            Dim output = TestProgram.RunInFreshFolder(workDir, "EmailNotify.exe")
             Assert.True(File.Exists(Path.Combine(workDir, "EmailNotify.ok")), output)
             Assert.Equal("en010rcp,en010up,en010up", CStr(Exec(conn, "SELECT GROUP_CONCAT(TargetID ORDER BY TargetID) FROM log WHERE InstID=7010 AND Action='file_sentemail'")))
             ' The not-downloaded notice is sent once: the file loses its eligibility bit.
             Assert.Equal(0L, CLng(Exec(conn, "SELECT MiscBitField & 16 FROM files WHERE ID=7010102")))
             ' The reminder stamps keep a second run from telling anyone of the same files again.
-            Run(workDir)
+            TestProgram.RunMono(workDir, "EmailNotify.exe")
             Assert.Equal(3L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7010 AND Action='file_sentemail'")))
         End Using
 

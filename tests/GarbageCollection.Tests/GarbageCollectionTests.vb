@@ -5,12 +5,6 @@ Imports MySql.Data.MySqlClient
 ' belong to organization 7023.
 Public Class GarbageCollectionTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     <Fact>
     Public Sub GarbageCollection_DeletesFilesPastTheirFolderCleanTime()
         Dim filesDir = Path.Combine(CStr(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Standard Networks\siLock").GetValue("NonWebBaseDir")), "Files", "7023", "702304")
@@ -32,20 +26,7 @@ Public Class GarbageCollectionTests
             File.WriteAllText(Path.Combine(filesDir, "702302"), "new")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-garbagecollection")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GarbageCollection.exe"))
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
-            Dim output As String
-            Using p = Process.Start(psi)
-                Dim errText = p.StandardError.ReadToEndAsync()
-                output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                output &= errText.Result
-            End Using
+            Dim output = TestProgram.RunInFreshFolder(workDir, "GarbageCollection.exe")
 
             Assert.True(File.Exists(Path.Combine(workDir, "GarbageCollection.ok")), output)
             Assert.Equal("702302", CStr(Exec(conn, "SELECT GROUP_CONCAT(ID) FROM files WHERE InstID=7023")))

@@ -15,16 +15,10 @@ Public Class InstEventTests
     End Sub
 
     Private Shared Sub RunInstEvent(ByVal args As String)
-        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "InstEvent.exe")
-        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        Using p As Process = Process.Start(psi)
-            Dim output As String = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
-            Assert.Contains("End InstEvent", output)
-        End Using
+        Dim exitCode As Integer
+        Dim output As String = TestProgram.RunMono(Nothing, "InstEvent.exe", args, exitCode)
+        Assert.Equal(0, exitCode)
+        Assert.Contains("End InstEvent", output)
     End Sub
 
     <Fact>

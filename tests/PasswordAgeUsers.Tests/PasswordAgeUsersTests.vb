@@ -5,12 +5,6 @@ Imports MySql.Data.MySqlClient
 ' /var/lib/vvdmz-mail). The rows used here belong to organization 7021.
 Public Class PasswordAgeUsersTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     <Fact>
     Public Sub PasswordAgeUsers_ExpiresOldPasswords_AndWarnsOnTheWarningDay()
         Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
@@ -38,20 +32,7 @@ Public Class PasswordAgeUsersTests
                  "('tc021new','new',7021,'New Pass','new@dmz.example',2,'active',0,7021,1,'en','',TIMESTAMPADD(DAY,-3,NOW()))")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-passwordage")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PasswordAgeUsers.exe"))
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
-            Dim output As String
-            Using p = Process.Start(psi)
-                Dim errText = p.StandardError.ReadToEndAsync()
-                output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                output &= errText.Result
-            End Using
+            Dim output = TestProgram.RunInFreshFolder(workDir, "PasswordAgeUsers.exe")
 
             Assert.True(File.Exists(Path.Combine(workDir, "PasswordAgeUsers.ok")), output)
             Assert.Equal("expired", CStr(Exec(conn, "SELECT Status FROM users WHERE Username='tc021old'")))

@@ -4,12 +4,6 @@ Imports MySql.Data.MySqlClient
 ' slapd with the users jdoe and JSmith. The rows used here belong to organization 7058.
 Public Class SyncLDAPTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     ' An organization signing on through the directory: the user found there gets its name and
     ' address from the directory, the user no longer there is marked expired by external
     ' authentication. Adding the directory's new user needs a password hash under the organization's
@@ -32,20 +26,7 @@ Public Class SyncLDAPTests
                  "('sl058doe','jdoe',7058,'Old Name','','active',0,10,705801,0,'','en'),('sl058gone','gone058',7058,'Left Company','gone@x','active',0,10,705801,1,'','en')")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-syncldap")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyncLDAP.exe"))
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
-            Dim output As String
-            Using p = Process.Start(psi)
-                Dim errText = p.StandardError.ReadToEndAsync()
-                output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                output &= errText.Result
-            End Using
+            Dim output = TestProgram.RunInFreshFolder(workDir, "SyncLDAP.exe")
 
             Assert.Contains("Found 2 LDAP users", output)
             Assert.Equal("John Doe|jdoe@vvtest.local|1|active", CStr(Exec(conn, "SELECT CONCAT_WS('|',RealName,Email,ReceivesNotification,Status) FROM users WHERE Username='sl058doe'")))

@@ -41,21 +41,9 @@ Public Class SysCheckTests
                 End Sub)
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-syscheck")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SysCheck.exe") & """ """ & CStr(sil.GetValue("NonWebBaseDir")) & """ check")
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
             Dim output As String
             Try
-                Using p = Process.Start(psi)
-                    Dim errText = p.StandardError.ReadToEndAsync()
-                    output = p.StandardOutput.ReadToEnd()
-                    p.WaitForExit()
-                    output &= errText.Result
-                End Using
+                output = TestProgram.RunInFreshFolder(workDir, "SysCheck.exe", """" & CStr(sil.GetValue("NonWebBaseDir")) & """ check")
             Finally
                 sil.DeleteValue("DisableEncryption", False)
                 sil.Flush()

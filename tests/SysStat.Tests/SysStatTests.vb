@@ -4,12 +4,6 @@ Imports MySql.Data.MySqlClient
 ' tables from 043, its registry settings).
 Public Class SysStatTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     <Fact>
     Public Sub Service_WritesAStatsRowEachPass_AndDropsRowsPastTheRetention()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")

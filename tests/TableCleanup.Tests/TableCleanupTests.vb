@@ -4,12 +4,6 @@ Imports MySql.Data.MySqlClient
 ' tables from 043, DSN vvdmz in the registry). The rows used here belong to organization 7024.
 Public Class TableCleanupTests
 
-    Private Shared Function Exec(conn As MySqlConnection, sql As String) As Object
-        Using cmd As New MySqlCommand(sql, conn)
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     <Fact>
     Public Sub TableCleanup_RemovesStaleRows_AndUnlocksUsersPastTheLockoutTime()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
@@ -24,20 +18,7 @@ Public Class TableCleanupTests
             Exec(conn, "INSERT INTO userusedmfacodes (Username,UsedStamp) VALUES ('tc024old',TIMESTAMPADD(HOUR,-1,NOW()))")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-tablecleanup")
-            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-            Directory.CreateDirectory(workDir)
-            Dim psi As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TableCleanup.exe"))
-            psi.WorkingDirectory = workDir
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.RedirectStandardError = True
-            Dim output As String
-            Using p = Process.Start(psi)
-                Dim errText = p.StandardError.ReadToEndAsync()
-                output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                output &= errText.Result
-            End Using
+            Dim output = TestProgram.RunInFreshFolder(workDir, "TableCleanup.exe")
 
             Assert.True(File.Exists(Path.Combine(workDir, "TableCleanup.ok")), output)
             Assert.Equal("tc024live", CStr(Exec(conn, "SELECT GROUP_CONCAT(SessionID) FROM activesessions WHERE InstID=7024")))

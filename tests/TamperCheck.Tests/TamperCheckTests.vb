@@ -5,21 +5,7 @@ Public Class TamperCheckTests
 
     Private Shared Function Run(args As String, ByRef exitCode As Integer) As String
         Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-tampercheck")
-        If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
-        Directory.CreateDirectory(workDir)
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TamperCheck.exe") & """ " & args)
-        psi.WorkingDirectory = workDir
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
-        Dim output As String
-        Using p = Process.Start(psi)
-            Dim errText = p.StandardError.ReadToEndAsync()
-            output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            output &= errText.Result
-            exitCode = p.ExitCode
-        End Using
+        Dim output = TestProgram.RunInFreshFolder(workDir, "TamperCheck.exe", args, exitCode)
         If File.Exists(Path.Combine(workDir, "TamperCheck.ok")) Then output &= "[TamperCheck.ok written]"
         Return output
     End Function
