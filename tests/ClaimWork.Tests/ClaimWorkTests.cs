@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using MySql.Data.MySqlClient;
 using Xunit;
@@ -22,17 +21,8 @@ namespace ClaimWork.Tests
 
         private static int Run(params string[] args)
         {
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ClaimWork.exe") + "\" " + string.Join(" ", args))
-            {
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-            };
-            using (var p = Process.Start(psi))
-            {
-                p.StandardOutput.ReadToEnd();
-                p.WaitForExit();
-                return p.ExitCode;
-            }
+            TestProgram.RunMono(null, "ClaimWork.exe", string.Join(" ", args), out int exitCode);
+            return exitCode;
         }
 
         [Fact]

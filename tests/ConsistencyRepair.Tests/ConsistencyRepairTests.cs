@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Security;
 using System.Windows.Forms;
 using ConsistencyRepair;
 using MySql.Data.MySqlClient;
@@ -23,12 +22,7 @@ namespace ConsistencyRepair.Tests
 
         static void WriteKey(string path, params string[] nameValues)
         {
-            string dir = Path.Combine(Root, "registry", "LocalMachine", path.ToLowerInvariant().Replace('\\', '/'));
-            Directory.CreateDirectory(dir);
-            string xml = "<values>";
-            for (int i = 0; i < nameValues.Length; i += 2)
-                xml += "<value name=\"" + nameValues[i] + "\" type=\"string\">" + SecurityElement.Escape(nameValues[i + 1]) + "</value>";
-            File.WriteAllText(Path.Combine(dir, "values.xml"), xml + "</values>");
+            TestProgram.WriteRegistryKey(Path.Combine(Root, "registry"), path, nameValues);
         }
 
         static string Scalar(MySqlConnection conn, string sql)

@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using MySql.Data.MySqlClient;
 using ValvoVex.DMZ.Application.Contracts.Reports;
@@ -48,23 +47,7 @@ namespace CreateReports.Tests
             }
 
             string workDir = Path.Combine(Path.GetTempPath(), "vvdmz-createreports");
-            if (Directory.Exists(workDir)) Directory.Delete(workDir, true);
-            Directory.CreateDirectory(workDir);
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CreateReports.exe") + "\"")
-            {
-                WorkingDirectory = workDir,
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-                RedirectStandardError = true,
-            };
-            string output;
-            using (var p = Process.Start(psi))
-            {
-                var err = p.StandardError.ReadToEndAsync();
-                output = p.StandardOutput.ReadToEnd();
-                p.WaitForExit();
-                output += err.Result;
-            }
+            string output = TestProgram.RunInFreshFolder(workDir, "CreateReports.exe");
 
             Assert.Contains("organization 'Reports org' (#7013)", output);
             Assert.Contains("2 reports were attempted and 0 succeeded", output);

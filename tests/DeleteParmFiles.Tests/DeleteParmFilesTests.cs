@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using ValvoVex.DMZ.Core;
 using Xunit;
@@ -23,23 +22,7 @@ namespace DeleteParmFiles.Tests
             File.SetLastWriteTime(other, DateTime.Now.AddMinutes(-6));
 
             string workDir = Path.Combine(Path.GetTempPath(), "vvdmz-deleteparmfiles");
-            if (Directory.Exists(workDir)) Directory.Delete(workDir, true);
-            Directory.CreateDirectory(workDir);
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DeleteParmFiles.exe") + "\"")
-            {
-                WorkingDirectory = workDir,
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-                RedirectStandardError = true,
-            };
-            string output;
-            using (var p = Process.Start(psi))
-            {
-                var err = p.StandardError.ReadToEndAsync();
-                output = p.StandardOutput.ReadToEnd();
-                p.WaitForExit();
-                output += err.Result;
-            }
+            string output = TestProgram.RunInFreshFolder(workDir, "DeleteParmFiles.exe");
 
             Assert.False(File.Exists(oldFile), output);
             Assert.True(File.Exists(newFile));

@@ -1,7 +1,6 @@
 using System;
 using System.Diagnostics;
 using System.IO;
-using System.Security;
 using MySql.Data.MySqlClient;
 using ValvoVex.DB;
 using Xunit;
@@ -21,27 +20,15 @@ namespace InstDBCheckApp.Tests
             var psi = new ProcessStartInfo("mono", "InstDBCheckApp.exe " + args)
             {
                 WorkingDirectory = Bin,
-                UseShellExecute = false,
-                RedirectStandardOutput = true
             };
             psi.EnvironmentVariables["MONO_REGISTRY_PATH"] = RegistryStore;
-            using (var p = Process.Start(psi))
-            {
-                p.StandardOutput.ReadToEnd();
-                p.WaitForExit();
-                return p.ExitCode;
-            }
+            TestProgram.Run(psi, out int exitCode);
+            return exitCode;
         }
 
-        // Mono keeps each key as a folder (lower-case names) with its values in values.xml.
         static void WriteKey(string path, params string[] nameValues)
         {
-            string dir = Path.Combine(RegistryStore, "LocalMachine", path.ToLowerInvariant().Replace('\\', '/'));
-            Directory.CreateDirectory(dir);
-            string xml = "<values>";
-            for (int i = 0; i < nameValues.Length; i += 2)
-                xml += "<value name=\"" + nameValues[i] + "\" type=\"string\">" + SecurityElement.Escape(nameValues[i + 1]) + "</value>";
-            File.WriteAllText(Path.Combine(dir, "values.xml"), xml + "</values>");
+            TestProgram.WriteRegistryKey(RegistryStore, path, nameValues);
         }
 
         static void WriteAutomationSettings(string user = "vvdbtest")

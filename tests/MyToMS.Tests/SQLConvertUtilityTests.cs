@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Security;
 using MyToMS;
 using Xunit;
 
@@ -20,12 +19,7 @@ namespace MyToMS.Tests
 
         static void WriteKey(string path, params string[] nameValues)
         {
-            string dir = Path.Combine(Root, "registry", "LocalMachine", path.ToLowerInvariant().Replace('\\', '/'));
-            Directory.CreateDirectory(dir);
-            string xml = "<values>";
-            for (int i = 0; i < nameValues.Length; i += 2)
-                xml += "<value name=\"" + nameValues[i] + "\" type=\"string\">" + SecurityElement.Escape(nameValues[i + 1]) + "</value>";
-            File.WriteAllText(Path.Combine(dir, "values.xml"), xml + "</values>");
+            TestProgram.WriteRegistryKey(Path.Combine(Root, "registry"), path, nameValues);
         }
 
         // Runs in the converter's application domain; hands its findings back as domain data.

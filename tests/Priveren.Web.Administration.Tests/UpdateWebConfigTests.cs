@@ -31,19 +31,9 @@ namespace Priveren.Web.Administration.Tests
 
             bool mono = Type.GetType("Mono.Runtime") != null;
             string exe = Path.Combine(bin, "Priveren.Web.Administration.exe");
-            ProcessStartInfo psi = new ProcessStartInfo(mono ? "mono" : exe, (mono ? "\"" + exe + "\" " : "") + "DMZ /")
-            {
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-                RedirectStandardError = true,
-            };
+            ProcessStartInfo psi = new ProcessStartInfo(mono ? "mono" : exe, (mono ? "\"" + exe + "\" " : "") + "DMZ /");
             psi.EnvironmentVariables["MWA_APPLICATIONHOST_CONFIG"] = appHost;
-            using (Process p = Process.Start(psi))
-            {
-                string output = p.StandardOutput.ReadToEnd() + p.StandardError.ReadToEnd();
-                p.WaitForExit();
-                Assert.Contains("Succeeded", output);
-            }
+            Assert.Contains("Succeeded", TestProgram.Run(psi));
 
             XmlDocument doc = new XmlDocument();
             doc.Load(Path.Combine(site, "web.config"));

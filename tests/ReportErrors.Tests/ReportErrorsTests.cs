@@ -21,17 +21,9 @@ namespace ReportErrors.Tests
             var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ReportErrors.exe") + "\" " + task + " task.err task.log")
             {
                 WorkingDirectory = WorkDir,
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-                RedirectStandardError = true,
             };
             psi.EnvironmentVariables["MONO_IOMAP"] = "all";
-            using (var p = Process.Start(psi))
-            {
-                p.StandardError.ReadToEndAsync();
-                p.StandardOutput.ReadToEnd();
-                p.WaitForExit();
-            }
+            TestProgram.Run(psi);
         }
 
         private static string[] MailsAbout(string task)

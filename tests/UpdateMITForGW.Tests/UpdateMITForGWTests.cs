@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using MySql.Data.MySqlClient;
 using Xunit;
@@ -26,20 +25,8 @@ namespace UpdateMITForGW.Tests
 
         private static string Run(string action)
         {
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UpdateMITForGW.exe") + "\" -action " + action +
-                " -ip " + Host + " -successfile \"" + Ok + "\" -errorfile \"" + Err + "\"")
-            {
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-                RedirectStandardError = true,
-            };
-            using (var p = Process.Start(psi))
-            {
-                var err = p.StandardError.ReadToEndAsync();
-                string output = p.StandardOutput.ReadToEnd();
-                p.WaitForExit();
-                return output + err.Result;
-            }
+            return TestProgram.RunMono(null, "UpdateMITForGW.exe", "-action " + action +
+                " -ip " + Host + " -successfile \"" + Ok + "\" -errorfile \"" + Err + "\"", out _);
         }
 
         private static void Reset()
