@@ -68,7 +68,7 @@ Public Class UserGroupTransactionTests
         Dim details = Machine("usergroupgetdetails", name)
         Assert.Equal("second", details.SelectSingleNode("//Payload/Group/Description").InnerText)
         Assert.Equal("1", details.SelectSingleNode("//Payload/Group/MemberCount").InnerText)
-        Assert.Equal("1", Machine("usergroupmemberlist", name).SelectSingleNode("//Payload/User[LoginName='" & m_data.Login & "']/GroupAdmin").InnerText)
+        Assert.Equal("1", Machine("usergroupmemberlist", name).SelectSingleNode("//Payload/GroupMember[LoginName='" & m_data.Login & "']/GroupAdmin").InnerText)
         Assert.Contains(name, Machine("userlistmembergroups", m_data.Login).SelectNodes("//Payload/Group/Name").Cast(Of XmlNode).Select(Function(n) n.InnerText))
 
         Assert.Equal("3108", Code(Machine("usergroupchangesetting", name, "nosuchsetting", "1")))
@@ -81,7 +81,7 @@ Public Class UserGroupTransactionTests
     Public Sub AddressBook_EntryAddedListedAndDeleted()
         Assert.Equal("True", Payload(Machine("usergroupaddaddrbookentry", m_data.GroupName, "user:" & m_data.Login, "0")))
         Assert.Equal("True", Payload(Machine("useraddaddrbookentry", m_data.Login, "group:" & m_data.GroupName, "0")))
-        Assert.Equal(m_data.GroupName, Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/Group/Name").InnerText)
+        Assert.Equal(m_data.GroupName, Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/AddressBook/Group/Name").InnerText)
         ' The address books report (030) finds the entry the transaction wrote.
         Dim g As New SILGlobals("WebAppTests")
         g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
@@ -94,7 +94,7 @@ Public Class UserGroupTransactionTests
         Assert.Contains(m_data.GroupName, Payload(Machine("reportrun", title)))
 
         Assert.Equal("True", Payload(Machine("userdeleteaddrbookentry", m_data.Login, m_data.GroupName, "group")))
-        Assert.Null(Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/Group"))
+        Assert.Null(Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/AddressBook/Group"))
         Assert.Equal("3116", Code(Machine("userdeleteaddrbookentry", m_data.Login, m_data.GroupName, "group")))
         Assert.Equal("True", Payload(Machine("usergroupdeleteaddrbookentry", m_data.GroupName, m_data.Login, "user")))
     End Sub

@@ -248,7 +248,8 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>
         /// The users (by username, login name, real name or e-mail address beginning with the
         /// name) or groups (by name) of the organization a recipient entry may stand for, as
-        /// &lt;Match&gt; elements; count is how many.
+        /// &lt;User&gt; (Username, RealName) or &lt;Group&gt; (ID, Name) elements, as the SDK
+        /// (UserAddressBookLookup) reads them; count is how many.
         /// </summary>
         public string MsgUserLookup(string name, string type, string owner, ref int count, XmlDocument ownerList)
         {
@@ -268,16 +269,16 @@ namespace ValvoVex.DMZ.ClassLib
                 : new[] { S(r, "Username"), S(r, "LoginName"), S(r, "Email") }.Any(v => string.Equals(v, name, StringComparison.OrdinalIgnoreCase))).ToArray();
             foreach (DataRow r in exact.Length == 1 ? exact : t.Rows.Cast<DataRow>().ToArray())
             {
-                SILUtility.StartTag(sb, "Match");
+                SILUtility.StartTag(sb, group ? "Group" : "User");
                 SILUtility.MakeTag(sb, "Type", group ? "group" : "user");
-                SILUtility.MakeTag(sb, "ID", group ? S(r, "ID") : S(r, "Username"));
+                SILUtility.MakeTag(sb, group ? "ID" : "Username", group ? S(r, "ID") : S(r, "Username"));
                 SILUtility.MakeTag(sb, "Name", group ? S(r, "Name") : S(r, "LoginName"));
                 if (!group)
                 {
                     SILUtility.MakeTag(sb, "RealName", S(r, "RealName"));
                     SILUtility.MakeTag(sb, "Email", S(r, "Email"));
                 }
-                SILUtility.EndTag(sb, "Match");
+                SILUtility.EndTag(sb, group ? "Group" : "User");
                 count++;
             }
             return sb.ToString();

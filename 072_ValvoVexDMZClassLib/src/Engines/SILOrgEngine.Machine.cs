@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using System.Globalization;
+using System.Linq;
 using System.Text;
 using System.Xml;
 
@@ -126,20 +127,32 @@ namespace ValvoVex.DMZ.ClassLib
             return org;
         }
 
-        /// <summary>The single sign-on identity providers of the signed-on user's organization as &lt;SAMLEntities&gt;&lt;IdP&gt;...</summary>
+        /// <summary>
+        /// The single sign-on identity providers of the signed-on user's organization as
+        /// &lt;InstSAMLEntities&gt;&lt;IdP&gt;... with their SAML endpoints, as the SDK (OrgGetSAMLInfo) reads them.
+        /// </summary>
         public XmlElement InstGetSAMLEntitiesXML(bool reserved, bool reserved2, XmlDocument doc)
         {
-            Engine.ClearError();
-            XmlElement list = doc.CreateElement("SAMLEntities");
-            DataTable t = Rows("SELECT ID, Name, IdPID FROM fedidps WHERE InstID=@i ORDER BY Name", P("@i", User.InstID));
-            if (t == null)
-                return list;
-            foreach (DataRow r in t.Rows)
+            XmlElement list = doc.CreateElement("InstSAMLEntities");
+            foreach (Authentication.Federated.IdPInformation i in LoadIdPs(null, null))
             {
                 XmlElement idp = doc.CreateElement("IdP");
-                idp.AppendChild(doc.CreateElement("ID")).InnerText = S(r, "ID");
-                idp.AppendChild(doc.CreateElement("Name")).InnerText = S(r, "Name");
-                idp.AppendChild(doc.CreateElement("EntityID")).InnerText = S(r, "IdPID");
+                idp.AppendChild(doc.CreateElement("ID")).InnerText = i.DatabaseID;
+                idp.AppendChild(doc.CreateElement("Name")).InnerText = i.Name;
+                idp.AppendChild(doc.CreateElement("EntityID")).InnerText = i.EntityID;
+                XmlNode saml = idp.AppendChild(doc.CreateElement("SAML"));
+                foreach (var services in new[] { Tuple.Create("SingleSignonServices", i.SingleSignonEndpoints), Tuple.Create("SingleLogoutServices", i.SingleLogoutEndpoints) })
+                {
+                    XmlNode container = saml.AppendChild(doc.CreateElement(services.Item1));
+                    // The binding by the name the SDK parses (1 HTTP-POST, 2 HTTP-Redirect); others are left out.
+                    foreach (var e in services.Item2.Where(e => e.Binding == 1 || e.Binding == 2))
+                    {
+                        XmlElement endpoint = doc.CreateElement("Endpoint");
+                        endpoint.SetAttribute("type", e.Binding == 1 ? "HTTPPost" : "HTTPRedirect");
+                        endpoint.AppendChild(doc.CreateElement("Uri")).InnerText = e.EndPoint.AbsoluteUri;
+                        container.AppendChild(endpoint);
+                    }
+                }
                 list.AppendChild(idp);
             }
             return list;

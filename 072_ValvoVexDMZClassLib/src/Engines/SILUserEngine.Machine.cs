@@ -54,7 +54,7 @@ namespace ValvoVex.DMZ.ClassLib
                 SILUtility.MakeTag(sb, "Notes", u.Notes);
                 SILUtility.MakeTag(sb, "HomeFolderID", u.HomeFolderID);
                 SILUtility.MakeTag(sb, "MustChangePassword", u.MustChangePassword);
-                SILUtility.MakeTag(sb, "Language", u.Language);
+                SILUtility.MakeTag(sb, "LangUser", u.Language);
             }
             SILUtility.EndTag(sb, "User");
             return sb.ToString();

@@ -34,7 +34,7 @@ namespace ValvoVex.DMZ.ClassLib
             return Engine.userGroupEngine.DeleteAddrBookEntry(userId, "0", name, type);
         }
 
-        /// <summary>The user's address book entries: &lt;User&gt; and &lt;Group&gt; elements.</summary>
+        /// <summary>The user's address book entries: &lt;User&gt; and &lt;Group&gt; elements in &lt;AddressBook&gt;, as the SDK reads them.</summary>
         public string UserListAddressBook(string userId, bool reserved, bool reserved2)
         {
             Engine.ClearError();
@@ -47,6 +47,7 @@ namespace ValvoVex.DMZ.ClassLib
             if (t == null)
                 return string.Empty;
             var sb = new StringBuilder();
+            SILUtility.StartTag(sb, "AddressBook");
             foreach (DataRow r in t.Rows)
             {
                 if (S(r, "OtherUsername").Length > 0)
@@ -66,6 +67,7 @@ namespace ValvoVex.DMZ.ClassLib
                     SILUtility.EndTag(sb, "Group");
                 }
             }
+            SILUtility.EndTag(sb, "AddressBook");
             return sb.ToString();
         }
 

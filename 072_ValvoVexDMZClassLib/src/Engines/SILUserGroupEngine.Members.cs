@@ -97,7 +97,7 @@ namespace ValvoVex.DMZ.ClassLib
             return sb.ToString();
         }
 
-        /// <summary>The members of the group (by ID or name) as &lt;User&gt; elements with their relationship.</summary>
+        /// <summary>The members of the group (by ID or name) as &lt;GroupMember&gt; elements (the SDK reads them so) with their relationship.</summary>
         public string UserGroupListMembersXml(string group, bool reserved)
         {
             Engine.ClearError();
@@ -111,14 +111,14 @@ namespace ValvoVex.DMZ.ClassLib
             var sb = new StringBuilder();
             foreach (DataRow r in t.Rows)
             {
-                SILUtility.StartTag(sb, "User");
+                SILUtility.StartTag(sb, "GroupMember");
                 SILUtility.MakeTag(sb, "Username", S(r, "Username"));
                 SILUtility.MakeTag(sb, "LoginName", S(r, "LoginName"));
                 SILUtility.MakeTag(sb, "RealName", S(r, "RealName"));
                 SILUtility.MakeTag(sb, "Email", S(r, "Email"));
                 SILUtility.MakeTag(sb, "Permission", S(r, "Permission"));
                 SILUtility.MakeTag(sb, "GroupAdmin", I(r, "Relationship") >= RelationshipGroupAdmin ? 1 : 0);
-                SILUtility.EndTag(sb, "User");
+                SILUtility.EndTag(sb, "GroupMember");
             }
             return sb.ToString();
         }

@@ -1,0 +1,105 @@
+Imports System.Reflection
+Imports System.Runtime.Remoting.Messaging
+Imports System.Runtime.Remoting.Proxies
+Imports System.Web
+Imports ValvoVex.DMZ.API
+Imports ValvoVex.DMZ.ClassLib
+
+''' <summary>
+''' The 056 SDK's communication service answered in this process: each transaction the SDK's Client
+''' sends runs through machine.aspx's dispatcher as the test user (behind the test's licence stand-in),
+''' and its reply becomes the SDK's response, so the Client reads the payload with its own code.
+''' </summary>
+Friend Class InProcessCommService
+    Inherits RealProxy
+
+    Private Shared ReadOnly Api As Assembly = GetType(Client).Assembly
+    Private Shared ReadOnly CommType As Type = Api.GetType("ValvoVex.DMZ.API.IClientCommService")
+    Private ReadOnly m_data As SiteData
+    Private ReadOnly m_response As Object = Activator.CreateInstance(Api.GetType("ValvoVex.DMZ.API.ResponseContainer"), True)
+
+    Private Sub New(data As SiteData)
+        MyBase.New(CommType)
+        m_data = data
+    End Sub
+
+    ''' <summary>An SDK Client whose requests run in this process.</summary>
+    Public Shared Function NewClient(data As SiteData) As Client
+        Dim service = New InProcessCommService(data).GetTransparentProxy()
+        Return CType(GetType(Client).GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {CommType}, Nothing) _
+            .Invoke({service}), Client)
+    End Function
+
+    Public Overrides Function Invoke(msg As IMessage) As IMessage
+        Dim request = CType(msg, IMethodCallMessage)
+        Dim result As Object = Nothing
+        If request.MethodName = "get_Response" Then
+            result = m_response
+        ElseIf request.MethodName = "DoTransactionRequest" Then
+            Dim args = CType(request.Args(1).GetType().GetField("args", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(request.Args(1)), String())
+            Dim query = "transaction=" & CStr(request.Args(0)) & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
+                        "&password=" & HttpUtility.UrlEncode(SiteData.Password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
+            For i = 0 To args.Length - 1
+                If args(i) IsNot Nothing Then query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
+            Next
+            Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
+            Dim globs As New SILGlobals()
+            globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
+            GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
+            Dim m As New SILMachine()
+            GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
+            m.MachineMain()
+            Dim doc As New XmlDocument()
+            doc.LoadXml(m.XMLResult)
+            m_response.GetType().GetField("Payload").SetValue(m_response, doc.DocumentElement("Payload"))
+            m_response.GetType().GetField("ErrorCode").SetValue(m_response, Integer.Parse(doc.DocumentElement("ErrorCode").InnerText))
+            m_response.GetType().GetField("ErrorDescription").SetValue(m_response, doc.DocumentElement("ErrorDescription").InnerText)
+            result = (doc.DocumentElement("ErrorCode").InnerText = "0")
+        End If
+        Return New ReturnMessage(result, Nothing, 0, request.LogicalCallContext, request)
+    End Function
+End Class
+
+''' <summary>Replies of machine.aspx read by the 056 SDK Client as it reads them (element paths and names).</summary>
+<Collection("Site")>
+Public Class SdkPayloadTests
+
+    Private ReadOnly m_data As SiteData
+
+    Public Sub New(data As SiteData)
+        m_data = data
+    End Sub
+
+    <Fact>
+    Public Sub OrgGetSAMLInfo_GivesTheIdentityProviderWithItsSignonService()
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Dim entity = "https://idp.example.com/" & Guid.NewGuid().ToString("N")
+        Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO fedidps (InstID, Name, IdPID) VALUES (@i, 'Test IdP', @e)", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}, {"@e", entity}}))
+        Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO fedidpendpoints (IdPID, Binding, Location, ServiceType) SELECT ID, 'urn:oasis:names:tc:SAML:2.0:bindings:HTTP-POST', 'https://idp.example.com/sso', 'SingleSignOnService' FROM fedidps WHERE IdPID=@e",
+            New Dictionary(Of String, Object) From {{"@e", entity}}))
+        g.CleanupVariables()
+
+        Dim idp = InProcessCommService.NewClient(m_data).OrgGetSAMLInfo(CStr(m_data.OrgId)).IdentityProviders.Single(Function(p) p.EntityID = entity)
+        Assert.Equal("HTTPPost:https://idp.example.com/sso", idp.SingleSignonServices.Single().ToString())
+    End Sub
+
+    <Fact>
+    Public Sub AddressBook_ListedAndLookedUp()
+        Dim sdk = InProcessCommService.NewClient(m_data)
+        Assert.True(sdk.UserAddressBookAddGroup(m_data.Login, m_data.GroupName, False), sdk.StatusDescription)
+        Assert.True(sdk.UserAddressBookList(m_data.Login).ContainsKey("GROUP:" & m_data.GroupName))
+        Assert.True(sdk.UserAddressBookDeleteGroup(m_data.Login, m_data.GroupName), sdk.StatusDescription)
+        Assert.StartsWith("Web ", sdk.UserAddressBookLookup(m_data.Login, Client.AddressBookLookupType.User)(m_data.UserId))
+    End Sub
+
+    <Fact>
+    Public Sub GroupMembersAndUserLanguage()
+        Dim sdk = InProcessCommService.NewClient(m_data)
+        Assert.True(sdk.UserGroupJoin(m_data.Login, m_data.GroupName), sdk.StatusDescription)
+        Assert.Contains(m_data.Login, sdk.UserGroupListMembers(m_data.GroupName).Select(Function(u) u.Username))
+        Assert.True(sdk.UserChangeSetting(m_data.Login, "language", "en"), sdk.StatusDescription)
+        Assert.Equal("en", sdk.UserGetDetails(m_data.Login).Language)
+    End Sub
+End Class
