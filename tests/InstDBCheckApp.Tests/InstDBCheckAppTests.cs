@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using MySql.Data.MySqlClient;
 using ValvoVex.DB;
@@ -17,12 +16,7 @@ namespace InstDBCheckApp.Tests
 
         static int Run(string args)
         {
-            var psi = new ProcessStartInfo("mono", "InstDBCheckApp.exe " + args)
-            {
-                WorkingDirectory = Bin,
-            };
-            psi.EnvironmentVariables["MONO_REGISTRY_PATH"] = RegistryStore;
-            TestProgram.Run(psi, out int exitCode);
+            TestProgram.RunMono(Bin, "InstDBCheckApp.exe", args, RegistryStore, out int exitCode);
             return exitCode;
         }
 

@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using MySql.Data.MySqlClient;
 using ValvoVex.DB;
@@ -17,12 +16,7 @@ namespace InstMIDMZDBCheckApp.Tests
 
         static int Run(string args)
         {
-            var psi = new ProcessStartInfo("mono", "InstMIDMZDBCheckApp.exe " + args)
-            {
-                WorkingDirectory = Bin,
-            };
-            psi.EnvironmentVariables["MONO_REGISTRY_PATH"] = RegistryStore;
-            TestProgram.Run(psi, out int exitCode);
+            TestProgram.RunMono(Bin, "InstMIDMZDBCheckApp.exe", args, RegistryStore, out int exitCode);
             return exitCode;
         }
 

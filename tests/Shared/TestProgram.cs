@@ -21,11 +21,26 @@ internal static class TestProgram
     /// <summary>Runs <paramref name="exe"/> of the test's output folder under Mono in <paramref name="workDir"/> and returns what it wrote.</summary>
     public static string RunMono(string workDir, string exe, string args, out int exitCode)
     {
-        var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe) + "\"" + (args == "" ? "" : " " + args))
+        return Run(MonoStartInfo(workDir, exe, args), out exitCode);
+    }
+
+    /// <summary>
+    /// As <see cref="RunMono(string, string, string, out int)"/>, the program reading its settings from the private
+    /// Mono registry store <paramref name="registryStore"/> (MONO_REGISTRY_PATH).
+    /// </summary>
+    public static string RunMono(string workDir, string exe, string args, string registryStore, out int exitCode)
+    {
+        ProcessStartInfo psi = MonoStartInfo(workDir, exe, args);
+        psi.EnvironmentVariables["MONO_REGISTRY_PATH"] = registryStore;
+        return Run(psi, out exitCode);
+    }
+
+    private static ProcessStartInfo MonoStartInfo(string workDir, string exe, string args)
+    {
+        return new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe) + "\"" + (args == "" ? "" : " " + args))
         {
             WorkingDirectory = workDir,
         };
-        return Run(psi, out exitCode);
     }
 
     /// <summary>Starts <paramref name="psi"/> and returns its standard output, then its standard error, once it has ended.</summary>

@@ -6,14 +6,7 @@
 # Then, once 043 is built, the server database vvdmz gets its tables from 043 CreateTables (inittables).
 set -euo pipefail
 NONWEB="${VVDMZ_NONWEB:-/var/lib/vvdmz}"
-if ! mysqladmin ping >/dev/null 2>&1; then
-  service mariadb start >/dev/null 2>&1 || true
-  for i in $(seq 1 30); do
-    mysqladmin ping >/dev/null 2>&1 && break
-    sleep 1
-  done
-fi
-mysqladmin ping >/dev/null
+bash "$(dirname "$0")/../Shared/start-mariadb.sh"
 # The programs' SQL names tables in mixed case (Institutions, Folders ...) as MySQL on Windows
 # accepts; MariaDB here must compare table names without case the same way.
 if [ "$(mysql -u root -N -e 'SELECT @@lower_case_table_names')" != "1" ]; then

@@ -2,14 +2,7 @@
 # Starts MariaDB (if not already running) and creates what the 033 plug-in test needs:
 # database vvdmzprov_test and a user 'vvdmzprov'@'localhost' with an empty password.
 set -euo pipefail
-if ! mysqladmin ping >/dev/null 2>&1; then
-  service mariadb start >/dev/null 2>&1 || true
-  for i in $(seq 1 30); do
-    mysqladmin ping >/dev/null 2>&1 && break
-    sleep 1
-  done
-fi
-mysqladmin ping >/dev/null
+bash "$(dirname "$0")/../Shared/start-mariadb.sh"
 mysql -u root <<'SQL'
 CREATE DATABASE IF NOT EXISTS vvdmzprov_test;
 CREATE USER IF NOT EXISTS 'vvdmzprov'@'localhost' IDENTIFIED BY '';
