@@ -9,8 +9,4 @@ CREATE DATABASE IF NOT EXISTS vvdmz_cr004;
 GRANT ALL PRIVILEGES ON vvdmz_cr004.* TO 'vvdmz'@'localhost';
 FLUSH PRIVILEGES;
 SQL
-if ! pgrep -f "^Xvfb :14 " >/dev/null; then
-  rm -f /tmp/.X11-unix/X14 /tmp/.X14-lock
-  nohup Xvfb :14 -screen 0 1024x768x24 >/dev/null 2>&1 &
-  for i in $(seq 1 20); do [ -e /tmp/.X11-unix/X14 ] && break; sleep 0.5; done
-fi
+bash "$(dirname "$0")/../Shared/start-xvfb.sh" 14

@@ -11,8 +11,4 @@ GRANT ALL PRIVILEGES ON vvdmz_cfgtool.* TO 'vvdmz'@'localhost';
 ALTER USER 'root'@'localhost' IDENTIFIED VIA mysql_native_password USING PASSWORD('cfgtool-root') OR unix_socket;
 FLUSH PRIVILEGES;
 SQL
-if ! pgrep -f "^Xvfb :45 " >/dev/null; then
-  rm -f /tmp/.X11-unix/X45 /tmp/.X45-lock
-  nohup Xvfb :45 -screen 0 1024x768x24 >/dev/null 2>&1 &
-  for i in $(seq 1 20); do [ -e /tmp/.X11-unix/X45 ] && break; sleep 0.5; done
-fi
+bash "$(dirname "$0")/../Shared/start-xvfb.sh" 45
