@@ -102,4 +102,19 @@ Public Class SdkPayloadTests
         Assert.True(sdk.UserChangeSetting(m_data.Login, "language", "en"), sdk.StatusDescription)
         Assert.Equal("en", sdk.UserGetDetails(m_data.Login).Language)
     End Sub
+
+    <Fact>
+    Public Sub UserListAdvanced_FilteredAndCounted()
+        Dim sdk = InProcessCommService.NewClient(m_data)
+        Dim found = sdk.UserListAdvanced(1, 10, Client.UserPermissionFilter.Administrators, Client.UserStatusFilter.ActiveUsers, "",
+                                         Client.UserSearchStringFilter.Username, m_data.Login)
+        Assert.Equal(m_data.UserId, found.Single().ID)
+        Assert.Equal(1, sdk.UserListCount)
+    End Sub
+
+    <Fact>
+    Public Sub FolderGetDetails_GivesEveryPermissionLetter()
+        ' The test user made the folder: all of its rights, subfolders (E) and notification (N) too.
+        Assert.Equal("AEDLNRW", InProcessCommService.NewClient(m_data).FolderGetDetails(m_data.FolderPath).Permission)
+    End Sub
 End Class

@@ -170,8 +170,10 @@ namespace ValvoVex.DMZ.ClassLib
             SILUtility.MakeTag(sb, "AllowFileOverwrite", f.AllowFileOverwrite);
             SILUtility.MakeTag(sb, "EnforceUniqueFilenames", f.EnforceUniqueFilenames);
             SILUtility.MakeTag(sb, "ParentInheritRights", f.ParentInheritRights);
-            // Rights of the user as the permission letters' flags (A admin, W write, R read, D delete, L list).
+            // Rights of the user as the permission letters' flags (A admin, W write, R read, D delete, L list, E subfolders, I notification).
             SILUtility.MakeTag(sb, "Z", Flag(f.Relationship, 25));
+            SILUtility.MakeTag(sb, "E", Flag(f.Relationship, 2));
+            SILUtility.MakeTag(sb, "I", Flag(f.Relationship, 0));
             SILUtility.MakeTag(sb, "W", Flag(f.Relationship, 21));
             SILUtility.MakeTag(sb, "R", Flag(f.Relationship, 20));
             SILUtility.MakeTag(sb, "D", Flag(f.Relationship, 23));

@@ -18,17 +18,22 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
-        /// The users an administrator may list, as &lt;User&gt; elements: those of the permission
-        /// kind ("all" for any) whose login name, first or last name contain the searches.
+        /// The users an administrator may list, as &lt;User&gt; elements after their &lt;UserCount&gt;,
+        /// as the SDK (UserList, UserListAdvanced) sends and reads them: the page of the user's list
+        /// length ("all": the first), the permission and status filters (the SDK's filter codes) and
+        /// the search text in the fields the search filter names (1 login name, 2 real name, 4 e-mail;
+        /// 0 the login name). The group filter is not applied.
         /// </summary>
-        public string UserListXml(string kind, string search, string firstName, string lastName, string reserved, string reserved2,
-            string reserved3, string orgId)
+        public string UserListXml(string page, string permissionFilter, string statusFilter, string groupId, string searchFields, string search,
+            string reserved, string orgId)
         {
-            string permission = kind == null || kind == "all" ? string.Empty : kind;
-            IEnumerable<SILUser> users = UserList(new OutCollectionInfo(), 1, System.Math.Max(User.UserListLength, 1), "LoginName", true, string.Empty,
-                permission, string.Empty, string.Empty, string.Empty, false, orgId, search, string.Join(" ", new[] { firstName, lastName }.Where(n => !string.IsNullOrEmpty(n))),
-                string.Empty, false);
-            return users == null ? string.Empty : string.Concat(users.Select(u => UserXml(u, false)));
+            int.TryParse(page, out int pageNum);
+            int.TryParse(searchFields, out int fields);
+            var info = new OutCollectionInfo();
+            IEnumerable<SILUser> users = UserList(info, System.Math.Max(pageNum, 1), System.Math.Max(User.UserListLength, 1), "LoginName", true, string.Empty,
+                permissionFilter, statusFilter, string.Empty, string.Empty, false, orgId, fields == 0 || (fields & 1) != 0 ? search : string.Empty,
+                (fields & 2) != 0 ? search : string.Empty, (fields & 4) != 0 ? search : string.Empty, false);
+            return users == null ? string.Empty : SILUtility.MakeTag("UserCount", info.TotalItems) + string.Concat(users.Select(u => UserXml(u, false)));
         }
 
         /// <summary>The user (one the current user may see) as a &lt;User&gt; element.</summary>
