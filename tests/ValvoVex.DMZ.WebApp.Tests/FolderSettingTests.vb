@@ -46,21 +46,32 @@ End Class
 ''' <summary>One machine.aspx request of the test user behind the licence check (the test's stand-in): its payload.</summary>
 Friend Module MachinePayload
     Public Function [Of](data As SiteData, transaction As String, ParamArray args As String()) As XmlNode
-        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(data.Login) & "&password=" & HttpUtility.UrlEncode(SiteData.Password) &
-                    "&agentbrand=ValvoVex+API&orgid=" & data.OrgId
-        For i = 0 To args.Length - 1
-            query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
+        Return Reply(data, transaction, args).SelectSingleNode("/siLockResponse/Payload")
+    End Function
+
+    ''' <summary>
+    ''' One machine.aspx request in this process with the given credentials part of the query (the test user's
+    ''' password unless given), behind the licence check unless told otherwise, with the given session if any:
+    ''' the reply document. An argument left Nothing is not sent.
+    ''' </summary>
+    Public Function Reply(data As SiteData, transaction As String, args As String(), Optional credentials As String = Nothing,
+                          Optional licensed As Boolean = True, Optional session As SessionState.IHttpSessionState = Nothing) As XmlDocument
+        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(data.Login) &
+                    If(credentials, "&password=" & HttpUtility.UrlEncode(SiteData.Password)) & "&agentbrand=ValvoVex+API&orgid=" & data.OrgId
+        For i = 0 To If(args, {}).Length - 1
+            If args(i) IsNot Nothing Then query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
         Next
         Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
+        If session IsNot Nothing Then SessionState.SessionStateUtility.AddHttpSessionStateToContext(context, session)
         Dim globs As New SILGlobals()
-        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
-        GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
+        globs.InitGlobals(context.Request, context.Response, context.Session, Nothing)
+        If licensed Then GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
         Dim m As New SILMachine()
         GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
         m.MachineMain()
         Dim doc As New XmlDocument()
         doc.LoadXml(m.XMLResult)
-        Return doc.SelectSingleNode("/siLockResponse/Payload")
+        Return doc
     End Function
 
     ' A value of the server database, or a change to it (the test's own SQL).

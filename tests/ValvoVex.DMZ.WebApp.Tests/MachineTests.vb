@@ -114,25 +114,7 @@ Public Class MachineTransactionTests
     ''' </summary>
     Private Function Machine(transaction As String, Optional password As String = SiteData.Password, Optional licensed As Boolean = True,
                              Optional args As String() = Nothing) As XmlDocument
-        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
-                    "&password=" & HttpUtility.UrlEncode(password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
-        If args IsNot Nothing Then
-            For i = 0 To args.Length - 1
-                query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
-            Next
-        End If
-        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
-        Dim globs As New SILGlobals()
-        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
-        If licensed Then
-            GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
-        End If
-        Dim m As New SILMachine()
-        GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
-        m.MachineMain()
-        Dim doc As New XmlDocument()
-        doc.LoadXml(m.XMLResult)
-        Return doc
+        Return MachinePayload.Reply(m_data, transaction, args, "&password=" & HttpUtility.UrlEncode(password), licensed)
     End Function
 
     Private Shared Function Code(doc As XmlDocument) As String

@@ -22,25 +22,8 @@ Public Class PackageTransactionTests
     End Function
 
     Private Function Run(transaction As String, args As String(), withSession As Boolean) As XmlDocument
-        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
-                    "&password=" & HttpUtility.UrlEncode(SiteData.Password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
-        For i = 0 To args.Length - 1
-            query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
-        Next
-        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
-        If withSession Then
-            SessionState.SessionStateUtility.AddHttpSessionStateToContext(context, New SessionState.HttpSessionStateContainer("s" & Guid.NewGuid().ToString("N"),
-                New SessionState.SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionState.SessionStateMode.InProc, False))
-        End If
-        Dim globs As New SILGlobals()
-        globs.InitGlobals(context.Request, context.Response, context.Session, Nothing)
-        GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
-        Dim m As New SILMachine()
-        GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
-        m.MachineMain()
-        Dim doc As New XmlDocument()
-        doc.LoadXml(m.XMLResult)
-        Return doc
+        Return MachinePayload.Reply(m_data, transaction, args, session:=If(withSession, New SessionState.HttpSessionStateContainer("s" & Guid.NewGuid().ToString("N"),
+            New SessionState.SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionState.SessionStateMode.InProc, False), Nothing))
     End Function
 
     Friend Shared Function Code(doc As XmlDocument) As String

@@ -37,20 +37,7 @@ Friend Class InProcessCommService
             result = m_response
         ElseIf request.MethodName = "DoTransactionRequest" Then
             Dim args = CType(request.Args(1).GetType().GetField("args", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(request.Args(1)), String())
-            Dim query = "transaction=" & CStr(request.Args(0)) & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
-                        "&password=" & HttpUtility.UrlEncode(SiteData.Password) & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
-            For i = 0 To args.Length - 1
-                If args(i) IsNot Nothing Then query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
-            Next
-            Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
-            Dim globs As New SILGlobals()
-            globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
-            GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
-            Dim m As New SILMachine()
-            GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
-            m.MachineMain()
-            Dim doc As New XmlDocument()
-            doc.LoadXml(m.XMLResult)
+            Dim doc = MachinePayload.Reply(m_data, CStr(request.Args(0)), args)
             m_response.GetType().GetField("Payload").SetValue(m_response, doc.DocumentElement("Payload"))
             m_response.GetType().GetField("ErrorCode").SetValue(m_response, Integer.Parse(doc.DocumentElement("ErrorCode").InnerText))
             m_response.GetType().GetField("ErrorDescription").SetValue(m_response, doc.DocumentElement("ErrorDescription").InnerText)

@@ -19,35 +19,7 @@ Public Class UserGroupTransactionTests
 
     ' One machine.aspx request of the test user with the given credentials part of the query.
     Private Function MachineAs(transaction As String, credentials As String, ParamArray args As String()) As XmlDocument
-        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(m_data.Login) &
-                    credentials & "&agentbrand=ValvoVex+API&orgid=" & m_data.OrgId
-        For i = 0 To args.Length - 1
-            query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))
-        Next
-        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "machine.aspx", query, New StringWriter()))
-        Dim globs As New SILGlobals()
-        globs.InitGlobals(context.Request, context.Response, CType(Nothing, SessionState.HttpSessionState), Nothing)
-        GetType(SILGlobals).GetProperty("objUtility").SetValue(globs, New LicensedForTest(globs))
-        Dim m As New SILMachine()
-        GetType(SILMachine).GetField("siGlobs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m, globs)
-        m.MachineMain()
-        Dim doc As New XmlDocument()
-        doc.LoadXml(m.XMLResult)
-        Return doc
-    End Function
-
-    ' A value of the server database, or a change to it (the test's own SQL).
-    Private Shared Function Db(sql As String) As String
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
-        Try
-            If sql.StartsWith("SELECT") Then Return g.objWrap.GetValue(sql, "V")
-            Assert.True(g.objWrap.DoUpdateQuery(sql, Nothing))
-            Return ""
-        Finally
-            g.CleanupVariables()
-        End Try
+        Return MachinePayload.Reply(m_data, transaction, args, credentials)
     End Function
 
     Private Shared Function Payload(doc As XmlDocument) As String
