@@ -104,4 +104,11 @@ Public Class SdkPayloadTests
         ' The test user made the folder: all of its rights, subfolders (E) and notification (N) too.
         Assert.Equal("AEDLNRW", InProcessCommService.NewClient(m_data).FolderGetDetails(m_data.FolderPath).Permission)
     End Sub
+
+    <Fact>
+    Public Sub FolderAccess_OfAGroupTheSdkNamesByItsID()
+        Dim sdk = InProcessCommService.NewClient(m_data)
+        Assert.True(sdk.FolderAccessAddGroup(m_data.FolderPath, m_data.GroupName, "RW"))
+        Assert.True(sdk.FolderAccessDeleteGroup(m_data.FolderPath, m_data.GroupName))
+    End Sub
 End Class

@@ -76,11 +76,14 @@ namespace ValvoVex.DMZ.ClassLib
     /// <summary>Group transactions of the machine interface.</summary>
     public partial class SILUserGroupEngine
     {
-        /// <summary>The ID of the group of that name in the current organization, or "0".</summary>
+        /// <summary>The ID of the group of that name (or that ID) in the current organization, or "0".</summary>
         public string UserGroupNameToID(string name)
         {
             Engine.ClearError();
             string id = Value("SELECT ID FROM groups WHERE Name=@n AND InstID=@i", P("@n", name ?? string.Empty, "@i", User.InstID));
+            // The 056 SDK sends the group's ID where the machine interface looks a group name up (folderaccessaddgroup).
+            if (id == string.Empty && long.TryParse(name, out _))
+                id = Value("SELECT ID FROM groups WHERE ID=@g AND InstID=@i", P("@g", name, "@i", User.InstID));
             return id == string.Empty ? "0" : id;
         }
 
