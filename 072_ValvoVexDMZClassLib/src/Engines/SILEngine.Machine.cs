@@ -72,10 +72,10 @@ namespace ValvoVex.DMZ.ClassLib
 
     public partial class SILFileEngine
     {
-        /// <summary>Copies the file into the folder (reached with the path hash) as FileCopy does.</summary>
-        public int FileCopy(string fileId, int destinationFolderId, string pathHash, string newName, string overwrite, bool audit, bool reserved, string reserved2)
+        /// <summary>Copies the file into the folder (reached with the path hash), converted to the format if one is given, as FileCopy does.</summary>
+        public int FileCopy(string fileId, int destinationFolderId, string pathHash, string format, string overwrite, bool audit, bool reserved, string reserved2)
         {
-            return FileCopy(fileId, destinationFolderId, newName, overwrite, audit, reserved, reserved2);
+            return FileCopy(fileId, destinationFolderId, format, overwrite, audit, reserved, reserved2);
         }
     }
 }

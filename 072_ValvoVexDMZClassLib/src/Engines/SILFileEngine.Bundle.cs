@@ -54,6 +54,31 @@ namespace ValvoVex.DMZ.ClassLib
             return true;
         }
 
+        /// <summary>
+        /// For a copy or move in a format (3 CSV or 4 XML; the 056 SDK's FileCopyAndConvert and
+        /// FileMoveAndConvert send it): the file's records converted as FileINLISTReadBuffer hands over
+        /// a list of this one file, in the character set of the file's flags, and its name with ".csv" or
+        /// ".xml" appended as download.aspx names such a download. Without a format (empty or 0) no
+        /// content and no name: a plain copy. False with the engine error when it cannot be converted.
+        /// </summary>
+        private bool Converted(DataRow r, string fileId, string format, out int type, out string name, out byte[] content)
+        {
+            name = string.Empty;
+            content = null;
+            int.TryParse(format, out type);
+            if (string.IsNullOrEmpty(format) || format == "0")
+                return true;
+            if (type != (int)FileTypeEnum.CSV && type != (int)FileTypeEnum.XML)
+                return Fail(2060, "Files cannot be converted to format " + format);
+            XmlElement records = ReadRecords(r, fileId);
+            if (records == null)
+                return false;
+            string text = type == (int)FileTypeEnum.CSV ? RecordsToCsv(new[] { records }) : RecordsToXml(new[] { new KeyValuePair<DataRow, XmlElement>(r, records) });
+            content = Globs.objUtility.MiscBitFieldToCharset(I(r, "MiscBitField")).GetBytes(text);
+            name = S(r, "OriginalFilename") + (type == (int)FileTypeEnum.CSV ? ".csv" : ".xml");
+            return true;
+        }
+
         /// <summary>The file's content from the file store (in the character set of its flags) as the children of a File element; null with the engine error.</summary>
         private XmlElement ReadRecords(DataRow r, string fileId)
         {

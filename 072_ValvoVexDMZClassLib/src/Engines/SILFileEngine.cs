@@ -131,8 +131,8 @@ namespace ValvoVex.DMZ.ClassLib
             return Fail(ErrAlreadyExists, "A file named " + name + " already exists in the folder");
         }
 
-        /// <summary>Copies a file row and its stored content into the folder; the new file's ID, or 0.</summary>
-        internal int CopyFileRow(string fileId, SILFolder dest, string newName = "")
+        /// <summary>Copies a file row and its stored content (or the converted content, then of that file type) into the folder; the new file's ID, or 0.</summary>
+        internal int CopyFileRow(string fileId, SILFolder dest, string newName = "", int fileType = 0, byte[] content = null)
         {
             DataRow r = Row("SELECT * FROM files WHERE ID=@id", P("@id", fileId));
             if (r == null || dest == null)
@@ -150,7 +150,22 @@ namespace ValvoVex.DMZ.ClassLib
             values["ID"] = newId;
             var fs = m_globs.FileSystemFactory.Create();
             DataFilePath from = StorePath(r["InstID"], r["FolderID"], fileId), to = StorePath(dest.InstID, dest.ID, newId);
-            if (fs.Exists(from))
+            if (content != null)
+            {
+                fs.CreateDirectoryIfNotExists(to.Folder);
+                try
+                {
+                    values["Hash"] = ByteArrayUtility.Convert.ToHex(Core.Cryptography.Encryption.EncryptToFile(to, content, fs));
+                }
+                catch (Exception ex)
+                {
+                    Fail(3730, "Unable to store the converted content of file " + fileId + ": " + ex.Message);
+                    return 0;
+                }
+                values["FileSize"] = content.LongLength;
+                values["CurrentFileTypeID"] = fileType;
+            }
+            else if (fs.Exists(from))
             {
                 fs.CreateDirectoryIfNotExists(to.Folder);
                 var copied = fs.Copy(from, to);
@@ -165,7 +180,8 @@ namespace ValvoVex.DMZ.ClassLib
             return int.Parse(newId, CultureInfo.InvariantCulture);
         }
 
-        public int FileCopy(string fileId, int destinationFolderId, string newName, string overwrite, bool audit, bool reserved, string reserved2)
+        /// <summary>Copies the file into the folder, converted to the format (3 CSV, 4 XML) when one is given (see Converted).</summary>
+        public int FileCopy(string fileId, int destinationFolderId, string format, string overwrite, bool audit, bool reserved, string reserved2)
         {
             Engine.ClearError();
             DataRow r = FileRow(fileId, "readfiles");
@@ -174,12 +190,18 @@ namespace ValvoVex.DMZ.ClassLib
             SILFolder dest = WritableFolder(destinationFolderId);
             if (dest == null)
                 return 0;
+            if (!Converted(r, fileId, format, out int type, out string newName, out byte[] content))
+                return 0;
             if (!NameFreeIn(dest.ID, string.IsNullOrEmpty(newName) ? S(r, "OriginalFilename") : newName, overwrite))
                 return 0;
-            return CopyFileRow(fileId, dest, newName);
+            return CopyFileRow(fileId, dest, newName, type, content);
         }
 
-        public bool FileMove(string fileId, int destinationFolderId, string newName, string reserved, string overwrite)
+        /// <summary>
+        /// Moves the file into the folder (the path hash it was reached by is not needed). With a
+        /// format (3 CSV, 4 XML) the converted file is stored there as a new file and the original deleted.
+        /// </summary>
+        public bool FileMove(string fileId, int destinationFolderId, string pathHash, string format, string overwrite)
         {
             Engine.ClearError();
             DataRow r = FileRow(fileId, "deletefiles");
@@ -188,9 +210,13 @@ namespace ValvoVex.DMZ.ClassLib
             SILFolder dest = WritableFolder(destinationFolderId);
             if (dest == null)
                 return false;
+            if (!Converted(r, fileId, format, out int type, out string newName, out byte[] content))
+                return false;
             string name = string.IsNullOrEmpty(newName) ? S(r, "OriginalFilename") : newName;
             if (!NameFreeIn(dest.ID, name, overwrite))
                 return false;
+            if (content != null)
+                return CopyFileRow(fileId, dest, newName, type, content) != 0 && FileDelete(fileId, false, false);
             var fs = m_globs.FileSystemFactory.Create();
             DataFilePath from = StorePath(r["InstID"], r["FolderID"], fileId), to = StorePath(dest.InstID, dest.ID, fileId);
             if (I(r, "FolderID") != dest.ID && fs.Exists(from))
