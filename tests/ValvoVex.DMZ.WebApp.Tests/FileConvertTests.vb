@@ -30,4 +30,20 @@ Public Class FileConvertTests
         Assert.Equal("0", MachinePayload.Db("SELECT COUNT(*) AS V FROM files WHERE ID=" & id))
         Assert.Equal("4", MachinePayload.Db("SELECT CurrentFileTypeID AS V FROM files WHERE Deleted=0 AND OriginalFilename='" & name & ".xml'"))
     End Sub
+
+    <Fact>
+    Public Sub APlainCopy_IntoItsOwnFolder_FollowsTheFolderNameRules_AndKeepsTheUploader()
+        ' Arg04 "1" keeps the original uploader, as the REST API's copy sends it; without overwriting the original stays.
+        MachinePayload.Db("UPDATE folders SET AllowFileOverwrite=0 WHERE ID=" & m_data.FolderId)
+        Try
+            Dim copy = MachinePayload.Of(m_data, "filecopy", m_data.KeptFileId, CStr(m_data.FolderId), "", "1").InnerText
+            Assert.Equal("0 " & m_data.UserId, MachinePayload.Db("SELECT CONCAT(Deleted, ' ', UploadUsername) AS V FROM files WHERE ID=" & m_data.KeptFileId))
+            Assert.Equal("kept.txt " & m_data.UserId, MachinePayload.Db("SELECT CONCAT(OriginalFilename, ' ', UploadUsername) AS V FROM files WHERE ID=" & copy))
+            MachinePayload.Db("UPDATE files SET Deleted=1 WHERE ID=" & copy)
+            MachinePayload.Db("UPDATE folders SET EnforceUniqueFilenames=1 WHERE ID=" & m_data.FolderId)
+            Assert.Equal("0", MachinePayload.Of(m_data, "filecopy", m_data.KeptFileId, CStr(m_data.FolderId), "", "1").InnerText)
+        Finally
+            MachinePayload.Db("UPDATE folders SET AllowFileOverwrite=1, EnforceUniqueFilenames=0 WHERE ID=" & m_data.FolderId)
+        End Try
+    End Sub
 End Class

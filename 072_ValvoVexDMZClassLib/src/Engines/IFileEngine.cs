@@ -15,9 +15,9 @@ namespace ValvoVex.DMZ.ClassLib
 
         List<SILFile> FilesListAll(ref OutCollectionInfo collectionInfo, int pageNum, int perPage, string sortBy, bool sortAscending, bool newOnly);
 
-        int FileCopy(string fileId, int destinationFolderId, string newName, string overwrite, bool audit, bool reserved, string reserved2);
+        int FileCopy(string fileId, int destinationFolderId, string format, string keepOrigUploader, bool audit, bool reserved, string reserved2);
 
-        bool FileMove(string fileId, int destinationFolderId, string newName, string reserved, string overwrite);
+        bool FileMove(string fileId, int destinationFolderId, string pathHash, string format, string keepOrigUploader);
 
         bool FileRename(string fileId, string folderId, string newName);
 

@@ -73,9 +73,9 @@ namespace ValvoVex.DMZ.ClassLib
     public partial class SILFileEngine
     {
         /// <summary>Copies the file into the folder (reached with the path hash), converted to the format if one is given, as FileCopy does.</summary>
-        public int FileCopy(string fileId, int destinationFolderId, string pathHash, string format, string overwrite, bool audit, bool reserved, string reserved2)
+        public int FileCopy(string fileId, int destinationFolderId, string pathHash, string format, string keepOrigUploader, bool audit, bool reserved, string reserved2)
         {
-            return FileCopy(fileId, destinationFolderId, format, overwrite, audit, reserved, reserved2);
+            return FileCopy(fileId, destinationFolderId, format, keepOrigUploader, audit, reserved, reserved2);
         }
     }
 }

@@ -121,14 +121,22 @@ namespace ValvoVex.DMZ.ClassLib
             return folder;
         }
 
-        private bool NameFreeIn(int folderId, string name, string overwrite)
+        /// <summary>
+        /// Whether the file may take the name in the folder: another file of that name is deleted where
+        /// the folder allows overwriting (AllowFileOverwrite), refuses it where the folder keeps names
+        /// unique (EnforceUniqueFilenames), and may stay beside it otherwise. A rename never takes a name in use.
+        /// </summary>
+        private bool NameFreeIn(int folderId, string name, string fileId, bool rename = false)
         {
-            DataRow existing = Row("SELECT ID FROM files WHERE FolderID=@f AND OriginalFilename=@n AND Deleted=0", P("@f", folderId, "@n", name));
+            DataRow existing = Row("SELECT ID FROM files WHERE FolderID=@f AND OriginalFilename=@n AND Deleted=0 AND ID<>@self", P("@f", folderId, "@n", name, "@self", fileId));
             if (existing == null)
                 return true;
-            if (SILUtility.StrToBool(overwrite))
+            DataRow folder = Row("SELECT AllowFileOverwrite, EnforceUniqueFilenames FROM folders WHERE ID=@f", P("@f", folderId));
+            if (!rename && I(folder, "AllowFileOverwrite") == 1)
                 return Exec("UPDATE files SET Deleted=1 WHERE ID=@id", P("@id", L(existing, "ID")));
-            return Fail(ErrAlreadyExists, "A file named " + name + " already exists in the folder");
+            if (rename || I(folder, "EnforceUniqueFilenames") == 1)
+                return Fail(ErrAlreadyExists, "A file named " + name + " already exists in the folder");
+            return true;
         }
 
         /// <summary>Copies a file row and its stored content (or the converted content, then of that file type) into the folder; the new file's ID, or 0.</summary>
@@ -180,8 +188,11 @@ namespace ValvoVex.DMZ.ClassLib
             return int.Parse(newId, CultureInfo.InvariantCulture);
         }
 
-        /// <summary>Copies the file into the folder, converted to the format (3 CSV, 4 XML) when one is given (see Converted).</summary>
-        public int FileCopy(string fileId, int destinationFolderId, string format, string overwrite, bool audit, bool reserved, string reserved2)
+        /// <summary>
+        /// Copies the file into the folder, converted to the format (3 CSV, 4 XML) when one is given (see Converted);
+        /// the copy keeps the file's uploader with keepOrigUploader, else the current user uploaded it.
+        /// </summary>
+        public int FileCopy(string fileId, int destinationFolderId, string format, string keepOrigUploader, bool audit, bool reserved, string reserved2)
         {
             Engine.ClearError();
             DataRow r = FileRow(fileId, "readfiles");
@@ -192,16 +203,20 @@ namespace ValvoVex.DMZ.ClassLib
                 return 0;
             if (!Converted(r, fileId, format, out int type, out string newName, out byte[] content))
                 return 0;
-            if (!NameFreeIn(dest.ID, string.IsNullOrEmpty(newName) ? S(r, "OriginalFilename") : newName, overwrite))
+            if (!NameFreeIn(dest.ID, string.IsNullOrEmpty(newName) ? S(r, "OriginalFilename") : newName, "0"))
                 return 0;
-            return CopyFileRow(fileId, dest, newName, type, content);
+            int copyId = CopyFileRow(fileId, dest, newName, type, content);
+            if (copyId != 0 && !SILUtility.StrToBool(keepOrigUploader))
+                Exec("UPDATE files SET UploadUsername=@u WHERE ID=@id", P("@u", User.Username, "@id", copyId));
+            return copyId;
         }
 
         /// <summary>
         /// Moves the file into the folder (the path hash it was reached by is not needed). With a
         /// format (3 CSV, 4 XML) the converted file is stored there as a new file and the original deleted.
+        /// The file keeps its uploader with keepOrigUploader, else the current user uploaded it.
         /// </summary>
-        public bool FileMove(string fileId, int destinationFolderId, string pathHash, string format, string overwrite)
+        public bool FileMove(string fileId, int destinationFolderId, string pathHash, string format, string keepOrigUploader)
         {
             Engine.ClearError();
             DataRow r = FileRow(fileId, "deletefiles");
@@ -213,10 +228,14 @@ namespace ValvoVex.DMZ.ClassLib
             if (!Converted(r, fileId, format, out int type, out string newName, out byte[] content))
                 return false;
             string name = string.IsNullOrEmpty(newName) ? S(r, "OriginalFilename") : newName;
-            if (!NameFreeIn(dest.ID, name, overwrite))
+            if (!NameFreeIn(dest.ID, name, fileId))
                 return false;
+            string uploader = SILUtility.StrToBool(keepOrigUploader) ? S(r, "UploadUsername") : User.Username;
             if (content != null)
-                return CopyFileRow(fileId, dest, newName, type, content) != 0 && FileDelete(fileId, false, false);
+            {
+                int copyId = CopyFileRow(fileId, dest, newName, type, content);
+                return copyId != 0 && Exec("UPDATE files SET UploadUsername=@u WHERE ID=@id", P("@u", uploader, "@id", copyId)) && FileDelete(fileId, false, false);
+            }
             var fs = m_globs.FileSystemFactory.Create();
             DataFilePath from = StorePath(r["InstID"], r["FolderID"], fileId), to = StorePath(dest.InstID, dest.ID, fileId);
             if (I(r, "FolderID") != dest.ID && fs.Exists(from))
@@ -226,7 +245,7 @@ namespace ValvoVex.DMZ.ClassLib
                 if (moved != null && !moved.IsSuccessful)
                     return Fail(3730, "Unable to move the content of file " + fileId);
             }
-            return Exec("UPDATE files SET FolderID=@f, InstID=@i, OriginalFilename=@n, Name=@n WHERE ID=@id", P("@f", dest.ID, "@i", dest.InstID, "@n", name, "@id", fileId));
+            return Exec("UPDATE files SET FolderID=@f, InstID=@i, OriginalFilename=@n, Name=@n, UploadUsername=@u WHERE ID=@id", P("@f", dest.ID, "@i", dest.InstID, "@n", name, "@u", uploader, "@id", fileId));
         }
 
         public bool FileRename(string fileId, string folderId, string newName)
@@ -237,7 +256,7 @@ namespace ValvoVex.DMZ.ClassLib
             DataRow r = FileRow(fileId, "writefiles");
             if (r == null)
                 return false;
-            if (!NameFreeIn(I(r, "FolderID"), newName, "0"))
+            if (!NameFreeIn(I(r, "FolderID"), newName, fileId, true))
                 return false;
             return Exec("UPDATE files SET OriginalFilename=@n, Name=@n WHERE ID=@id", P("@n", newName, "@id", fileId));
         }
