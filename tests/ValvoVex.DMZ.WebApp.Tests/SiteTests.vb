@@ -13,11 +13,11 @@ Public Class SiteTests
         Return dir.FullName
     End Function
 
-    Private Shared Function Post(port As Integer, body As String) As XmlDocument
+    Private Shared Function Post(port As Integer, body As String, Optional page As String = "machine.aspx") As XmlDocument
         Using client As New WebClient()
             client.Headers(HttpRequestHeader.ContentType) = "text/xml"
             Dim doc As New XmlDocument()
-            doc.LoadXml(client.UploadString($"http://127.0.0.1:{port}/machine.aspx", "<?xml version=""1.0""?><silockrequest>" & body & "<agentbrand>ValvoVex API</agentbrand></silockrequest>"))
+            doc.LoadXml(client.UploadString($"http://127.0.0.1:{port}/{page}", "<?xml version=""1.0""?><silockrequest>" & body & "<agentbrand>ValvoVex API</agentbrand></silockrequest>"))
             Return doc
         End Using
     End Function
@@ -42,6 +42,8 @@ Public Class SiteTests
             ' A transaction that local callers make without signing on reaches the dispatcher,
             ' whose licence check refuses it: there is no licence.
             Assert.Equal("3400", Code(Post(port, "<transaction>usercheck</transaction><username>nobody</username>")))
+            ' machine2.aspx, the machine interface's second address, answers as machine.aspx.
+            Assert.Equal("3400", Code(Post(port, "<transaction>usercheck</transaction><username>nobody</username>", "machine2.aspx")))
             ' An unknown login name is refused at sign-on.
             Assert.Equal("2025", Code(Post(port, "<transaction>signon</transaction><username>nobody-" & Guid.NewGuid().ToString("N") & "</username><password>x</password>")))
             ' The REST API runs inside the site through its OWIN start: without a token it refuses.
