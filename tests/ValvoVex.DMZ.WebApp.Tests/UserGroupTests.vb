@@ -52,9 +52,9 @@ Public Class UserGroupTransactionTests
     <Fact>
     Public Sub AddressBook_EntryAddedListedAndDeleted()
         Assert.Equal("True", Payload(Machine("usergroupaddaddrbookentry", m_data.GroupName, "user:" & m_data.Login, "0")))
-        Assert.Equal("True", Payload(Machine("useraddaddrbookentry", m_data.Login, "group:" & m_data.GroupName, "0")))
+        Assert.Equal("True", Payload(Machine("useraddaddrbookentry", m_data.Login, "group:" & m_data.GroupName, "1")))
         Assert.Equal(m_data.GroupName, Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/AddressBook/Group/Name").InnerText)
-        ' The address books report (030) finds the entry the transaction wrote.
+        ' The address books report (030) finds the entry the transaction wrote, the group's members addressable ("1" above).
         Dim g As New SILGlobals("WebAppTests")
         g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
         g.InitVariables(False)
@@ -63,7 +63,7 @@ Public Class UserGroupTransactionTests
         Assert.True(g.objEngine.reportEngine.ReportAdd(ReportCategories.UserStatus, title, ReportTypes.UserStatusAddressBooks, ReportOutputFormats.CSV,
             "", "", "", False, False, ",", """", 0, "", "", ReportSizeUnits.KB, Nothing, Nothing, Nothing, "", "", "", "", "", "", m_data.OrgId, False) > 0)
         g.CleanupVariables()
-        Assert.Contains(m_data.GroupName, Payload(Machine("reportrun", title)))
+        Assert.Contains("""" & m_data.GroupName & """,""Yes""", Payload(Machine("reportrun", title)))
 
         Assert.Equal("True", Payload(Machine("userdeleteaddrbookentry", m_data.Login, m_data.GroupName, "group")))
         Assert.Null(Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/AddressBook/Group"))

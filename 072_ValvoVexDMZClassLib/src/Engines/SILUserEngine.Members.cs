@@ -16,13 +16,13 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>The user, when the current user may manage it; null with the engine error set.</summary>
         private SILUser Managed(string userId) => UserGetDetails(userId, true, false);
 
-        /// <summary>Adds an entry ("user:" and a user ID, or "group:" and a group) to the user's address book.</summary>
-        public bool UserAddAddrBookEntry(string userId, string entry, string reserved)
+        /// <summary>Adds an entry ("user:" and a user ID, or "group:" and a group, "1" in allowExpansion to address its members) to the user's address book.</summary>
+        public bool UserAddAddrBookEntry(string userId, string entry, string allowExpansion)
         {
             Engine.ClearError();
             if (Managed(userId) == null)
                 return false;
-            return Engine.userGroupEngine.AddAddrBookEntry(userId, "0", entry);
+            return Engine.userGroupEngine.AddAddrBookEntry(userId, "0", entry, allowExpansion);
         }
 
         /// <summary>Removes a "user" (user ID) or "group" (ID or name) entry from the user's address book.</summary>

@@ -141,14 +141,15 @@ namespace ValvoVex.DMZ.ClassLib
 
         /// <summary>
         /// Adds an entry to the group's address book: "user:" and a user ID, or "group:" and a group
-        /// (ID or name) of the organization. An entry already there counts as added.
+        /// (ID or name) of the organization; "1" in allowExpansion lets its users address the
+        /// group's members. An entry already there counts as added.
         /// </summary>
-        public bool UserGroupAddAddrBookEntry(string groupId, string entry, string reserved)
+        public bool UserGroupAddAddrBookEntry(string groupId, string entry, string allowExpansion)
         {
             Engine.ClearError();
             if (GroupRow(groupId) == null)
                 return false;
-            return AddAddrBookEntry(string.Empty, groupId, entry);
+            return AddAddrBookEntry(string.Empty, groupId, entry, allowExpansion);
         }
 
         /// <summary>Removes a "user" (user ID) or "group" (ID or name) entry from the group's address book.</summary>
@@ -186,7 +187,7 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>Adds the useruser address row of a user (or, with no user, of a group).</summary>
-        internal bool AddAddrBookEntry(string owner, string ownerGroup, string entry)
+        internal bool AddAddrBookEntry(string owner, string ownerGroup, string entry, string allowExpansion)
         {
             if (!ResolveAddrBookEntry(entry, out string otherUser, out string otherGroup))
                 return false;
@@ -196,7 +197,7 @@ namespace ValvoVex.DMZ.ClassLib
             return Insert("useruser", new Dictionary<string, object>
             {
                 { "InstID", User.InstID }, { "Username", owner }, { "GroupID", ownerGroup }, { "OtherUsername", otherUser },
-                { "OtherGroupID", otherGroup }, { "PermType", PermTypeAddress },
+                { "OtherGroupID", otherGroup }, { "PermType", PermTypeAddress }, { "AllowGroupExpansion", SILUtility.StrToBool(allowExpansion) ? 1 : 0 },
             }) > 0;
         }
 
