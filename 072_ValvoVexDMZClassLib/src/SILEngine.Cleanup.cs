@@ -13,11 +13,14 @@ namespace ValvoVex.DMZ.ClassLib
     {
         /// <summary>
         /// Deletes a file: its content in the file store, its new-file and folder links and its files
-        /// row. With <paramref name="audit"/> the deletion is written to the audit log.
+        /// row; unless <paramref name="force"/>, only one the current user may delete. With
+        /// <paramref name="audit"/> the deletion is written to the audit log.
         /// </summary>
-        public bool FileDelete(string fileId, bool secure, bool audit)
+        public bool FileDelete(string fileId, bool audit, bool force)
         {
             m_engine.ClearError();
+            if (!force && FileRow(fileId, "deletefiles") == null)
+                return false;
             var wrap = m_globs.objWrap;
             var row = wrap.DoReadQueryRow("SELECT ID,InstID,FolderID,Name FROM files WHERE ID=" + wrap.QuoteForSQL(fileId));
             if (row == null)
@@ -31,7 +34,7 @@ namespace ValvoVex.DMZ.ClassLib
                 var fs = m_globs.FileSystemFactory.Create();
                 if (fs.Exists(path))
                 {
-                    var result = secure ? fs.DeleteSecure(path) : fs.Delete(path);
+                    var result = fs.Delete(path);
                     if (result != null && !result.IsSuccessful)
                     {
                         m_engine.SetError(3000, "Unable to delete the content of file " + fileId);

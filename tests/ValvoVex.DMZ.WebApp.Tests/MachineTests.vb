@@ -193,6 +193,8 @@ Public Class MachineTransactionTests
 
         Assert.Equal("0", Code(Machine("filedelete", args:={m_data.FileId, folderId})))
         Assert.Equal("2058", Code(Machine("filegetdetails", args:={m_data.FileId})))
+        ' The deletion is audited (FileDelete's audit argument, True from filedelete).
+        Assert.Equal("1", MachinePayload.Db("SELECT COUNT(*) AS V FROM log WHERE FileID=" & m_data.FileId & " AND Action='file_delete'"))
     End Sub
 
     <Fact>

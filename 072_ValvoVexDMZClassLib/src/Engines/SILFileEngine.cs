@@ -267,7 +267,7 @@ namespace ValvoVex.DMZ.ClassLib
             Engine.ClearError();
             if (checkAcl && FileRow(fileId, "deletefiles") == null)
                 return false;
-            return FileDelete(fileId, false, true);
+            return FileDelete(fileId, true, true);
         }
 
         public bool FileCreateNewFileTokenForCurrentUser(string fileId)

@@ -44,9 +44,9 @@ namespace ValvoVex.DMZ.ClassLib
     public partial class SILFileEngine
     {
         /// <summary>Deletes a file of the folder (an upload that failed half way).</summary>
-        public bool FileDelete(string fileId, SILFolder folder, bool secure, bool audit)
+        public bool FileDelete(string fileId, SILFolder folder, bool audit, bool force)
         {
-            return FileDelete(fileId, folder == null ? string.Empty : folder.ID.ToString(CultureInfo.InvariantCulture), string.Empty, secure, audit);
+            return FileDelete(fileId, folder == null ? string.Empty : folder.ID.ToString(CultureInfo.InvariantCulture), string.Empty, audit, force);
         }
     }
 }

@@ -99,7 +99,7 @@ namespace ValvoVex.DMZ.ClassLib
             foreach (object fileId in fileIds ?? new ArrayList())
             {
                 string id = Convert.ToString(fileId, CultureInfo.InvariantCulture);
-                if (Engine.fileEngine.FileRow(id, "deletefiles") == null || !Engine.fileEngine.FileDelete(id, false, true))
+                if (Engine.fileEngine.FileRow(id, "deletefiles") == null || !Engine.fileEngine.FileDelete(id, true, true))
                     return bool.FalseString;
             }
             foreach (object folderId in folderIds ?? new ArrayList())

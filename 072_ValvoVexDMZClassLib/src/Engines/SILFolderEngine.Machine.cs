@@ -219,9 +219,9 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>Deletes the file seen through the folder (its ID and path hash) as FileDelete does.</summary>
-        public bool FileDelete(string fileId, string folderId, string pathHash, bool secure, bool audit)
+        public bool FileDelete(string fileId, string folderId, string pathHash, bool audit, bool force)
         {
-            return FileDelete(fileId, secure, audit);
+            return FileDelete(fileId, audit, force);
         }
 
         /// <summary>Renames the file in the folder (its ID and path hash).</summary>
