@@ -97,6 +97,12 @@ Public Class SdkPayloadTests
                                          Client.UserSearchStringFilter.Username, m_data.Login)
         Assert.Equal(m_data.UserId, found.Single().ID)
         Assert.Equal(1, sdk.UserListCount)
+        ' The group filter (a group the test user is not in) leaves the user out.
+        Dim group = "Empty " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.True(sdk.UserGroupAdd(group, ""), sdk.StatusDescription)
+        Assert.Empty(sdk.UserListAdvanced(1, 10, Client.UserPermissionFilter.AllUsers, Client.UserStatusFilter.AllUsers, group,
+                                          Client.UserSearchStringFilter.Username, m_data.Login))
+        Assert.True(sdk.UserGroupDelete(group), sdk.StatusDescription)
     End Sub
 
     <Fact>

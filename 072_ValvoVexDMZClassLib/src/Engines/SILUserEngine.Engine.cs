@@ -47,7 +47,7 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         public IEnumerable<SILUser> UserList(OutCollectionInfo collectionInfo, int pageNum, int perPage, string sortBy,
-            bool sortAscending, string reserved, string permissionFilter, string statusFilter, string reserved2,
+            bool sortAscending, string reserved, string permissionFilter, string statusFilter, string groupIdFilter,
             string reserved3, bool reserved4, string orgId, string loginName, string realName, string email, bool exactMatch)
         {
             Engine.ClearError();
@@ -75,6 +75,11 @@ namespace ValvoVex.DMZ.ClassLib
                 case "2": where += " AND Status<>'active'"; break;
                 case "3": where += " AND LastLoginStamp IS NULL"; break;
                 case "4": where += " AND Status='template'"; break;
+            }
+            if (!string.IsNullOrEmpty(groupIdFilter))
+            {
+                where += " AND Username IN (SELECT Username FROM groupuser WHERE GroupID=@group)";
+                parms["@group"] = groupIdFilter;
             }
             AddMatch(ref where, parms, "LoginName", loginName, exactMatch);
             AddMatch(ref where, parms, "RealName", realName, exactMatch);

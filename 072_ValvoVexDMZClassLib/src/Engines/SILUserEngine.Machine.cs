@@ -22,7 +22,7 @@ namespace ValvoVex.DMZ.ClassLib
         /// as the SDK (UserList, UserListAdvanced) sends and reads them: the page of the user's list
         /// length ("all": the first), the permission and status filters (the SDK's filter codes) and
         /// the search text in the fields the search filter names (1 login name, 2 real name, 4 e-mail;
-        /// 0 the login name). The group filter is not applied.
+        /// 0 the login name); with a group ID only that group's members.
         /// </summary>
         public string UserListXml(string page, string permissionFilter, string statusFilter, string groupId, string searchFields, string search,
             string reserved, string orgId)
@@ -31,7 +31,7 @@ namespace ValvoVex.DMZ.ClassLib
             int.TryParse(searchFields, out int fields);
             var info = new OutCollectionInfo();
             IEnumerable<SILUser> users = UserList(info, System.Math.Max(pageNum, 1), System.Math.Max(User.UserListLength, 1), "LoginName", true, string.Empty,
-                permissionFilter, statusFilter, string.Empty, string.Empty, false, orgId, fields == 0 || (fields & 1) != 0 ? search : string.Empty,
+                permissionFilter, statusFilter, groupId, string.Empty, false, orgId, fields == 0 || (fields & 1) != 0 ? search : string.Empty,
                 (fields & 2) != 0 ? search : string.Empty, (fields & 4) != 0 ? search : string.Empty, false);
             return users == null ? string.Empty : SILUtility.MakeTag("UserCount", info.TotalItems) + string.Concat(users.Select(u => UserXml(u, false)));
         }
