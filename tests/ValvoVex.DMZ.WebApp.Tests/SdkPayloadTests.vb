@@ -102,6 +102,12 @@ Public Class SdkPayloadTests
         Assert.True(sdk.UserGroupAdd(group, ""), sdk.StatusDescription)
         Assert.Empty(sdk.UserListAdvanced(1, 10, Client.UserPermissionFilter.AllUsers, Client.UserStatusFilter.AllUsers, group,
                                           Client.UserSearchStringFilter.Username, m_data.Login))
+        ' The group administrators filter (4) finds the user once it administers a group.
+        Assert.Empty(sdk.UserListAdvanced(1, 10, Client.UserPermissionFilter.GroupAdmins, Client.UserStatusFilter.AllUsers, "",
+                                          Client.UserSearchStringFilter.Username, m_data.Login))
+        Assert.True(sdk.UserGroupJoin(m_data.Login, group) AndAlso sdk.UserGroupChangeMembership(group, m_data.Login, Client.UserGroupMemberRelationship.GroupAdmin), sdk.StatusDescription)
+        Assert.Single(sdk.UserListAdvanced(1, 10, Client.UserPermissionFilter.GroupAdmins, Client.UserStatusFilter.AllUsers, "",
+                                           Client.UserSearchStringFilter.Username, m_data.Login))
         Assert.True(sdk.UserGroupDelete(group), sdk.StatusDescription)
     End Sub
 

@@ -66,6 +66,7 @@ namespace ValvoVex.DMZ.ClassLib
                 case "1": where += " AND Permission=" + (int)UserPermissionType.User; break;
                 case "2": where += " AND Permission=" + (int)UserPermissionType.Admin; break;
                 case "3": where += " AND Permission=" + (int)UserPermissionType.FileAdmin; break;
+                case "4": where += " AND Username IN (SELECT Username FROM groupuser WHERE Relationship>=" + SILUserGroupEngine.RelationshipGroupAdmin + ")"; break;
                 case "5": where += " AND Permission=" + (int)UserPermissionType.TemporaryUser; break;
                 case "6": where += " AND Permission=" + (int)UserPermissionType.SysAdmin; break;
             }

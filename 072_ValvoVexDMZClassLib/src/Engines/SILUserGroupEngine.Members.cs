@@ -15,7 +15,7 @@ namespace ValvoVex.DMZ.ClassLib
     {
         /// <summary>groupuser.Relationship of a group administrator and of a plain member.</summary>
         private const int RelationshipMember = 1;
-        private const int RelationshipGroupAdmin = 2;
+        internal const int RelationshipGroupAdmin = 2;
 
         /// <summary>useruser.PermType of an address book entry.</summary>
         internal const string PermTypeAddress = "address";
