@@ -64,13 +64,16 @@ namespace ValvoVex.DMZ.ClassLib
     public partial class SILFolderEngine
     {
         /// <summary>
-        /// Deletes a folder (and, recursively, its subfolders) with its permission entries. The
-        /// folders deleted and the users whose permissions change are added to the two lists, for
-        /// FolderClearFolderPermsByFolders.
+        /// Deletes a folder (and, recursively, its subfolders) with its permission entries, each
+        /// deletion audited with <paramref name="audit"/>. The folders deleted and the users whose
+        /// permissions change are added to the two lists (when given), for
+        /// FolderClearFolderPermsByFolders: here with <paramref name="clearFolderPerms"/>, else by the caller.
         /// </summary>
-        public bool FolderDelete(object folderId, bool recursive, ref List<string> clearByFolder, ref List<string> clearByTarget, bool audit)
+        public bool FolderDelete(object folderId, bool audit, ref List<string> clearByFolder, ref List<string> clearByTarget, bool clearFolderPerms)
         {
             m_engine.ClearError();
+            clearByFolder = clearByFolder ?? new List<string>();
+            clearByTarget = clearByTarget ?? new List<string>();
             var wrap = m_globs.objWrap;
             string id = SILDBWrap.MakeNonNull(folderId);
             var row = wrap.DoReadQueryRow("SELECT ID,InstID,FolderPath FROM folders WHERE ID=" + wrap.QuoteForSQL(id));
@@ -79,17 +82,9 @@ namespace ValvoVex.DMZ.ClassLib
                 m_engine.SetError(2020, "Folder " + id + " was not found");
                 return false;
             }
-            if (recursive)
-            {
-                foreach (string sub in wrap.GetList("SELECT ID FROM folders WHERE ParentID=" + wrap.QuoteForSQL(id)))
-                    if (!FolderDelete(sub, true, ref clearByFolder, ref clearByTarget, audit))
-                        return false;
-            }
-            else if (wrap.Exists("SELECT 1 FROM folders WHERE ParentID=" + wrap.QuoteForSQL(id)))
-            {
-                m_engine.SetError(3116, "Folder " + id + " has subfolders");
-                return false;
-            }
+            foreach (string sub in wrap.GetList("SELECT ID FROM folders WHERE ParentID=" + wrap.QuoteForSQL(id)))
+                if (!FolderDelete(sub, audit, ref clearByFolder, ref clearByTarget, false))
+                    return false;
             foreach (string user in wrap.GetList("SELECT DISTINCT Username FROM folderuser WHERE FolderID=" + wrap.QuoteForSQL(id) + " AND Username<>''"))
                 if (!clearByTarget.Contains(user))
                     clearByTarget.Add(user);
@@ -103,7 +98,7 @@ namespace ValvoVex.DMZ.ClassLib
             }
             if (audit)
                 m_engine.LogAuditLong(AuditLogActions.Folder.Delete, row["InstID"], m_globs.objUser.Username, id, row["FolderPath"], "", "", "", "", "", 0);
-            return true;
+            return !clearFolderPerms || FolderClearFolderPermsByFolders(row["InstID"], clearByFolder, clearByTarget, 0, "", "", "");
         }
 
         /// <summary>

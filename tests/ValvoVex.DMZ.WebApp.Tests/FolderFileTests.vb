@@ -32,6 +32,12 @@ Public Class FolderFileTests
         Assert.Equal("True", MachinePayload.Of(m_data, "folderfilelistdelete", fileId, subId).InnerText)
         Assert.DoesNotContain(fileId, Ids(MachinePayload.Of(m_data, "folderfindfiles", "old.txt", m_data.FolderPath, "0"), "Result/ID"))
         Assert.Equal("0", MachinePayload.Of(m_data, "folderpathtoid", subPath).InnerText)
+
+        ' folderdelete (no lists given): the folder and its subfolder go, each deletion audited.
+        Dim gone = m_data.FolderPath & "/Gone" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.True(CLng(MachinePayload.Of(m_data, "folderaddbypath", gone & "/Inner").InnerText) > 0)
+        Assert.Equal("True", MachinePayload.Of(m_data, "folderdelete", gone).InnerText)
+        Assert.Equal("2", MachinePayload.Db("SELECT COUNT(*) AS V FROM log WHERE Action='folder_delete' AND FolderPath LIKE '" & gone & "%'"))
     End Sub
 
     <Fact>

@@ -64,9 +64,9 @@ namespace ValvoVex.DMZ.ClassLib
     public partial class SILFolderEngine
     {
         /// <summary>Deletes the folder (reached with the path hash) as FolderDelete does.</summary>
-        public bool FolderDelete(int folderId, string pathHash, bool recursive, List<string> clearByFolder, List<string> clearByTarget, bool audit)
+        public bool FolderDelete(int folderId, string pathHash, bool audit, List<string> clearByFolder, List<string> clearByTarget, bool clearFolderPerms)
         {
-            return FolderDelete(folderId, recursive, ref clearByFolder, ref clearByTarget, audit);
+            return FolderDelete(folderId, audit, ref clearByFolder, ref clearByTarget, clearFolderPerms);
         }
     }
 
