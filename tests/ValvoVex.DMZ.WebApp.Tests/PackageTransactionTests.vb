@@ -62,11 +62,14 @@ Public Class PackageTransactionTests
         g.InitVariables(False)
         Assert.True(g.objWrap.DoUpdateQuery("UPDATE institutions SET AllowSendToUnregRecip=1 WHERE ID=@i", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
         Dim guest = "guest-" & Guid.NewGuid().ToString("N").Substring(0, 6) & "@example.com"
+        Dim started = DateTime.UtcNow.AddSeconds(-1)
         Dim posted = Machine("msgpost", "For our guest", "to:user:" & guest, "", "Welcome")
         Assert.True(Code(posted) = "0", posted.OuterXml)
         Dim id = posted.SelectSingleNode("//Payload/Message/ID").InnerText
         Dim accessCode = g.objWrap.GetValue("SELECT AccessCode FROM guestmsgaccess WHERE Email='" & guest & "'", "AccessCode")
         g.CleanupVariables()
+        ' The guest is mailed the link that opens the package by its access code.
+        Assert.Contains("guestaccess.aspx?transaction=msgpassword&Arg06=" & accessCode, Assert.Single(MailsTo(guest, started)))
 
         Assert.Equal("2025", Code(Machine("guestsignon", accessCode, "wrong")))
         Dim signedOn = MachineWithSession("guestsignon", accessCode, "")
@@ -74,6 +77,47 @@ Public Class PackageTransactionTests
         Assert.Equal(id, signedOn.SelectSingleNode("//Payload/GuestPackage/PkgID").InnerText)
         Assert.Equal(guest, signedOn.SelectSingleNode("//Payload/GuestPackage/EmailAddr").InnerText)
         Assert.Equal("Welcome", signedOn.SelectSingleNode("//Payload/Message/MsgXML/msg/body").InnerText)
+    End Sub
+
+    ''' <summary>The mails the SMTP sink (tests/ValvoVex.DMZ.ClassLib.Tests/setup.sh) took since then for the address, bodies decoded.</summary>
+    Private Shared Function MailsTo(address As String, since As DateTime) As String()
+        Return Directory.GetFiles("/var/lib/vvdmz-mail").Where(Function(f) File.GetLastWriteTimeUtc(f) >= since).Select(Function(f) File.ReadAllText(f)).
+            Where(Function(m) m.Contains(address)).Select(Function(m) If(m.Contains("Content-Transfer-Encoding: base64"),
+                Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Substring(m.IndexOf(vbLf & vbLf) + 2).Replace(vbLf, "").Replace(vbCr, ""))), m)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Packages_Posted_RecipientsWhoReceiveNotificationsAreMailed()
+        Dim tag = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Db("INSERT INTO users (Username, LoginName, InstID, RealName, Email, Status, Deleted, ReceivesNotification, PassHistory) VALUES ('quiet" & tag & "', 'quiet" & tag & "', " &
+           m_data.OrgId & ", 'Quiet', 'quiet" & tag & "@example.com', 'active', 0, 0, '')")
+        Dim started = DateTime.UtcNow.AddSeconds(-1)
+        Dim posted = Machine("msgpost", "Agenda " & tag, "to:user:" & m_data.Login & ",cc:user:quiet" & tag, "", "Items " & tag)
+        Assert.True(Code(posted) = "0", posted.OuterXml)
+        Dim id = posted.SelectSingleNode("//Payload/Message/ID").InnerText
+        Dim mail = Assert.Single(MailsTo(m_data.Login & "@example.com", started).Where(Function(m) m.Contains("Items " & tag)))
+        Assert.Contains("Arg06=" & id, mail)
+        ' A user who receives no notifications gets none.
+        Assert.Empty(MailsTo("quiet" & tag & "@example.com", started))
+    End Sub
+
+    <Fact>
+    Public Sub Packages_DeletedFromTheDraftsOfAUserSentAs()
+        Dim g As New SILGlobals("WebAppTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        g.objUser.ActAsAutomation(m_data.OrgId)
+        Dim login = "owner" & Guid.NewGuid().ToString("N").Substring(0, 8), owner = "", s = "", b = False
+        Assert.True(g.objEngine.userEngine.UserAdd(login, owner, SiteData.Password, SiteData.Password, "0", m_data.OrgId, "Owner", "", "0", 10, "", "", "", s, s, s, b, s, b, b, 0, 0, s, s),
+                    g.objEngine.ErrorDescription)
+        Assert.True(g.objUser.ActAsUser(owner))
+        Dim draft = g.objEngine.msgEngine.MsgSaveAsDraft("Unfinished", "to:user:" & owner, "", "", "", "", New CleanedMessage("later", False), "", "0", "", "0", "0", "0", "", "0", "", 0)
+        Assert.NotEqual("0", draft)
+        g.CleanupVariables()
+
+        ' The administrator signed on may send as the owner: the draft goes to the owner's Trash.
+        Assert.Equal("True", Machine("msgdelete", draft, "/Mailboxes/" & owner & "/Drafts", login).SelectSingleNode("//Payload").InnerText)
+        Assert.Equal("Trash", Db("SELECT folders.Name AS V FROM msgboxes INNER JOIN folders ON folders.ID=msgboxes.MailboxID WHERE msgboxes.MsgID=" & draft & " AND msgboxes.Username='" & owner & "'"))
     End Sub
 End Class
 

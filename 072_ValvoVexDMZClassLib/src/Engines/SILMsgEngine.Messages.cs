@@ -115,7 +115,40 @@ namespace ValvoVex.DMZ.ClassLib
             foreach (string email in guests)
                 AddGuestAccess(id, email);
             Engine.LogAuditLong(AuditLogActions.Message.Post, User.InstID, sender, 0, string.Empty, 0, subject ?? string.Empty, id, string.Join(",", users.Concat(guests)), User.IPAddress, 0);
+            if (sendNotifications)
+                NotifyRecipients(id, subject, body?.Text, sender, users, guests);
             return id;
+        }
+
+        /// <summary>
+        /// Mails the notification of the new package (as MsgGetNewPackageNotification writes it)
+        /// to each user it went to who receives notifications (active, with an address and
+        /// ReceivesNotification set; HTML for EmailFormat 1), and to each guest with the link that
+        /// opens the package by the guest's access code. Sent from the organization's address
+        /// through the SMTP server of the settings; a mail that fails is logged.
+        /// </summary>
+        private void NotifyRecipients(string msgId, string subject, string body, string sender, IEnumerable<string> users, IEnumerable<string> guests)
+        {
+            var notes = new List<Tuple<string, int, string>>();
+            foreach (string u in users)
+            {
+                DataRow r = Row("SELECT Email, EmailFormat FROM users WHERE Username=@u AND Deleted=0 AND Status='active' AND ReceivesNotification>0 AND Email<>''", P("@u", u));
+                if (r != null)
+                    notes.Add(Tuple.Create(S(r, "Email"), I(r, "EmailFormat"), Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/human.aspx?Arg12=msgview&Arg06=" + Uri.EscapeDataString(msgId)));
+            }
+            foreach (string email in guests)
+                notes.Add(Tuple.Create(email, 0, Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/guestaccess.aspx?transaction=msgpassword&Arg06=" +
+                    Uri.EscapeDataString(MsgGetGuestAccessCodeFromEmailMsgID(email, msgId))));
+            string fromAddress = SILUtility.isValidEmail(User.InstFormResponseEmail) ? User.InstFormResponseEmail : RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
+            foreach (var note in notes)
+            {
+                string text = NewPackageNote(subject, body, note.Item2, sender, note.Item3), textBody = string.Empty, none = string.Empty, errMsg = string.Empty;
+                string cc = string.Empty, bcc = string.Empty, replyTo = string.Empty;
+                bool isHtml = note.Item2 == 1;
+                if (Globs.objUtility.SendEmail(string.Empty, note.Item1, new System.Net.Mail.MailAddress(fromAddress), "New package: " + subject, ref text, ref textBody, ref isHtml,
+                        ref cc, ref bcc, ref replyTo, ref none, ref errMsg, string.Empty, null, null, string.Empty) != 40)
+                    Globs.objDebug.Log(30, "MsgPost: the notification of package " + msgId + " to " + note.Item1 + " was not sent: " + errMsg);
+            }
         }
 
         private static string RoleName(MsgRecipientRole role) => role == MsgRecipientRole.Cc ? "cc" : role == MsgRecipientRole.Bcc ? "bcc" : "to";
@@ -372,9 +405,14 @@ namespace ValvoVex.DMZ.ClassLib
         public string MsgGetNewPackageNotification(string msgId, string subject, string parentId, SILMsgRecipientList toList, bool reserved,
             string body, int format, string sender)
         {
+            return NewPackageNote(subject, body, format, sender, Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/human.aspx?Arg12=msgview&Arg06=" + Uri.EscapeDataString(msgId ?? string.Empty));
+        }
+
+        /// <summary>The notification of a new package with the address the recipient reads it at.</summary>
+        private string NewPackageNote(string subject, string body, int format, string sender, string url)
+        {
             DataRow s = Row("SELECT RealName, Email FROM users WHERE Username=@u", P("@u", string.IsNullOrEmpty(sender) ? User.Username : sender));
             string from = s == null ? sender : S(s, "RealName") + (S(s, "Email").Length > 0 ? " (" + S(s, "Email") + ")" : string.Empty);
-            string url = Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/human.aspx?Arg12=msgview&Arg06=" + Uri.EscapeDataString(msgId ?? string.Empty);
             if (format == 1)
                 return "<p>" + SILUtility.XHTMLClean(from) + " has sent you a package.</p><p>Subject: " + SILUtility.XHTMLClean(subject) + "</p><div>" + (body ?? string.Empty) +
                        "</div><p><a href=\"" + SILUtility.XHTMLClean(url) + "\">Read the package</a></p>";

@@ -261,17 +261,23 @@ namespace ValvoVex.DMZ.ClassLib
             return t?.Rows.Cast<DataRow>().Select(r => FromRow(r, false)).ToList();
         }
 
-        /// <summary>A package leaves the mailbox for Trash; from Trash it is gone for the user.</summary>
+        /// <summary>
+        /// A package leaves the owner's mailbox (userId, the signed-on user when empty, or a user
+        /// it may send as) for the owner's Trash; from Trash it is gone for the owner.
+        /// </summary>
         public bool MsgDelete(string msgId, string mailboxId, string userId, bool throwError)
         {
             Engine.ClearError();
-            SILMsgInfo m = MsgGetMessageObj(msgId, mailboxId);
+            string owner = string.IsNullOrEmpty(userId) || User.IsCurrentUser(userId) ? User.Username : userId;
+            if (!User.MayXUser(owner, User.InstID, "sendas", 10))
+                return Fail(ErrForbidden, "Not allowed to delete the packages of " + owner);
+            SILMsgInfo m = MessageOf(owner, msgId, mailboxId, false);
             if (m == null)
                 return false;
-            string trash = Boxes.BoxId(User.Username, MailboxEngine.Trash);
+            string trash = Boxes.BoxId(owner, MailboxEngine.Trash);
             if (m.MailboxId == trash)
-                return Exec("UPDATE msgboxes SET Deleted=1 WHERE MsgID=@m AND Username=@me", P("@m", msgId, "@me", User.Username));
-            return Exec("UPDATE msgboxes SET MailboxID=@t WHERE MsgID=@m AND Username=@me", P("@t", trash, "@m", msgId, "@me", User.Username));
+                return Exec("UPDATE msgboxes SET Deleted=1 WHERE MsgID=@m AND Username=@me", P("@m", msgId, "@me", owner));
+            return Exec("UPDATE msgboxes SET MailboxID=@t WHERE MsgID=@m AND Username=@me", P("@t", trash, "@m", msgId, "@me", owner));
         }
 
         public bool MsgMove(ref string msgId, ref string mailboxId, string sourceMailboxId)
