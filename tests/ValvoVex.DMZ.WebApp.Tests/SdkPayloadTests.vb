@@ -123,4 +123,18 @@ Public Class SdkPayloadTests
         Assert.True(sdk.FolderAccessAddGroup(m_data.FolderPath, m_data.GroupName, "RW"))
         Assert.True(sdk.FolderAccessDeleteGroup(m_data.FolderPath, m_data.GroupName))
     End Sub
+
+    <Fact>
+    Public Sub ListsAll_OfTheOrganizationASystemAdministratorNames()
+        ' An administrator of another organization, made a system administrator by the test's own SQL.
+        Dim other As New SiteData()
+        Db("UPDATE users SET Permission=40 WHERE Username='" & other.UserId & "'")
+        Dim sdk = InProcessCommService.NewClient(other)
+        Assert.Contains(m_data.GroupName, sdk.UserGroupListAll(CStr(m_data.OrgId)).Select(Function(g) g.Name))
+        Assert.Contains(CStr(m_data.FolderId), sdk.FolderListFoldersAll(CStr(m_data.OrgId)).Select(Function(f) f.ID))
+        ' An organization administrator keeps its own organization's lists.
+        Dim admin = InProcessCommService.NewClient(m_data)
+        Assert.DoesNotContain(other.GroupName, admin.UserGroupListAll(CStr(other.OrgId)).Select(Function(g) g.Name))
+        Assert.DoesNotContain(CStr(other.FolderId), admin.FolderListFoldersAll(CStr(other.OrgId)).Select(Function(f) f.ID))
+    End Sub
 End Class

@@ -13,7 +13,7 @@ namespace ValvoVex.DMZ.ClassLib
         GroupDto UserGroupGetDetails(string groupId);
 
         List<GroupDto> UserGroupList(ref OutCollectionInfo collectionInfo, int pageNum, int perPage, string sortBy, bool sortAscending,
-            string nameMask, string reserved, string reserved2);
+            string orgId, string reserved, string reserved2);
 
         List<UserDto> UserGroupListMembers(string groupId, ref OutCollectionInfo collectionInfo, int pageNum, int perPage);
     }
@@ -86,11 +86,21 @@ namespace ValvoVex.DMZ.ClassLib
             return GroupFromRow(r);
         }
 
+        /// <summary>The groups of the organization: the one given in orgId (019 ISILEngine.UserGroupList) for a system administrator, else the user's own.</summary>
         public List<GroupDto> UserGroupList(ref OutCollectionInfo collectionInfo, int pageNum, int perPage, string sortBy, bool sortAscending,
-            string nameMask, string reserved, string reserved2)
+            string orgId, string reserved, string reserved2)
+        {
+            return UserGroupList(ref collectionInfo, pageNum, perPage, sortBy, sortAscending, orgId, string.Empty);
+        }
+
+        internal List<GroupDto> UserGroupList(ref OutCollectionInfo collectionInfo, int pageNum, int perPage, string sortBy, bool sortAscending,
+            string orgId, string nameMask)
         {
             Engine.ClearError();
-            var parms = P("@i", User.InstID);
+            int inst = User.InstID;
+            if (User.Permission >= SILCurrentUser.PERMISSION_SYSADMIN && int.TryParse(orgId, out int requested) && requested > 0)
+                inst = requested;
+            var parms = P("@i", inst);
             string from = "FROM groups WHERE InstID=@i";
             if (!string.IsNullOrEmpty(nameMask))
             {

@@ -108,6 +108,9 @@ namespace ValvoVex.DMZ.ClassLib
             Engine.ClearError();
             var parms = P("@me", User.Username);
             string from = VisibleFrom(parms);
+            // A system administrator lists the organization it names (the 056 SDK's FolderListFoldersAll(OrgID)).
+            if (User.Permission >= SILCurrentUser.PERMISSION_SYSADMIN && int.TryParse(orgId, out int requested) && requested > 0)
+                parms["@inst"] = requested;
             if (!string.IsNullOrEmpty(nameMask))
             {
                 from += " AND folders.Name LIKE @name";

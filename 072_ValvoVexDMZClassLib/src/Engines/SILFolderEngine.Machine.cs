@@ -43,8 +43,8 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
-        /// The folders the user may see as &lt;Folder&gt; elements (ordered by path), those of the
-        /// organization given in orgId when one is given. Name and path masks filter them.
+        /// The folders the user may see as &lt;Folder&gt; elements (ordered by path), for a system
+        /// administrator those of the organization given in orgId when one is given. Name and path masks filter them.
         /// </summary>
         public string FolderListSummaryXml(string nameMask, string pathMask, string reserved, string reserved2, string kind,
             string orgId, bool withDetails, bool reserved3)

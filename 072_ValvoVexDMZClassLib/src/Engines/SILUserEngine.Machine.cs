@@ -87,11 +87,14 @@ namespace ValvoVex.DMZ.ClassLib
             return id == string.Empty ? "0" : id;
         }
 
-        /// <summary>The groups of the organization whose names contain the mask, as &lt;Group&gt; elements.</summary>
+        /// <summary>
+        /// The groups of the organization whose names contain the mask, as &lt;Group&gt; elements: those
+        /// of the organization the 056 SDK sends (UserGroupListAll(OrgID)) for a system administrator.
+        /// </summary>
         public string UserGroupListXml(string nameMask, string reserved, string reserved2, string reserved3, string reserved4, string kind, string orgId)
         {
             var info = new OutCollectionInfo();
-            List<GroupDto> groups = UserGroupList(ref info, 1, 100000, "Name", true, nameMask, string.Empty, string.Empty);
+            List<GroupDto> groups = UserGroupList(ref info, 1, 100000, "Name", true, orgId, nameMask);
             if (groups == null)
                 return string.Empty;
             var sb = new StringBuilder();
