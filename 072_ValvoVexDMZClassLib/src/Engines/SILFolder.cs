@@ -57,6 +57,8 @@ namespace ValvoVex.DMZ.ClassLib
         public int HideHistory { get; set; }
         public int Thumbnails { get; set; }
         public int CustomSortField { get; set; }
+        public string FileMasks { get; set; } = string.Empty;
+        public int FileMaskRule { get; set; }
         public DateTime LastContentActivityStamp { get; set; }
         /// <summary>The current user's rights on the folder (bits of the folder relationship).</summary>
         public long Relationship { get; set; }
@@ -128,6 +130,8 @@ namespace ValvoVex.DMZ.ClassLib
                 HideHistory = I("HideHistory"),
                 Thumbnails = I("Thumbnail"),
                 CustomSortField = I("CustomSortField"),
+                FileMasks = S("FileMasks"),
+                FileMaskRule = I("FileMaskRule"),
             };
             if (r.Table.Columns.Contains("LastContentActivityStamp") && r["LastContentActivityStamp"] is DateTime dt)
                 f.LastContentActivityStamp = dt;

@@ -165,11 +165,19 @@ namespace ValvoVex.DMZ.ClassLib
             SILUtility.MakeTag(sb, "FolderType", f.FolderType);
             SILUtility.MakeTag(sb, "CleanType", f.CleanType);
             SILUtility.MakeTag(sb, "CleanTime", f.CleanTime);
+            SILUtility.MakeTag(sb, "SubfolderCleanTime", f.SubfolderCleanTime);
+            SILUtility.MakeTag(sb, "SenderReminderType", f.SenderReminderType);
+            SILUtility.MakeTag(sb, "SenderReminderTime", f.SenderReminderTime);
+            SILUtility.MakeTag(sb, "RecipientReminderType", f.RecipientReminderType);
+            SILUtility.MakeTag(sb, "RecipientReminderTime", f.RecipientReminderTime);
+            SILUtility.MakeTag(sb, "PostUploadNotificationType", f.PostUploadNotificationType);
             SILUtility.MakeTag(sb, "NewTime", f.NewTime);
             SILUtility.MakeTag(sb, "Quota", f.Quota);
             SILUtility.MakeTag(sb, "AllowFileOverwrite", f.AllowFileOverwrite);
             SILUtility.MakeTag(sb, "EnforceUniqueFilenames", f.EnforceUniqueFilenames);
             SILUtility.MakeTag(sb, "ParentInheritRights", f.ParentInheritRights);
+            SILUtility.MakeTag(sb, "FileMaskRule", f.FileMaskRule);
+            SILUtility.MakeTag(sb, "FileMasks", f.FileMasks);
             // Rights of the user as the permission letters' flags (A admin, W write, R read, D delete, L list, E subfolders, I notification).
             SILUtility.MakeTag(sb, "Z", Flag(f.Relationship, 25));
             SILUtility.MakeTag(sb, "E", Flag(f.Relationship, 2));
