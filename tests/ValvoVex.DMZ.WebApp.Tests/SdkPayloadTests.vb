@@ -88,6 +88,16 @@ Public Class SdkPayloadTests
         Assert.Contains(m_data.Login, sdk.UserGroupListMembers(m_data.GroupName).Select(Function(u) u.Username))
         Assert.True(sdk.UserChangeSetting(m_data.Login, "language", "en"), sdk.StatusDescription)
         Assert.Equal("en", sdk.UserGetDetails(m_data.Login).Language)
+        ' The details beside it: folder paths, stamps, notification and the expiration policy's name.
+        Assert.True(sdk.Signon(m_data.Login, SiteData.Password) AndAlso sdk.UserChangeSetting(m_data.Login, "defaultfolder", CStr(m_data.FolderId)), sdk.StatusDescription)
+        Dim policy = "Policy " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Db("INSERT INTO expirationpolicies (ID, InstID, Name) SELECT COALESCE(MAX(ID), 0) + 1, " & m_data.OrgId & ", '" & policy & "' FROM expirationpolicies")
+        Db("UPDATE users SET DefaultFolderID=" & m_data.FolderId & ", ExpirationPolicy=(SELECT ID FROM expirationpolicies WHERE Name='" & policy & "') WHERE Username='" & m_data.UserId & "'")
+        Dim user = sdk.UserGetDetails(m_data.Login)
+        Assert.Equal({m_data.FolderPath, m_data.FolderPath, policy}, {user.HomeFolderPath, user.DefaultFolderPath, user.ExpirationPolicyName})
+        Assert.Equal({1, 0, 0}, {user.Notification, user.AuthMethod, CInt(user.Quota)})
+        Assert.InRange(user.LastLoginStamp, Now.AddMinutes(-5), Now.AddMinutes(1))
+        Assert.InRange(user.PasswordChangeStamp, Now.AddDays(-1), Now.AddMinutes(1))
     End Sub
 
     <Fact>
@@ -114,7 +124,14 @@ Public Class SdkPayloadTests
     <Fact>
     Public Sub FolderGetDetails_GivesEveryPermissionLetter()
         ' The test user made the folder: all of its rights, subfolders (E) and notification (N) too.
-        Assert.Equal("AEDLNRW", InProcessCommService.NewClient(m_data).FolderGetDetails(m_data.FolderPath).Permission)
+        Dim sdk = InProcessCommService.NewClient(m_data)
+        Assert.Equal("AEDLNRW", sdk.FolderGetDetails(m_data.FolderPath).Permission)
+        ' The maintenance, reminder and file mask settings beside them.
+        Assert.True(sdk.FolderChangeSetting(m_data.FolderPath, "SubfolderCleanTime", "7"), sdk.StatusDescription)
+        Db("UPDATE folders SET RecipientReminderTime=3, FileMaskRule=0, FileMasks='*.exe' WHERE ID=" & m_data.FolderId)
+        Dim folder = sdk.FolderGetDetails(m_data.FolderPath)
+        Assert.Equal({7, 3, 0, 0}, {folder.SubfolderCleanTime, folder.NoteNewFileTime, folder.NoteUpConfirmType, folder.FileMaskRule})
+        Assert.Equal("*.exe", folder.FileMasks)
     End Sub
 
     <Fact>

@@ -43,7 +43,7 @@ namespace ValvoVex.DMZ.ClassLib
             return u == null ? string.Empty : UserXml(u, withSettings);
         }
 
-        private static string UserXml(SILUser u, bool withSettings)
+        private string UserXml(SILUser u, bool withSettings)
         {
             var sb = new StringBuilder();
             SILUtility.StartTag(sb, "User");
@@ -58,8 +58,19 @@ namespace ValvoVex.DMZ.ClassLib
             {
                 SILUtility.MakeTag(sb, "Notes", u.Notes);
                 SILUtility.MakeTag(sb, "HomeFolderID", u.HomeFolderID);
+                SILUtility.MakeTag(sb, "HomeFolderPath", u.HomeFolderID > 0 ? Value("SELECT FolderPath FROM folders WHERE ID=@f", P("@f", u.HomeFolderID)) : string.Empty);
+                SILUtility.MakeTag(sb, "DefaultFolderPath", Value("SELECT folders.FolderPath FROM users INNER JOIN folders ON folders.ID=users.DefaultFolderID WHERE users.Username=@u",
+                    P("@u", u.ID)));
                 SILUtility.MakeTag(sb, "MustChangePassword", u.MustChangePassword);
                 SILUtility.MakeTag(sb, "LangUser", u.Language);
+                SILUtility.MakeTag(sb, "StatusNote", u.StatusNote);
+                SILUtility.MakeTag(sb, "EmailFormat", u.EmailFormat);
+                SILUtility.MakeTag(sb, "LastLoginStamp", u.LastLoginStamp.HasValue ? SILUtility.MakeStandardTimeDate(u.LastLoginStamp.Value) : string.Empty);
+                SILUtility.MakeTag(sb, "PasswordChangeStamp", u.PasswordChangeStamp.HasValue ? SILUtility.MakeStandardTimeDate(u.PasswordChangeStamp.Value) : string.Empty);
+                SILUtility.MakeTag(sb, "ReceivesNotification", u.ReceivesNotification);
+                SILUtility.MakeTag(sb, "Quota", u.Quota);
+                SILUtility.MakeTag(sb, "AuthMethod", u.AuthMethod);
+                SILUtility.MakeTag(sb, "ExpirationPolicyName", Value("SELECT Name FROM expirationpolicies WHERE ID=@e", P("@e", u.ExpirationPolicy ?? 0)));
             }
             SILUtility.EndTag(sb, "User");
             return sb.ToString();
