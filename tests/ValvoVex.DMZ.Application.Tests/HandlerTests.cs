@@ -121,6 +121,12 @@ namespace ValvoVex.DMZ.Application.Tests
             var list = new ListUsersHandler(s.Engine.userEngine, s.Engine).Handle(new UserListRequest { Page = 1, PerPage = 10, Username = "jdoe" });
             Assert.True(list.IsSuccessful, list.Error?.Description);
             Assert.Equal(added.UserAdded.ID, list.Users.Single().ID);
+
+            // The folder the user starts in, as the REST API's PATCH sends it, is read back as the user's default folder.
+            int ws = s.AddWorkspace("Start");
+            var updated = new UpdateUserHandler(s.Engine.userEngine, s.Engine, s.Globs.objI11N, details).Handle(new UpdateUserRequest(added.UserAdded.ID) { DefaultFolderId = ws });
+            Assert.True(updated.IsSuccessful, updated.Error?.Description);
+            Assert.Equal(ws, details.Handle(new UserRequest(added.UserAdded.ID)).User.DefaultFolderID);
         }
 
         [Fact]

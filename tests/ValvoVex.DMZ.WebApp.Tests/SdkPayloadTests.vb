@@ -92,7 +92,7 @@ Public Class SdkPayloadTests
         Assert.True(sdk.Signon(m_data.Login, SiteData.Password) AndAlso sdk.UserChangeSetting(m_data.Login, "defaultfolder", CStr(m_data.FolderId)), sdk.StatusDescription)
         Dim policy = "Policy " & Guid.NewGuid().ToString("N").Substring(0, 6)
         Db("INSERT INTO expirationpolicies (ID, InstID, Name) SELECT COALESCE(MAX(ID), 0) + 1, " & m_data.OrgId & ", '" & policy & "' FROM expirationpolicies")
-        Db("UPDATE users SET DefaultFolderID=" & m_data.FolderId & ", ExpirationPolicy=(SELECT ID FROM expirationpolicies WHERE Name='" & policy & "') WHERE Username='" & m_data.UserId & "'")
+        Db("UPDATE users SET HomeFolder=" & m_data.FolderId & ", ExpirationPolicy=(SELECT ID FROM expirationpolicies WHERE Name='" & policy & "') WHERE Username='" & m_data.UserId & "'")
         Dim user = sdk.UserGetDetails(m_data.Login)
         Assert.Equal({m_data.FolderPath, m_data.FolderPath, policy}, {user.HomeFolderPath, user.DefaultFolderPath, user.ExpirationPolicyName})
         Assert.Equal({1, 0, 0}, {user.Notification, user.AuthMethod, CInt(user.Quota)})

@@ -52,6 +52,7 @@ namespace ValvoVex.DMZ.ClassLib
             if (long.TryParse(SILDBWrap.MakeNonNull(r["Quota"]), out long q)) u.Quota = q;
             u.Language = SILDBWrap.MakeNonNull(r["LangUser"]);
             if (long.TryParse(SILDBWrap.MakeNonNull(r["HomeFolder"]), out long hf)) u.HomeFolderID = hf;
+            if (r.Table.Columns.Contains("DefaultFolderID") && long.TryParse(SILDBWrap.MakeNonNull(r["DefaultFolderID"]), out long df)) u.DefaultFolderID = df;
             if (int.TryParse(SILDBWrap.MakeNonNull(r["ExpirationPolicy"]), out int ep)) u.ExpirationPolicy = ep;
             return u;
         }

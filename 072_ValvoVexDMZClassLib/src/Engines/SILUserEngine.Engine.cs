@@ -129,7 +129,7 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>Setting names the API may change and the users column each is stored in.</summary>
         private static readonly Dictionary<string, string> SettingColumns = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
         {
-            { "authmethod", "AuthMethod" }, { "defaultfolder", "HomeFolder" }, { "email", "Email" }, { "emailformat", "EmailFormat" },
+            { "authmethod", "AuthMethod" }, { "defaultfolder", "DefaultFolderID" }, { "email", "Email" }, { "emailformat", "EmailFormat" },
             { "forcepasswordchange", "MustChangePassword" }, { "language", "LangUser" }, { "notes", "Notes" },
             { "notification", "ReceivesNotification" }, { "receivesnotification", "ReceivesNotification" }, { "permission", "Permission" }, { "quota", "Quota" }, { "realname", "RealName" },
         };
