@@ -194,9 +194,12 @@ namespace ValvoVex.DMZ.Application.Tests
             {
                 Id = ws, ApplyToSubfolders = true, DisplayNewFilesForDays = 3,
                 FolderCleanup = new FolderCleanup { IsCleanupEnabled = true, DeleteOldFilesAfterDays = 30, DeleteEmptySubfoldersAfterDays = 7 },
+                FolderQuota = new FolderQuota { Quota = 3_000_000_000, QuotaLevel = QuotaLevel.KB },
             });
             Assert.True(updated.IsSuccessful, updated.Error?.Description);
             Assert.Equal(30, details.Handle(new FolderRequest { Id = sub.Folder.Id }).Folder.CleanTimeDays);
+            // A quota past the int range is read back whole.
+            Assert.Equal(3_000_000_000, details.Handle(new FolderRequest { Id = ws }).Folder.Quota);
 
             var list = new GetFolderListHandler(s.Engine.folderEngine, s.Engine, new Contacts.ContactListHandler(s.Engine.userEngine, s.Engine, s.Globs.objUser))
                 .Handle(new GetFolderListRequest { Page = 1, PerPage = 10, Name = "Old" });

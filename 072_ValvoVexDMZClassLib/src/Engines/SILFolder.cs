@@ -116,7 +116,7 @@ namespace ValvoVex.DMZ.ClassLib
                 CleanTime = I("CleanTime").ToString(CultureInfo.InvariantCulture),
                 SubfolderCleanTime = I("SubfolderCleanTime").ToString(CultureInfo.InvariantCulture),
                 NewTime = I("NewTime").ToString(CultureInfo.InvariantCulture),
-                Quota = I("Quota").ToString(CultureInfo.InvariantCulture),
+                Quota = (long.TryParse(S("Quota"), NumberStyles.Integer, CultureInfo.InvariantCulture, out long quota) ? quota : 0).ToString(CultureInfo.InvariantCulture),
                 AllowFileOverwrite = I("AllowFileOverwrite"),
                 EnforceUniqueFilenames = I("EnforceUniqueFilenames"),
                 ParentInheritRights = I("ParentInheritRights"),
