@@ -127,6 +127,14 @@ namespace ValvoVex.DMZ.Application.Tests
             var updated = new UpdateUserHandler(s.Engine.userEngine, s.Engine, s.Globs.objI11N, details).Handle(new UpdateUserRequest(added.UserAdded.ID) { DefaultFolderId = ws });
             Assert.True(updated.IsSuccessful, updated.Error?.Description);
             Assert.Equal(ws, details.Handle(new UserRequest(added.UserAdded.ID)).User.DefaultFolderID);
+
+            // A clone (the 3 every caller passes after the clone's flags asks about a real name in use) receives notifications as the user it is cloned from.
+            var clone = new AddUserHandler(s.Engine.userEngine, s.Engine, details).Handle(new UserAddRequest
+            {
+                Username = "jclone", Password = "Passw0rd!x", Email = "jclone@example.com", OrgID = s.OrgId, SourceUserId = s.UserId,
+            });
+            Assert.True(clone.IsSuccessful, clone.Error?.Description);
+            Assert.Equal(1, clone.UserAdded.ReceivesNotification);
         }
 
         [Fact]

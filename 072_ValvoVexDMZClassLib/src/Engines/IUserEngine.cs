@@ -20,7 +20,7 @@ namespace ValvoVex.DMZ.ClassLib
         bool UserAddClone(ref string cloneUserId, ref string loginName, ref string newUserId, ref string realName,
             ref string password, ref string password2, ref string mustChangePassword, ref string email, ref string notes,
             string langCode, string homeFolderPath, bool keepClonedDefaultFolder, bool leaveLogDirInPlace,
-            int receivesNotification, int homeFolderOption, ref string reserved, ref string reserved2, string sendAsUser);
+            int promptIfRealNameExists, int homeFolderOption, ref string reserved, ref string reserved2, string sendAsUser);
 
         SILUser UserGetDetails(string userId, bool checkPermission, bool reserved);
 

@@ -220,7 +220,7 @@ namespace ValvoVex.DMZ.ClassLib
         public bool UserAddClone(ref string cloneUserId, ref string loginName, ref string newUserId, ref string realName,
             ref string password, ref string password2, ref string mustChangePassword, ref string email, ref string notes,
             string langCode, string homeFolderPath, bool keepClonedDefaultFolder, bool leaveLogDirInPlace,
-            int receivesNotification, int homeFolderOption, ref string reserved, ref string reserved2, string sendAsUser)
+            int promptIfRealNameExists, int homeFolderOption, ref string reserved, ref string reserved2, string sendAsUser)
         {
             Engine.ClearError();
             SILUser source = UserGetDetails(cloneUserId, true, false);
@@ -229,8 +229,8 @@ namespace ValvoVex.DMZ.ClassLib
             string groups = string.Empty, parent = cloneUserId, auth = source.AuthMethod.ToString(CultureInfo.InvariantCulture), sendPass = string.Empty, s1 = string.Empty, s2 = string.Empty;
             bool skip = false, ext = false, bypass = false;
             if (!UserAdd(loginName, ref newUserId, password, password2, mustChangePassword, source.OrgID, realName, email,
-                    receivesNotification.ToString(CultureInfo.InvariantCulture), (int)source.Permission, notes, langCode, homeFolderPath,
-                    ref groups, ref parent, ref auth, ref skip, ref sendPass, ref ext, ref bypass, 0, homeFolderOption, ref s1, ref s2, sendAsUser))
+                    source.ReceivesNotification.ToString(CultureInfo.InvariantCulture), (int)source.Permission, notes, langCode, homeFolderPath,
+                    ref groups, ref parent, ref auth, ref skip, ref sendPass, ref ext, ref bypass, promptIfRealNameExists, homeFolderOption, ref s1, ref s2, sendAsUser))
                 return false;
             // The clone joins the groups of the user it is cloned from.
             DataTable t = Rows("SELECT GroupID FROM groupuser WHERE Username=@u", P("@u", cloneUserId));
