@@ -109,6 +109,15 @@ namespace ValvoVex.DMZ.Application.Tests
             Assert.True(info.IsSuccessful, info.Error?.Description);
             Assert.Equal(2, info.OrgInfo.UsersCount);
             Assert.False(handler.Handle(new OrgInfoRequest(s.OrgId + 1000, true)).IsSuccessful);
+
+            // The organization's language is its default one (not the list of those allowed) and its security banner is read;
+            // the public info (before sign-on) carries them with the contact and password-request details.
+            Assert.True(s.Globs.objWrap.DoUpdateQuery("UPDATE institutions SET LangOrgDefault='de-DE', LangsOrgAllowed='en-US,de-DE', SecurityBanner='Authorized use only', " +
+                "TechName='Help desk', AllowPassChangeRequests=1 WHERE ID=@i", new Dictionary<string, object> { { "@i", s.OrgId } }));
+            info = handler.Handle(new OrgInfoRequest(s.OrgId, true));
+            Assert.Equal(new[] { "de-DE", "Authorized use only" }, new[] { info.OrgInfo.Language, info.OrgInfo.SecurityBanner });
+            var pub = new Organization.GetPublicOrgInfoHandler(s.Engine.orgEngine).Handle(new Contracts.Org.OrgRequest(s.OrgId.ToString())).OrgInfo;
+            Assert.Equal(new[] { "de-DE", "Authorized use only", "Help desk", "True" }, new[] { pub.Language, pub.SecurityBanner, pub.TechName, pub.AllowPassChangeRequests.ToString() });
         }
     }
 }

@@ -68,7 +68,8 @@ namespace ValvoVex.DMZ.ClassLib
                 ShortName = S(r, "ShortName"),
                 BaseURL = S(r, "BaseURL"),
                 AllowPassChangeRequests = I(r, "AllowPassChangeRequests") != 0,
-                Language = S(r, "LangsOrgAllowed"),
+                Language = S(r, "LangOrgDefault"),
+                SecurityBanner = S(r, "SecurityBanner"),
             };
             if (all)
             {
@@ -108,10 +109,11 @@ namespace ValvoVex.DMZ.ClassLib
         public ValvoVex.DMZ.Application.Contracts.Org.OrgInfoDto InstGetInstPublicInfo(string orgId, string reserved)
         {
             Engine.ClearError();
-            DataRow r = Row("SELECT ID, Name, LangsOrgAllowed FROM institutions WHERE ID=@i", P("@i", orgId ?? string.Empty));
+            DataRow r = Row("SELECT ID, Name, LangOrgDefault, SecurityBanner, TechName, TechPhone, TechEmail, AllowPassChangeRequests, BaseURL FROM institutions WHERE ID=@i", P("@i", orgId ?? string.Empty));
             if (r == null)
                 return null;
-            return new ValvoVex.DMZ.Application.Contracts.Org.OrgInfoDto { Id = S(r, "ID"), Name = S(r, "Name"), Language = S(r, "LangsOrgAllowed") };
+            return new ValvoVex.DMZ.Application.Contracts.Org.OrgInfoDto { Id = S(r, "ID"), Name = S(r, "Name"), Language = S(r, "LangOrgDefault"), SecurityBanner = S(r, "SecurityBanner"),
+                TechName = S(r, "TechName"), TechPhone = S(r, "TechPhone"), TechEmail = S(r, "TechEmail"), AllowPassChangeRequests = I(r, "AllowPassChangeRequests") != 0, BaseURL = S(r, "BaseURL") };
         }
 
         public List<OrgInfoDto> InstList(ref OutCollectionInfo collectionInfo, int pageNum, int perPage, string sortBy, bool sortAscending)
