@@ -148,6 +148,13 @@ namespace ValvoVex.DMZ.Application.Tests
             Assert.True(added.IsSuccessful, added.Error?.Description);
             Assert.Equal(s.UserId, added.Users.Single().ID);
 
+            // The user's groups carry the user's relationship to each: a member of Sales, an administrator of Support.
+            var support = new GroupAddHandler(s.Engine.userGroupEngine, s.Engine).Handle(new GroupAddRequest { Name = "Support" });
+            Assert.True(s.Engine.userEngine.UserGroupMemberAdd(support.Group.ID.ToString(), s.UserId) && s.Engine.userGroupEngine.UserGroupMemberMakeAdmin(support.Group.ID.ToString(), s.UserId), s.Engine.ErrorDescription);
+            var groups = new GetUserGroupsHandler(s.Engine.userEngine, s.Engine).Handle(new UserGroupsRequest { Id = s.UserId });
+            Assert.True(groups.IsSuccessful, groups.Error?.Description);
+            Assert.Equal(new[] { GroupUserRelationshipEnum.Member, GroupUserRelationshipEnum.GroupAdmin }, groups.Groups.Select(g => g.Relationship).ToArray());
+
             s.As(s.UserId);
             var refused = new GroupAddHandler(s.Engine.userGroupEngine, s.Engine).Handle(new GroupAddRequest { Name = "Mine" });
             Assert.False(refused.IsSuccessful);

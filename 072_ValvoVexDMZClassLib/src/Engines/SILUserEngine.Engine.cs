@@ -186,9 +186,15 @@ namespace ValvoVex.DMZ.ClassLib
             Engine.ClearError();
             if (UserGetDetails(userId, true, false) == null)
                 return null;
-            DataTable t = Page("SELECT groups.*", "FROM groups INNER JOIN groupuser ON groupuser.GroupID=groups.ID WHERE groupuser.Username=@u",
+            DataTable t = Page("SELECT groups.*, groupuser.Relationship", "FROM groups INNER JOIN groupuser ON groupuser.GroupID=groups.ID WHERE groupuser.Username=@u",
                 P("@u", userId), ref collectionInfo, pageNum, perPage, "groups.Name", true);
-            return t?.Rows.Cast<DataRow>().Select(SILUserGroupEngine.GroupFromRow).ToList();
+            // The user's relationship to each group (groupuser.Relationship: a group administrator, else a member).
+            return t?.Rows.Cast<DataRow>().Select(r =>
+            {
+                GroupDto g = SILUserGroupEngine.GroupFromRow(r);
+                g.Relationship = I(r, "Relationship") >= SILUserGroupEngine.RelationshipGroupAdmin ? GroupUserRelationshipEnum.GroupAdmin : GroupUserRelationshipEnum.Member;
+                return g;
+            }).ToList();
         }
 
         public bool UserGroupMemberAdd(string groupId, string userId)
