@@ -81,10 +81,13 @@ Public Class ArchiveMessagesTests
         Dim org As Integer, msgFolder As String = Nothing, pkgFolder As String = Nothing, ids As List(Of String) = Nothing
         Dim g = SetUp(org, msgFolder, pkgFolder, ids)
         Dim fs = g.FileSystemFactory.Create()
+        ' No Packages folder yet: the program adds it (parent "0", the top of the organization).
+        g.objWrap.DoUpdateQuery("DELETE FROM folders WHERE ID=" & pkgFolder)
         Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-archivemessages")
         Dim output = RunInProcess(workDir)
 
         Assert.True(File.Exists(Path.Combine(workDir, "ArchiveMessages.ok")), output)
+        pkgFolder = g.objWrap.GetValue("SELECT ID FROM folders WHERE InstID=" & org & " AND FolderType=10 AND Name='Packages'", "ID")
         Assert.Equal(ids(2), g.objWrap.GetValue("SELECT GROUP_CONCAT(ID) FROM files WHERE FolderID=" & msgFolder, "GROUP_CONCAT(ID)"))
         Dim zipId = g.objWrap.GetValue("SELECT ID FROM files WHERE FolderID=" & pkgFolder & " AND OriginalFilename LIKE 'PckgArch_%.zip'", "ID")
         Dim zipBytes = Encryption.DecryptFromFile(New DataFilePath(org, CInt(pkgFolder), zipId), fs)

@@ -186,6 +186,9 @@ namespace ValvoVex.DMZ.ClassLib
             }
             if (!int.TryParse(parentId, out int parent))
                 parent = parentIdNumber;
+            // Parent "0" (039 ArchiveMessages' Packages folder) is the top of the organization: its root folder.
+            if (parent == 0)
+                int.TryParse(FolderAddRoot(), out parent);
             SILFolder parentFolder = Visible(parent);
             if (parentFolder == null)
                 return 0;
