@@ -570,14 +570,16 @@ namespace ValvoVex.DMZ.ClassLib
                         new Dictionary<string, object> { { "@i", instId }, { "@g", groupId.Trim() }, { "@u", username } }))
                     m_engine.SetError(1008, "Unable to add user " + myLoginName + " to group " + groupId + ": " + wrap.LastError);
             // The user's home folder (043 "/Home/[USERNAME]", 058/061 "/Home/<login>", 068 the organization's
-            // default): added with its missing parents in the current organization, owned by the user.
+            // default): added with its missing parents in the current organization, owned by the user, with
+            // the organization's HomeFolderRelationship rights (as 061 sets them before adding users; unset: full rights).
             if (!string.IsNullOrEmpty(homeFolderPath) && instId == m_globs.objUser.InstID)
             {
                 List<string> ids = null, paths = null;
+                long.TryParse(m_globs.objUser.Inst["HomeFolderRelationship"], out long rights);
                 int home = m_engine.folderEngine.FolderAddByPath(UserGetHomeFolderPathTemplate(myLoginName, username, realName, homeFolderPath), false, 0, ref ids, ref paths, false, false);
                 if (home == 0 || !wrap.DoUpdateQuery("UPDATE folders SET Owner=@u WHERE ID=@f; UPDATE users SET HomeFolder=@f WHERE Username=@u; " +
                         "INSERT INTO folderuser (InstID, FolderID, Username, GroupID, Relationship, Permission) VALUES (@i, @f, @u, 0, @r, 0)",
-                        new Dictionary<string, object> { { "@u", username }, { "@f", home }, { "@i", instId }, { "@r", SILFolderEngine.FullRights } }))
+                        new Dictionary<string, object> { { "@u", username }, { "@f", home }, { "@i", instId }, { "@r", rights > 0 ? rights : SILFolderEngine.FullRights } }))
                     m_engine.SetError(1009, "Unable to add the home folder " + homeFolderPath + " of user " + myLoginName + ": " + (home == 0 ? m_engine.ErrorDescription : wrap.LastError));
                 else
                     m_engine.folderEngine.RebuildFolderPerms(home);

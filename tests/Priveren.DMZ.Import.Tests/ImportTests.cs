@@ -148,8 +148,10 @@ namespace Priveren.DMZ.Import.Tests
             string ann = (string)Scalar("SELECT Username FROM users WHERE InstID=@0 AND LoginName=@1", org, "ann" + m_tag);
             string tom = (string)Scalar("SELECT Username FROM users WHERE InstID=@0 AND LoginName=@1", org, "tom" + m_tag);
             Assert.Equal("suspended", Scalar("SELECT Status FROM users WHERE Username=@0", tom));
-            // Each user gets the home folder the import names (/Home/<login>), owned by the user.
+            // Each user gets the home folder the import names (/Home/<login>), owned by the user, with the
+            // home folder rights the import gives the organization (15728645).
             Assert.Equal("/Home/ann" + m_tag, Scalar("SELECT folders.FolderPath FROM users JOIN folders ON folders.ID=users.HomeFolder AND folders.Owner=users.Username WHERE users.Username=@0", ann));
+            Assert.Equal(15728645L, Convert.ToInt64(Scalar("SELECT folderuser.Relationship FROM users JOIN folderuser ON folderuser.FolderID=users.HomeFolder AND folderuser.Username=users.Username WHERE users.Username=@0", ann)));
             long sales = Convert.ToInt64(Scalar("SELECT ID FROM groups WHERE InstID=@0 AND Name='Sales'", org));
             Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM groupuser WHERE GroupID=@0 AND Username=@1", sales, ann)));
             long drop = Convert.ToInt64(Scalar("SELECT ID FROM folders WHERE InstID=@0 AND Name=@1", org, "Drop" + m_tag));
