@@ -149,7 +149,7 @@ namespace ValvoVex.DMZ.ClassLib
     /// <summary>Which rights a folder's user list asks for.</summary>
     public enum PermissionSet
     {
-        /// <summary>Every user with a folderperms row on the folder.</summary>
+        /// <summary>Every user with rights on the folder.</summary>
         All = 0,
     }
 

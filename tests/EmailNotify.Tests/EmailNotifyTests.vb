@@ -23,7 +23,7 @@ Public Class EmailNotifyTests
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
             For Each t In {"institutions WHERE ID=7010", "users WHERE InstID=7010", "folders WHERE InstID=7010", "files WHERE InstID=7010", "newfiles WHERE InstID=7010",
-                           "folderperms WHERE ID IN (7010001,7010002)", "foldernotifstamps WHERE InstID=7010", "log WHERE InstID=7010"}
+                           "folderuser WHERE InstID=7010", "foldernotifstamps WHERE InstID=7010", "log WHERE InstID=7010"}
                 Exec(conn, "DELETE FROM " & t)
             Next
             Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,EmailNoteFlags) VALUES (7010,'Notify org','http://localhost/','Regards',0)")
@@ -39,7 +39,7 @@ Public Class EmailNotifyTests
                  "(7010101,7010,7010001,'report.pdf',1234567,TIMESTAMPADD(MINUTE,-10,NOW()),'en010up',0,1,1,0)," &
                  "(7010102,7010,7010002,'dropped.txt',42,TIMESTAMPADD(MINUTE,-10,NOW()),'en010up',0,1,1,16)")
             Exec(conn, "INSERT INTO newfiles (InstID,FolderID,FileID,Username) VALUES (7010,7010001,7010101,'en010rcp'),(7010,7010001,7010101,'en010off')")
-            Exec(conn, "INSERT INTO folderperms (ID,Username,FolderPath,Permission) VALUES (7010001,'en010rcp','/Shared',1),(7010001,'en010up','/Shared',1),(7010001,'en010off','/Shared',1),(7010002,'en010up','/Drop',1)")
+            Exec(conn, "INSERT INTO folderuser (InstID,FolderID,Username,GroupID,Relationship) VALUES (7010,7010001,'en010rcp',0,1),(7010,7010001,'en010up',0,1),(7010,7010001,'en010off',0,1),(7010,7010002,'en010up',0,1)")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-emailnotify")
             Dim output = TestProgram.RunInFreshFolder(workDir, "EmailNotify.exe")

@@ -29,4 +29,37 @@ Public Class TableCleanupTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TableCleanup_DropsTheFolderRightsCache_WhichActingAsTheUserBuildsAgain_AndFolderUsersComeFromTheEntries()
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            For Each t In {"institutions WHERE ID=7024", "users WHERE Username='tc024fp'", "folders WHERE ID=7024001", "folderuser WHERE InstID=7024", "groupuser WHERE InstID=7024", "folderperms WHERE Username='tc024fp'", "folderperminfo WHERE Username='tc024fp'"}
+                Exec(conn, "DELETE FROM " & t)
+            Next
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig) VALUES (7024,'TableCleanup org','','')")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Permission,Status,Deleted,PassHistory) VALUES ('tc024fp','fp',7024,'Folder User',10,'active',0,'')")
+            Exec(conn, "INSERT INTO folders (ID,InstID,ParentID,Name,FolderPath,FolderType,Owner) VALUES (7024001,7024,0,'Shared','/Shared',4,'')")
+            ' Read rights (1) as the user's own entry, list files (bit 22) through its group's.
+            Exec(conn, "INSERT INTO folderuser (InstID,FolderID,Username,GroupID,Relationship) VALUES (7024,7024001,'tc024fp',0,1),(7024,7024001,'',7024,4194304)")
+            Exec(conn, "INSERT INTO groupuser (InstID,GroupID,Username) VALUES (7024,7024,'tc024fp')")
+            Exec(conn, "INSERT INTO folderperms (ID,Username,FolderPath,Permission) VALUES (7024001,'tc024fp','/Shared',4194305)")
+
+            Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-tablecleanup")
+            Dim output = TestProgram.RunInFreshFolder(workDir, "TableCleanup.exe")
+            Assert.True(File.Exists(Path.Combine(workDir, "TableCleanup.ok")), output)
+            Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM folderperms WHERE Username='tc024fp'")))
+
+            Dim g As New ValvoVex.DMZ.ClassLib.SILGlobals("TableCleanupTests")
+            g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+            g.InitVariables(False)
+            g.objUser.ActAsAutomation(7024)
+            Dim users = g.objEngine.folderEngine.FolderGetUsersWithPermission(ValvoVex.DMZ.ClassLib.SILFolder.FromID(g.objWrap, "7024001"), ValvoVex.DMZ.ClassLib.PermissionSet.All)
+            Assert.Equal({"tc024fp /Shared"}, users.Select(Function(u) u("Username") & " " & u("FolderPath")).ToArray())
+            Assert.True(g.objUser.ActAsUser("tc024fp"))
+            Assert.Equal(4194305L, g.objEngine.folderEngine.FolderGetDetails(7024001).Relationship)
+            Assert.Equal(0L, CLng(Exec(conn, "SELECT ClearFolderPerms FROM folderperminfo WHERE Username='tc024fp'")))
+            g.CleanupVariables()
+        End Using
+    End Sub
+
 End Class

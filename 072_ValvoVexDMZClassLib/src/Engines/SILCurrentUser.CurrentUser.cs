@@ -50,7 +50,8 @@ namespace ValvoVex.DMZ.ClassLib
 
         /// <summary>
         /// Signs the user with this ID on as the current user (its organization, permission and
-        /// names from the users table). False when there is no such active user.
+        /// names from the users table), its folder rights (folderperms) rebuilt when 024 TableCleanup dropped
+        /// them. False when there is no such active user.
         /// </summary>
         public bool ActAsUser(string userId)
         {
@@ -68,6 +69,7 @@ namespace ValvoVex.DMZ.ClassLib
             Status = u.Status;
             LoadInst(u.OrgID);
             OrgID = u.OrgID;
+            m_globs.objEngine?.folderEngine.RebuildUserFolderPerms(Username, InstID);
             return true;
         }
 

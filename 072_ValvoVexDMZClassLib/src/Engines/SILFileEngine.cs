@@ -300,7 +300,7 @@ namespace ValvoVex.DMZ.ClassLib
             SILUser other = Engine.userEngine.UserGetDetails(userId, false, false);
             if (other == null)
                 return null;
-            bool mayList = Count("SELECT COUNT(*) FROM folderperms WHERE ID=@f AND Username=@u AND (Permission & " + (1L << 22) + ")<>0",
+            bool mayList = Count("SELECT COUNT(*) FROM " + SILFolderEngine.EntryRights("@f") + " WHERE Username=@u AND (Permission & " + (1L << 22) + ")<>0",
                                P("@f", I(r, "FolderID"), "@u", userId)) > 0 || (int)other.Permission >= (int)UserPermissionType.Admin && other.OrgID == I(r, "InstID");
             if (!mayList)
             {
@@ -334,7 +334,7 @@ namespace ValvoVex.DMZ.ClassLib
                 return null;
             string sort = "users." + SortColumn(sortBy, "LoginName", "LoginName", "RealName", "Email");
             DataTable t = Page("SELECT users.*, (SELECT COUNT(*) FROM newfiles WHERE newfiles.FileID=@file AND newfiles.Username=users.Username) AS IsNew",
-                "FROM users INNER JOIN folderperms ON folderperms.Username=users.Username WHERE folderperms.ID=@folder AND users.Deleted=0",
+                "FROM users INNER JOIN " + SILFolderEngine.EntryRights("@folder") + " ON folderperms.Username=users.Username WHERE users.Deleted=0",
                 P("@file", L(file, "ID"), "@folder", I(file, "FolderID")), ref collectionInfo, pageNum, perPage, sort, sortAscending);
             return t?.Rows.Cast<DataRow>().Select(r => new FileIsNewForUserDto { IsNew = I(r, "IsNew") != 0, User = SILUser.FromRow(r) }).ToList();
         }

@@ -17,8 +17,9 @@ namespace ValvoVex.DMZ.ClassLib
     /// <summary>
     /// Folder operations of the request handlers. Who may do what in a folder is kept in two
     /// tables: folderuser holds the access entries (a user or a group and its relationship bits),
-    /// folderperms the rights each user ends up with (one row per folder and user), which every
-    /// listing joins.
+    /// folderperms the rights each user ends up with (one row per folder and user), a cache of the
+    /// users acting now (folderperminfo; 024 TableCleanup drops the others') that the current user's
+    /// listings join.
     /// </summary>
     public partial class SILFolderEngine : SILSubEngine, IFolderEngine
     {
@@ -246,7 +247,41 @@ namespace ValvoVex.DMZ.ClassLib
             foreach (var kv in rights)
                 Exec("INSERT INTO folderperms (ID, Username, FolderPath, Permission, Entry) VALUES (@f, @u, @path, @perm, @e)",
                     P("@f", folderId, "@u", kv.Key, "@path", S(f, "FolderPath"), "@perm", kv.Value, "@e", 0));
+            // folderperms is a per-user cache that 024 TableCleanup empties for users without a folderperminfo
+            // row: such users get one, marked to be rebuilt whole when they next act (RebuildUserFolderPerms).
+            Exec("INSERT INTO folderperminfo (InstID, Username, EntryType, ClearFolderPerms) SELECT DISTINCT users.InstID, users.Username, @t, 1 FROM folderperms " +
+                 "INNER JOIN users ON users.Username=folderperms.Username LEFT JOIN folderperminfo ON folderperminfo.Username=folderperms.Username " +
+                 "WHERE folderperms.ID=@f AND folderperminfo.Username IS NULL", P("@f", folderId, "@t", (int)EntryType.User));
         }
+
+        /// <summary>
+        /// Writes the user's folderperms rows again from the access entries (the user's own and those of
+        /// the groups it belongs to) when it has no folderperminfo row (024 TableCleanup dropped its cache)
+        /// or the row is marked ClearFolderPerms, and marks its cache current.
+        /// </summary>
+        internal void RebuildUserFolderPerms(string username, int instId)
+        {
+            DataRow info = Row("SELECT ClearFolderPerms FROM folderperminfo WHERE Username=@u AND EntryType=@t", P("@u", username, "@t", (int)EntryType.User));
+            if (info != null && I(info, "ClearFolderPerms") == 0)
+                return;
+            Exec("DELETE FROM folderperms WHERE Username=@u", P("@u", username));
+            Exec("INSERT INTO folderperms (ID, Username, FolderPath, Permission, Entry) SELECT folders.ID, @u, folders.FolderPath, BIT_OR(folderuser.Relationship), 0 " +
+                 "FROM folderuser INNER JOIN folders ON folders.ID=folderuser.FolderID WHERE (folderuser.GroupID=0 AND folderuser.Username=@u) OR " +
+                 "(folderuser.GroupID<>0 AND folderuser.GroupID IN (SELECT GroupID FROM groupuser WHERE Username=@u)) GROUP BY folders.ID, folders.FolderPath", P("@u", username));
+            if (info == null)
+                Exec("INSERT INTO folderperminfo (InstID, Username, EntryType, ClearFolderPerms) VALUES (@i, @u, @t, 0)", P("@i", instId, "@u", username, "@t", (int)EntryType.User));
+            else
+                Exec("UPDATE folderperminfo SET ClearFolderPerms=0, RemoveStamp=NULL WHERE Username=@u AND EntryType=@t", P("@u", username, "@t", (int)EntryType.User));
+        }
+
+        /// <summary>
+        /// The rights every user has on the folder of the parameter, from its access entries (group entries
+        /// for each member) as RebuildFolderPerms writes them, as a table named folderperms (ID, Username,
+        /// Permission): folderperms itself holds only the rights of users acting now.
+        /// </summary>
+        internal static string EntryRights(string folderParam) =>
+            "(SELECT folderuser.FolderID AS ID, IF(folderuser.GroupID<>0, groupuser.Username, folderuser.Username) AS Username, BIT_OR(folderuser.Relationship) AS Permission " +
+            "FROM folderuser LEFT JOIN groupuser ON folderuser.GroupID<>0 AND groupuser.GroupID=folderuser.GroupID WHERE folderuser.FolderID=" + folderParam + " GROUP BY 1, 2) AS folderperms";
 
         private List<int> SubtreeIds(int folderId)
         {
@@ -796,14 +831,14 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
-        /// The users with rights on the folder (folderperms), each with Username, RealName and the
+        /// The users with rights on the folder (from its access entries), each with Username, RealName and the
         /// FolderPath by which the user reaches it; null when the folder is unknown.
         /// </summary>
         public List<SILDictionary<string, string>> FolderGetUsersWithPermission(SILFolder folder, PermissionSet permissions)
         {
             if (folder == null)
                 return null;
-            DataTable t = Rows("SELECT folderperms.Username, folderperms.FolderPath, users.RealName FROM folderperms " +
+            DataTable t = Rows("SELECT folderperms.Username, users.RealName FROM " + EntryRights("@f") + " " +
                 "INNER JOIN users ON users.Username=folderperms.Username WHERE folderperms.ID=@f AND users.Deleted=0", P("@f", folder.ID));
             return t?.Rows.Cast<DataRow>().Select(r => new SILDictionary<string, string>(string.Empty)
             {

@@ -21,8 +21,8 @@ namespace ValvoVex.DMZ.ClassLib
             if (isPrimary && SILUtility.isValidEmail(posterEmail) && (subject ?? string.Empty).Length + (message ?? string.Empty).Length > 0)
                 if (Globs.objUtility.SendEmail(string.Empty, posterEmail, from, subject, message) != 40)
                     Globs.objDebug.Log(30, "FolderSendImmediateNewWebPostNotes: reply to " + posterEmail + " was not sent");
-            DataTable users = Rows("SELECT DISTINCT users.Email FROM folderperms INNER JOIN users ON users.Username=folderperms.Username " +
-                "WHERE folderperms.ID=@f AND users.Deleted=0 AND users.Email<>''", P("@f", folderId ?? string.Empty));
+            DataTable users = Rows("SELECT DISTINCT users.Email FROM " + EntryRights("@f") + " INNER JOIN users ON users.Username=folderperms.Username " +
+                "WHERE users.Deleted=0 AND users.Email<>''", P("@f", folderId ?? string.Empty));
             string path = Value("SELECT FolderPath FROM folders WHERE ID=@f", P("@f", folderId ?? string.Empty));
             foreach (string email in users?.Rows.Cast<DataRow>().Select(r => S(r, "Email")) ?? Enumerable.Empty<string>())
                 Globs.objUtility.SendEmail(string.Empty, email, from, "New web post in " + path,
