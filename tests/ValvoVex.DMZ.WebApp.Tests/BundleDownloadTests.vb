@@ -14,9 +14,7 @@ Public Class BundleDownloadTests
         For i = 0 To fields.Length - 1 Step 2
             buffer &= ValvoVex.DMZ.ClassLib.SILUtility.MakeTag(fields(i), ValvoVex.DMZ.ClassLib.SILUtility.XHTMLClean(fields(i + 1), True))
         Next
-        Dim g As New ValvoVex.DMZ.ClassLib.SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Try
             Assert.True(g.objUser.ActAsUser(m_data.UserId))
             Dim id = ""

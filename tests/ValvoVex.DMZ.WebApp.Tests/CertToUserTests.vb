@@ -57,9 +57,7 @@ Public Class CertToUserTests
     End Sub
 
     Private Shared Sub Db(ParamArray sql As String())
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Try
             For Each s In sql
                 Assert.True(g.objWrap.DoUpdateQuery(s, Nothing), g.objWrap.LastError)
@@ -86,20 +84,17 @@ Public Class CertToUserTests
         Assert.Equal(0, page.ErrorCode)
     End Sub
 
-    ' The backup server is searched when the primary cannot be reached (a closed loopback port);
-    ' with neither reachable no user is found and the engine says why.
+    ' The backup server is searched when the primary cannot be searched (it refuses the bind);
+    ' with none that can be searched no user is found and the engine says why.
     <Fact>
     Public Sub FindLDAPUser_AsksTheBackupServer_WhenThePrimaryIsDown()
         AddDirectoryUser()
         Dim cert As New X509Certificate2(Convert.FromBase64String(CertDer))
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Try
-            Dim closed = "ldap://127.0.0.1:1/ou=people,dc=vvtest,dc=local"
-            Assert.Equal("CertUser", g.objEngine.FindLDAPUserWithCertAndBackupServer(0, closed, Admin, "secret", Directory, Admin, "secret",
+            Assert.Equal("CertUser", g.objEngine.FindLDAPUserWithCertAndBackupServer(0, Directory, Admin, "wrong", Directory, Admin, "secret",
                 "person", "uid", "userCertificate", 0, "cn", cert, False))
-            Assert.Equal("", g.objEngine.FindLDAPUserWithCertAndBackupServer(0, closed, Admin, "secret", "", "", "",
+            Assert.Equal("", g.objEngine.FindLDAPUserWithCertAndBackupServer(0, Directory, Admin, "wrong", "", "", "",
                 "person", "uid", "userCertificate", 0, "cn", cert, False))
             Assert.Equal(3203, g.objEngine.ErrorCode)
         Finally

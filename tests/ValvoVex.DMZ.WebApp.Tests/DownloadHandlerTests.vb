@@ -78,9 +78,7 @@ Public Class DownloadHandlerTests
         Dim zip = Download("Arg01=file" & fileId & ",file" & Upload("more.txt", content) & "&Arg02=" & m_data.FolderId & "&Arg03=" & downloadId & "&OrgID=" & m_data.OrgId)
         Dim bytes = zip.ReplyBody.ToArray()
         Assert.Equal("PK", Encoding.ASCII.GetString(bytes, 0, 2))
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Using md5 As MD5 = MD5.Create()
             Assert.Equal(String.Concat(md5.ComputeHash(bytes).Select(Function(b) b.ToString("x2"))),
                          g.objWrap.GetValue("SELECT DownloadHash FROM downloadhash WHERE DownloadID='" & downloadId & "'", "DownloadHash").ToLowerInvariant())

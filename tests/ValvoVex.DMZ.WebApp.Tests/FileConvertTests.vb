@@ -12,9 +12,7 @@ Public Class FileConvertTests
     Public Sub AWebPost_CopiedAsCsv_AndMovedAsXml()
         Dim name = "post" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim buffer = "<name>Ann</name><city>Bern</city>"
-        Dim g As New ValvoVex.DMZ.ClassLib.SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Dim id = ""
         Assert.True(g.objUser.ActAsUser(m_data.UserId))
         Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(m_data.FolderId, "", "", "5", "4", name, buffer.Length, "", "", buffer, id, False, False))

@@ -74,11 +74,17 @@ Friend Module MachinePayload
         Return doc
     End Function
 
-    ' A value of the server database, or a change to it (the test's own SQL).
-    Public Function Db(sql As String) As String
-        Dim g As New ValvoVex.DMZ.ClassLib.SILGlobals("WebAppTests")
+    ''' <summary>The test's own globals on the server database, as a tool makes them.</summary>
+    Public Function Globals() As SILGlobals
+        Dim g As New SILGlobals("WebAppTests")
         g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
         g.InitVariables(False)
+        Return g
+    End Function
+
+    ' A value of the server database, or a change to it (the test's own SQL).
+    Public Function Db(sql As String) As String
+        Dim g = MachinePayload.Globals()
         Try
             If sql.StartsWith("SELECT") Then Return g.objWrap.GetValue(sql, "V")
             Assert.True(g.objWrap.DoUpdateQuery(sql, Nothing))

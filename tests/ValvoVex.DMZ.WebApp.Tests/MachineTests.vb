@@ -33,9 +33,7 @@ Public Class SiteData
         ' The organization key of a new organization needs the crypto engine: the test's own call
         ' into the engine's stand-in moves it past its licence check.
         Assert.Equal(0, StandInSetLicensed(1))
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Assert.True(g.DBConnected())
         g.objUser.ActAsAutomation(0)
         Dim tag = Guid.NewGuid().ToString("N").Substring(0, 8)

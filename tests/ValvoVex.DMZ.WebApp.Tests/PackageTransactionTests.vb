@@ -57,9 +57,7 @@ Public Class PackageTransactionTests
 
     <Fact>
     Public Sub GuestPackages_SentToAnAddress_OpenedByItsAccessCode()
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Assert.True(g.objWrap.DoUpdateQuery("UPDATE institutions SET AllowSendToUnregRecip=1 WHERE ID=@i", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
         Dim guest = "guest-" & Guid.NewGuid().ToString("N").Substring(0, 6) & "@example.com"
         Dim started = DateTime.UtcNow.AddSeconds(-1)
@@ -103,9 +101,7 @@ Public Class PackageTransactionTests
 
     <Fact>
     Public Sub Packages_DeletedFromTheDraftsOfAUserSentAs()
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         g.objUser.ActAsAutomation(m_data.OrgId)
         Dim login = "owner" & Guid.NewGuid().ToString("N").Substring(0, 8), owner = "", s = "", b = False
         Assert.True(g.objEngine.userEngine.UserAdd(login, owner, SiteData.Password, SiteData.Password, "0", m_data.OrgId, "Owner", "", "0", 10, "", "", "", s, s, s, b, s, b, b, 0, 0, s, s),
@@ -157,9 +153,7 @@ Public Class HostPermitTransactionTests
     Public Sub Organization_MessageOfTheDayAndSecurityBanner()
         Dim t As New PackageTransactionTests(m_data)
         Assert.Equal("True", t.Machine("instchangemotd", CStr(m_data.OrgId), "Backup tonight").SelectSingleNode("//Payload").InnerText)
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Assert.Equal("Backup tonight", g.objWrap.GetValue("SELECT MOTD FROM institutions WHERE ID=" & m_data.OrgId, "MOTD"))
         Assert.True(g.objWrap.DoUpdateQuery("UPDATE institutions SET SecurityBanner=@b WHERE ID=@i", New Dictionary(Of String, Object) From {{"@b", "Authorized use only"}, {"@i", m_data.OrgId}}))
         g.CleanupVariables()
@@ -174,9 +168,7 @@ Public Class HostPermitTransactionTests
         Assert.Equal("True", t.Machine("instchangesettings", "TechName", "Ops desk", "PassLength", "12", "", "").SelectSingleNode("//Payload").InnerText)
         ' An unknown name, or a user limit, changes nothing.
         Assert.Equal("False", t.Machine("instchangesettings", "TechName", "x", "MaxTotalUsers", "9999", "", "").SelectSingleNode("//Payload").InnerText)
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Assert.Equal("Ops desk|12", g.objWrap.GetValue("SELECT CONCAT(TechName, '|', PassLength) AS V FROM institutions WHERE ID=" & m_data.OrgId, "V"))
         g.CleanupVariables()
     End Sub

@@ -59,9 +59,7 @@ Public Class SdkPayloadTests
 
     <Fact>
     Public Sub OrgGetSAMLInfo_GivesTheIdentityProviderWithItsSignonService()
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         Dim entity = "https://idp.example.com/" & Guid.NewGuid().ToString("N")
         Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO fedidps (InstID, Name, IdPID) VALUES (@i, 'Test IdP', @e)", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}, {"@e", entity}}))
         Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO fedidpendpoints (IdPID, Binding, Location, ServiceType) SELECT ID, 'urn:oasis:names:tc:SAML:2.0:bindings:HTTP-POST', 'https://idp.example.com/sso', 'SingleSignOnService' FROM fedidps WHERE IdPID=@e",

@@ -55,9 +55,7 @@ Public Class UserGroupTransactionTests
         Assert.Equal("True", Payload(Machine("useraddaddrbookentry", m_data.Login, "group:" & m_data.GroupName, "1")))
         Assert.Equal(m_data.GroupName, Machine("useraddressbooklist", m_data.Login).SelectSingleNode("//Payload/AddressBook/Group/Name").InnerText)
         ' The address books report (030) finds the entry the transaction wrote, the group's members addressable ("1" above).
-        Dim g As New SILGlobals("WebAppTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
+        Dim g = MachinePayload.Globals()
         g.objUser.ActAsAutomation(m_data.OrgId)
         Dim title = "Books " & m_data.GroupName
         Assert.True(g.objEngine.reportEngine.ReportAdd(ReportCategories.UserStatus, title, ReportTypes.UserStatusAddressBooks, ReportOutputFormats.CSV,
