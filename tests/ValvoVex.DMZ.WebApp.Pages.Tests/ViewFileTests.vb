@@ -29,6 +29,7 @@ Public Class ViewFileTests
         Assert.True(folderId > 0, g.objEngine.ErrorDescription)
         Dim fileId = ""
         Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "logo.png", 0, "", "", "PNG-CONTENT", fileId, False, False))
+        Assert.True(g.objEngine.fileEngine.FileCreateNewFileTokenForCurrentUser(fileId))
         g.CleanupVariables()
 
         Dim admin As New Browser()
@@ -36,6 +37,10 @@ Public Class ViewFileTests
         Dim type1 As String = Nothing
         Assert.Equal("PNG-CONTENT", Text.Encoding.UTF8.GetString(View(admin, "Arg01=" & fileId & "&Arg02=2", type1)))
         Assert.Equal("image/png", type1)
+        ' Seen: the file is no longer new to the administrator.
+        g.InitVariables(False)
+        Assert.Equal("0", CStr(g.objWrap.GetValue("SELECT COUNT(*) AS N FROM newfiles WHERE FileID=" & fileId, "N")))
+        g.CleanupVariables()
 
         ' An end user without rights in that folder sees the error page instead.
         Dim user As New Browser()

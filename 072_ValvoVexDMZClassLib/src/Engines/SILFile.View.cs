@@ -73,11 +73,11 @@ namespace ValvoVex.DMZ.ClassLib
             if (value2 == SILDBWrap.ERROR_VALUE) value2 = string.Empty;
         }
 
-        /// <summary>The one-time links of a new file the user has now seen are dropped (the given token of the file, or all of its tokens).</summary>
+        /// <summary>The file is no longer new to the user who has now seen it: the user's newfiles marks of the file (the given one, or all) are dropped.</summary>
         public void FileDeleteNewFileTokens(string fileId, string tokenId, string username)
         {
-            var p = new Dictionary<string, object> { { "@f", fileId ?? string.Empty }, { "@t", tokenId ?? string.Empty } };
-            m_globs.objWrap.DoUpdateQuery("DELETE FROM filetokens WHERE FileId=@f AND (@t='' OR ID=@t)", p);
+            var p = new Dictionary<string, object> { { "@f", fileId ?? string.Empty }, { "@t", tokenId ?? string.Empty }, { "@u", username ?? string.Empty } };
+            m_globs.objWrap.DoUpdateQuery("DELETE FROM newfiles WHERE FileID=@f AND Username=@u AND (@t='' OR ID=@t)", p);
         }
     }
 
