@@ -35,6 +35,20 @@ Public Class GuestAccessTests
         html = Page(guest, "Arg06=" & code)
         Assert.True(html.Contains("<h1 class=""subject"">" & subject & "</h1>"), html)
 
+        ' Removing one attachment of the answer keeps the others listed on the compose form.
+        g.InitVariables(False)
+        Assert.True(g.objUser.ActAsUser(m_data.AdminId))
+        Dim newId = 0, type = 50, parentNumber = 0, inherit = 0, path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot()
+        Dim b1 = True, b2 = False, b3 = False, b4 = False
+        Dim folderId = g.objEngine.folderEngine.FolderAdd("Attach " & m_data.Tag, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Dim a1 = "", a2 = ""
+        Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "first.txt", 0, "", "", "one", a1, False, False))
+        Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "second.txt", 0, "", "", "two", a2, False, False))
+        g.objWrap.DoUpdateQuery("UPDATE files SET UploadUsername='Guest' WHERE ID IN (" & a1 & "," & a2 & ")", Nothing)
+        g.CleanupVariables()
+        html = Page(guest, "transaction=secmsgpost&Arg05=removeattch&Opt06=" & a1 & "&Arg09=" & a1 & "," & a2)
+        Assert.True(html.Contains("<li>second.txt</li>") AndAlso Not html.Contains("<li>first.txt</li>"), html)
+
         Dim stranger As New Browser()
         html = Page(stranger, "transaction=msgpassword&Arg06=wrong" & code)
         Assert.DoesNotContain(subject, html)

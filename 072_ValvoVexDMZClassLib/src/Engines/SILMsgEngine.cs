@@ -329,7 +329,8 @@ namespace ValvoVex.DMZ.ClassLib
             return id.ToString(CultureInfo.InvariantCulture);
         }
 
-        public bool MsgRemoveAttachment(string attachmentId, ref string msgId)
+        /// <summary>Removes an attachment of the package being written and takes it out of the comma-separated attachment list (068 guestaccess removeattch passes its Arg09).</summary>
+        public bool MsgRemoveAttachment(string attachmentId, ref string attachments)
         {
             Engine.ClearError();
             DataRow r = Row("SELECT ID FROM files WHERE ID=@f AND UploadUsername=@me AND Deleted=0", P("@f", attachmentId ?? string.Empty, "@me", User.Username));
@@ -342,7 +343,7 @@ namespace ValvoVex.DMZ.ClassLib
             string sentIn = Value("SELECT msgattachments.MsgID FROM msgattachments INNER JOIN messages ON messages.ID=msgattachments.MsgID WHERE msgattachments.FileID=@f AND messages.Kind='sent'", P("@f", attachmentId));
             if (sentIn.Length > 0)
                 return Fail(ErrForbidden, "The attachment belongs to a sent package");
-            msgId = Value("SELECT MsgID FROM msgattachments WHERE FileID=@f", P("@f", attachmentId));
+            attachments = string.Join(",", (attachments ?? string.Empty).Split(',').Select(x => x.Trim()).Where(x => x.Length > 0 && x != attachmentId));
             return Exec("DELETE FROM msgattachments WHERE FileID=@f", P("@f", attachmentId)) && Exec("UPDATE files SET Deleted=1 WHERE ID=@f", P("@f", attachmentId));
         }
 
