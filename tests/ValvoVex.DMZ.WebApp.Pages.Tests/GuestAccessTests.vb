@@ -49,6 +49,15 @@ Public Class GuestAccessTests
         html = Page(guest, "transaction=secmsgpost&Arg05=removeattch&Opt06=" & a1 & "&Arg09=" & a1 & "," & a2)
         Assert.True(html.Contains("<li>second.txt</li>") AndAlso Not html.Contains("<li>first.txt</li>"), html)
 
+        ' A package that only denies reply-all may still be answered (to its sender).
+        g.InitVariables(False)
+        g.objWrap.DoUpdateQuery("UPDATE messages SET NoReply=1 WHERE ID=" & id, Nothing)
+        g.CleanupVariables()
+        Page(guest, "transaction=secmsgpost&Arg05=send&Arg01=Thanks&Arg04=Fine&Arg09=" & a2)
+        g.InitVariables(False)
+        Assert.Equal("1", CStr(g.objWrap.GetValue("SELECT COUNT(*) AS N FROM messages WHERE ParentID=" & id, "N")))
+        g.CleanupVariables()
+
         Dim stranger As New Browser()
         html = Page(stranger, "transaction=msgpassword&Arg06=wrong" & code)
         Assert.DoesNotContain(subject, html)

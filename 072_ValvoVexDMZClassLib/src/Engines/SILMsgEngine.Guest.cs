@@ -72,7 +72,7 @@ namespace ValvoVex.DMZ.ClassLib
                     Fail(ErrUserNotFound, "No package to answer");
                 return "0";
             }
-            if (I(orig, "NoReply") != 0)
+            if (I(orig, "NoReply") == (int)ValvoVex.DMZ.Application.Contracts.Packages.NoReplyEnum.DenyAllReplies)
             {
                 Fail(ErrForbidden, "The package may not be answered");
                 return "0";
