@@ -29,14 +29,6 @@ namespace ValvoVex.DMZ.ClassLib
                     "A web form was posted into " + path + " (file " + fileId.ToString(CultureInfo.InvariantCulture) + ").\r\n\r\n" + post);
         }
 
-        private string FromAddress()
-        {
-            string address = User.InstFormResponseEmail;
-            if (!SILUtility.isValidEmail(address))
-                address = RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
-            return address;
-        }
-
         /// <summary>Whether the folder has a banner image (images/FolderBanners/&lt;ID&gt;.* under the web root).</summary>
         public bool FolderBannerExists(int folderId) => FolderBannerPath(folderId) != string.Empty;
 

@@ -134,12 +134,12 @@ namespace ValvoVex.DMZ.ClassLib
             {
                 DataRow r = Row("SELECT Email, EmailFormat FROM users WHERE Username=@u AND Deleted=0 AND Status='active' AND ReceivesNotification>0 AND Email<>''", P("@u", u));
                 if (r != null)
-                    notes.Add(Tuple.Create(S(r, "Email"), I(r, "EmailFormat"), Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/human.aspx?Arg12=msgview&Arg06=" + Uri.EscapeDataString(msgId)));
+                    notes.Add(Tuple.Create(S(r, "Email"), I(r, "EmailFormat"), PackageUrl(msgId)));
             }
             foreach (string email in guests)
                 notes.Add(Tuple.Create(email, 0, Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/guestaccess.aspx?transaction=msgpassword&Arg06=" +
                     Uri.EscapeDataString(MsgGetGuestAccessCodeFromEmailMsgID(email, msgId))));
-            string fromAddress = SILUtility.isValidEmail(User.InstFormResponseEmail) ? User.InstFormResponseEmail : RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
+            string fromAddress = FromAddress();
             foreach (var note in notes)
             {
                 string text = NewPackageNote(subject, body, note.Item2, sender, note.Item3), textBody = string.Empty, none = string.Empty, errMsg = string.Empty;
@@ -405,8 +405,12 @@ namespace ValvoVex.DMZ.ClassLib
         public string MsgGetNewPackageNotification(string msgId, string subject, string parentId, SILMsgRecipientList toList, bool reserved,
             string body, int format, string sender)
         {
-            return NewPackageNote(subject, body, format, sender, Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/human.aspx?Arg12=msgview&Arg06=" + Uri.EscapeDataString(msgId ?? string.Empty));
+            return NewPackageNote(subject, body, format, sender, PackageUrl(msgId));
         }
+
+        /// <summary>Where a registered recipient reads the package (human.aspx msgview).</summary>
+        private string PackageUrl(string msgId) =>
+            Globs.objUtility.GetURLHuman(User.InstBaseURL) + "/human.aspx?Arg12=msgview&Arg06=" + Uri.EscapeDataString(msgId ?? string.Empty);
 
         /// <summary>The notification of a new package with the address the recipient reads it at.</summary>
         private string NewPackageNote(string subject, string body, int format, string sender, string url)

@@ -24,6 +24,15 @@ namespace ValvoVex.DMZ.ClassLib
 
         protected SILCurrentUser User => Globs.objUser;
 
+        /// <summary>The address the organization's mails come from: its form response address, else the registry's EmailAddrAutomation.</summary>
+        protected string FromAddress()
+        {
+            string address = User.InstFormResponseEmail;
+            if (!SILUtility.isValidEmail(address))
+                address = RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
+            return address;
+        }
+
         /// <summary>Sets the engine's last error and returns false.</summary>
         protected bool Fail(int code, string description)
         {
