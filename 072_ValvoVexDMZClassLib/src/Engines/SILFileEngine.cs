@@ -139,8 +139,11 @@ namespace ValvoVex.DMZ.ClassLib
             return true;
         }
 
-        /// <summary>Copies a file row and its stored content (or the converted content, then of that file type) into the folder; the new file's ID, or 0.</summary>
-        internal int CopyFileRow(string fileId, SILFolder dest, string newName = "", int fileType = 0, byte[] content = null)
+        /// <summary>
+        /// Copies a file row and its stored content (or the converted content, then of that file type) into the folder,
+        /// uploaded by the given user (or the file's uploader); the new file's ID, or 0.
+        /// </summary>
+        internal int CopyFileRow(string fileId, SILFolder dest, string newName = "", int fileType = 0, byte[] content = null, string uploader = null)
         {
             DataRow r = Row("SELECT * FROM files WHERE ID=@id", P("@id", fileId));
             if (r == null || dest == null)
@@ -154,6 +157,8 @@ namespace ValvoVex.DMZ.ClassLib
             values["DownloadCount"] = 0;
             if (!string.IsNullOrEmpty(newName))
                 values["OriginalFilename"] = values["Name"] = newName;
+            if (uploader != null)
+                values["UploadUsername"] = uploader;
             string newId = FileMakeNewID();
             values["ID"] = newId;
             var fs = m_globs.FileSystemFactory.Create();
@@ -205,10 +210,7 @@ namespace ValvoVex.DMZ.ClassLib
                 return 0;
             if (!NameFreeIn(dest.ID, string.IsNullOrEmpty(newName) ? S(r, "OriginalFilename") : newName, "0"))
                 return 0;
-            int copyId = CopyFileRow(fileId, dest, newName, type, content);
-            if (copyId != 0 && !SILUtility.StrToBool(keepOrigUploader))
-                Exec("UPDATE files SET UploadUsername=@u WHERE ID=@id", P("@u", User.Username, "@id", copyId));
-            return copyId;
+            return CopyFileRow(fileId, dest, newName, type, content, SILUtility.StrToBool(keepOrigUploader) ? null : User.Username);
         }
 
         /// <summary>
@@ -232,10 +234,7 @@ namespace ValvoVex.DMZ.ClassLib
                 return false;
             string uploader = SILUtility.StrToBool(keepOrigUploader) ? S(r, "UploadUsername") : User.Username;
             if (content != null)
-            {
-                int copyId = CopyFileRow(fileId, dest, newName, type, content);
-                return copyId != 0 && Exec("UPDATE files SET UploadUsername=@u WHERE ID=@id", P("@u", uploader, "@id", copyId)) && FileDelete(fileId, false, false);
-            }
+                return CopyFileRow(fileId, dest, newName, type, content, uploader) != 0 && FileDelete(fileId, false, false);
             var fs = m_globs.FileSystemFactory.Create();
             DataFilePath from = StorePath(r["InstID"], r["FolderID"], fileId), to = StorePath(dest.InstID, dest.ID, fileId);
             if (I(r, "FolderID") != dest.ID && fs.Exists(from))
