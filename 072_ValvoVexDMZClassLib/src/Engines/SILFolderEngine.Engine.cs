@@ -230,23 +230,9 @@ namespace ValvoVex.DMZ.ClassLib
             DataRow f = Row("SELECT FolderPath FROM folders WHERE ID=@f", P("@f", folderId));
             if (f == null)
                 return;
-            var rights = new Dictionary<string, long>();
-            DataTable entries = Rows("SELECT folderuser.Username, folderuser.GroupID, folderuser.Relationship, groupuser.Username AS Member FROM folderuser " +
-                                     "LEFT JOIN groupuser ON folderuser.GroupID<>0 AND groupuser.GroupID=folderuser.GroupID WHERE folderuser.FolderID=@f", P("@f", folderId));
-            if (entries == null)
-                return;
-            foreach (DataRow e in entries.Rows)
-            {
-                string who = L(e, "GroupID") != 0 ? S(e, "Member") : S(e, "Username");
-                if (string.IsNullOrEmpty(who))
-                    continue;
-                rights.TryGetValue(who, out long have);
-                rights[who] = have | L(e, "Relationship");
-            }
             Exec("DELETE FROM folderperms WHERE ID=@f", P("@f", folderId));
-            foreach (var kv in rights)
-                Exec("INSERT INTO folderperms (ID, Username, FolderPath, Permission, Entry) VALUES (@f, @u, @path, @perm, @e)",
-                    P("@f", folderId, "@u", kv.Key, "@path", S(f, "FolderPath"), "@perm", kv.Value, "@e", 0));
+            Exec("INSERT INTO folderperms (ID, Username, FolderPath, Permission, Entry) SELECT entries.ID, entries.Username, @path, entries.Permission, 0 FROM " +
+                 EntryRights("@f", "entries") + " WHERE COALESCE(entries.Username, '')<>''", P("@f", folderId, "@path", S(f, "FolderPath")));
             // folderperms is a per-user cache that 024 TableCleanup empties for users without a folderperminfo
             // row: such users get one, marked to be rebuilt whole when they next act (RebuildUserFolderPerms).
             Exec("INSERT INTO folderperminfo (InstID, Username, EntryType, ClearFolderPerms) SELECT DISTINCT users.InstID, users.Username, @t, 1 FROM folderperms " +
@@ -276,12 +262,12 @@ namespace ValvoVex.DMZ.ClassLib
 
         /// <summary>
         /// The rights every user has on the folder of the parameter, from its access entries (group entries
-        /// for each member) as RebuildFolderPerms writes them, as a table named folderperms (ID, Username,
-        /// Permission): folderperms itself holds only the rights of users acting now.
+        /// for each member), which RebuildFolderPerms writes into folderperms, as a table named folderperms (ID, Username,
+        /// Permission), or the alias given: folderperms itself holds only the rights of users acting now.
         /// </summary>
-        internal static string EntryRights(string folderParam) =>
+        internal static string EntryRights(string folderParam, string alias = "folderperms") =>
             "(SELECT folderuser.FolderID AS ID, IF(folderuser.GroupID<>0, groupuser.Username, folderuser.Username) AS Username, BIT_OR(folderuser.Relationship) AS Permission " +
-            "FROM folderuser LEFT JOIN groupuser ON folderuser.GroupID<>0 AND groupuser.GroupID=folderuser.GroupID WHERE folderuser.FolderID=" + folderParam + " GROUP BY 1, 2) AS folderperms";
+            "FROM folderuser LEFT JOIN groupuser ON folderuser.GroupID<>0 AND groupuser.GroupID=folderuser.GroupID WHERE folderuser.FolderID=" + folderParam + " GROUP BY 1, 2) AS " + alias;
 
         private List<int> SubtreeIds(int folderId)
         {
