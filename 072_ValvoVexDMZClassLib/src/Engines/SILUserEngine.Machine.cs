@@ -43,6 +43,8 @@ namespace ValvoVex.DMZ.ClassLib
             return u == null ? string.Empty : UserXml(u, withSettings);
         }
 
+        private string FolderPathOf(long folderId) => folderId > 0 ? Value("SELECT FolderPath FROM folders WHERE ID=@f", P("@f", folderId)) : string.Empty;
+
         private string UserXml(SILUser u, bool withSettings)
         {
             var sb = new StringBuilder();
@@ -58,9 +60,8 @@ namespace ValvoVex.DMZ.ClassLib
             {
                 SILUtility.MakeTag(sb, "Notes", u.Notes);
                 SILUtility.MakeTag(sb, "HomeFolderID", u.HomeFolderID);
-                SILUtility.MakeTag(sb, "HomeFolderPath", u.HomeFolderID > 0 ? Value("SELECT FolderPath FROM folders WHERE ID=@f", P("@f", u.HomeFolderID)) : string.Empty);
-                SILUtility.MakeTag(sb, "DefaultFolderPath", Value("SELECT folders.FolderPath FROM users INNER JOIN folders ON folders.ID=users.DefaultFolderID WHERE users.Username=@u",
-                    P("@u", u.ID)));
+                SILUtility.MakeTag(sb, "HomeFolderPath", FolderPathOf(u.HomeFolderID));
+                SILUtility.MakeTag(sb, "DefaultFolderPath", FolderPathOf(u.DefaultFolderID));
                 SILUtility.MakeTag(sb, "MustChangePassword", u.MustChangePassword);
                 SILUtility.MakeTag(sb, "LangUser", u.Language);
                 SILUtility.MakeTag(sb, "StatusNote", u.StatusNote);
