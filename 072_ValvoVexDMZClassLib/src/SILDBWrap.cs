@@ -282,11 +282,9 @@ namespace ValvoVex.DMZ.ClassLib
         public SILDictionary<string, string> RSRow2Hashtable(IRecordset rs, bool fixNulls)
         {
             var h = new SILDictionary<string, string>(string.Empty);
-            for (int i = 0; i < rs.Fields.Count; i++)
-            {
-                var f = rs.Fields[i];
+            // The fields' enumerator reads each value as it is (a NULL as DBNull); 026's Fields[index] reads text and throws on a NULL.
+            foreach (var f in rs.Fields)
                 h[f.Name] = fixNulls || !(f.Value is DBNull) ? MakeNonNull(f.Value) : null;
-            }
             return h;
         }
 

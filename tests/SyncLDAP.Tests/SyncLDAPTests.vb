@@ -8,7 +8,7 @@ Public Class SyncLDAPTests
     ' address from the directory, the user no longer there is marked expired by external
     ' authentication. Adding the directory's new user needs a password hash under the organization's
     ' key, which the server has not got (the key is hidden): that add is refused plainly and the run
-    ' reports errors instead of writing SyncLDAP.ok.
+    ' reports errors instead of writing SyncLDAP.ok. The user that left has no address (Email NULL).
     <Fact>
     Public Sub SyncLDAP_UpdatesUsersFromTheDirectory_AndExpiresThoseNoLongerThere()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
@@ -23,7 +23,7 @@ Public Class SyncLDAPTests
                  "(705801,7058,'Test directory',2,1,1,1,1,1,0,'ldap://127.0.0.1:3899/ou=people,dc=vvtest,dc=local','cn=admin,dc=vvtest,dc=local','secret'," &
                  "'inetOrgPerson','uid','[cn]','[mail]','','',0,'10',0,0,1,2,1)")
             Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,Status,Deleted,Permission,AuthSourceID,ReceivesNotification,PassHistory,LangUser) VALUES " &
-                 "('sl058doe','jdoe',7058,'Old Name','','active',0,10,705801,0,'','en'),('sl058gone','gone058',7058,'Left Company','gone@x','active',0,10,705801,1,'','en')")
+                 "('sl058doe','jdoe',7058,'Old Name','','active',0,10,705801,0,'','en'),('sl058gone','gone058',7058,'Left Company',NULL,'active',0,10,705801,1,'','en')")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-syncldap")
             Dim output = TestProgram.RunInFreshFolder(workDir, "SyncLDAP.exe")
