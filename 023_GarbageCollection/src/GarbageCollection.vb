@@ -611,7 +611,7 @@ Module GarbageCollection
             ShowMsg($"{ModName}.{NameOf(DeleteCheckpointFiles)}: Exception trying to delete checkpoint file: {ex}", LogLev.Error)
         End Try
         ' report error if directory could not be found
-        If Not checkpointList.Count Then
+        If checkpointList.Count = 0 Then
             ShowMsg($"{ModName}.{NameOf(DeleteCheckpointFiles)}: Couldn't locate Checkpoints directory '{checkpointFolder}'", LogLev.Error)
         End If
     End Sub

@@ -153,9 +153,10 @@ namespace ValvoVex.DMZ.ClassLib
     {
         /// <summary>
         /// Overwrites a file with zeros, then deletes it. Returns 40; on failure 10 with the error
-        /// number and text in <paramref name="errCode"/> and <paramref name="errText"/>.
+        /// number and text in <paramref name="errCode"/> and <paramref name="errText"/>. 068 compares
+        /// the answer with 40, 023 with LogLev.Info: see <see cref="SecureDeleteResult"/>.
         /// </summary>
-        public int DeleteFileSecure(string path, ref int errCode, ref string errText)
+        public SecureDeleteResult DeleteFileSecure(string path, ref int errCode, ref string errText)
         {
             try
             {
@@ -177,14 +178,31 @@ namespace ValvoVex.DMZ.ClassLib
                 }
                 errCode = 0;
                 errText = string.Empty;
-                return (int)SILConst.EXIT_SUCCESS;
+                return new SecureDeleteResult(SILConst.EXIT_SUCCESS);
             }
             catch (Exception ex)
             {
                 errCode = ex.HResult;
                 errText = ex.Message;
-                return (int)SILConst.EXIT_ERROR;
+                return new SecureDeleteResult(SILConst.EXIT_ERROR);
             }
         }
+    }
+
+    /// <summary>
+    /// DeleteFileSecure's answer. Compared with a number it is its exit code (40 success, 10 failure, as
+    /// 068 reads it); compared with a LogLev it is Info on success and Error on failure (as 023 reads it:
+    /// Info is joined to 30, not 40).
+    /// </summary>
+    public struct SecureDeleteResult
+    {
+        private readonly SILConst code;
+        public SecureDeleteResult(SILConst code) { this.code = code; }
+        public static bool operator ==(int a, SecureDeleteResult b) => a == (int)b.code;
+        public static bool operator !=(int a, SecureDeleteResult b) => a != (int)b.code;
+        public static bool operator ==(SecureDeleteResult a, LogLev b) => (a.code == SILConst.EXIT_SUCCESS ? LogLev.Info : LogLev.Error) == b;
+        public static bool operator !=(SecureDeleteResult a, LogLev b) => !(a == b);
+        public override bool Equals(object obj) => obj is SecureDeleteResult r && r.code == code;
+        public override int GetHashCode() => (int)code;
     }
 }
