@@ -216,7 +216,8 @@ namespace ValvoVex.DMZ.Core
 
         public static void AppendStringToFile(string path, string text)
         {
-            File.AppendAllText(path, text + Environment.NewLine);
+            // Text that already ends a line (040's repair files) gets no empty line after it.
+            File.AppendAllText(path, text != null && text.EndsWith("\n") ? text : text + Environment.NewLine);
         }
 
         /// <summary>

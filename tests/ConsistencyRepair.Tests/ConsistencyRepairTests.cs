@@ -11,10 +11,10 @@ using Xunit;
 namespace ConsistencyRepair.Tests
 {
     // Form1 on the X display of setup.sh (Xvfb :14) applies the fix files that 040 ConsistencyCheck
-    // leaves in <NonWeb>\Scheduler: the SQL lines on the database vvdmz_cr004 after the password
-    // prompt, then the file store commands. The server's settings are in a private Mono registry
-    // store (MONO_REGISTRY_PATH); this process has already read the shared one, so the form runs in
-    // an application domain of its own, which reads the registry afresh.
+    // writes in <NonWeb>\Scheduler: the SQL lines on the database vvdmz_cr004 (the tables of vvdmz,
+    // emptied) after the password prompt, then the file store commands. The server's settings are in a
+    // private Mono registry store (MONO_REGISTRY_PATH); this process has already read the shared one,
+    // so the form runs in an application domain of its own, which reads the registry afresh.
     public class ConsistencyRepairTests
     {
         static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
@@ -23,6 +23,15 @@ namespace ConsistencyRepair.Tests
         static void WriteKey(string path, params string[] nameValues)
         {
             TestProgram.WriteRegistryKey(Path.Combine(Root, "registry"), path, nameValues);
+        }
+
+        static List<string> Column(MySqlConnection conn, string sql)
+        {
+            var values = new List<string>();
+            using (var cmd = new MySqlCommand(sql, conn))
+            using (var reader = cmd.ExecuteReader())
+                while (reader.Read()) values.Add(reader.GetString(0));
+            return values;
         }
 
         static string Scalar(MySqlConnection conn, string sql)
@@ -64,36 +73,40 @@ namespace ConsistencyRepair.Tests
         }
 
         [Fact]
-        public void Start_AppliesTheSqlLinesAndTheFileStoreCommands_ThenRemovesTheFixFiles()
+        public void Start_AppliesTheSqlLinesAndTheFileStoreCommandsOf040_ThenRemovesTheFixFiles()
         {
             if (Directory.Exists(Root)) Directory.Delete(Root, true);
             string nonWeb = Path.Combine(Root, "nonweb"), files = Path.Combine(nonWeb, "Files"), scheduler = Path.Combine(nonWeb, "Scheduler");
             WriteKey(@"SOFTWARE\Standard Networks\siLock", "DSN", "vvdmzcr004", "DBEngine", "MySQL", "NonWebBaseDir", nonWeb);
             WriteKey(@"SOFTWARE\ODBC\ODBC.INI\vvdmzcr004", "Server", "localhost", "Database", "vvdmz_cr004", "UID", "vvdmz");
-            foreach (string dir in new[] { "Logs", "Scheduler", "Files/5001/6", "Files/5001/8" })
+            foreach (string dir in new[] { "Logs", "Scheduler", "Files/5001/6", "Files/5001/9" })
                 Directory.CreateDirectory(Path.Combine(nonWeb, dir));
+            // 123 has no row, 124's row is in folder 7 (no directory yet), 126 has a row and no file;
+            // folder 9 has no row.
             File.WriteAllText(Path.Combine(files, "5001/6/123"), "orphan");
             File.WriteAllText(Path.Combine(files, "5001/6/124"), "misplaced");
-            File.WriteAllText(Path.Combine(files, "5001/8/125"), "in an extra folder");
+            foreach (string f in new[] { "123", "124" })
+                File.SetLastWriteTime(Path.Combine(files, "5001/6", f), DateTime.Now.AddDays(-2));
 
             using (var conn = new MySqlConnection("Server=localhost;Database=vvdmz_cr004;Uid=vvdmz;Pwd=;SslMode=None;"))
             {
                 conn.Open();
-                foreach (string sql in new[] {
-                    "DROP TABLE IF EXISTS files",
-                    "CREATE TABLE files (ID int NOT NULL PRIMARY KEY, InstID int, FolderID int)",
-                    "INSERT INTO files VALUES (124, 5001, 6), (126, 5001, 9)" })
+                var sqls = new List<string>();
+                foreach (string table in Column(conn, "SELECT table_name FROM information_schema.tables WHERE table_schema='vvdmz_cr004'"))
+                    sqls.Add("DROP TABLE `" + table + "`");
+                foreach (string table in Column(conn, "SELECT table_name FROM information_schema.tables WHERE table_schema='vvdmz' AND table_type='BASE TABLE'"))
+                    sqls.Add("CREATE TABLE `" + table + "` LIKE vvdmz.`" + table + "`");
+                sqls.Add("INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID) VALUES (5001,'Repair org','','',100)");
+                sqls.Add("INSERT INTO folders (ID,InstID,FolderType,Name,ParentID) VALUES (6,5001,4,'Distribution',0),(7,5001,4,'Other',0)");
+                sqls.Add("INSERT INTO files (ID,InstID,FolderID,OriginalFilename,FileSize,UploadStamp,OriginalFileTypeID,CurrentFileTypeID,Thumbnail) VALUES " +
+                         "(124,5001,7,'misplaced.txt',9,TIMESTAMPADD(DAY,-2,NOW()),31,31,0),(126,5001,6,'gone.txt',7,TIMESTAMPADD(DAY,-2,NOW()),31,31,0)");
+                foreach (string sql in sqls)
                 {
                     using (var cmd = new MySqlCommand(sql, conn)) cmd.ExecuteNonQuery();
                 }
-                File.WriteAllLines(Path.Combine(scheduler, "ConsistencyCheck.SQL"), new[] {
-                    "UPDATE files SET FolderID=7 WHERE ID=124 AND InstID=5001",
-                    "DELETE FROM files WHERE ID=126 AND InstID=5001" });
-                File.WriteAllLines(Path.Combine(scheduler, "ConsistencyCheck.CRS"), new[] {
-                    "mkdir \"5001|7\"",
-                    "move \"5001|6|124\" \"5001|7|124\"",
-                    "del \"5001|6|123\"",
-                    "rmdir \"5001|8\"" });
+                TestProgram.RunMono(scheduler, "ConsistencyCheck.exe", "", Path.Combine(Root, "registry"), out _);
+                Assert.Contains("move \"5001|6|124\" \"5001|7|124\"", File.ReadAllText(Path.Combine(scheduler, "ConsistencyCheck.CRS")));
+                Assert.Contains("DELETE FROM files WHERE ID='126';", File.ReadAllText(Path.Combine(scheduler, "ConsistencyCheck.SQL")));
 
                 Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"));
                 if (Environment.GetEnvironmentVariable("DISPLAY") == null)
@@ -113,7 +126,7 @@ namespace ConsistencyRepair.Tests
                 Assert.Equal("misplaced", File.ReadAllText(Path.Combine(files, "5001/7/124")));
                 Assert.False(File.Exists(Path.Combine(files, "5001/6/124")));
                 Assert.False(File.Exists(Path.Combine(files, "5001/6/123")));
-                Assert.False(Directory.Exists(Path.Combine(files, "5001/8")));
+                Assert.False(Directory.Exists(Path.Combine(files, "5001/9")));
                 Assert.False(File.Exists(Path.Combine(scheduler, "ConsistencyCheck.SQL")));
                 Assert.False(File.Exists(Path.Combine(scheduler, "ConsistencyCheck.CRS")));
             }
