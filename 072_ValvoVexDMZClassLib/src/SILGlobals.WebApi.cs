@@ -66,7 +66,10 @@ namespace ValvoVex.DMZ.ClassLib
                 objUser.IPAddress = request.UserHostAddress ?? string.Empty;
         }
 
-        /// <summary>Agent name, version and operating system the caller names (form, query or X-siLock- header).</summary>
+        /// <summary>
+        /// Agent name, version and operating system the caller names (form, query or X-siLock- header).
+        /// The form of a multipart body (an upload) is not read: the action reads that body unbuffered.
+        /// </summary>
         public void GetIncomingAgentInfo()
         {
             AgentBrand = AgentValue("agentbrand", "X-siLock-AgentBrand");
@@ -92,7 +95,8 @@ namespace ValvoVex.DMZ.ClassLib
         {
             if (MyRequestBase == null)
                 return string.Empty;
-            return MyRequestBase.Form[name] ?? MyRequestBase.QueryString[name] ?? MyRequestBase.Headers[header] ?? string.Empty;
+            string form = (MyRequestBase.ContentType ?? string.Empty).StartsWith("multipart/", StringComparison.OrdinalIgnoreCase) ? null : MyRequestBase.Form[name];
+            return form ?? MyRequestBase.QueryString[name] ?? MyRequestBase.Headers[header] ?? string.Empty;
         }
     }
 }

@@ -48,7 +48,7 @@ namespace Microsoft.Owin.Host.SystemWeb
             _values["owin.RequestQueryString"] = query >= 0 ? rawUrl.Substring(query + 1) : string.Empty;
             _values["owin.RequestProtocol"] = request.ServerVariables["SERVER_PROTOCOL"] ?? "HTTP/1.1";
             _values["owin.RequestHeaders"] = requestHeaders;
-            _values["owin.RequestBody"] = request.InputStream;
+            _values["owin.RequestBody"] = new RequestBodyStream(request);
             _values["owin.ResponseHeaders"] = _responseHeaders;
             _values["owin.ResponseBody"] = context.Response.OutputStream;
             _values["server.RemoteIpAddress"] = request.UserHostAddress;
