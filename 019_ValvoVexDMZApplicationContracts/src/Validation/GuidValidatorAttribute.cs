@@ -1,10 +1,13 @@
 using System;
 using System.ComponentModel.DataAnnotations;
+using System.Text.RegularExpressions;
 
 namespace ValvoVex.DMZ.Application.Contracts.Validation
 {
     /// <summary>
-    /// A given value must be a GUID. A missing value passes (RequiredValidator checks that).
+    /// A given value must be an ID: a GUID, or letters and digits as the engine makes them (file and
+    /// group IDs are numbers, user IDs letters and digits). A missing value passes (RequiredValidator
+    /// checks that).
     /// </summary>
     [AttributeUsage(AttributeTargets.Property | AttributeTargets.Field)]
     public class GuidValidatorAttribute : ValidationAttribute
@@ -23,7 +26,7 @@ namespace ValvoVex.DMZ.Application.Contracts.Validation
             }
 
             Guid guid;
-            return Guid.TryParse(value.ToString(), out guid);
+            return Guid.TryParse(value.ToString(), out guid) || Regex.IsMatch(value.ToString(), "^[A-Za-z0-9]+$");
         }
     }
 }
