@@ -162,6 +162,14 @@ namespace ValvoVex.DMZ.WebApi.Controllers
             return _resultConverter.Convert(this, result, r => Mapper.Map<FileDto, FileDetailsModel>(r.File));
         }
 
+        [HttpDelete]
+        [Route("{Id}", Name = "FileDelete")]
+        public IHttpActionResult Delete([FromUri] FileRequest request)
+        {
+            var result = _fileDeleteHandler.Handle(request);
+            return _resultConverter.Convert(this, result, () => this.Deleted());
+        }
+
         [HttpPost]
         [Route("{Id}/attachments", Name = "CreateAttachment")]
         [ResponseType(typeof(FileDetailsModel))]
