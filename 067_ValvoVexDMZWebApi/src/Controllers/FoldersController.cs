@@ -198,6 +198,18 @@ namespace ValvoVex.DMZ.WebApi.Controllers
                 Mapper.Map<FolderAclEntryResourceModel>);
         }
 
+        [HttpDelete]
+        [Route("{Id}/acls", Name = "DeleteFolderAccessControl")]
+        public IHttpActionResult DeleteFolderAccessControl(int Id, DeleteFolderAclEntryRequestModel body)
+        {
+            var request = Mapper.Map<DeleteFolderAclsRequest>(body);
+            request.FolderId = Id;
+
+            var result = _deleteFolderAclsQuery.Handle(request);
+
+            return _resultConverter.Convert(this, result, () => this.Deleted());
+        }
+
         /// <summary>
         /// entryId is taken as a string, not an int, and is passed through unchanged as EntityId.
         /// </summary>
