@@ -84,7 +84,7 @@ namespace ValvoVex.DMZ.ClassLib
         public SILFile FileTempAttachmentGetDetails(string fileId)
         {
             Engine.ClearError();
-            DataRow r = Row(FileSelect + "WHERE files.ID=@id AND files.Deleted=0 AND (files.UploadUsername=@me OR EXISTS (SELECT 1 FROM msgattachments a INNER JOIN msgrecipients m ON m.MsgID=a.MsgID WHERE a.FileID=files.ID AND m.Username=@me))",
+            DataRow r = Row(FileSelect + "WHERE files.ID=@id AND files.Deleted=0 AND (files.UploadUsername=@me OR EXISTS (SELECT 1 FROM msgattachments a INNER JOIN msgboxes m ON m.MsgID=a.MsgID WHERE a.FileID=files.ID AND m.Username=@me AND m.Deleted=0))",
                 P("@id", fileId ?? string.Empty, "@me", User.Username));
             if (r == null)
             {
