@@ -179,12 +179,13 @@ namespace ValvoVex.DMZ.ClassLib
                     SILMsgRecipient rcpt = x.Item2 == "group" ? new SILGroupMsgRecipient() : x.Item2 == "user" ? (SILMsgRecipient)new SILUserMsgRecipient() : new SILUnregMsgRecipient();
                     rcpt.ID = x.Item3;
                     rcpt.Role = x.Item1;
+                    rcpt.Name = NameOf(rcpt);
                     m.Recipients.Add(rcpt);
                 }
-                DataTable files = Rows("SELECT files.*, folders.FolderPath FROM msgattachments INNER JOIN files ON files.ID=msgattachments.FileID LEFT JOIN folders ON folders.ID=files.FolderID WHERE msgattachments.MsgID=@m AND files.Deleted=0", P("@m", m.Id));
-                if (files != null && I(r, "Recalled") == 0)
-                    m.Attachments = files.Rows.Cast<DataRow>().Select(f => SILFile.FromRow(f, S(f, "FolderPath"))).ToList();
             }
+            DataTable files = Rows("SELECT files.*, folders.FolderPath FROM msgattachments INNER JOIN files ON files.ID=msgattachments.FileID LEFT JOIN folders ON folders.ID=files.FolderID WHERE msgattachments.MsgID=@m AND files.Deleted=0", P("@m", m.Id));
+            if (files != null && I(r, "Recalled") == 0)
+                m.Attachments = files.Rows.Cast<DataRow>().Select(f => SILFile.FromRow(f, S(f, "FolderPath"))).ToList();
             return m;
         }
 
