@@ -75,14 +75,14 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
             return id;
         }
 
-        /// <summary>A package from the second user to the test user.</summary>
-        public string SendPackage(string subject)
+        /// <summary>A package from the second user to the test user (with the files of the comma-separated IDs).</summary>
+        public string SendPackage(string subject, string attachments = "")
         {
             var g = new SILGlobals("HumanTests");
             g.InitGlobals(null);
             g.InitVariables(false);
             Assert.True(g.objUser.ActAsUser(SenderId));
-            string id = g.objEngine.msgEngine.MsgPost(subject, "to:user:" + UserId, "", new CleanedMessage("See the plan.", false), "", 0, "", false, 0, 0, "", false, 0);
+            string id = g.objEngine.msgEngine.MsgPost(subject, "to:user:" + UserId, "", new CleanedMessage("See the plan.", false), attachments, 0, "", false, 0, 0, "", false, 0);
             Assert.True(id != "0", g.objEngine.ErrorDescription);
             g.CleanupVariables();
             return id;
@@ -122,7 +122,7 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
         public override int ReadEntityBody(byte[] buffer, int size) => 0;
     }
 
-    public class HumanTests : IClassFixture<SiteData>
+    public partial class HumanTests : IClassFixture<SiteData>
     {
         private readonly SiteData m_data;
         private readonly HttpSessionStateContainer m_session;
