@@ -235,6 +235,9 @@ namespace AspNetHost
                     return IsSecure() ? "on" : "off";
                 case "SERVER_SOFTWARE":
                     return "AspNetHost";
+                case "GATEWAY_INTERFACE":
+                    // As IIS answers; System.Web then leaves chunking a body of unknown length to the listener alone.
+                    return "CGI/1.1";
                 case "HTTP_HOST":
                     return _request.Headers["Host"];
                 default:
