@@ -51,12 +51,13 @@ Friend Module MachinePayload
 
     ''' <summary>
     ''' One machine.aspx request in this process with the given credentials part of the query (the test user's
-    ''' password unless given), behind the licence check unless told otherwise, with the given session if any:
-    ''' the reply document. An argument left Nothing is not sent.
+    ''' password unless given) and login name (the test user's unless given), behind the licence check unless
+    ''' told otherwise, with the given session if any: the reply document. An argument left Nothing is not sent.
     ''' </summary>
     Public Function Reply(data As SiteData, transaction As String, args As String(), Optional credentials As String = Nothing,
-                          Optional licensed As Boolean = True, Optional session As SessionState.IHttpSessionState = Nothing) As XmlDocument
-        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(data.Login) &
+                          Optional licensed As Boolean = True, Optional session As SessionState.IHttpSessionState = Nothing,
+                          Optional login As String = Nothing) As XmlDocument
+        Dim query = "transaction=" & transaction & "&username=" & HttpUtility.UrlEncode(If(login, data.Login)) &
                     If(credentials, "&password=" & HttpUtility.UrlEncode(SiteData.Password)) & "&agentbrand=ValvoVex+API&orgid=" & data.OrgId
         For i = 0 To If(args, {}).Length - 1
             If args(i) IsNot Nothing Then query &= "&arg" & (i + 1).ToString("00") & "=" & HttpUtility.UrlEncode(args(i))

@@ -7,8 +7,10 @@ Imports ValvoVex.DMZ.ClassLib
 
 ''' <summary>
 ''' The 056 SDK's communication service answered in this process: each transaction the SDK's Client
-''' sends runs through machine.aspx's dispatcher as the test user (behind the test's licence stand-in),
-''' and its reply becomes the SDK's response, so the Client reads the payload with its own code.
+''' sends runs through machine.aspx's dispatcher with the credentials the service holds (the test user's
+''' until the Client signs on with others; behind the test's licence stand-in), and its reply becomes the
+''' SDK's response, so the Client reads the payload with its own code. Everything else (credentials,
+''' file transfers) goes to the SDK's own service, which sends the transfers to the site on the given port.
 ''' </summary>
 Friend Class InProcessCommService
     Inherits RealProxy
@@ -16,16 +18,25 @@ Friend Class InProcessCommService
     Private Shared ReadOnly Api As Assembly = GetType(Client).Assembly
     Private Shared ReadOnly CommType As Type = Api.GetType("ValvoVex.DMZ.API.IClientCommService")
     Private ReadOnly m_data As SiteData
-    Private ReadOnly m_response As Object = Activator.CreateInstance(Api.GetType("ValvoVex.DMZ.API.ResponseContainer"), True)
+    Private m_response As Object = Activator.CreateInstance(Api.GetType("ValvoVex.DMZ.API.ResponseContainer"), True)
+    Private ReadOnly m_service As Object = Activator.CreateInstance(Api.GetType("ValvoVex.DMZ.API.ClientCommService"), True)
 
-    Private Sub New(data As SiteData)
+    Private Sub New(data As SiteData, port As Integer, session As String)
         MyBase.New(CommType)
         m_data = data
+        For Each setting In {Tuple.Create("Username", CObj(data.Login)), Tuple.Create("Password", CObj(SiteData.Password)),
+                             Tuple.Create("Host", CObj("127.0.0.1")), Tuple.Create("Secure", CObj(False)), Tuple.Create("Port", CObj(port))}
+            CommType.GetProperty(setting.Item1).SetValue(m_service, setting.Item2)
+        Next
+        If session IsNot Nothing Then CType(m_service.GetType().GetField("m_cookies", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m_service), Dictionary(Of String, String))("ASP.NET_SessionId") = session
     End Sub
 
-    ''' <summary>An SDK Client whose requests run in this process.</summary>
-    Public Shared Function NewClient(data As SiteData) As Client
-        Dim service = New InProcessCommService(data).GetTransparentProxy()
+    ''' <summary>
+    ''' An SDK Client whose transactions run in this process and whose transfers go to the site on the port,
+    ''' in the site's session of the given ID if any (as the SDK's sign-on there leaves it).
+    ''' </summary>
+    Public Shared Function NewClient(data As SiteData, Optional port As Integer = 80, Optional session As String = Nothing) As Client
+        Dim service = New InProcessCommService(data, port, session).GetTransparentProxy()
         Return CType(GetType(Client).GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {CommType}, Nothing) _
             .Invoke({service}), Client)
     End Function
@@ -37,11 +48,16 @@ Friend Class InProcessCommService
             result = m_response
         ElseIf request.MethodName = "DoTransactionRequest" Then
             Dim args = CType(request.Args(1).GetType().GetField("args", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(request.Args(1)), String())
-            Dim doc = MachinePayload.Reply(m_data, CStr(request.Args(0)), args)
+            Dim doc = MachinePayload.Reply(m_data, CStr(request.Args(0)), args,
+                "&password=" & HttpUtility.UrlEncode(CStr(CommType.GetProperty("Password").GetValue(m_service))),
+                login:=CStr(CommType.GetProperty("Username").GetValue(m_service)))
             m_response.GetType().GetField("Payload").SetValue(m_response, doc.DocumentElement("Payload"))
             m_response.GetType().GetField("ErrorCode").SetValue(m_response, Integer.Parse(doc.DocumentElement("ErrorCode").InnerText))
             m_response.GetType().GetField("ErrorDescription").SetValue(m_response, doc.DocumentElement("ErrorDescription").InnerText)
             result = (doc.DocumentElement("ErrorCode").InnerText = "0")
+        Else
+            result = request.MethodBase.Invoke(m_service, request.Args)
+            If request.MethodName.StartsWith("DoFile") Then m_response = CommType.GetProperty("Response").GetValue(m_service)
         End If
         Return New ReturnMessage(result, Nothing, 0, request.LogicalCallContext, request)
     End Function
