@@ -16,11 +16,11 @@ namespace ValvoVex.DMZ.ClassLib
         WorkspaceRecycleBin = 63,
     }
 
-    /// <summary>Kinds of rows in a folder content listing.</summary>
+    /// <summary>Kinds of rows in a folder content listing (the values of 019's ContentItemTypeEnum).</summary>
     public enum FolderContentItemType
     {
-        Folder = 1,
-        File = 2,
+        Folder = 0,
+        File = 1,
     }
 
     /// <summary>Relationship bits of a folder entry (folderuser.Relationship).</summary>
