@@ -91,7 +91,7 @@ namespace ValvoVex.DMZ.ClassLib
         public OrgInfoDto InstGetInfo(int orgId, string reserved, bool includeAllFields)
         {
             Engine.ClearError();
-            if (!MaySee(orgId))
+            if (includeAllFields && !MaySee(orgId))
             {
                 Fail(ErrForbidden, "No access to organization " + orgId);
                 return null;
@@ -292,6 +292,16 @@ namespace ValvoVex.DMZ.ClassLib
                 FileID = S(r, "FileID"),
                 FolderID = I(r, "FolderID"),
                 FolderPath = S(r, "FolderPath"),
+                Duration = L(r, "Duration"),
+                Parm1 = S(r, "Parm1"),
+                Parm2 = S(r, "Parm2"),
+                Parm3 = S(r, "Parm3"),
+                Parm4 = S(r, "Parm4"),
+                Message = S(r, "Message"),
+                ErrorCode = I(r, "Error"),
+                IPAddress = S(r, "IPAddress"),
+                ID = L(r, "ID"),
+                OrgID = I(r, "InstID"),
             }).ToList();
         }
 
