@@ -72,6 +72,9 @@ namespace ValvoVex.DMZ.ClassLib
                 Owner = S(r, "Owner"),
                 OrderIndex = Array.IndexOf(Order, name),
                 NewPackagesCount = (int)Count("SELECT COUNT(*) FROM msgboxes WHERE MailboxID=@b AND IsNew=1 AND Deleted=0", P("@b", I(r, "ID"))),
+                AllPackagesCount = (int)Count("SELECT COUNT(*) FROM messages INNER JOIN msgboxes ON msgboxes.MsgID=messages.ID WHERE msgboxes.MailboxID=@b AND msgboxes.Deleted=0", P("@b", I(r, "ID"))),
+                LastContentChangeTime = D(r, "LastContentActivityStamp"),
+                FolderType = (Application.Contracts.Folders.FolderTypeEnum)I(r, "FolderType"),
             };
         }
 
