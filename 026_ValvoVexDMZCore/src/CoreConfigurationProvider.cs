@@ -45,6 +45,8 @@ namespace ValvoVex.DMZ.Core
                 DebugLevel = RegUtility.GetSILRegIntValue("SNICOMLog", "Debug", 10),
                 MaxLogFileSizeBytes = Convert.ToInt64(RegUtility.GetSILRegValueDef("SNICOMLog", "MaxLogFileSize", "10485760")),
                 MaxOldLogFiles = 4,
+                FlushOnWrite = Convert.ToBoolean(RegUtility.GetSILRegIntValue("SNICOMLog", "FlushOnWrite", Convert.ToInt32(false))),
+                FlushIntervalSeconds = RegUtility.GetSILRegIntValue("SNICOMLog", "FlushIntervalSeconds", 60),
             };
             return settings;
         }
