@@ -55,13 +55,13 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>
         /// Opens the database named by the DSN with the settings from the registry. An exclusive
         /// connection is opened outside the connection pool (the settings' OptionN). An empty DSN
-        /// names the globals' DSN, and comes back set to it.
+        /// names the globals' DSN, or the registry's DSN when they hold none, and comes back set to it.
         /// </summary>
         public bool OpenConn(ref string dsn, bool exclusive)
         {
             CloseConn();
             if (string.IsNullOrEmpty(dsn))
-                dsn = m_globs?.TheDSN;
+                dsn = string.IsNullOrEmpty(m_globs?.TheDSN) ? RegUtility.GetSILRegValueDef("DSN", string.Empty) : m_globs.TheDSN;
             SILDictionary<string, string> settings = SystemSettings.DatabaseSettings(string.IsNullOrEmpty(dsn) ? null : dsn, null);
             if (settings == null)
             {
