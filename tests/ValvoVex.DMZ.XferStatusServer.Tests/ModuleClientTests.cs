@@ -31,7 +31,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
         private static readonly string ServiceExe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
             "../../../../044_ValvoVexDMZXferStatusServer/src/bin/Debug/ValvoVex.DMZ.XferStatusServer.exe"));
 
-        private class ListLogger : ILogger
+        internal class ListLogger : ILogger
         {
             public LogLev Level { get; set; } = LogLev.AllDebug;
             public void LogMessage(LogLev level, string message) { }
