@@ -9,16 +9,16 @@ namespace ValvoVex.DMZ.Reports.Tests
     /// The reports run against the local MariaDB that setup.sh prepares (database vvreports_test,
     /// user vvreports with an empty password); the test creates the tables the report reads.
     /// </summary>
-    public class ReportBaseTests
+    public partial class ReportBaseTests
     {
-        private static DbConn Open()
+        private static DbConn Open(string database = "vvreports_test", string user = "vvreports")
         {
             return new DbConn(new SILDictionary<string, string>(string.Empty)
             {
                 { "Engine", "MySQL" },
                 { "Server", "localhost" },
-                { "Database", "vvreports_test" },
-                { "User", "vvreports" },
+                { "Database", database },
+                { "User", user },
                 { "Password", "" },
                 { "OptionA", "Server={0};Database={1};Uid={2};Password={3};Pooling=false;Connect Timeout=5;SslMode=None;" },
                 { "RetryCount", "0" },
