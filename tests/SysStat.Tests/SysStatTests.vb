@@ -12,9 +12,16 @@ Public Class SysStatTests
             Dim lastId = CLng(Exec(conn, "SELECT MAX(ID) FROM sysstats"))
 
             Dim lockFile = Path.Combine(Path.GetTempPath(), "vvdmz-sysstat-" & Guid.NewGuid().ToString("N") & ".lock")
+            ' The server's settings, with the folder sizes (files, MySQLDir, logs) counted on every pass.
+            Dim registry = Path.Combine(Path.GetTempPath(), "vvdmz-sysstat-registry")
+            If Directory.Exists(registry) Then Directory.Delete(registry, True)
+            FileIO.FileSystem.CopyDirectory("/etc/mono/registry", registry)
+            Dim silValues = Path.Combine(registry, "LocalMachine", "software", "standard networks", "silock", "values.xml")
+            File.WriteAllText(silValues, File.ReadAllText(silValues).Replace("</values>", "<value name=""SysStatsSkipByteCountEvery"" type=""string"">1</value></values>"))
             Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & lockFile & " SysStat.exe")
             psi.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
             psi.UseShellExecute = False
+            psi.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
             psi.RedirectStandardOutput = True
             psi.RedirectStandardError = True
             Dim rows As Long = 0
@@ -36,6 +43,7 @@ Public Class SysStatTests
 
             Assert.True(CLng(Exec(conn, "SELECT FilesTotalDB FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")) >= 0)
             Assert.NotEqual("", CStr(Exec(conn, "SELECT FilesDriveRootPath FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")))
+            Assert.True(CLng(Exec(conn, "SELECT DBSpaceUsed FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")) >= 0)
             Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM sysstats WHERE ResilNode=9009")))
         End Using
     End Sub

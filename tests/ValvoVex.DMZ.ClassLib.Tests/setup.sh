@@ -33,13 +33,17 @@ GRANT ALL PRIVILEGES ON vvdmz_remote.* TO 'vvdmz'@'localhost';
 FLUSH PRIVILEGES;
 SQL
 mkdir -p "$NONWEB/Files/Checkpoints" "$NONWEB/Files/AS2MDN" "$NONWEB/Files/PkgTemp" "$NONWEB/Logs" "$NONWEB/InstallScripts" "$NONWEB/Scheduler" "$NONWEB/wwwroot/images/InstLogos"
+# MySQLDir: a folder of its own whose bin/ holds the MySQL client programs 038 and 029 run from it
+# (not /usr, whose /usr/bin/X11 -> . never ends 009 SysStat's folder size count).
+mkdir -p "$NONWEB/MySQL/bin"
+ln -sf /usr/bin/mysql /usr/bin/mysqldump "$NONWEB/MySQL/bin/"
 # Registry values are written through Mono's own registry API (the programs read them the same way).
 csharp -e "
 var sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Standard Networks\\siLock\");
 sil.SetValue(\"DSN\", \"vvdmz\");
 sil.SetValue(\"DBEngine\", \"MySQL\");
 sil.SetValue(\"MySQLValvovexPW\", \"\");
-if (sil.GetValue(\"MySQLDir\") == null) sil.SetValue(\"MySQLDir\", \"/usr\");
+if (sil.GetValue(\"MySQLDir\") == null || (string)sil.GetValue(\"MySQLDir\") == \"/usr\") sil.SetValue(\"MySQLDir\", \"$NONWEB/MySQL\");
 sil.SetValue(\"NonWebBaseDir\", \"$NONWEB\");
 if (sil.GetValue(\"WebBaseDir\") == null) sil.SetValue(\"WebBaseDir\", \"$NONWEB/wwwroot\");
 if (sil.GetValue(\"EmailAddrForErrors\") == null) sil.SetValue(\"EmailAddrForErrors\", \"\");
