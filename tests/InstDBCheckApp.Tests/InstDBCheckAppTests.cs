@@ -9,7 +9,7 @@ namespace InstDBCheckApp.Tests
     // Runs InstDBCheckApp.exe against the vvdb_check database that tests/ValvoVex.DB.Tests/setup.sh
     // prepares, through the Automation provider plug-in and the settings an installation keeps in
     // the registry (a private Mono registry store, given to the program by MONO_REGISTRY_PATH).
-    public class InstDBCheckAppTests
+    public partial class InstDBCheckAppTests
     {
         static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
         static readonly string RegistryStore = Path.Combine(Bin, "registry-053");

@@ -53,7 +53,7 @@ sil.SetValue(\"EmailServerPort\", 2599, Microsoft.Win32.RegistryValueKind.DWord)
 sil.CreateSubKey(\"MySQL\").SetValue(\"Server\", \"localhost\");
 foreach (var db in new[] { \"vvdmz\", \"vvdmz_test\", \"vvdmz_libtest\" }) {
   var odbc = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\ODBC\\ODBC.INI\\\" + db);
-  odbc.SetValue(\"Server\", \"localhost\"); odbc.SetValue(\"Database\", db); odbc.SetValue(\"UID\", \"vvdmz\");
+  odbc.SetValue(\"Server\", \"localhost\"); odbc.SetValue(\"Database\", db); odbc.SetValue(\"UID\", \"vvdmz\"); odbc.SetValue(\"PWD\", \"\");
 }
 " >/dev/null
 # SMTP sink on localhost:2599 (the registry's EmailServer/EmailServerPort); mail lands in $NONWEB-mail.
