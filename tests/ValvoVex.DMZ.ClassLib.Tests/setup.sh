@@ -33,13 +33,18 @@ GRANT ALL PRIVILEGES ON vvdmz_remote.* TO 'vvdmz'@'localhost';
 FLUSH PRIVILEGES;
 SQL
 mkdir -p "$NONWEB/Files/Checkpoints" "$NONWEB/Files/AS2MDN" "$NONWEB/Files/PkgTemp" "$NONWEB/Logs" "$NONWEB/InstallScripts" "$NONWEB/Scheduler" "$NONWEB/wwwroot/images/InstLogos"
+# MySQLDir: a folder of its own whose bin/ holds the MySQL client programs 038 and 029 run from it
+# (not /usr, whose /usr/bin/X11 -> . never ends 009 SysStat's folder size count).
+mkdir -p "$NONWEB/MySQL/bin"
+ln -sf /usr/bin/mysql /usr/bin/mysqldump "$NONWEB/MySQL/bin/"
 # Registry values are written through Mono's own registry API (the programs read them the same way).
+# siLock\Institutions is the organization list the installer keeps (044 makes its per-organization counters from it).
 csharp -e "
 var sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\Standard Networks\\siLock\");
 sil.SetValue(\"DSN\", \"vvdmz\");
 sil.SetValue(\"DBEngine\", \"MySQL\");
 sil.SetValue(\"MySQLValvovexPW\", \"\");
-if (sil.GetValue(\"MySQLDir\") == null) sil.SetValue(\"MySQLDir\", \"/usr\");
+if (sil.GetValue(\"MySQLDir\") == null || (string)sil.GetValue(\"MySQLDir\") == \"/usr\") sil.SetValue(\"MySQLDir\", \"$NONWEB/MySQL\");
 sil.SetValue(\"NonWebBaseDir\", \"$NONWEB\");
 if (sil.GetValue(\"WebBaseDir\") == null) sil.SetValue(\"WebBaseDir\", \"$NONWEB/wwwroot\");
 if (sil.GetValue(\"EmailAddrForErrors\") == null) sil.SetValue(\"EmailAddrForErrors\", \"\");
@@ -47,9 +52,10 @@ if (sil.GetValue(\"EmailAddrAutomation\") == null) sil.SetValue(\"EmailAddrAutom
 sil.SetValue(\"EmailServer\", \"localhost\");
 sil.SetValue(\"EmailServerPort\", 2599, Microsoft.Win32.RegistryValueKind.DWord);
 sil.CreateSubKey(\"MySQL\").SetValue(\"Server\", \"localhost\");
+sil.CreateSubKey(\"Institutions\");
 foreach (var db in new[] { \"vvdmz\", \"vvdmz_test\", \"vvdmz_libtest\" }) {
   var odbc = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\\ODBC\\ODBC.INI\\\" + db);
-  odbc.SetValue(\"Server\", \"localhost\"); odbc.SetValue(\"Database\", db); odbc.SetValue(\"UID\", \"vvdmz\");
+  odbc.SetValue(\"Server\", \"localhost\"); odbc.SetValue(\"Database\", db); odbc.SetValue(\"UID\", \"vvdmz\"); odbc.SetValue(\"PWD\", \"\");
 }
 " >/dev/null
 # SMTP sink on localhost:2599 (the registry's EmailServer/EmailServerPort); mail lands in $NONWEB-mail.
