@@ -47,9 +47,7 @@ namespace AspNetHost
             }
 
             var site = (SiteHost)ApplicationHost.CreateApplicationHost(typeof(SiteHost), virtualDir, physicalDir);
-            string scheme = https ? "https" : "http";
-            Console.WriteLine("Serving {0} at {1}://127.0.0.1:{2}{3}", physicalDir, scheme, port, virtualDir);
-            site.Run(scheme, port, virtualDir);
+            site.Run(https ? "https" : "http", port, virtualDir);
             return 0;
         }
 
@@ -102,6 +100,8 @@ namespace AspNetHost
             listener.Prefixes.Add(scheme + "://127.0.0.1:" + port + prefixPath);
             listener.Prefixes.Add(scheme + "://localhost:" + port + prefixPath);
             listener.Start();
+            // Said once the port is listening: callers wait for this line before their first request.
+            Console.WriteLine("Serving {0} at {1}://127.0.0.1:{2}{3}", HttpRuntime.AppDomainAppPath, scheme, port, virtualDir);
             while (listener.IsListening)
             {
                 HttpListenerContext context = listener.GetContext();

@@ -18,7 +18,7 @@ namespace ValvoVex.DMZ.Reports.Tests
                 {
                     "DELETE FROM log WHERE InstID = 7030",
                     "DELETE FROM institutions WHERE ID = 7030",
-                    "INSERT INTO institutions (ID, Name) VALUES (7030, 'Org Periods')",
+                    "INSERT INTO institutions (ID, Name, BaseURL, NoteSig, SchemeID) VALUES (7030, 'Org Periods', '', '', 100)",
                     "INSERT INTO log (InstID, Username, LogTime, Action, XferSize, Error) VALUES " +
                         "(7030, 'u7030', '2026-01-05 10:00:00', 'file_upload', 1048576, 0), " +
                         "(7030, 'u7030', '2026-02-10 10:00:00', 'file_upload', 1048576, 0)",
