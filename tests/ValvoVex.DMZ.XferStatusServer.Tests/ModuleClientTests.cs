@@ -1,9 +1,6 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Net.Sockets;
-using System.Threading;
 using AutoMapper;
 using ValvoVex.DMZ.Application.Contracts.TransferStatus;
 using ValvoVex.DMZ.ClassLib;
@@ -28,19 +25,11 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
     {
         private const int OrgId = 9102;
         private const string Dir = "/tmp/vvxferstatustest";
-        private static readonly string ServiceExe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
-            "../../../../044_ValvoVexDMZXferStatusServer/src/bin/Debug/ValvoVex.DMZ.XferStatusServer.exe"));
 
         internal class ListLogger : ILogger
         {
             public LogLev Level { get; set; } = LogLev.AllDebug;
             public void LogMessage(LogLev level, string message) { }
-        }
-
-        private static bool Listening(int port)
-        {
-            try { using (new TcpClient("127.0.0.1", port)) return true; }
-            catch (SocketException) { return false; }
         }
 
         [Fact]
@@ -56,16 +45,8 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
             Directory.CreateDirectory(Dir + "/logs");
             File.WriteAllText(silRoot + "/values.xml",
                 "<values>\n<value name=\"LogsBaseDir\" type=\"string\">" + Dir + "/logs</value>\n</values>\n");
-            string lockFile = Dir + "/xferstatus.lock";
-            File.Delete(lockFile);
-            var start = new ProcessStartInfo("/usr/bin/mono-service",
-                $"--no-daemon -l:{lockFile} -d:{Path.GetDirectoryName(ServiceExe)} {ServiceExe}") { UseShellExecute = false };
-            start.EnvironmentVariables["MONO_REGISTRY_PATH"] = registry;
-            var service = Process.Start(start);
-            try
+            ServiceRunTests.WhileRunning(registry, () =>
             {
-                for (int i = 0; i < 80 && !(Listening(3491) && Listening(3492)); i++) Thread.Sleep(250);
-
                 Mapper.Reset();
                 Mapper.Initialize(cfg => cfg.AddProfile<HandlerModelsMappingConfiguration>());
                 var globals = new SILGlobals();
@@ -98,13 +79,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
                 Assert.Equal(TransferModuleEnum.Http, statuses[1].ModuleName);
                 Assert.Equal(1, result.StatusDistribution.Completed);
                 Assert.Equal(1, result.StatusDistribution.Active);
-            }
-            finally
-            {
-                if (File.Exists(lockFile))
-                    Process.Start("/bin/kill", File.ReadAllText(lockFile).Trim()).WaitForExit();
-                if (!service.WaitForExit(15000)) service.Kill();
-            }
+            });
         }
     }
 }

@@ -34,8 +34,9 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
         }
 
         /// <summary>Starts the service on the registry store, runs <paramref name="check"/>, then stops it.</summary>
-        private static void WhileRunning(string registry, Action check)
+        internal static void WhileRunning(string registry, Action check)
         {
+            Directory.CreateDirectory(Dir);
             string lockFile = Dir + "/xferstatus.lock";
             File.Delete(lockFile);
             var start = new ProcessStartInfo("/usr/bin/mono-service",
