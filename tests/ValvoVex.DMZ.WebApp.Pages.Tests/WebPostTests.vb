@@ -28,18 +28,25 @@ Public Class WebPostTests
         Return browser.Written(c)
     End Function
 
-    <Fact>
-    Public Sub Form_FromAnAllowedHost_IsStoredInItsFolder_ADeniedHostIsRefused()
-        Dim g = Db()
-        ' A web post folder of the organization, and its host permits for web posts: loopback may post.
+    ''' <summary>A web post folder of the organization (its root folder in <paramref name="parent"/>), and its host permits for web posts: loopback may post.</summary>
+    Private Function WebPostFolder(g As SILGlobals, name As String, Optional ByRef parent As String = Nothing) As Integer
         g.objUser.ActAsAutomation(m_data.OrgId)
-        Dim newId = 0, type = 19, parentNumber = 0, inherit = 0, path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot()
+        Dim newId = 0, type = 19, parentNumber = 0, inherit = 0, path = "", mail = ""
+        parent = g.objEngine.folderEngine.FolderAddRoot()
         Dim b1 = True, b2 = False, b3 = False, b4 = False
-        Dim folderId = g.objEngine.folderEngine.FolderAdd("Forms " & m_data.Tag, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Dim folderId = g.objEngine.folderEngine.FolderAdd(name, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
         Assert.True(folderId > 0, g.objEngine.ErrorDescription)
         Assert.True(g.objWrap.DoUpdateQuery("DELETE FROM hostpermits WHERE InstID=@i AND PermitID=1", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
         Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO hostpermits (InstID, PermitID, Host, Rule, Priority, Comment) VALUES (@i, 1, '127.0.0.*', 1, 1, 'tests')",
             New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
+        Return folderId
+    End Function
+
+    <Fact>
+    Public Sub Form_FromAnAllowedHost_IsStoredInItsFolder_ADeniedHostIsRefused()
+        Dim g = Db()
+        Dim parent As String = Nothing
+        Dim folderId = WebPostFolder(g, "Forms " & m_data.Tag, parent)
         Dim location As String = Nothing
         Dim accepted = Post("silock:orgid=" & m_data.OrgId & "&silock:folderid=" & folderId & "&name=Ann+Smith&topic=Order+42", location)
         Dim fileId = g.objWrap.GetValue("SELECT ID FROM files WHERE FolderID=" & folderId, "ID")
