@@ -10,17 +10,11 @@ Public Class InProcessSite
     Public ReadOnly Port As Integer
 
     Public Sub New()
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until File.Exists(Path.Combine(dir.FullName, "Security.sln"))
-            dir = dir.Parent
-        Loop
-        Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Port = CType(listener.LocalEndpoint, System.Net.IPEndPoint).Port
-        listener.Stop()
+        Dim root = SiteTests.RepoRoot()
+        Port = SiteTests.FreePort()
         Assert.Equal(0, StandInSetLicensed(1))
-        Dim main = Reflection.Assembly.LoadFrom(Path.Combine(dir.FullName, "stubs/AspNetHost/bin/Debug/AspNetHost.exe")).EntryPoint
-        Dim args = New String() {CStr(Port), Path.Combine(dir.FullName, "068_ValvoVexDMZWebApp/src")}
+        Dim main = Reflection.Assembly.LoadFrom(Path.Combine(root, "stubs/AspNetHost/bin/Debug/AspNetHost.exe")).EntryPoint
+        Dim args = New String() {CStr(Port), Path.Combine(root, "068_ValvoVexDMZWebApp/src")}
         Call New Threading.Thread(Sub() main.Invoke(Nothing, {args})) With {.IsBackground = True}.Start()
         For i = 1 To 600
             Try

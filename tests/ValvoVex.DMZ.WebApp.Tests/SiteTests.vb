@@ -5,12 +5,21 @@ Imports System.Text
 
 ''' <summary>The site (068's src/ folder) served by the IIS stand-in stubs/AspNetHost on a loopback port.</summary>
 Public Class SiteTests
-    Private Shared Function RepoRoot() As String
+    Friend Shared Function RepoRoot() As String
         Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Do Until File.Exists(Path.Combine(dir.FullName, "Security.sln"))
             dir = dir.Parent
         Loop
         Return dir.FullName
+    End Function
+
+    ''' <summary>A loopback port that is free now.</summary>
+    Friend Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Return port
     End Function
 
     Private Shared Function Post(port As Integer, body As String, Optional page As String = "machine.aspx") As XmlDocument
@@ -29,10 +38,7 @@ Public Class SiteTests
     <Fact>
     Public Sub Site_AnswersMachineTransactions_ThroughTheHost()
         Dim root = RepoRoot()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        Dim port = FreePort()
         Dim host = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(root, "stubs/AspNetHost/bin/Debug/AspNetHost.exe")}"" {port} ""{Path.Combine(root, "068_ValvoVexDMZWebApp/src")}""") With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
         Try
