@@ -1,5 +1,4 @@
 using System;
-using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
@@ -73,14 +72,7 @@ namespace ValvoVex.DMZ.WebApi.Tests
             listener.Start();
             int port = ((IPEndPoint)listener.LocalEndpoint).Port;
             listener.Stop();
-            string output = AppDomain.CurrentDomain.BaseDirectory;
-            string site = Path.Combine(Path.GetTempPath(), "webapi-tests-host");
-            Directory.CreateDirectory(site);
-            File.Copy(Path.Combine(output, "web.config"), Path.Combine(site, "web.config"), true);
-            using (var ln = System.Diagnostics.Process.Start("ln", $"-sfn \"{output.TrimEnd('/')}\" \"{Path.Combine(site, "bin")}\""))
-            {
-                ln.WaitForExit();
-            }
+            string site = Pipeline.SiteFolder("webapi-tests-host");
             new Thread(() => AspNetHost.Program.Main(new[] { port.ToString(), site, "--https" })) { IsBackground = true }.Start();
             for (int i = 0; i < 100; i++, Thread.Sleep(200))
             {

@@ -93,10 +93,11 @@ namespace ValvoVex.DMZ.WebApi.Tests
     {
         private AppFunc _app;
 
-        public static Pipeline Start()
+        /// <summary>A site folder of that name in the temp folder: the tests' web.config and, as its bin/, the test output.</summary>
+        public static string SiteFolder(string name)
         {
             string output = AppDomain.CurrentDomain.BaseDirectory;
-            string site = Path.Combine(Path.GetTempPath(), "webapi-tests-site");
+            string site = Path.Combine(Path.GetTempPath(), name);
             Directory.CreateDirectory(site);
             File.Copy(Path.Combine(output, "web.config"), Path.Combine(site, "web.config"), true);
             // The domain loads its assemblies from the site's bin/: the test output itself.
@@ -105,6 +106,12 @@ namespace ValvoVex.DMZ.WebApi.Tests
                 ln.WaitForExit();
                 Assert.Equal(0, ln.ExitCode);
             }
+            return site;
+        }
+
+        public static Pipeline Start()
+        {
+            string site = SiteFolder("webapi-tests-site");
             var pipeline = (Pipeline)ApplicationHost.CreateApplicationHost(typeof(Pipeline), "/", site);
             pipeline.Build();
             return pipeline;
