@@ -25,12 +25,12 @@ namespace ConsistencyRepair.Tests
             TestProgram.WriteRegistryKey(Path.Combine(Root, "registry"), path, nameValues);
         }
 
-        static List<string> Column(MySqlConnection conn, string sql)
+        static List<string> Column(MySqlConnection conn, string sql, int index = 0)
         {
             var values = new List<string>();
             using (var cmd = new MySqlCommand(sql, conn))
             using (var reader = cmd.ExecuteReader())
-                while (reader.Read()) values.Add(reader.GetString(0));
+                while (reader.Read()) values.Add(reader.GetString(index));
             return values;
         }
 
@@ -94,8 +94,10 @@ namespace ConsistencyRepair.Tests
                 var sqls = new List<string>();
                 foreach (string table in Column(conn, "SELECT table_name FROM information_schema.tables WHERE table_schema='vvdmz_cr004'"))
                     sqls.Add("DROP TABLE `" + table + "`");
+                // Each table as SHOW CREATE TABLE gives it: that opens the table as other statements do, so
+                // MariaDB recovers a MyISAM table that a server stop left marked (CREATE TABLE ... LIKE refuses it).
                 foreach (string table in Column(conn, "SELECT table_name FROM information_schema.tables WHERE table_schema='vvdmz' AND table_type='BASE TABLE'"))
-                    sqls.Add("CREATE TABLE `" + table + "` LIKE vvdmz.`" + table + "`");
+                    sqls.Add(Column(conn, "SHOW CREATE TABLE vvdmz.`" + table + "`", 1)[0]);
                 sqls.Add("INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID) VALUES (5001,'Repair org','','',100)");
                 sqls.Add("INSERT INTO folders (ID,InstID,FolderType,Name,ParentID) VALUES (6,5001,4,'Distribution',0),(7,5001,4,'Other',0)");
                 sqls.Add("INSERT INTO files (ID,InstID,FolderID,OriginalFilename,FileSize,UploadStamp,OriginalFileTypeID,CurrentFileTypeID,Thumbnail) VALUES " +
