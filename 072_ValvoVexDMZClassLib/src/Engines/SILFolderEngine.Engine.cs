@@ -818,19 +818,19 @@ namespace ValvoVex.DMZ.ClassLib
 
         /// <summary>
         /// The users with rights on the folder (from its access entries), each with Username, RealName and the
-        /// FolderPath by which the user reaches it; null when the folder is unknown.
+        /// folder's FolderPath; null when the folder is unknown.
         /// </summary>
         public List<SILDictionary<string, string>> FolderGetUsersWithPermission(SILFolder folder, PermissionSet permissions)
         {
             if (folder == null)
                 return null;
             DataTable t = Rows("SELECT folderperms.Username, users.RealName FROM " + EntryRights("@f") + " " +
-                "INNER JOIN users ON users.Username=folderperms.Username WHERE folderperms.ID=@f AND users.Deleted=0", P("@f", folder.ID));
+                "INNER JOIN users ON users.Username=folderperms.Username WHERE users.Deleted=0", P("@f", folder.ID));
             return t?.Rows.Cast<DataRow>().Select(r => new SILDictionary<string, string>(string.Empty)
             {
                 { "Username", S(r, "Username") },
                 { "RealName", S(r, "RealName") },
-                { "FolderPath", S(r, "FolderPath") == string.Empty ? folder.FolderPath : S(r, "FolderPath") },
+                { "FolderPath", folder.FolderPath },
             }).ToList();
         }
 
