@@ -1,5 +1,6 @@
 ' Needs the server that tests/ValvoVex.DMZ.ClassLib.Tests/setup.sh prepares (file store /var/lib/vvdmz/Files
 ' with AS2MDN and Checkpoints in the registry).
+<Collection("GarbageCollection")>
 Public Class GarbageCollectionDiskFilesTests
 
     ' A day-old receipt (AS2MDN) is deleted without an error, and a checkpoint file being there is no
@@ -11,6 +12,10 @@ Public Class GarbageCollectionDiskFilesTests
         File.WriteAllText(mdn, "receipt")
         File.SetLastWriteTime(mdn, Now.AddDays(-2))
         File.WriteAllText(checkpoint, "checkpoint")
+        Using conn As New MySql.Data.MySqlClient.MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            GarbageCollectionTests.GiveEveryOrganizationItsRootFolder(conn)
+        End Using
         Try
             Dim output = TestProgram.RunInFreshFolder(Path.Combine(Path.GetTempPath(), "vvdmz-garbagecollection-disk"), "GarbageCollection.exe")
 

@@ -3,7 +3,16 @@ Imports MySql.Data.MySqlClient
 ' Needs the server that tests/ValvoVex.DMZ.ClassLib.Tests/setup.sh prepares (database vvdmz with the
 ' tables from 043, DSN vvdmz and file store /var/lib/vvdmz/Files in the registry). The rows used here
 ' belong to organization 7023.
+' Both classes run the collector on the same database, so they run one after the other.
+<Collection("GarbageCollection")>
 Public Class GarbageCollectionTests
+
+    ' Every organization has its root folder (type 99), as InstAdd makes it; the collector walks them all
+    ' (other tests leave organizations without one).
+    Friend Shared Sub GiveEveryOrganizationItsRootFolder(conn As MySqlConnection)
+        Exec(conn, "INSERT INTO folders (ID,InstID,ParentID,Name,FolderPath,FolderType,SystemType) SELECT 800000000+i.ID,i.ID,0,'/','/',99,1 FROM institutions i " &
+                   "WHERE NOT EXISTS (SELECT 1 FROM folders f WHERE f.InstID=i.ID AND f.FolderType=99) AND NOT EXISTS (SELECT 1 FROM folders f2 WHERE f2.ID=800000000+i.ID)")
+    End Sub
 
     <Fact>
     Public Sub GarbageCollection_DeletesFilesPastTheirFolderCleanTime()
@@ -13,9 +22,7 @@ Public Class GarbageCollectionTests
             For Each t In {"files WHERE InstID=7023", "folders WHERE InstID=7023", "institutions WHERE ID=7023"}
                 Exec(conn, "DELETE FROM " & t)
             Next
-            ' Every organization has its root folder (type 99), as InstAdd makes it; the collector walks them all.
-            Exec(conn, "INSERT INTO folders (ID,InstID,ParentID,Name,FolderPath,FolderType,SystemType) SELECT 800000000+i.ID,i.ID,0,'/','/',99,1 FROM institutions i " &
-                       "WHERE NOT EXISTS (SELECT 1 FROM folders f WHERE f.InstID=i.ID AND f.FolderType=99) AND NOT EXISTS (SELECT 1 FROM folders f2 WHERE f2.ID=800000000+i.ID)")
+            GiveEveryOrganizationItsRootFolder(conn)
             Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig) VALUES (7023,'Cleaning org','','')")
             Exec(conn, "INSERT INTO folders (ID,InstID,ParentID,Name,FolderPath,FolderType,SystemType,CleanType,CleanTime,CreateStamp,LastContentActivityStamp) VALUES " &
                        "(702399,7023,0,'/','/',99,1,0,0,NOW(),NOW()),(702304,7023,702399,'Drop','Distribution/Drop',4,0,2,30,NOW(),NOW())")
