@@ -37,6 +37,11 @@ mkdir -p "$NONWEB/Files/Checkpoints" "$NONWEB/Files/AS2MDN" "$NONWEB/Files/PkgTe
 # (not /usr, whose /usr/bin/X11 -> . never ends 009 SysStat's folder size count).
 mkdir -p "$NONWEB/MySQL/bin"
 ln -sf /usr/bin/mysql /usr/bin/mysqldump "$NONWEB/MySQL/bin/"
+# and data/, the server's data folder, as in a MySQL install folder (009 SysStat counts MySQLDir as the database's size).
+ln -sfn "$(mysql -u root -N -e 'SELECT @@datadir')" "$NONWEB/MySQL/data"
+# The message catalogue 072 SILI11N reads: <NonWeb>/Languages/<lang>.txt.
+mkdir -p "$NONWEB/Languages"
+cp "$(dirname "$0")/../../072_ValvoVexDMZClassLib/src/Languages/en.txt" "$NONWEB/Languages/"
 # Registry values are written through Mono's own registry API (the programs read them the same way).
 # siLock\Institutions is the organization list the installer keeps (044 makes its per-organization counters from it).
 csharp -e "

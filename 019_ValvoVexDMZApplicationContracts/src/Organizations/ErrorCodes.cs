@@ -12,9 +12,9 @@ namespace ValvoVex.DMZ.Application.Contracts.Organizations
     /// <summary>Numbers of the messages that go with ErrorCodes.</summary>
     public static class Messages
     {
-        public static class GeneralPurpose { public const int OrgIdInvalid = 60001; }
-        public static class UpdateOrg { public const int PropertyToModifyNotDefined = 60010; }
-        public static class BeginKeyRotation { public const int StrongPassphraseRequired = 60011; public const int PassphraseAlreadyInUse = 60012; }
-        public static class KeyRotationSchedule { public const int InvalidSchedule = 60013; }
+        public static class GeneralPurpose { public const int OrgIdInvalid = 60101; }
+        public static class UpdateOrg { public const int PropertyToModifyNotDefined = 60110; }
+        public static class BeginKeyRotation { public const int StrongPassphraseRequired = 60111; public const int PassphraseAlreadyInUse = 60112; }
+        public static class KeyRotationSchedule { public const int InvalidSchedule = 60113; }
     }
 }
