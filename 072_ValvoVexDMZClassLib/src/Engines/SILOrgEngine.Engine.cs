@@ -440,7 +440,7 @@ namespace ValvoVex.DMZ.ClassLib
 
         #region Remote access rules
 
-        /// <summary>Rules of one permit type are kept in Priority order (1 first); a new rule goes first or in the middle.</summary>
+        /// <summary>Rules of one permit type are kept in Priority order (1 first); a new rule goes first, in the middle or last.</summary>
         public HostAccessPriorityValues InstGetHostAccessPriorityValues(int instid, string permitType)
         {
             long n = Count("SELECT COUNT(*) FROM hostpermits WHERE InstID=@i AND PermitID=@p", P("@i", instid, "@p", permitType ?? "0"));

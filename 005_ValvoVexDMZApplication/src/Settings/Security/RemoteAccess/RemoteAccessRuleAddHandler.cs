@@ -79,7 +79,7 @@ namespace ValvoVex.DMZ.Application.Settings.Security.RemoteAccess
 					}
 				case RemoteAccessRulePriorities.Low:
 					{
-						priority = hostPos.NewMiddle.ToString();
+						priority = hostPos.NewLowest.ToString();
 						break;
 					}
 			}
