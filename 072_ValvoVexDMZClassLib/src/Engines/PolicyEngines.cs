@@ -20,7 +20,7 @@ namespace ValvoVex.DMZ.ClassLib
         List<PasswordAgingPolicyDto> List(out OutCollectionInfo collectionInfo, string sortBy, bool sortAscending, int pageNum, int perPage);
     }
 
-    /// <summary>User expiration policies of the current organization (expirationpolicies).</summary>
+    /// <summary>User expiration policies of the current organization (expirationpolicies); Add takes the option bits as a comma list.</summary>
     public interface IExpirationPolicyEngine
     {
         int Add(string name, string description, string bits, DateTime expireDate, int creationExpireTime, int activityExpireTime,
@@ -125,7 +125,7 @@ namespace ValvoVex.DMZ.ClassLib
             Globs.objUtility.MakeNewExpirationPolicyID(ref newId);
             if (!int.TryParse(newId, out int id) || Insert("expirationpolicies", new Dictionary<string, object>
             {
-                { "ID", id }, { "InstID", inst }, { "Name", name }, { "Description", description ?? string.Empty }, { "Opts", long.TryParse(bits, out long opts) ? opts : 0 },
+                { "ID", id }, { "InstID", inst }, { "Name", name }, { "Description", description ?? string.Empty }, { "Opts", (bits ?? string.Empty).Split(',').Aggregate(0L, (opts, bit) => long.TryParse(bit, out long b) ? opts | b : opts) },
                 { "ExpireDate", expireDate == DateTime.MinValue ? (object)DBNull.Value : expireDate }, { "ExpireWarnTime", expireWarnTime },
                 { "ActivityExpireTime", activityExpireTime }, { "CreationExpireTime", creationExpireTime }, { "SignonExpireNumber", signonExpireNumber },
             }) == 0 && Engine.ErrorCode != 0)
@@ -140,6 +140,7 @@ namespace ValvoVex.DMZ.ClassLib
             Id = I(r, "ID"), Name = S(r, "Name"), Description = S(r, "Description"), Opts = L(r, "Opts"),
             ExpireDate = D(r, "ExpireDate"), ExpireWarnTime = I(r, "ExpireWarnTime"), ActivityExpireTime = I(r, "ActivityExpireTime"),
             CreationExpireTime = I(r, "CreationExpireTime"), SignonExpireNumber = I(r, "SignonExpireNumber"), NumUsing = I(r, "NumUsing"),
+            ExpireAfterActivityIncludesPkgs = (L(r, "Opts") & 1024) != 0, ExpirationNotice = (L(r, "Opts") & 64) != 0,
         };
 
         public ExpirationPolicyDto GetDetails(int id)
