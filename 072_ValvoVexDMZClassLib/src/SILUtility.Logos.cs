@@ -17,7 +17,7 @@ namespace ValvoVex.DMZ.ClassLib
             pageLineFile = FindLogoFile("pageline_", orgId);
         }
 
-        private static string FindLogoFile(string prefix, string orgId)
+        internal static string FindLogoFile(string prefix, string orgId)
         {
             const string relativeDir = "images/InstLogos/";
             string dir = FileUtility.ConcatDirs(new[] { SystemSettings.WebRoot, "images", "InstLogos" });

@@ -346,16 +346,17 @@ namespace ValvoVex.DMZ.ClassLib
         public bool InstChangeNotifBrandingSettings(int orgId, bool useCustomBranding, bool reserved, bool reserved2) =>
             SetInst(orgId, new Dictionary<string, object> { { "UseCustomNotifBranding", useCustomBranding ? 1 : 0 } });
 
+        /// <summary>The logo files' names as 005 LogosUpdateHandler writes them (logobig_, logoright_, headerbg_ and the organization ID under images/InstLogos).</summary>
         public LogosDto InstGetLogos(string orgId)
         {
-            DataRow r = Row("SELECT LeftLogoFilename, RightLogoFilename, BackgroundLogoFilename, UseCustomNotifBranding FROM institutions WHERE ID=@i", P("@i", orgId ?? string.Empty));
+            DataRow r = Row("SELECT UseCustomNotifBranding FROM institutions WHERE ID=@i", P("@i", orgId ?? string.Empty));
             if (r == null)
                 return null;
             return new LogosDto
             {
-                LeftLogoFilename = S(r, "LeftLogoFilename"),
-                RightLogoFilename = S(r, "RightLogoFilename"),
-                BackgroundLogoFilename = S(r, "BackgroundLogoFilename"),
+                LeftLogoFilename = System.IO.Path.GetFileName(SILUtility.FindLogoFile("logobig_", orgId)),
+                RightLogoFilename = System.IO.Path.GetFileName(SILUtility.FindLogoFile("logoright_", orgId)),
+                BackgroundLogoFilename = System.IO.Path.GetFileName(SILUtility.FindLogoFile("headerbg_", orgId)),
                 UseCustomNotifBranding = I(r, "UseCustomNotifBranding") != 0,
             };
         }

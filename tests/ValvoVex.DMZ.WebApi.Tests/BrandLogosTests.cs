@@ -1,0 +1,25 @@
+using System.Net;
+using System.Net.Http;
+using System.Text;
+using Xunit;
+
+namespace ValvoVex.DMZ.WebApi.Tests
+{
+    public class BrandLogosTests
+    {
+        [Fact]
+        public void UpdateLogos_AnswersTheNamesOfTheWrittenFiles()
+        {
+            var host = new HostedApi();
+            var form = new MultipartFormDataContent
+            {
+                { new ByteArrayContent(Encoding.ASCII.GetBytes("left logo")), "leftlogo", "Brand.PNG" },
+                { new ByteArrayContent(Encoding.ASCII.GetBytes("header")), "headerbg", "band.jpg" },
+            };
+            var answer = host.Send(HttpMethod.Post, "settings/appearance/brand/logos", form);
+            Assert.True(answer.Status == HttpStatusCode.OK, answer.Status + " " + answer.Body);
+            Assert.Equal($"logobig_{host.Api.OrgId}.png", (string)answer.Body["leftLogoFilename"]);
+            Assert.Equal($"headerbg_{host.Api.OrgId}.jpg", (string)answer.Body["backgroundLogoFilename"]);
+        }
+    }
+}
