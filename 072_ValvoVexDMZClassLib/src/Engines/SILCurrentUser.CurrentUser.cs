@@ -91,21 +91,39 @@ namespace ValvoVex.DMZ.ClassLib
                 ErrorDescription = "Only a system administrator may act as one";
                 return false;
             }
+            if (m_actingAsOrgAdmin)
+                SetSessionInst(0);
+            m_actingAsOrgAdmin = false;
             LoadInst(0);
             return true;
         }
 
-        /// <summary>A system administrator acts as an administrator of the current organization.</summary>
-        public bool BecomeInstAdmin(int messageId, bool audit, bool updateDatabase = false)
+        /// <summary>
+        /// A system administrator acts as an administrator of the organization; with updateDatabase for
+        /// the rest of the sign-on session: its session row names the organization, which ActAs takes
+        /// back up on the session's later requests.
+        /// </summary>
+        public bool BecomeInstAdmin(int instId, bool audit, bool updateDatabase = false)
         {
             if (Permission < PERMISSION_SYSADMIN)
             {
                 ErrorCode = 2010;
-                ErrorDescription = m_globs.objI11N.GetMsg(messageId);
+                ErrorDescription = "Only a system administrator may act as an organization administrator";
                 return false;
             }
+            LoadInst(instId);
             m_actingAsOrgAdmin = true;
+            if (updateDatabase)
+                SetSessionInst(instId);
             return true;
+        }
+
+        /// <summary>The organization of the session row and session values (activesessions.InstID, MyInstID).</summary>
+        private void SetSessionInst(int instId)
+        {
+            m_globs.objWrap.DoUpdateQuery("UPDATE activesessions SET InstID=@i WHERE SessionID=@s",
+                new System.Collections.Generic.Dictionary<string, object> { { "@i", instId }, { "@s", SessionId } });
+            m_globs.objSession?.SetValue("MyInstID", instId.ToString(CultureInfo.InvariantCulture));
         }
 
         private bool m_actingAsOrgAdmin;

@@ -21,6 +21,9 @@ namespace ValvoVex.DMZ.ClassLib
 
         private DataRow m_userRow;
 
+        /// <summary>The user and organization of the session row LookupActiveSession found.</summary>
+        private Tuple<string, int> m_sessionInst;
+
         /// <summary>Most users a user list of the machine interface gives.</summary>
         public int UserListLength { get; set; } = 1000;
 
@@ -75,13 +78,18 @@ namespace ValvoVex.DMZ.ClassLib
                 LogAccessFail(loginName, inst, IPAddress);
                 return false;
             }
+            m_sessionInst = null;
             ActAs(SILDBWrap.MakeNonNull(r["Username"]), "", interfaceType, accessType);
             if (!noSession)
                 InsertSession(interfaceType, loginName, string.Empty, null);
             return true;
         }
 
-        /// <summary>Acts as the given user (its row, organization and permission). False when it is no active user.</summary>
+        /// <summary>
+        /// Acts as the given user (its row, organization and permission); a system administrator whose
+        /// session row (looked up by LookupActiveSession) names another organization acts as its
+        /// administrator again (BecomeInstAdmin). False when it is no active user.
+        /// </summary>
         public bool ActAs(string username, string orgId = "", int interfaceType = 0, int accessType = -1)
         {
             if (!ActAsUser(username))
@@ -90,6 +98,9 @@ namespace ValvoVex.DMZ.ClassLib
                 ErrorDescription = "No such user";
                 return false;
             }
+            if (Permission >= PERMISSION_SYSADMIN && m_sessionInst != null && m_sessionInst.Item2 != InstID
+                && string.Equals(m_sessionInst.Item1, username, StringComparison.OrdinalIgnoreCase))
+                BecomeInstAdmin(m_sessionInst.Item2, false);
             DataTable t = Query("SELECT * FROM users WHERE Username=@u", Parms("@u", username));
             m_userRow = t != null && t.Rows.Count > 0 ? t.Rows[0] : null;
             if (m_userRow != null)
@@ -180,6 +191,7 @@ namespace ValvoVex.DMZ.ClassLib
             if (!string.IsNullOrEmpty(sessionUsername) && !string.Equals(sessionUsername, user, StringComparison.OrdinalIgnoreCase))
                 return string.Empty;
             instId = SILDBWrap.MakeNonNull(t.Rows[0]["InstID"]);
+            m_sessionInst = int.TryParse(instId, out int inst) ? Tuple.Create(user, inst) : null;
             if (user == GUEST_USERNAME)
                 accessCode = SILDBWrap.MakeNonNull(t.Rows[0]["LoginName"]);
             return user;

@@ -59,9 +59,9 @@ namespace ValvoVex.DMZ.ClassLib
         }
 
         /// <summary>
-        /// Starts an upload into the folder: checks the user may write there and that the name is
-        /// free (unless the folder allows overwriting), and adds the file row. Hands back the file's
-        /// ID and where its content goes.
+        /// Starts an upload into the folder (0: as a package attachment of the user): checks the user
+        /// may write there and that the name is free (unless the folder allows overwriting), and adds
+        /// the file row. Hands back the file's ID and where its content goes.
         /// </summary>
         public bool StartLargeFileUpload(string folderId, bool reserved, string fileName, long fileSize, string uploadStamp,
             string agentBrand, string agentVersion, string ipAddress, string comment, ref string fileId, ref string errorDescription,
@@ -73,9 +73,11 @@ namespace ValvoVex.DMZ.ClassLib
                 return Fail(2056, "Invalid folder ID " + folderId);
             if (string.IsNullOrWhiteSpace(fileName) || !SILUtility.IsValidFileName(fileName))
                 return Fail(2076, "Invalid file name '" + fileName + "'");
-            SILFolder folder = Engine.folderEngine.FolderGetDetails(fid);
+            // Folder 0: a package attachment, kept in the user's attachment folder.
+            SILFolder folder = fid == 0 ? new MailboxEngine(Engine, m_globs).AttachmentFolder(User.Username) : Engine.folderEngine.FolderGetDetails(fid);
             if (folder == null)
                 return TakeEngineError();
+            fid = folder.ID;
             if (!SILUtility.BitIsSet(folder.Relationship, 21))
                 return Fail(2010, "Not allowed to upload to folder " + folderId);
             string existing = Conn.ReadValue("SELECT ID FROM files WHERE FolderID=@f AND OriginalFilename=@n AND Deleted=0", P("@f", fid, "@n", fileName));

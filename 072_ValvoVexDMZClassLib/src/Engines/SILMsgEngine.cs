@@ -319,14 +319,14 @@ namespace ValvoVex.DMZ.ClassLib
 
         public bool MsgINLISTMarkNotNew(ref IEnumerable<string> msgIds, string mailboxId) => MarkNew(msgIds, mailboxId, 0);
 
-        /// <summary>Copies a file the user may read into the user's attachment folder; the copy's ID becomes the attachment's.</summary>
+        /// <summary>Copies a file the user may read into the user's attachment folder, uploaded by the user; the copy's ID becomes the attachment's.</summary>
         public string MsgAddAttachmentFromExisting(string sourceFileId)
         {
             Engine.ClearError();
             if (Engine.fileEngine.FileRow(sourceFileId, "readfiles") == null)
                 return "0";
             SILFolder box = Boxes.AttachmentFolder(User.Username);
-            int id = box == null ? 0 : Engine.fileEngine.CopyFileRow(sourceFileId, box);
+            int id = box == null ? 0 : Engine.fileEngine.CopyFileRow(sourceFileId, box, uploader: User.Username);
             return id.ToString(CultureInfo.InvariantCulture);
         }
 
