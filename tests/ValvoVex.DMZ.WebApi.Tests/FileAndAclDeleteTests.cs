@@ -19,7 +19,7 @@ namespace ValvoVex.DMZ.WebApi.Tests
     /// folder whose bin/ is the test output (067 found as the OWIN start by convention). Each test
     /// gets the Api's organization with a workspace folder and a second user, made through 072.
     /// </summary>
-    public class HostedApi
+    public partial class HostedApi
     {
         private static readonly object Lock = new object();
         private static int s_port;
