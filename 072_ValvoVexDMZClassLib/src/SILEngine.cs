@@ -458,7 +458,7 @@ namespace ValvoVex.DMZ.ClassLib
         /// Whether a user is expired under an expiration policy, and by which rule (expireType: 8 the
         /// explicit date, 0 the time since creation, 1 the time since the last activity, 7 the sign-on
         /// count). The policy's option bits as the programs read them: 1 expire by creation time, 2 by
-        /// inactivity (with 1024 a received package counts as activity), 8 by sign-on count, 256 on
+        /// inactivity (with 1024 a received package counts as activity), 128 by sign-on count, 256 on
         /// the explicit date.
         /// </summary>
         public bool UserIsExpired(DateTime createStamp, DateTime lastLoginStamp, DateTime lastPkgReceivedStamp, int usedUses,
@@ -484,7 +484,7 @@ namespace ValvoVex.DMZ.ClassLib
                     return true;
                 }
             }
-            if ((expireOpts & 8) != 0 && signonExpireNumber > 0 && usedUses >= signonExpireNumber)
+            if ((expireOpts & 128) != 0 && signonExpireNumber > 0 && usedUses >= signonExpireNumber)
             {
                 expireType = 7;
                 return true;

@@ -15,12 +15,16 @@ Public Class DeletePendingUsersTests
     Public Sub DeletePendingUsers_ExpiresUsersPastTheirPolicy_DeletesLongExpiredOnes_AndPurgesDeletedRows()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
-            For Each t In {"log WHERE InstID=7049", "institutions WHERE ID=7049", "users WHERE InstID=7049", "expirationpolicies WHERE ID=7049"}
+            For Each t In {"log WHERE InstID=7049", "institutions WHERE ID=7049", "users WHERE InstID=7049", "expirationpolicies WHERE ID IN (7049,7050)"}
                 Exec(conn, "DELETE FROM " & t)
             Next
             Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,DeleteUserAfterExpiration) VALUES (7049,'Pending org','','',100,7)")
             ' Expire 5 days after creation (option bit 1).
             Exec(conn, "INSERT INTO expirationpolicies (ID,InstID,Name,Opts,CreationExpireTime) VALUES (7049,7049,'5 days',1,5)")
+            ' Expire after 3 sign-ons (option bit 128, as the REST API's policies store it).
+            Exec(conn, "INSERT INTO expirationpolicies (ID,InstID,Name,Opts,SignonExpireNumber) VALUES (7050,7049,'3 sign-ons',128,3)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,Status,Deleted,Permission,ExpirationPolicy,UsedUses,CreateStamp,PassHistory,LangUser) VALUES " &
+                 "('dp049used','used049',7049,'Used Guest','','active',0,10,7050,3,NOW(),'','en')")
             Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,Status,Deleted,Permission,ExpirationPolicy,CreateStamp,PassHistory,LangUser) VALUES " &
                  "('dp049old','old049',7049,'Old Guest','',  'active',0,10,7049,TIMESTAMPADD(DAY,-10,NOW()),'','en')," &
                  "('dp049new','new049',7049,'New Guest','',  'active',0,10,7049,TIMESTAMPADD(DAY,-1,NOW()),'','en')," &
@@ -37,6 +41,7 @@ Public Class DeletePendingUsersTests
             Assert.Equal("accountexpired", CStr(Exec(conn, "SELECT Status FROM users WHERE Username='dp049old'")))
             Assert.Equal(1L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7049 AND TargetID='dp049old' AND Parm2='accountexpired'")))
             Assert.Equal("active", CStr(Exec(conn, "SELECT Status FROM users WHERE Username='dp049new'")))
+            Assert.Equal("accountexpired", CStr(Exec(conn, "SELECT Status FROM users WHERE Username='dp049used'")))
             Assert.Equal(1L, CLng(Exec(conn, "SELECT Deleted FROM users WHERE Username='dp049gone'")))
             Assert.Equal(0L, CLng(Exec(conn, "SELECT Deleted FROM users WHERE Username='dp049recent'")))
             Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM users WHERE Username='dp049purge'")))
