@@ -39,6 +39,8 @@ mkdir -p "$NONWEB/MySQL/bin"
 ln -sf /usr/bin/mysql /usr/bin/mysqldump "$NONWEB/MySQL/bin/"
 # and data/, the server's data folder, as in a MySQL install folder (009 SysStat counts MySQLDir as the database's size).
 ln -sfn "$(mysql -u root -N -e 'SELECT @@datadir')" "$NONWEB/MySQL/data"
+# The blank logo that 043 and the logos reset copy in place of an organization's logo.
+cp "$(dirname "$0")/../../068_ValvoVexDMZWebApp/src/images/null.gif" "$NONWEB/wwwroot/images/"
 # The message catalogue 072 SILI11N reads: <NonWeb>/Languages/<lang>.txt.
 mkdir -p "$NONWEB/Languages"
 cp "$(dirname "$0")/../../072_ValvoVexDMZClassLib/src/Languages/en.txt" "$NONWEB/Languages/"

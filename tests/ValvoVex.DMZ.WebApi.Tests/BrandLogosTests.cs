@@ -21,5 +21,17 @@ namespace ValvoVex.DMZ.WebApi.Tests
             Assert.Equal($"logobig_{host.Api.OrgId}.png", (string)answer.Body["leftLogoFilename"]);
             Assert.Equal($"headerbg_{host.Api.OrgId}.jpg", (string)answer.Body["backgroundLogoFilename"]);
         }
+
+        [Fact]
+        public void ResetRightLogo_PutsTheBlankLogoInItsPlace()
+        {
+            var host = new HostedApi();
+            var form = new MultipartFormDataContent { { new StringContent("1"), "resetrightlogo" } };
+            var answer = host.Send(HttpMethod.Post, "settings/appearance/brand/logos", form);
+            Assert.True(answer.Status == HttpStatusCode.OK, answer.Status + " " + answer.Body);
+            string webRoot = ValvoVex.DMZ.Core.SystemSettings.WebRoot;
+            Assert.Equal(System.IO.File.ReadAllBytes(System.IO.Path.Combine(webRoot, "images", "null.gif")),
+                System.IO.File.ReadAllBytes(System.IO.Path.Combine(webRoot, "images", "InstLogos", (string)answer.Body["rightLogoFilename"])));
+        }
     }
 }
