@@ -15,6 +15,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Local
         private FileStream _stream;
         private readonly string _path;
         private readonly bool _writing;
+        private bool _truncate;
 
         private LocalFileHeaderStream(string path, bool writing)
         {
@@ -23,8 +24,16 @@ namespace ValvoVex.DMZ.Core.FileSystem.Local
             _stream = writing
                 ? new FileStream(path, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.Read)
                 : new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read);
-            if (writing)
-                _stream.SetLength(0);
+            // A new content replaces the old one from its first write; a resumed one (SetObjectData)
+            // keeps what lies before its position.
+            _truncate = writing;
+        }
+
+        private void TruncateOnce()
+        {
+            if (_truncate)
+                _stream.SetLength(_stream.Position);
+            _truncate = false;
         }
 
         public static LocalFileHeaderStream OpenRead(string path)
@@ -39,6 +48,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Local
 
         public override void WriteHeader(byte[] header)
         {
+            TruncateOnce();
             long position = _stream.Position;
             _stream.Seek(0, SeekOrigin.Begin);
             _stream.Write(header, 0, header.Length);
@@ -55,6 +65,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Local
         public override void SetObjectData(SerializationInfo info)
         {
             _stream.Seek(info.GetInt64("localFilePosition"), SeekOrigin.Begin);
+            TruncateOnce();
         }
 
         public override bool CanRead => _stream.CanRead && !_writing;
@@ -93,6 +104,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Local
 
         public override void Write(byte[] buffer, int offset, int count)
         {
+            TruncateOnce();
             _stream.Write(buffer, offset, count);
         }
 
