@@ -246,5 +246,14 @@ namespace ValvoVex.DMZ.WebApi.Controllers
             var result = _createFilePublicLinkHandler.Handle(request);
             return _resultConverter.Convert(this, result, f => Mapper.Map<FilePublicLinkDto, FilePublicLinkDetailsModel>(f.FilePublicLink));
         }
+
+        [HttpDelete]
+        [Route("{Id}/publiclinks/{LinkId}", Name = "DeleteFilePublicLink")]
+        [IgnoreApiDocumentUnlessFeature("PublicDownloadLinkFeature")]
+        public IHttpActionResult DeletePublicLink([FromUri] DeleteFilePublicLinkRequest request)
+        {
+            var result = _deleteFilePublicLinkHandler.Handle(request);
+            return _resultConverter.Convert(this, result, () => this.Deleted());
+        }
     }
 }

@@ -119,7 +119,7 @@ namespace ValvoVex.DMZ.ClassLib
             return t?.Rows.Cast<DataRow>().Select(r => new FilePublicLinkDto
             {
                 Id = S(r, "ID"),
-                Url = baseUrl + "/publiclink?id=" + S(r, "ID"),
+                Url = baseUrl + "/publiclinks.aspx?Arg01=" + S(r, "ID"),
                 DownloadLimit = r["DownloadLimit"] is DBNull ? (int?)null : I(r, "DownloadLimit"),
                 DownloadCount = I(r, "DownloadCount"),
                 ExpirationValue = S(r, "ExpirationValue"),
