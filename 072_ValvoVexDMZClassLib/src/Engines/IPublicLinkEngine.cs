@@ -139,8 +139,8 @@ namespace ValvoVex.DMZ.ClassLib
         };
 
         /// <summary>
-        /// True when the link exists for this file, has not expired and has downloads left; the
-        /// download is counted.
+        /// True when the link exists for this file, has not expired and has downloads left (the
+        /// download is counted when it ends, SILLargeXfer.EndLargeFileDownload).
         /// </summary>
         internal bool IsLinkValidForFile(string linkId, string fileId)
         {
@@ -151,7 +151,7 @@ namespace ValvoVex.DMZ.ClassLib
                 return Fail(2104, "The public link has expired");
             if (!(r["DownloadLimit"] is DBNull) && I(r, "DownloadCount") >= I(r, "DownloadLimit"))
                 return Fail(2105, "The public link's download limit is reached");
-            return Exec("UPDATE publiclinks SET DownloadCount=DownloadCount+1 WHERE ID=@id", P("@id", linkId));
+            return true;
         }
     }
 }

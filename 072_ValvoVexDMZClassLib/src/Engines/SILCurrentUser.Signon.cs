@@ -168,14 +168,15 @@ namespace ValvoVex.DMZ.ClassLib
 
         /// <summary>
         /// The user of the caller's live session row (matching the user the session names, when it
-        /// names one), with its organization and, for a guest, its access code; empty when none.
+        /// names one), with its organization and, for a guest, its access code; without a row,
+        /// Anonymous when the session names it (publiclinks.aspx), else empty.
         /// </summary>
         public string LookupActiveSession(string sessionUsername, string sessionId, ref string instId, ref string accessCode)
         {
             DataTable t = Query("SELECT Username, InstID, LoginName FROM activesessions WHERE SessionID=@s AND Remove=0",
                 Parms("@s", sessionId ?? string.Empty));
             if (t == null || t.Rows.Count == 0)
-                return string.Empty;
+                return sessionUsername == ANONYMOUS_USERNAME ? ANONYMOUS_USERNAME : string.Empty;
             string user = SILDBWrap.MakeNonNull(t.Rows[0]["Username"]);
             if (!string.IsNullOrEmpty(sessionUsername) && !string.Equals(sessionUsername, user, StringComparison.OrdinalIgnoreCase))
                 return string.Empty;

@@ -169,7 +169,7 @@ namespace ValvoVex.DMZ.ClassLib
             return true;
         }
 
-        /// <summary>Completes a download: counts it and writes the audit entry.</summary>
+        /// <summary>Completes a download: counts it (also on its public link) and writes the audit entry.</summary>
         public bool EndLargeFileDownload(string fileId, string folderId, string agentBrand, string agentVersion, string logStatus, bool sendNotification,
             string pszNotifyAddr, double durationInSeconds, string fileType, out string pszErrorDescription, bool fIsMultipleFileDownload, string publicLinkId = "")
         {
@@ -180,6 +180,8 @@ namespace ValvoVex.DMZ.ClassLib
                 return false;
             }
             Exec("DELETE FROM newfiles WHERE FileID=@id AND Username=@u", P("@id", fileId, "@u", User.Username));
+            if (!string.IsNullOrEmpty(publicLinkId))
+                Exec("UPDATE publiclinks SET DownloadCount=DownloadCount+1 WHERE ID=@l", P("@l", publicLinkId));
             Engine.LogAuditLong(AuditLogActions.File.Download, User.InstID, User.Username, folderId, string.Empty, fileId, string.Empty,
                 string.Empty, string.Empty, User.IPAddress, 0, agentBrand: agentBrand ?? string.Empty, agentVersion: agentVersion ?? string.Empty, duration: durationInSeconds);
             return true;
