@@ -113,12 +113,11 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>Days a long-lived cookie (organization, language, first page) lasts: registry LongTermCookieDuration, 365 when unset.</summary>
         public int LongTermCookieDuration => Core.RegUtility.GetSILRegIntValue("LongTermCookieDuration", 365);
 
-        /// <summary>How certtouser.aspx found the user, for the sign-on that follows (kept in the session).</summary>
-        public string FromCertToUser
-        {
-            get => objSession?.GetValue("FromCertToUser") ?? string.Empty;
-            set => objSession?.SetValue("FromCertToUser", value ?? string.Empty);
-        }
+        /// <summary>
+        /// How certtouser.aspx found the user of the client certificate: kept with the arguments it saves for the
+        /// sign-on that follows, which then needs no password (only a sign-on redirected from there carries it).
+        /// </summary>
+        public string FromCertToUser { get; set; } = string.Empty;
 
         /// <summary>Keeps the arguments for the page the request is sent on to; <paramref name="onlyIfAllowed"/> is kept for the callers' form.</summary>
         public void SaveArgumentsToSessionForRedirect(bool onlyIfAllowed) => SaveArgumentsToSessionForRedirect();

@@ -142,10 +142,13 @@ namespace ValvoVex.DMZ.ClassLib
         /// <summary>The language the caller asks for, or empty.</summary>
         public string GetLangCode() => m_langCode;
 
-        /// <summary>Keeps the arguments in the session for the page the request is redirected to.</summary>
+        /// <summary>Keeps the transaction, login name, organization and arguments in the session for the page the request is redirected to.</summary>
         public void SaveArgumentsToSessionForRedirect()
         {
             objSession.SetValue("SavedTransaction", Transaction);
+            objSession.SetValue("SavedLoginName", LoginName);
+            objSession.SetValue("SavedOrgID", OrgID);
+            objSession.SetValue("SavedFromCertToUser", FromCertToUser);
             for (int i = 0; i < m_args.Length; i++)
                 objSession.SetValue("Saved" + ArgumentNames[i], A(i));
         }
@@ -157,6 +160,15 @@ namespace ValvoVex.DMZ.ClassLib
                 return;
             Transaction = objSession.GetValue("SavedTransaction");
             objSession.RemoveValue("SavedTransaction");
+            string Saved(string name, string current)
+            {
+                string value = objSession.GetValue(name);
+                objSession.RemoveValue(name);
+                return value == string.Empty ? current : value;
+            }
+            LoginName = Saved("SavedLoginName", LoginName);
+            m_requestOrgID = Saved("SavedOrgID", m_requestOrgID);
+            FromCertToUser = Saved("SavedFromCertToUser", FromCertToUser);
             for (int i = 0; i < m_args.Length; i++)
             {
                 m_args[i] = objSession.GetValue("Saved" + ArgumentNames[i]);

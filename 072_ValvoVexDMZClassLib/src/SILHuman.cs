@@ -119,11 +119,13 @@ namespace ValvoVex.DMZ.ClassLib
 
         private string Signon(string page)
         {
-            if (siGlobs.objUser.SignonWithCredentials(siGlobs.LoginName, siGlobs.Password, false, siGlobs.OrgID, "", 1, -1))
+            // The user of a client certificate (certtouser.aspx) signs on without a password.
+            bool fromCertToUser = siGlobs.FromCertToUser != string.Empty;
+            if (siGlobs.objUser.SignonWithCredentials(siGlobs.LoginName, siGlobs.Password, false, siGlobs.OrgID, "", 1, -1, "", fromCertToUser))
             {
                 siGlobs.objSession.SetValue("MyUsername", siGlobs.objUser.Username);
                 siGlobs.objSession.SetValue("CsrfToken", Guid.NewGuid().ToString("N"));
-                siGlobs.objUser.LogSignon(siGlobs.objUser.Username, "", false);
+                siGlobs.objUser.LogSignon(siGlobs.objUser.Username, "", fromCertToUser);
                 if (siGlobs.objUser.IsRequiredChangePassword())
                     return PassChangeForm(Status("Info", "You must change your password before you go on."));
                 return ShowPage(page);

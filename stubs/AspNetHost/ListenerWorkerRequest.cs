@@ -2,6 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Net;
+using System.Net.Security;
+using System.Reflection;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading;
 using System.Web;
 using System.Web.Hosting;
@@ -27,6 +30,7 @@ namespace AspNetHost
         private readonly string _pathInfo;
         private readonly string _queryString;
         private bool _headersSent;
+        private X509Certificate2 _clientCertificate;
 
         public ListenerWorkerRequest(HttpListenerContext context)
         {
@@ -240,9 +244,61 @@ namespace AspNetHost
                     return "CGI/1.1";
                 case "HTTP_HOST":
                     return _request.Headers["Host"];
+                case "CERT_FLAGS":
+                    // As IIS: 1 a client certificate is present, 2 its issuer is not trusted.
+                    return ClientCertificate == null ? "0" : _request.ClientCertificateError == 0 ? "1" : "3";
+                case "CERT_SUBJECT":
+                    return ClientCertificate?.Subject;
+                case "CERT_ISSUER":
+                    return ClientCertificate?.Issuer;
+                case "CERT_SERIALNUMBER":
+                    return ClientCertificate?.SerialNumber;
+                case "CERT_COOKIE":
+                    return ClientCertificate?.Thumbprint;
                 default:
                     return null;
             }
+        }
+
+        /// <summary>
+        /// The certificate the client gave in the TLS handshake (the listener asks for one), or null. Mono's
+        /// HttpListenerRequest.GetClientCertificate gives a copy the TLS layer has disposed of already, so it
+        /// is read from the connection's SslStream (internal members of Mono's listener).
+        /// </summary>
+        private X509Certificate2 ClientCertificate
+        {
+            get
+            {
+                if (_clientCertificate == null && _request.IsSecureConnection)
+                {
+                    const BindingFlags internals = BindingFlags.NonPublic | BindingFlags.Instance;
+                    object connection = typeof(HttpListenerContext).GetProperty("Connection", internals)?.GetValue(_context);
+                    var ssl = connection?.GetType().GetProperty("SslStream", internals)?.GetValue(connection) as SslStream;
+                    X509Certificate cert = ssl?.RemoteCertificate;
+                    _clientCertificate = cert == null ? null : new X509Certificate2(cert.GetRawCertData());
+                }
+                return _clientCertificate;
+            }
+        }
+
+        public override byte[] GetClientCertificate()
+        {
+            return ClientCertificate?.RawData ?? new byte[0];
+        }
+
+        public override DateTime GetClientCertificateValidFrom()
+        {
+            return ClientCertificate?.NotBefore ?? DateTime.Now;
+        }
+
+        public override DateTime GetClientCertificateValidUntil()
+        {
+            return ClientCertificate?.NotAfter ?? DateTime.Now;
+        }
+
+        public override byte[] GetClientCertificatePublicKey()
+        {
+            return ClientCertificate?.GetPublicKey() ?? new byte[0];
         }
 
         public override string GetKnownRequestHeader(int index)

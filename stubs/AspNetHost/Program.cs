@@ -5,6 +5,8 @@
 // it is copied in at start when missing or older. With --https the port speaks TLS with the
 // certificate Mono's HttpListener takes from ~/.config/.mono/httplistener/<port>.cer/.pvk; a
 // self-signed one for CN=localhost is made there with Mono's makecert when none is there.
+// The listener asks the client for its certificate; the one given reaches the page as IIS hands it on
+// (Request.ClientCertificate: the worker request's GetClientCertificate and the CERT_* server variables).
 
 using System;
 using System.Diagnostics;

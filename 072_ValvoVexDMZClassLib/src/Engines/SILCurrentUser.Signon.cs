@@ -49,7 +49,8 @@ namespace ValvoVex.DMZ.ClassLib
 
         /// <summary>
         /// Signs on with a login name and password in the organization: the user must exist there,
-        /// not be deleted, be active, and the password must match its stored hash. On success the
+        /// not be deleted, be active, and the password must match its stored hash (a user that
+        /// certtouser.aspx found by its client certificate, <paramref name="fromCertToUser"/>, needs none). On success the
         /// user is the current user and the session row is written; on failure ErrorCode is set
         /// (2025) and the failed attempt is recorded.
         /// </summary>
@@ -62,9 +63,9 @@ namespace ValvoVex.DMZ.ClassLib
                 Parms("@l", loginName ?? string.Empty, "@i", inst));
             DataRow r = t != null && t.Rows.Count == 1 ? t.Rows[0] : null;
             string stored = r == null ? null : SILDBWrap.MakeNonNull(r["Password"]);
-            bool ok = r != null && !string.IsNullOrEmpty(password)
+            bool ok = r != null && (fromCertToUser || !string.IsNullOrEmpty(password)
                 && (isHashed ? string.Equals(stored, password, StringComparison.Ordinal)
-                    : ApplicationHashing.CheckPasswordHash(password, stored, inst) != ApplicationHashing.PasswordHashTestResult.Bad)
+                    : ApplicationHashing.CheckPasswordHash(password, stored, inst) != ApplicationHashing.PasswordHashTestResult.Bad))
                 && string.Equals(SILDBWrap.MakeNonNull(r["Status"], "active"), "active", StringComparison.OrdinalIgnoreCase);
             if (!ok)
             {
