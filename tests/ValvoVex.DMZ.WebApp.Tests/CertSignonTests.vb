@@ -1,0 +1,64 @@
+''' <summary>
+''' Sign-on with a client certificate through the site served over TLS by stubs/AspNetHost (--https): certtouser.aspx
+''' finds the user of a certificate the server made for it (its stored thumbprint) and sends the browser on to
+''' humancc.aspx, where that user is signed on; a certificate the server does not know ends on the sign-on page.
+''' </summary>
+<Collection("Site")>
+Public Class CertSignonTests
+
+    Private ReadOnly m_data As SiteData
+
+    Public Sub New(data As SiteData)
+        m_data = data
+    End Sub
+
+    ' A client certificate with its key, made by the server for the test user (ViewFile.aspx's usercreateclientcertreally).
+    Private Function MakeCertificate() As System.Security.Cryptography.X509Certificates.X509Certificate2
+        Dim g = MachinePayload.Globals()
+        Try
+            g.objUser.ActAsAutomation(m_data.OrgId)
+            Dim pfx As Byte() = Nothing, chunk = 0
+            Assert.True(g.objEngine.userEngine.UserCertCreate(m_data.UserId, "cert " & Guid.NewGuid().ToString("N").Substring(0, 8), "", "2", "", "", "", "", "pfx", pfx, chunk),
+                        g.objEngine.ErrorDescription)
+            Return New System.Security.Cryptography.X509Certificates.X509Certificate2(pfx, "pfx")
+        Finally
+            g.CleanupVariables()
+        End Try
+    End Function
+
+    ' The page the browser offering the certificate ends on, from certtouser.aspx on.
+    Private Shared Function CertToUser(port As Integer, cert As System.Security.Cryptography.X509Certificates.X509Certificate2) As String
+        Dim request = CType(System.Net.WebRequest.Create($"https://127.0.0.1:{port}/certtouser.aspx"), System.Net.HttpWebRequest)
+        request.ServerCertificateValidationCallback = Function(sender, c, chain, errors) True
+        request.ClientCertificates.Add(cert)
+        request.KeepAlive = False ' each browser (certificate) its own connection
+        request.CookieContainer = New System.Net.CookieContainer()
+        Using response = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+            Return reader.ReadToEnd()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ClientCertificate_SignsItsUserOn_ThroughTheHost()
+        Dim known = MakeCertificate(), unknown = MakeCertificate()
+        MachinePayload.Db("DELETE FROM certinfo WHERE CertData='" & unknown.Thumbprint & "'")
+        MachinePayload.Db("UPDATE institutions SET AllowUsernameFromClientCert=1 WHERE ID=" & m_data.OrgId)
+
+        Dim port = SiteTests.FreePort()
+        Dim main = Reflection.Assembly.LoadFrom(Path.Combine(SiteTests.RepoRoot(), "stubs/AspNetHost/bin/Debug/AspNetHost.exe")).EntryPoint
+        Dim args = New String() {CStr(port), Path.Combine(SiteTests.RepoRoot(), "068_ValvoVexDMZWebApp/src"), "--https"}
+        Call New Threading.Thread(Sub() main.Invoke(Nothing, {args})) With {.IsBackground = True}.Start()
+        For i = 1 To 600
+            Try
+                Using client As New System.Net.Sockets.TcpClient("127.0.0.1", port)
+                    Exit For
+                End Using
+            Catch ex As System.Net.Sockets.SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+
+        Assert.Contains("Signed on as Web " & m_data.Login.Substring(3), CertToUser(port, known))
+        Assert.Contains("<h1>Sign On</h1>", CertToUser(port, unknown))
+    End Sub
+End Class
