@@ -58,7 +58,9 @@ Public Class CertSignonTests
             End Try
         Next
 
-        Assert.Contains("Signed on as Web " & m_data.Login.Substring(3), CertToUser(port, known))
+        ' Other tests of the project rename the user: its name as it stands now.
+        Dim realName = MachinePayload.Db("SELECT RealName AS V FROM users WHERE Username='" & m_data.UserId & "'")
+        Assert.Contains("Signed on as " & realName & " (", CertToUser(port, known))
         Assert.Contains("<h1>Sign On</h1>", CertToUser(port, unknown))
     End Sub
 End Class
