@@ -4,8 +4,9 @@
 // SimpleInjectorContainer (DefaultScopedLifestyle = new WebRequestLifestyle()).
 //
 // On Mono, HttpContext.Current is not carried across an await (it lives in the illogical call
-// context), so the request's HttpContext also flows with the asynchronous calls started while it
-// was current: a scoped service resolved after an await still belongs to its own request.
+// context), so the request's HttpContext also flows, from the start of the request, with the
+// asynchronous calls the request makes (as ASP.NET's synchronization context under IIS gives it
+// back to them): a scoped service resolved after an await still belongs to its own request.
 
 using System;
 using System.Threading;
@@ -32,6 +33,15 @@ namespace SimpleInjector.Integration.Web
         protected override Scope GetCurrentScopeCore(Container container)
         {
             return GetOrCreateScope(container);
+        }
+
+        /// <summary>
+        /// The request's HttpContext flows with all the request's calls (the module calls this at
+        /// BeginRequest), also those that resume after an await.
+        /// </summary>
+        internal static void FlowWebRequest(HttpContext context)
+        {
+            FlowingContext.Value = context;
         }
 
         /// <summary>
@@ -92,6 +102,7 @@ namespace SimpleInjector.Integration.Web
 
         public void Init(HttpApplication context)
         {
+            context.BeginRequest += (sender, e) => WebRequestLifestyle.FlowWebRequest(((HttpApplication)sender).Context);
             context.EndRequest += (sender, e) => WebRequestLifestyle.CleanUpWebRequest(((HttpApplication)sender).Context);
         }
 
