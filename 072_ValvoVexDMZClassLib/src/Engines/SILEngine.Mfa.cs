@@ -1,16 +1,40 @@
+using System;
+using System.Globalization;
+using System.Net.Mail;
+using System.Security.Cryptography;
+using ValvoVex.DMZ.Core;
+
 namespace ValvoVex.DMZ.ClassLib
 {
     public partial class SILEngine
     {
         /// <summary>
-        /// Mails the current user a multi-factor verification code. No user has e-mail multi-factor
-        /// sign-on set up (see SILCurrentUser.IsMFAEmailSetupCompleted), so no code is sent.
+        /// Mails the current user a new six-digit multi-factor verification code through the mail
+        /// server of the settings, and keeps it in the sign-on's session, where the sign-on with
+        /// the code finds it (SILCurrentUser.CheckMFA); a code mailed before is no longer taken.
+        /// False when the mail cannot be sent (ErrorDescription says why).
         /// </summary>
         public bool SendMFAVerificationCodeNotification(bool resend)
         {
-            ErrorCode = 2029;
-            ErrorDescription = "Multi-factor sign-on by e-mail is not set up.";
-            return false;
+            ClearError();
+            var session = m_globs.objSession;
+            var bytes = new byte[4];
+            using (var random = RandomNumberGenerator.Create())
+                random.GetBytes(bytes);
+            string code = (BitConverter.ToUInt32(bytes, 0) % 1000000).ToString("D6", CultureInfo.InvariantCulture);
+            string from = m_globs.objUser.InstFormResponseEmail;
+            if (!SILUtility.isValidEmail(from))
+                from = RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
+            string body = "Your verification code is " + code + ". It is valid for " +
+                SILCurrentUser.MfaEmailCodeLifetime.TotalMinutes.ToString(CultureInfo.InvariantCulture) + " minutes.";
+            if (m_globs.objUtility.SendEmail(session.SessionId, m_globs.objUser.Email, new MailAddress(from), "Verification code", body) != 40)
+            {
+                SetError(ERR_SMTP_SEND, "The verification code was not sent to " + m_globs.objUser.Email);
+                return false;
+            }
+            session.SetValue(SILCurrentUser.SESSION_MFA_EMAIL_CODE, code);
+            session.SetValue(SILCurrentUser.SESSION_MFA_EMAIL_CODE_STAMP, DateTime.Now.ToString("o", CultureInfo.InvariantCulture));
+            return true;
         }
     }
 }

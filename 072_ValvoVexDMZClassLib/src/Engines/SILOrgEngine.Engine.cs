@@ -70,6 +70,7 @@ namespace ValvoVex.DMZ.ClassLib
                 AllowPassChangeRequests = I(r, "AllowPassChangeRequests") != 0,
                 Language = S(r, "LangOrgDefault"),
                 SecurityBanner = S(r, "SecurityBanner"),
+                MfaTrustDeviceEnabled = I(r, "MFAAllowTrustDevice") != 0,
             };
             if (all)
             {

@@ -37,12 +37,13 @@ namespace ValvoVex.DMZ.WebApi.Auth.Signon
                 return false;
             }
 
-            // The code is asked for only when the user has multi-factor sign-on and sent none.
-            if (checkMfa && globals.objUser.IsMFAEnabled() && string.IsNullOrEmpty(globals.MFACode))
+            // A user with multi-factor sign-on passes with a valid unused code or a device it trusts
+            // (2028 without; 2029 when the organization requires it and the user has none set up).
+            if (checkMfa && !globals.objUser.CheckMFA(globals.MFACode, signonInfo.MfaTrustDeviceToken))
             {
                 globals.objUser.RemoveSession();
-                globals.objUser.ErrorCode = SignonErrorCode.FourFactorAuthorizationRequired;
-                globals.objUser.ErrorDescription = globals.objI11N.GetMsg(90507);
+                globals.objUser.ErrorDescription = globals.objI11N.GetMsg(
+                    globals.objUser.ErrorCode == SignonErrorCode.MfaSetupRequired ? 90522 : 90507);
                 return false;
             }
             return true;
