@@ -538,7 +538,7 @@ namespace ValvoVex.DMZ.WebApi.Auth
 
             var claimsIdentity = new ClaimsIdentity(context.Options.AuthenticationType);
 
-            SetSignonClaims(logger, globals, newSession.SessionId, claimsIdentity);
+            SetSignonClaims(logger, globals, globals.objSession.SessionId, claimsIdentity);
             logger.LogMessage(LogLev.Debug, "Method: GrantOtpToken New sessoin id: " + newSession.SessionId);
 
             var ticket = new AuthenticationTicket(claimsIdentity, GetTicketProperties(customProps));
