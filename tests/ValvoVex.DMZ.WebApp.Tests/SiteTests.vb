@@ -50,8 +50,11 @@ Public Class SiteTests
             Assert.Equal("3400", Code(Post(port, "<transaction>usercheck</transaction><username>nobody</username>")))
             ' machine2.aspx, the machine interface's second address, answers as machine.aspx.
             Assert.Equal("3400", Code(Post(port, "<transaction>usercheck</transaction><username>nobody</username>", "machine2.aspx")))
-            ' An unknown login name is refused at sign-on.
-            Assert.Equal("2025", Code(Post(port, "<transaction>signon</transaction><username>nobody-" & Guid.NewGuid().ToString("N") & "</username><password>x</password>")))
+            ' An unknown login name is refused at sign-on, with the text of message 20006 of the catalogue
+            ' (Languages/en.txt) that the set-up puts in NonWeb.
+            Dim refused = Post(port, "<transaction>signon</transaction><username>nobody-" & Guid.NewGuid().ToString("N") & "</username><password>x</password>")
+            Assert.Equal("2025", Code(refused))
+            Assert.Equal("Your username or password was not correct.", refused.SelectSingleNode("/siLockResponse/ErrorDescription").InnerText)
             ' The REST API runs inside the site through its OWIN start: without a token it refuses.
             Dim status = 0
             Try
