@@ -43,7 +43,9 @@ Public Class SysStatTests
 
             Assert.True(CLng(Exec(conn, "SELECT FilesTotalDB FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")) >= 0)
             Assert.NotEqual("", CStr(Exec(conn, "SELECT FilesDriveRootPath FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")))
-            Assert.True(CLng(Exec(conn, "SELECT DBSpaceUsed FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")) >= 0)
+            ' The database's space is the size of MySQLDir's data folder (the set-up links it to the server's).
+            Dim dataBytes = New DirectoryInfo(CStr(Exec(conn, "SELECT @@datadir"))).EnumerateFiles("*", SearchOption.AllDirectories).Sum(Function(f) f.Length)
+            Assert.InRange(CLng(Exec(conn, "SELECT DBSpaceUsed FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")), dataBytes \ 2, dataBytes * 2)
             Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM sysstats WHERE ResilNode=9009")))
         End Using
     End Sub
