@@ -1,7 +1,6 @@
 using System;
 using System.Globalization;
 using System.Net.Mail;
-using System.Security.Cryptography;
 using ValvoVex.DMZ.Core;
 
 namespace ValvoVex.DMZ.ClassLib
@@ -18,10 +17,7 @@ namespace ValvoVex.DMZ.ClassLib
         {
             ClearError();
             var session = m_globs.objSession;
-            var bytes = new byte[4];
-            using (var random = RandomNumberGenerator.Create())
-                random.GetBytes(bytes);
-            string code = (BitConverter.ToUInt32(bytes, 0) % 1000000).ToString("D6", CultureInfo.InvariantCulture);
+            string code = Core.Cryptography.RNG.GenerateRandomInt(1000000).ToString("D6", CultureInfo.InvariantCulture);
             string from = m_globs.objUser.InstFormResponseEmail;
             if (!SILUtility.isValidEmail(from))
                 from = RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");

@@ -1,5 +1,4 @@
 using System;
-using System.Security.Cryptography;
 using ValvoVex.DMZ.Core;
 
 namespace ValvoVex.DMZ.ClassLib
@@ -28,8 +27,7 @@ namespace ValvoVex.DMZ.ClassLib
             if (!int.TryParse(User.Inst["MFAAllowTrustDevice"], out int allowed) || allowed == 0)
                 return null;
             var bytes = new byte[32];
-            using (var random = RandomNumberGenerator.Create())
-                random.GetBytes(bytes);
+            Core.Cryptography.RNG.GetBytes(bytes);
             var device = new SILMFATrustedDevice
             {
                 Token = BitConverter.ToString(bytes).Replace("-", string.Empty),
