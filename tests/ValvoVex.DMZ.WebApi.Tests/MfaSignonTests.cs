@@ -3,8 +3,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
-using System.Net.Http.Headers;
-using System.Reflection;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -57,21 +55,6 @@ namespace ValvoVex.DMZ.WebApi.Tests
             return (string)signon.Body["mfa_access_token"];
         }
 
-        /// <summary>GET users/self with the given access token (the host's own client carries the administrator's).</summary>
-        private static JToken Self(HostedApi host, string accessToken)
-        {
-            int port = (int)typeof(HostedApi).GetField("s_port", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
-            var handler = new HttpClientHandler { ServerCertificateCustomValidationCallback = (m, c, ch, e) => true };
-            using (var client = new HttpClient(handler))
-            {
-                client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", accessToken);
-                var answer = client.GetAsync($"https://127.0.0.1:{port}/api/v1/users/self").Result;
-                string text = answer.Content.ReadAsStringAsync().Result;
-                Assert.True(answer.StatusCode == HttpStatusCode.OK, answer.StatusCode + " " + text);
-                return JToken.Parse(text);
-            }
-        }
-
         [Fact]
         public void EmailCode_SignsOn_AndTheTrustedDeviceSignsOnWithoutACode()
         {
@@ -92,7 +75,9 @@ namespace ValvoVex.DMZ.WebApi.Tests
 
             var tokens = Post(host, "token", $"grant_type=otp&mfa_access_token={Uri.EscapeDataString(mfaToken)}&otp={code}&mfa_remember_this_device=true");
             Assert.True(tokens.Status == HttpStatusCode.OK, tokens.Status + " " + tokens.Body);
-            Assert.Equal(host.OtherUserId, (string)Self(host, (string)tokens.Body["access_token"])["id"]);
+            var self = host.SendAs((string)tokens.Body["access_token"], HttpMethod.Get, "users/self");
+            Assert.True(self.Status == HttpStatusCode.OK, self.Status + " " + self.Body);
+            Assert.Equal(host.OtherUserId, (string)self.Body["id"]);
             string device = (string)tokens.Body["mfa_trust_device_token"];
             Assert.NotNull(device);
 
