@@ -44,23 +44,25 @@ Public Class CertSignonTests
         MachinePayload.Db("DELETE FROM certinfo WHERE CertData='" & unknown.Thumbprint & "'")
         MachinePayload.Db("UPDATE institutions SET AllowUsernameFromClientCert=1 WHERE ID=" & m_data.OrgId)
 
+        ' The host in a process of its own, as the README starts it (a second ASP.NET domain in the test process,
+        ' beside InProcessSite's, can end the process when Mono unloads one of them).
+        Dim root = SiteTests.RepoRoot()
         Dim port = SiteTests.FreePort()
-        Dim main = Reflection.Assembly.LoadFrom(Path.Combine(SiteTests.RepoRoot(), "stubs/AspNetHost/bin/Debug/AspNetHost.exe")).EntryPoint
-        Dim args = New String() {CStr(port), Path.Combine(SiteTests.RepoRoot(), "068_ValvoVexDMZWebApp/src"), "--https"}
-        Call New Threading.Thread(Sub() main.Invoke(Nothing, {args})) With {.IsBackground = True}.Start()
-        For i = 1 To 600
-            Try
-                Using client As New System.Net.Sockets.TcpClient("127.0.0.1", port)
-                    Exit For
-                End Using
-            Catch ex As System.Net.Sockets.SocketException
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
-
-        ' Other tests of the project rename the user: its name as it stands now.
-        Dim realName = MachinePayload.Db("SELECT RealName AS V FROM users WHERE Username='" & m_data.UserId & "'")
-        Assert.Contains("Signed on as " & realName & " (", CertToUser(port, known))
-        Assert.Contains("<h1>Sign On</h1>", CertToUser(port, unknown))
+        Dim host = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", $"""{Path.Combine(root, "stubs/AspNetHost/bin/Debug/AspNetHost.exe")}"" {port} ""{Path.Combine(root, "068_ValvoVexDMZWebApp/src")}"" --https") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Try
+            Dim line As String
+            Do
+                line = host.StandardOutput.ReadLine()
+            Loop Until line Is Nothing OrElse line.StartsWith("Serving")
+            Assert.NotNull(line)
+            ' Other tests of the project rename the user: its name as it stands now.
+            Dim realName = MachinePayload.Db("SELECT RealName AS V FROM users WHERE Username='" & m_data.UserId & "'")
+            Assert.Contains("Signed on as " & realName & " (", CertToUser(port, known))
+            Assert.Contains("<h1>Sign On</h1>", CertToUser(port, unknown))
+        Finally
+            host.Kill()
+            host.WaitForExit()
+        End Try
     End Sub
 End Class
