@@ -44,6 +44,9 @@ cp "$(dirname "$0")/../../068_ValvoVexDMZWebApp/src/images/null.gif" "$NONWEB/ww
 # The message catalogue 072 SILI11N reads: <NonWeb>/Languages/<lang>.txt.
 mkdir -p "$NONWEB/Languages"
 cp "$(dirname "$0")/../../072_ValvoVexDMZClassLib/src/Languages/en.txt" "$NONWEB/Languages/"
+# The XSL views of the site's pages, the tasks' mails and the reports (068's src/templates): <WebBaseDir>/templates.
+mkdir -p "$NONWEB/wwwroot/templates"
+cp "$(dirname "$0")/../../068_ValvoVexDMZWebApp/src/templates/"*.xsl "$NONWEB/wwwroot/templates/"
 # Registry values are written through Mono's own registry API (the programs read them the same way).
 # siLock\Institutions is the organization list the installer keeps (044 makes its per-organization counters from it).
 csharp -e "
