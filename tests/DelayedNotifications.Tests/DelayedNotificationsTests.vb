@@ -6,13 +6,8 @@ Public Class DelayedNotificationsTests
 
     <Fact>
     Public Sub DelayedNotifications_SendsTheDueReceiptsToTheSender_AndKeepsThoseNotYetDue()
-        Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
-        ' The text receipt's template (40): the sender, each package's subject and its events.
-        Dim templates = Path.Combine(CStr(sil.GetValue("WebBaseDir")), "templates")
-        Directory.CreateDirectory(templates)
-        File.WriteAllText(Path.Combine(templates, "notification40.xsl"),
-            "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:output method=""text""/>" &
-            "<xsl:template match=""/root"">Receipts for <xsl:value-of select=""MyLoginName""/>:<xsl:for-each select=""Package""> [<xsl:value-of select=""Subject""/>:<xsl:for-each select=""Events/Event"">(<xsl:value-of select=""Type""/> by <xsl:value-of select=""Recipient/RealName""/>)</xsl:for-each>]</xsl:for-each></xsl:template></xsl:stylesheet>")
+        ' The text receipt's body (EmailFormat 0) comes from 068's view notification40.xsl, which the
+        ' server's set-up puts into <WebBaseDir>/templates.
         Dim mailDir = "/var/lib/vvdmz-mail"
         Dim mailBefore = If(Directory.Exists(mailDir), Directory.GetFiles(mailDir), New String() {})
 
@@ -28,11 +23,13 @@ Public Class DelayedNotificationsTests
             Exec(conn, "INSERT INTO files (ID,InstID,UploadUsername,UploadComment,UploadStamp,OriginalFilename,FileSize) VALUES " &
                  "(706601,7066,'dn066send','Quarterly figures',TIMESTAMPADD(HOUR,-3,NOW()),'',0)," &
                  "(706602,7066,'dn066send','',TIMESTAMPADD(HOUR,-3,NOW()),'figures.pdf',12345)," &
-                 "(706603,7066,'dn066send','Later news',TIMESTAMPADD(HOUR,-1,NOW()),'',0)")
+                 "(706603,7066,'dn066send','Later news',TIMESTAMPADD(HOUR,-1,NOW()),'',0)," &
+                 "(706604,7066,'dn066send','Contract draft',TIMESTAMPADD(MINUTE,-150,NOW()),'',0)")
             Exec(conn, "INSERT INTO delayednotifications (MessageID,DetailID,UserName,Downloaded,NotificationDate) VALUES " &
                  "('706601',706601,'dn066recip',TIMESTAMPADD(HOUR,-2,NOW()),TIMESTAMPADD(MINUTE,-5,NOW()))," &
                  "('706601',706602,'dn066recip',TIMESTAMPADD(MINUTE,-90,NOW()),TIMESTAMPADD(MINUTE,-5,NOW()))," &
-                 "('706603',706603,'dn066recip',NOW(),TIMESTAMPADD(HOUR,1,NOW()))")
+                 "('706603',706603,'dn066recip',NOW(),TIMESTAMPADD(HOUR,1,NOW()))," &
+                 "('706604',706604,'dn066recip',TIMESTAMPADD(MINUTE,-60,NOW()),TIMESTAMPADD(MINUTE,-5,NOW()))")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-delayednotifications")
             Dim output = TestProgram.RunInFreshFolder(workDir, "DelayedNotifications.exe")
@@ -43,9 +40,17 @@ Public Class DelayedNotificationsTests
             Assert.Contains("From: org7066@dmz.example", mail)
             Dim body = mail.Substring(mail.IndexOf(vbLf & vbLf) + 2)
             If mail.Contains("Content-Transfer-Encoding: base64") Then body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(body.Replace(vbLf, "").Replace(vbCr, "")))
-            Assert.Equal("Receipts for sender066: [Quarterly figures:(read by Rita Recipient)(download by Rita Recipient)]", body.Trim())
+            Assert.Contains("Sam Sender (sender066), Receipts org", body)
+            Assert.Contains("Quarterly figures  ", body)
+            Assert.Contains("https://dmz.example/human.aspx?OrgID=7066&Arg12=msghistory&Arg06=706601", body)
+            Assert.Contains("Rita Recipient  figures.pdf  12,345 bytes", body)
+            Assert.Contains("Contract draft  ", body)
+            Assert.Contains("https://dmz.example/human.aspx?OrgID=7066&Arg12=msghistory&Arg06=706604", body)
+            Assert.Equal(2, body.Split({"  read  "}, StringSplitOptions.None).Length - 1)
+            Assert.DoesNotContain("Later news", body)
+            Assert.Contains("Receipts org team", body)
             Assert.Equal("706603", CStr(Exec(conn, "SELECT GROUP_CONCAT(MessageID) FROM delayednotifications WHERE MessageID LIKE '7066%'")))
-            Assert.Equal(1L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7066 AND Username='Automation' AND TargetID='dn066send'")))
+            Assert.Equal(2L, CLng(Exec(conn, "SELECT COUNT(*) FROM log WHERE InstID=7066 AND Username='Automation' AND TargetID='dn066send'")))
         End Using
     End Sub
 
