@@ -1,0 +1,6 @@
+<?xml version="1.0" encoding="utf-8"?>
+<!-- SysCheck (057): the debug levels of a host are too high. -->
+<xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
+  <xsl:output method="text" encoding="utf-8"/>
+  <xsl:template match="/X">Debug levels too high on <xsl:value-of select="hostname"/></xsl:template>
+</xsl:stylesheet>
