@@ -83,5 +83,35 @@ namespace ValvoVex.DMZ.Reports.Tests
                 Assert.StartsWith("\"Org Four\",\"bob\",\"'=Bob\",\"Download\",\"1\"", lines[2]);
             }
         }
+
+        // A report by activity names each log action through logniceaction25.xsl, the view 068 ships and the
+        // server set-up copies to <WebBaseDir>/templates; org 7031 is this test's.
+        [Fact]
+        public void ByActivityReportsNameEachAction()
+        {
+            using (var conn = Open("vvdmz", "vvdmz"))
+            {
+                Assert.True(conn.Connect(out string error), error);
+                foreach (var sql in new[]
+                {
+                    "DELETE FROM log WHERE InstID = 7031",
+                    "DELETE FROM institutions WHERE ID = 7031",
+                    "INSERT INTO institutions (ID, Name, BaseURL, NoteSig, SchemeID) VALUES (7031, 'Org Actions', '', '', 100)",
+                    "INSERT INTO log (InstID, Username, LogTime, Action, Error) VALUES " +
+                        "(7031, 'Automation', '2026-01-05 10:00:00', 'user_suspended', 0), (7031, 'Automation', '2026-01-06 10:00:00', 'user_delete', 0)",
+                })
+                {
+                    Assert.True(conn.DoExec(sql), sql);
+                }
+
+                var report = new ReportBase { ReportType = ReportTypes.UserMaintenanceByActivity, OrgID = 7031, OutputFormat = ReportOutputFormats.CSV };
+                report.AttachValvoVexTech(conn);
+                DataTable table = report.CreateReportAsDataTable("", true);
+                Assert.True(table != null, report.Error);
+                Assert.True(report.FormatReport(table, out string csv));
+                Assert.Contains("\"Org Actions\",\"user_delete\",\"Delete User\",\"1\"", csv);
+                Assert.Contains("\"Org Actions\",\"user_suspended\",\"Suspend User\",\"1\"", csv);
+            }
+        }
     }
 }

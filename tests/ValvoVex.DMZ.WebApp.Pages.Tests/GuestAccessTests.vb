@@ -63,4 +63,32 @@ Public Class GuestAccessTests
         Assert.DoesNotContain(subject, html)
         Assert.Contains("name=""Arg06""", html)
     End Sub
+
+    <Fact>
+    Public Sub Guest_WithTheJavaWizardOn_ChoosesToGoOnWithItOrWithout()
+        Dim g As New SILGlobals("WebAppPagesTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.True(g.objUser.ActAsUser(m_data.UserId))
+        Dim toList As New SILMsgRecipientList()
+        toList.Add(New SILUnregMsgRecipient With {.ID = "wiz-" & m_data.Tag & "@example.com"})
+        Dim id = g.objEngine.msgEngine.MsgPost("Wizard " & m_data.Tag, toList, "", New CleanedMessage("Hi", True), "", "0", "", "0", "0", "0", "", "",
+                                               False, False, False, Nothing, False, Nothing, "", 0)
+        Assert.True(id <> "0", g.objEngine.ErrorDescription)
+        Dim code = g.objWrap.GetValue("SELECT AccessCode FROM guestmsgaccess WHERE MsgID=" & id, "AccessCode")
+        g.CleanupVariables()
+
+        ' The registry is the server's: the setting is put back at once (through the key the site reads).
+        Dim sil = ValvoVex.DMZ.Core.RegUtility.OpenSILRoot(True)
+        Dim before = sil.GetValue("WizardJava")
+        Dim html As String
+        Try
+            sil.SetValue("WizardJava", "1")
+            html = Page(New Browser(), "transaction=msgpassword&Arg06=" & code)
+        Finally
+            If before Is Nothing Then sil.DeleteValue("WizardJava", False) Else sil.SetValue("WizardJava", before)
+        End Try
+        ' The guest signed on is offered the wizard first: on to the package with it, or without it.
+        Assert.Matches("href=""\S*\?r=\d+&amp;NoWiz=1"">Continue without the wizard</a>", html)
+    End Sub
 End Class
