@@ -425,6 +425,7 @@ Module DeletePendingUsers
                                         ProblemEmails += 1
                                     End If
                                 End If
+                                TotalWarned += 1
 
                             End If ' Of If UserEmail <> "" And Itab("ReceivesNotification").Value > 0 Then
                             'Add to UserList

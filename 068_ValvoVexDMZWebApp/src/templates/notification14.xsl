@@ -1,0 +1,12 @@
+<?xml version="1.0" encoding="utf-8"?>
+<!-- 049 DeletePendingUsers: warning to a user whose account expires soon. -->
+<xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
+  <xsl:output method="text" encoding="utf-8"/>
+  <xsl:template match="/worksheet">
+    <xsl:value-of select="RealName"/> (<xsl:value-of select="LoginName"/>), your account at <xsl:value-of select="InstitutionName"/> expires in <xsl:value-of select="ExpirationWarnTime"/> days (notice of <xsl:value-of select="DateString"/> <xsl:text> </xsl:text><xsl:value-of select="TimeString"/>). <xsl:value-of select="siLockURL"/>
+    <xsl:text>&#10;</xsl:text>
+    <xsl:value-of select="NoteSig"/>
+    <xsl:text>&#10;</xsl:text>
+    <xsl:value-of select="TechName"/>, <xsl:value-of select="TechPhone"/>, <xsl:value-of select="TechEmail"/>
+  </xsl:template>
+</xsl:stylesheet>
