@@ -51,35 +51,43 @@ Public Class DeletePendingUsersTests
 
     ' The licensed-user count comes from the licence, which stays in force: without a licence there is
     ' no licensed count ("Unlimited"), and only the organization's own limit is checked. At 90 % of it
-    ' the organization's admins who receive notifications get the user count mail (template 42).
+    ' the organization's admins who receive notifications get the user count mail (template 42). A guest
+    ' 3 days before expiry is warned (14) and counted in the .ok line, one past expiry is told (15), and
+    ' the admins get the list of both (23): the bodies come from the shipped views in <WebBaseDir>/templates.
     <Fact>
-    Public Sub DeletePendingUsers_MailsAdminsNearTheOrganizationsUserLimit_WithoutALicensedCount()
-        Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
-        Dim templates = Path.Combine(CStr(sil.GetValue("WebBaseDir")), "templates")
-        Directory.CreateDirectory(templates)
-        File.WriteAllText(Path.Combine(templates, "notification42.xsl"),
-            "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:output method=""text""/>" &
-            "<xsl:template match=""/worksheet"">Users of <xsl:value-of select=""InstitutionName""/>:<xsl:for-each select=""UserCount""> <xsl:value-of select=""HowManyNow""/> of <xsl:value-of select=""HowMany""/></xsl:for-each></xsl:template></xsl:stylesheet>")
+    Public Sub DeletePendingUsers_MailsWarnedAndExpiredUsersAndTheirAdmins_NearTheOrganizationsUserLimit_WithoutALicensedCount()
         Dim mailDir = "/var/lib/vvdmz-mail"
         Dim mailBefore = If(Directory.Exists(mailDir), Directory.GetFiles(mailDir), New String() {})
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
-            For Each t In {"log WHERE InstID=7149", "institutions WHERE ID=7149", "users WHERE InstID=7149"}
+            For Each t In {"log WHERE InstID=7149", "institutions WHERE ID=7149", "users WHERE InstID=7149", "expirationpolicies WHERE ID IN (7149,7150)"}
                 Exec(conn, "DELETE FROM " & t)
             Next
-            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,FormResponseEmail,MaxTotalUsers) VALUES (7149,'Limited org','','',100,'org7149@dmz.example',2)")
-            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,Permission,ReceivesNotification,PassHistory,LangUser) VALUES " &
-                 "('dp149admin','admin149',7149,'Org Admin','admin149@dmz.example',0,'active',0,30,2,'','en')," &
-                 "('dp149user','user149',7149,'Org User','',0,'active',0,10,0,'','en')")
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,FormResponseEmail,MaxTotalUsers) VALUES (7149,'Limited org','','',100,'org7149@dmz.example',4)")
+            ' Warn 3 days before expiry at 10 days after creation (bits 4 and 1); expire at 5 days and mail (bits 64 and 1).
+            Exec(conn, "INSERT INTO expirationpolicies (ID,InstID,Name,Opts,CreationExpireTime,ExpireWarnTime) VALUES (7149,7149,'warned',5,10,3),(7150,7149,'mailed',65,5,0)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,Permission,ReceivesNotification,ExpirationPolicy,CreateStamp,PassHistory,LangUser) VALUES " &
+                 "('dp149admin','admin149',7149,'Org Admin','admin149@dmz.example',0,'active',0,30,2,0,NOW(),'','en')," &
+                 "('dp149user','user149',7149,'Org User','',0,'active',0,10,0,0,NOW(),'','en')," &
+                 "('dp149warn','warn149',7149,'Warned Guest','warn149@dmz.example',2,'active',0,10,1,7149,TIMESTAMPADD(DAY,-7,NOW()),'','en')," &
+                 "('dp149exp','exp149',7149,'Expired Guest','exp149@dmz.example',2,'active',0,10,1,7150,TIMESTAMPADD(DAY,-10,NOW()),'','en')")
 
             Dim output = Run()
 
-            Assert.Contains("Licensed Users:Unlimited; Max Total Users:2", output)
-            Dim mails = Directory.GetFiles(mailDir).Except(mailBefore).Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains("admin149@dmz.example")).ToArray()
-            Dim mail = Assert.Single(mails)
-            Dim body = mail.Substring(mail.IndexOf(vbLf & vbLf) + 2)
-            If mail.Contains("Content-Transfer-Encoding: base64") Then body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(body.Replace(vbLf, "").Replace(vbCr, "")))
-            Assert.Equal("Users of Limited org:2 of 2", body.Trim())
+            Assert.Contains("Licensed Users:Unlimited; Max Total Users:4", output)
+            Assert.Contains("[ok]", output)
+            Assert.Matches("Complete\. \d+ Users Deleted, [1-9]\d* Users Warned", output.Substring(output.IndexOf("[ok]")))
+            Dim mails = Directory.GetFiles(mailDir).Except(mailBefore).Select(Function(f) File.ReadAllText(f)).ToList()
+            Dim body = Function(toAddr As String) String.Join("|", mails.Where(Function(m) m.Contains(toAddr)).Select(Function(m)
+                Dim b = m.Substring(m.IndexOf(vbLf & vbLf) + 2)
+                If m.Contains("Content-Transfer-Encoding: base64") Then b = Text.Encoding.UTF8.GetString(Convert.FromBase64String(b.Replace(vbLf, "").Replace(vbCr, "")))
+                Return b.Replace(vbCr, "")
+            End Function))
+            Assert.Contains("Warned Guest (warn149), your account at Limited org expires in 3 days", body("warn149@dmz.example"))
+            Assert.Contains("Expired Guest (exp149), your account at Limited org expired on ", body("exp149@dmz.example"))
+            Dim admin = body("admin149@dmz.example")
+            Assert.Contains("Org Admin, user accounts at Limited org ():" & vbLf & "- Expired Guest (exp149): expired" & vbLf & "- Warned Guest (warn149): expires in 3 days", admin)
+            Assert.Contains("Org Admin, user counts at Limited org ():" & vbLf & "- Total users: 4 of 4 (Organization limit)", admin)
         End Using
     End Sub
 

@@ -5,19 +5,15 @@ Imports MySql.Data.MySqlClient
 ' /var/lib/vvdmz-mail). The rows used here belong to organization 7021.
 Public Class PasswordAgeUsersTests
 
+    ' The bodies come from the shipped views (notification12, 13 and 24.xsl) that the server set-up copies
+    ' to <WebBaseDir>/templates: the warning, the suspension notice and the admin's list of both users.
     <Fact>
     Public Sub PasswordAgeUsers_ExpiresOldPasswords_AndWarnsOnTheWarningDay()
         Dim sil = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Standard Networks\siLock")
         sil.SetValue("EmailServer", "localhost")
         sil.SetValue("EmailServerPort", 2599, Microsoft.Win32.RegistryValueKind.DWord)
-        ' The notification template of the warning (12): the mail body names the days left.
-        Dim templates = Path.Combine(CStr(sil.GetValue("WebBaseDir")), "templates")
-        Directory.CreateDirectory(templates)
-        File.WriteAllText(Path.Combine(templates, "notification12.xsl"),
-            "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:output method=""text""/>" &
-            "<xsl:template match=""/X"">Password of <xsl:value-of select=""LoginName""/> expires in <xsl:value-of select=""PasswordDaysLeft""/> days.</xsl:template></xsl:stylesheet>")
         Dim mailDir = "/var/lib/vvdmz-mail"
-        Dim mailBefore = If(Directory.Exists(mailDir), Directory.GetFiles(mailDir).Length, 0)
+        Dim mailBefore = If(Directory.Exists(mailDir), Directory.GetFiles(mailDir), New String() {})
 
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
@@ -26,10 +22,11 @@ Public Class PasswordAgeUsersTests
             Next
             Exec(conn, "INSERT INTO institutions (ID,Name,AuthMethod,BaseURL,NoteSig,FormResponseEmail) VALUES (7021,'Aging org',0,'https://dmz.example','','org7021@dmz.example')")
             Exec(conn, "INSERT INTO passwordpolicies (ID,InstID,Name,PasswordAgeTime,PasswordAgeWarn,PasswordAgeWarnEnabled,PasswordAgeGrace,PasswordAgeGraceEnabled) VALUES (7021,7021,'30 days',30,5,1,0,0)")
-            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,PasswordPolicy,ReceivesNotification,LangUser,PassHistory,PasswordChangeStamp) VALUES " &
-                 "('tc021old','old',7021,'Old Pass','old@dmz.example',2,'active',0,7021,0,'en','',TIMESTAMPADD(DAY,-40,NOW()))," &
-                 "('tc021warn','warn',7021,'Warn Pass','warn@dmz.example',2,'active',0,7021,1,'en','',TIMESTAMPADD(DAY,-25,NOW()))," &
-                 "('tc021new','new',7021,'New Pass','new@dmz.example',2,'active',0,7021,1,'en','',TIMESTAMPADD(DAY,-3,NOW()))")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,Permission,PasswordPolicy,ReceivesNotification,LangUser,PassHistory,PasswordChangeStamp) VALUES " &
+                 "('tc021old','old',7021,'Old Pass','old@dmz.example',2,'active',0,10,7021,1,'en','',TIMESTAMPADD(DAY,-40,NOW()))," &
+                 "('tc021warn','warn',7021,'Warn Pass','warn@dmz.example',2,'active',0,10,7021,1,'en','',TIMESTAMPADD(DAY,-25,NOW()))," &
+                 "('tc021new','new',7021,'New Pass','new@dmz.example',2,'active',0,10,7021,1,'en','',TIMESTAMPADD(DAY,-3,NOW()))," &
+                 "('tc021admin','admin',7021,'Org Admin','admin7021@dmz.example',2,'active',0,30,0,2,'en','',NOW())")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-passwordage")
             Dim output = TestProgram.RunInFreshFolder(workDir, "PasswordAgeUsers.exe")
@@ -44,11 +41,14 @@ Public Class PasswordAgeUsersTests
 
         Threading.Thread.Sleep(500)
         ' The sink keeps each message as sent: headers, a blank line, the body in base64.
-        Dim bodies = Directory.GetFiles(mailDir).Select(Function(f) File.ReadAllText(f)).
-            Where(Function(m) m.Contains("To: warn@dmz.example")).
-            Select(Function(m) Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Substring(m.IndexOf(vbLf & vbLf) + 2).Trim()))).ToList()
-        Assert.True(Directory.GetFiles(mailDir).Length > mailBefore)
-        Assert.Contains("Password of warn expires in 5 days.", bodies)
+        Dim mails = Directory.GetFiles(mailDir).Except(mailBefore).Select(Function(f) File.ReadAllText(f)).ToList()
+        Dim body = Function(toAddr As String) String.Join("|", mails.Where(Function(m) m.Contains("To: " & toAddr)).
+            Select(Function(m) Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Substring(m.IndexOf(vbLf & vbLf) + 2).Trim()))))
+        Assert.Contains("Warn Pass (warn), your password at Aging org expires in 5 days (passwords last 30 days). Change it at https://dmz.example", body("warn@dmz.example"))
+        Assert.Contains("Old Pass (old), your password at Aging org was not changed within 30 days: the account is suspended.", body("old@dmz.example"))
+        Assert.Contains("Org Admin, password expiration at Aging org (https://dmz.example):" & vbLf &
+                        "- Old Pass (old): suspended, passwords last 30 days" & vbLf &
+                        "- Warn Pass (warn): warned, passwords last 30 days", body("admin7021@dmz.example").Replace(vbCr, ""))
     End Sub
 
 End Class
