@@ -120,4 +120,29 @@ Public Class ArchiveMessagesTests
         g.objWrap.DoUpdateQuery("UPDATE institutions SET Messaging=0 WHERE ID=" & org)
     End Sub
 
+    ' Without archiving the run needs no crypto engine: the expired message is deleted, and its sender, who
+    ' asked for a receipt, gets one through the shipped view notification9.xsl naming both unread recipients.
+    <Fact>
+    Public Sub WithoutArchiving_TheSenderOfAMessageRemovedUnread_GetsAReceiptNamingItsRecipients()
+        Dim org As Integer, msgFolder As String = Nothing, pkgFolder As String = Nothing, ids As List(Of String) = Nothing
+        Dim g = SetUp(org, msgFolder, pkgFolder, ids)
+        Dim mailBefore = Directory.GetFiles("/var/lib/vvdmz-mail")
+        g.objWrap.DoUpdateQuery("UPDATE institutions SET ArchiveMessages=0 WHERE ID=" & org)
+        For Each u In {"snd", "r1", "r2"}
+            g.objWrap.DoUpdateQuery("INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,Permission,PassHistory,LangUser) VALUES ('am" & org & u & "','" & u & org & "'," & org & ",'Real " & u & "','" & u & org & "@dmz.example',2,'active',0,10,'','en')")
+        Next
+        g.objWrap.DoUpdateQuery("UPDATE files SET UploadUsername='am" & org & "snd',UploadComment='Quarterly figures',DeliveryRcpt=1 WHERE ID=" & ids(0))
+        g.objWrap.DoUpdateQuery("INSERT INTO folderfile (InstID,FolderID,FileID,Owner,Username,Viewed) VALUES (" & org & "," & msgFolder & "," & ids(0) & ",'am" & org & "r1','am" & org & "r1',0),(" & org & "," & msgFolder & "," & ids(0) & ",'am" & org & "r2','am" & org & "r2',0)")
+        Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-archivemessages-receipts")
+        Dim output = TestProgram.RunInFreshFolder(workDir, "ArchiveMessages.exe")
+        g.objWrap.DoUpdateQuery("UPDATE institutions SET Messaging=0 WHERE ID=" & org)
+
+        Assert.True(File.Exists(Path.Combine(workDir, "ArchiveMessages.ok")), output)
+        Threading.Thread.Sleep(500)
+        Dim mail = Assert.Single(Directory.GetFiles("/var/lib/vvdmz-mail").Except(mailBefore).Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains("snd" & org & "@dmz.example")))
+        Dim body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(mail.Substring(mail.IndexOf(vbLf & vbLf) + 2).Trim())).Replace(vbCr, "")
+        Assert.Contains("Real snd (snd" & org & "), your package ""Quarterly figures"" (" & ids(0) & ") at Archive ", body)
+        Assert.Contains(" was removed unread by:" & vbLf & "- Real r1 (r1" & org & ")" & vbLf & "- Real r2 (r2" & org & ")", body)
+    End Sub
+
 End Class
