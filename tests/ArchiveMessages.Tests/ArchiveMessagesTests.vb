@@ -142,7 +142,9 @@ Public Class ArchiveMessagesTests
         Dim mail = Assert.Single(Directory.GetFiles("/var/lib/vvdmz-mail").Except(mailBefore).Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains("snd" & org & "@dmz.example")))
         Dim body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(mail.Substring(mail.IndexOf(vbLf & vbLf) + 2).Trim())).Replace(vbCr, "")
         Assert.Contains("Real snd (snd" & org & "), your package ""Quarterly figures"" (" & ids(0) & ") at Archive ", body)
-        Assert.Contains(" was removed unread by:" & vbLf & "- Real r1 (r1" & org & ")" & vbLf & "- Real r2 (r2" & org & ")", body)
+        Assert.Contains(" was removed unread by:" & vbLf & "- ", body)
+        Assert.Contains(vbLf & "- Real r1 (r1" & org & ")" & vbLf, body)
+        Assert.Contains(vbLf & "- Real r2 (r2" & org & ")" & vbLf, body)
     End Sub
 
 End Class

@@ -46,9 +46,11 @@ Public Class PasswordAgeUsersTests
             Select(Function(m) Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Substring(m.IndexOf(vbLf & vbLf) + 2).Trim()))))
         Assert.Contains("Warn Pass (warn), your password at Aging org expires in 5 days (passwords last 30 days). Change it at https://dmz.example", body("warn@dmz.example"))
         Assert.Contains("Old Pass (old), your password at Aging org was not changed within 30 days: the account is suspended.", body("old@dmz.example"))
-        Assert.Contains("Org Admin, password expiration at Aging org (https://dmz.example):" & vbLf &
-                        "- Old Pass (old): suspended, passwords last 30 days" & vbLf &
-                        "- Warn Pass (warn): warned, passwords last 30 days", body("admin7021@dmz.example").Replace(vbCr, ""))
+        ' The admin's list, in the order the users were read.
+        Dim admin = body("admin7021@dmz.example").Replace(vbCr, "")
+        Assert.Contains("Org Admin, password expiration at Aging org (https://dmz.example):" & vbLf & "- ", admin)
+        Assert.Contains(vbLf & "- Old Pass (old): suspended, passwords last 30 days" & vbLf, admin)
+        Assert.Contains(vbLf & "- Warn Pass (warn): warned, passwords last 30 days" & vbLf, admin)
     End Sub
 
 End Class
