@@ -11,7 +11,7 @@ namespace ValvoVex.DMZ.ClassLib
 {
     /// <summary>
     /// Notification mail: the notification's XML is turned into the message body by the XSL template
-    /// of the notification (XSLPath\[lang\]notification&lt;id&gt;.xsl) and sent over SMTP (registry
+    /// of the notification (XSLPath\[lang\]notification&lt;id&gt;.xsl; a text view's lines sent as HTML stand in a pre) and sent over SMTP (registry
     /// EmailServer, EmailServerPort, EmailServerConnectionTimeout, EmailServerSSL).
     /// </summary>
     public partial class SILEngine
@@ -55,7 +55,7 @@ namespace ValvoVex.DMZ.ClassLib
             string body;
             try
             {
-                body = TransformNotification(xml, Convert.ToString(templateId, CultureInfo.InvariantCulture));
+                body = TransformNotification(xml, Convert.ToString(templateId, CultureInfo.InvariantCulture), format == 1);
             }
             catch (Exception ex)
             {
@@ -96,7 +96,7 @@ namespace ValvoVex.DMZ.ClassLib
             }
         }
 
-        private string TransformNotification(string xml, string templateId)
+        private string TransformNotification(string xml, string templateId, bool html)
         {
             string root = m_globs.objUtility.XSLPath;
             if (string.IsNullOrEmpty(root))
@@ -113,6 +113,8 @@ namespace ValvoVex.DMZ.ClassLib
             using (var writer = new StringWriter(CultureInfo.InvariantCulture))
             {
                 transform.Transform(reader, null, writer);
+                if (html && transform.OutputSettings.OutputMethod == XmlOutputMethod.Text)
+                    return "<pre>" + System.Net.WebUtility.HtmlEncode(writer.ToString()) + "</pre>";
                 return writer.ToString();
             }
         }

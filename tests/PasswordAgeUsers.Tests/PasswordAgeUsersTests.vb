@@ -26,7 +26,7 @@ Public Class PasswordAgeUsersTests
                  "('tc021old','old',7021,'Old Pass','old@dmz.example',2,'active',0,10,7021,1,'en','',TIMESTAMPADD(DAY,-40,NOW()))," &
                  "('tc021warn','warn',7021,'Warn Pass','warn@dmz.example',2,'active',0,10,7021,1,'en','',TIMESTAMPADD(DAY,-25,NOW()))," &
                  "('tc021new','new',7021,'New Pass','new@dmz.example',2,'active',0,10,7021,1,'en','',TIMESTAMPADD(DAY,-3,NOW()))," &
-                 "('tc021admin','admin',7021,'Org Admin','admin7021@dmz.example',2,'active',0,30,0,2,'en','',NOW())")
+                 "('tc021admin','admin',7021,'Org Admin','admin7021@dmz.example',1,'active',0,30,0,2,'en','',NOW())")
 
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-passwordage")
             Dim output = TestProgram.RunInFreshFolder(workDir, "PasswordAgeUsers.exe")
@@ -46,9 +46,9 @@ Public Class PasswordAgeUsersTests
             Select(Function(m) Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Substring(m.IndexOf(vbLf & vbLf) + 2).Trim()))))
         Assert.Contains("Warn Pass (warn), your password at Aging org expires in 5 days (passwords last 30 days). Change it at https://dmz.example", body("warn@dmz.example"))
         Assert.Contains("Old Pass (old), your password at Aging org was not changed within 30 days: the account is suspended.", body("old@dmz.example"))
-        ' The admin's list, in the order the users were read.
+        ' The admin's list, in the order the users were read; the admin takes HTML mail, where the text view's lines stand in a pre.
         Dim admin = body("admin7021@dmz.example").Replace(vbCr, "")
-        Assert.Contains("Org Admin, password expiration at Aging org (https://dmz.example):" & vbLf & "- ", admin)
+        Assert.StartsWith("<pre>Org Admin, password expiration at Aging org (https://dmz.example):" & vbLf & "- ", admin)
         Assert.Contains(vbLf & "- Old Pass (old): suspended, passwords last 30 days" & vbLf, admin)
         Assert.Contains(vbLf & "- Warn Pass (warn): warned, passwords last 30 days" & vbLf, admin)
     End Sub
