@@ -8,7 +8,7 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
     /// <summary>human.aspx packages: their files (listed, counted, downloaded by a recipient) and recipients.</summary>
     public partial class HumanTests
     {
-        /// <summary>A package to the test user with one file, kept in a folder the test user may not read.</summary>
+        /// <summary>A package to the test user with one file of the sender, kept in a folder the test user may not read.</summary>
         private string PackageWithAFile(string subject)
         {
             var g = new SILGlobals("HumanTests");
@@ -19,6 +19,7 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
             string path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot(), fileId = "";
             bool b1 = true, b2 = false, b3 = false, b4 = false;
             int folderId = g.objEngine.folderEngine.FolderAdd(subject, ref newId, ref type, ref parentNumber, ref path, ref mail, ref b1, ref parent, ref b2, ref b3, ref b4, ref inherit, true);
+            Assert.True(g.objUser.ActAsUser(m_data.SenderId));
             Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "plan.txt", 0, "", "", "the plan", ref fileId, false, false));
             g.CleanupVariables();
             return m_data.SendPackage(subject, fileId);

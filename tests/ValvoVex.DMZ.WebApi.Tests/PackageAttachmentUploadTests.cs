@@ -33,5 +33,28 @@ namespace ValvoVex.DMZ.WebApi.Tests
             Assert.True(received.Status == HttpStatusCode.OK, received.Status + " " + received.Body);
             Assert.Equal(new[] { attachment }, received.Body["attachments"].Select(a => (string)a["id"]));
         }
+
+        /// <summary>A package may carry only its sender's own attachments: another user's attachment or an unknown file ID is refused, and no package holds it.</summary>
+        [Fact]
+        public void APackageNamingAnotherUsersOrAnUnknownAttachment_IsRefused()
+        {
+            var host = new HostedApi();
+            string other = host.TokenOf((string)host.Send(HttpMethod.Get, "users/" + host.OtherUserId).Body["username"], host.Api.OrgId);
+            var theirs = host.SendAs(other, HttpMethod.Post, "folders/0/files",
+                new MultipartFormDataContent { { new ByteArrayContent(Encoding.UTF8.GetBytes("Private " + Guid.NewGuid())), "file", "private.txt" } });
+            Assert.True(theirs.Status == HttpStatusCode.Created, theirs.Status + " " + theirs.Body);
+            var globs = new ValvoVex.DMZ.ClassLib.SILGlobals("WebApiTests");
+            globs.InitGlobals(null);
+            globs.InitVariables(false);
+            foreach (string id in new[] { (string)theirs.Body["id"], "99" })
+            {
+                var sent = host.Send(HttpMethod.Post, "packages", new StringContent("{\"type\":\"General\",\"subject\":\"Figures\",\"body\":\"Attached\"," +
+                    $"\"recipients\":[{{\"type\":\"User\",\"role\":\"To\",\"identifier\":\"{host.OtherUserId}\"}}],\"attachments\":[{{\"id\":\"{id}\"}}]}}",
+                    Encoding.UTF8, "application/json"));
+                Assert.True(sent.Status != HttpStatusCode.Created, id + ": " + sent.Status + " " + sent.Body);
+                Assert.Equal("0", globs.objWrap.Connection.ReadValue("SELECT COUNT(*) FROM msgattachments WHERE FileID=@f", new System.Collections.Generic.Dictionary<string, object> { { "@f", id } }));
+            }
+            globs.CleanupVariables();
+        }
     }
 }

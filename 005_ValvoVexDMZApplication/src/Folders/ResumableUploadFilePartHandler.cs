@@ -188,7 +188,7 @@ namespace ValvoVex.DMZ.Application.Folders
                 .AddAndToWhere("ID='" + _fileId + "'")
                 .AddAndToWhere("UploadUsername='" + EscapeSqlValue(_currentUser.Username) + "'")
                 .AddAndToWhere(string.Format("FolderID='{0}'", _targetFolderId))
-                .AddAndToWhere(string.Format("Deleted={0}", (int) SILConstants.Booleans.FALSE))
+                .AddAndToWhere("Deleted=2")
                 .SelectQueryRow();
 
             if (file == null)
@@ -275,7 +275,7 @@ namespace ValvoVex.DMZ.Application.Folders
 
         private void CleanFileUploadInfo()
         {
-            var query = string.Format("DELETE FROM {0} WHERE FileID='{1}'", SqlTable.INCLUDE_FILE_TRANSFERS, _fileId);
+            var query = string.Format("DELETE FROM {0} WHERE FileID='{1}'", SqlTable.INCLUDE_FILE_TRANSFERS.GetTableNameAttribute(), _fileId);
             _globals.objWrap.DoUpdateQuery(query, null);
         }
 

@@ -10,7 +10,7 @@ namespace ValvoVex.DMZ.ClassLib
 {
     /// <summary>
     /// Start, end and abort of one file upload or download through the web: the files row of an
-    /// upload (Deleted=0 from the start, so the parts of a resumable upload find it), the download count and the audit log.
+    /// upload (Deleted=2 while the content arrives), the download count and the audit log.
     /// </summary>
     public class SILLargeXfer
     {
@@ -91,7 +91,7 @@ namespace ValvoVex.DMZ.ClassLib
             }
             fileId = Engine.fileEngine.FileMakeNewID();
             DataSet ds = Conn.DoRead_DS("INSERT INTO files (ID, InstID, FolderID, ParentID, Name, OriginalFilename, FileSize, Deleted, UploadStamp, UploadUsername, UploadIP, UploadComment, UploadAgentBrand, UploadAgentVersion) " +
-                                        "VALUES (@id, @i, @f, 0, @n, @n, @s, 0, @now, @u, @ip, @c, @ab, @av); SELECT @id",
+                                        "VALUES (@id, @i, @f, 0, @n, @n, @s, 2, @now, @u, @ip, @c, @ab, @av); SELECT @id",
                 P("@id", fileId, "@i", folder.InstID, "@f", fid, "@n", fileName, "@s", fileSize, "@now", uploadStamp, "@u", User.Username, "@ip", ipAddress ?? string.Empty,
                   "@c", comment ?? string.Empty, "@ab", agentBrand ?? string.Empty, "@av", agentVersion ?? string.Empty), out string reason);
             if (!string.IsNullOrEmpty(reason) || ds == null || ds.Tables.Count == 0 || ds.Tables[0].Rows.Count == 0)
@@ -112,7 +112,7 @@ namespace ValvoVex.DMZ.ClassLib
             string secondScannerName, string secondScannerId, string secondScanError, ref string dlpViolation, string hashAlgorithm)
         {
             ErrorCode = 0;
-            DataSet ds = Conn.DoRead_DS("SELECT * FROM files WHERE ID=@id AND Deleted=0 AND UploadUsername=@u", P("@id", fileId ?? string.Empty, "@u", User.Username), out string reason);
+            DataSet ds = Conn.DoRead_DS("SELECT * FROM files WHERE ID=@id AND Deleted=2 AND UploadUsername=@u", P("@id", fileId ?? string.Empty, "@u", User.Username), out string reason);
             if (ds == null || ds.Tables.Count == 0 || ds.Tables[0].Rows.Count == 0)
                 return Fail(2020, "No upload of file " + fileId + " is in progress");
             DataRow r = ds.Tables[0].Rows[0];
@@ -132,7 +132,7 @@ namespace ValvoVex.DMZ.ClassLib
         public void AbortLargeFileUpload(string fileId, string folderId, string fileName, string errorCode, string errorDescription,
             string reserved, bool reserved2, string reserved3, string scannerName)
         {
-            DataSet ds = Conn?.DoRead_DS("SELECT * FROM files WHERE ID=@id AND Deleted=0", P("@id", fileId ?? string.Empty), out string reason);
+            DataSet ds = Conn?.DoRead_DS("SELECT * FROM files WHERE ID=@id AND Deleted=2", P("@id", fileId ?? string.Empty), out string reason);
             if (ds == null || ds.Tables.Count == 0 || ds.Tables[0].Rows.Count == 0)
                 return;
             DataRow r = ds.Tables[0].Rows[0];

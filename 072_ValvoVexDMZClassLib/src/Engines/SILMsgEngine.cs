@@ -66,6 +66,12 @@ namespace ValvoVex.DMZ.ClassLib
                 Fail(ErrForbidden, "Not allowed to send packages");
                 return "0";
             }
+            foreach (string fileId in (attachments ?? string.Empty).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+                if (Count("SELECT COUNT(*) FROM files WHERE ID=@f AND UploadUsername=@me AND Deleted=0", P("@f", fileId.Trim(), "@me", sender ?? User.Username)) <= 0)
+                {
+                    Fail(ErrBadValue, "Attachment " + fileId.Trim() + " is not an attachment of the sender");
+                    return "0";
+                }
             long id = Insert("messages", new Dictionary<string, object>
             {
                 { "InstID", User.InstID }, { "Sender", sender ?? User.Username }, { "Subject", subject ?? string.Empty }, { "Body", body ?? string.Empty },
