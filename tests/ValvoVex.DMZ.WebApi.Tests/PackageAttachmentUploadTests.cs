@@ -34,7 +34,7 @@ namespace ValvoVex.DMZ.WebApi.Tests
             Assert.Equal(new[] { attachment }, received.Body["attachments"].Select(a => (string)a["id"]));
         }
 
-        /// <summary>A package may carry only its sender's own attachments: another user's attachment or an unknown file ID is refused, and no package holds it.</summary>
+        /// <summary>A package may carry only its sender's own attachments: another user's attachment or an unknown file ID is refused as a bad attachment (422), and no package holds it.</summary>
         [Fact]
         public void APackageNamingAnotherUsersOrAnUnknownAttachment_IsRefused()
         {
@@ -46,12 +46,12 @@ namespace ValvoVex.DMZ.WebApi.Tests
             var globs = new ValvoVex.DMZ.ClassLib.SILGlobals("WebApiTests");
             globs.InitGlobals(null);
             globs.InitVariables(false);
-            foreach (string id in new[] { (string)theirs.Body["id"], "99" })
+            foreach (string id in new[] { (string)theirs.Body["id"], "2147483647" })
             {
                 var sent = host.Send(HttpMethod.Post, "packages", new StringContent("{\"type\":\"General\",\"subject\":\"Figures\",\"body\":\"Attached\"," +
                     $"\"recipients\":[{{\"type\":\"User\",\"role\":\"To\",\"identifier\":\"{host.OtherUserId}\"}}],\"attachments\":[{{\"id\":\"{id}\"}}]}}",
                     Encoding.UTF8, "application/json"));
-                Assert.True(sent.Status != HttpStatusCode.Created, id + ": " + sent.Status + " " + sent.Body);
+                Assert.True((int)sent.Status == 422, id + ": " + sent.Status + " " + sent.Body);
                 Assert.Equal("0", globs.objWrap.Connection.ReadValue("SELECT COUNT(*) FROM msgattachments WHERE FileID=@f", new System.Collections.Generic.Dictionary<string, object> { { "@f", id } }));
             }
             globs.CleanupVariables();

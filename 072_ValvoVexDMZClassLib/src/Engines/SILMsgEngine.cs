@@ -69,7 +69,7 @@ namespace ValvoVex.DMZ.ClassLib
             foreach (string fileId in (attachments ?? string.Empty).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
                 if (Count("SELECT COUNT(*) FROM files WHERE ID=@f AND UploadUsername=@me AND Deleted=0", P("@f", fileId.Trim(), "@me", sender ?? User.Username)) <= 0)
                 {
-                    Fail(ErrBadValue, "Attachment " + fileId.Trim() + " is not an attachment of the sender");
+                    Fail(ErrBadAttachment, "Attachment " + fileId.Trim() + " is not an attachment of the sender");
                     return "0";
                 }
             long id = Insert("messages", new Dictionary<string, object>

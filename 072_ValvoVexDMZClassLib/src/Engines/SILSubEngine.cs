@@ -187,5 +187,6 @@ namespace ValvoVex.DMZ.ClassLib
         public const int ErrAlreadyExists = 2088;
         public const int ErrNotFound = 3116;
         public const int ErrBadValue = 3108;
+        public const int ErrBadAttachment = 4405;
     }
 }
