@@ -80,6 +80,9 @@ namespace ValvoVex.DMZ.WebApi.Tests
             Assert.Equal(host.OtherUserId, (string)self.Body["id"]);
             string device = (string)tokens.Body["mfa_trust_device_token"];
             Assert.NotNull(device);
+            // The sign-on spent the mfa token: it mails no further code.
+            var reused = Post(host, "token/otp", "mfa_access_token=" + Uri.EscapeDataString(mfaToken));
+            Assert.True(reused.Status == HttpStatusCode.Unauthorized, reused.Status + " " + reused.Body);
 
             var trusted = Post(host, "token", $"grant_type=password&username={login}&password={Api.Password}&orgid={host.Api.OrgId}&mfa_trust_device_token={device}");
             Assert.True(trusted.Status == HttpStatusCode.OK, trusted.Status + " " + trusted.Body);

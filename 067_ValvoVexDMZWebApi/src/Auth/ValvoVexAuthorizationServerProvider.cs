@@ -534,7 +534,7 @@ namespace ValvoVex.DMZ.WebApi.Auth
                 }
             }
 
-            mfaAccessTokenStorage.Remove(mfaAccessToken);
+            mfaAccessTokenStorage.Remove(GetFormParam(formParams, MFA_ACCESS_TOKEN_NAME));
 
             var claimsIdentity = new ClaimsIdentity(context.Options.AuthenticationType);
 
