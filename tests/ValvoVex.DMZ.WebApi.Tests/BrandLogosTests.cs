@@ -33,5 +33,15 @@ namespace ValvoVex.DMZ.WebApi.Tests
             Assert.Equal(System.IO.File.ReadAllBytes(System.IO.Path.Combine(webRoot, "images", "null.gif")),
                 System.IO.File.ReadAllBytes(System.IO.Path.Combine(webRoot, "images", "InstLogos", (string)answer.Body["rightLogoFilename"])));
         }
+
+        [Fact]
+        public void UpdateLogos_ByAnEndUser_IsRefusedForWantOfPermission()
+        {
+            var host = new HostedApi();
+            string user = host.TokenOf((string)host.Send(HttpMethod.Get, "users/" + host.OtherUserId).Body["username"], host.Api.OrgId);
+            var answer = host.SendAs(user, HttpMethod.Post, "settings/appearance/brand/logos", new MultipartFormDataContent { { new StringContent("1"), "resetrightlogo" } });
+            Assert.Equal(2020, (int)answer.Body["errorCode"]);
+            Assert.Equal("You do not have permission to do this.", (string)answer.Body["detail"]);
+        }
     }
 }

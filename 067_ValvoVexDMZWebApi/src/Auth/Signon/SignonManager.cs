@@ -43,7 +43,7 @@ namespace ValvoVex.DMZ.WebApi.Auth.Signon
             {
                 globals.objUser.RemoveSession();
                 globals.objUser.ErrorDescription = globals.objI11N.GetMsg(
-                    globals.objUser.ErrorCode == SignonErrorCode.MfaSetupRequired ? 90522 : 90507);
+                    globals.objUser.ErrorCode == SignonErrorCode.MfaSetupRequired ? 90522 : string.IsNullOrEmpty(globals.MFACode) ? 90507 : 90508);
                 return false;
             }
             return true;
