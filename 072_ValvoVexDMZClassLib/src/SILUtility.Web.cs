@@ -18,7 +18,7 @@ namespace ValvoVex.DMZ.ClassLib
             string details = string.Empty;
             if (StrToBool(ValvoVex.DMZ.Core.RegUtility.GetSILRegValueDef("ShowSystemErrorMessages", "0")))
                 details = "<pre>" + HttpUtility.HtmlEncode(ex.ToString()) + "</pre>";
-            return "<html><head><title>Error</title></head><body><h1>Error</h1><p>An error occurred while processing the request.</p>"
+            return "<html><head><title>Error</title></head><body><h1>Error</h1><p>" + HttpUtility.HtmlEncode(ex.Message) + "</p>"
                 + details + "</body></html>";
         }
 

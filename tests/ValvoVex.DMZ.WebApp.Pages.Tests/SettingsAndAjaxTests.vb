@@ -35,9 +35,9 @@ Public Class SettingsAndAjaxTests
         m_site.Get("certtouser.aspx", Nothing, status, Nothing, location)
         Assert.Equal(302, status)
         Assert.EndsWith("human.aspx", location)
-        ' download.aspx and DownloadFile.aspx without a user: the error page.
-        Assert.Contains("An error occurred while processing the request", m_site.Get("download.aspx?Arg01=1"))
-        Assert.Contains("An error occurred while processing the request", m_site.Get("DownloadFile.aspx?Arg01=1"))
+        ' download.aspx and DownloadFile.aspx without a user: the error page names the cause.
+        Assert.Contains("You are not signed on.", m_site.Get("download.aspx?Arg01=1"))
+        Assert.Contains("You are not signed on.", m_site.Get("DownloadFile.aspx?Arg01=1"))
     End Sub
 
     Private Function TestSettings(browser As Browser, query As String) As String

@@ -83,4 +83,14 @@ Public Class HostTransferTests
                          MachinePayload.Db("SELECT LOWER(DownloadHash) AS V FROM downloadhash WHERE DownloadID='" & downloadId & "'"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DownloadErrors_ShowTheirOwnMessages_ThroughTheHost()
+        Dim cookies = m_site.Signon(m_data)
+        Dim page = Function(query As String) Text.Encoding.UTF8.GetString(m_site.Get("download?OrgID=" & m_data.OrgId & query, cookies))
+        Assert.Contains("File 9" & m_data.FileId & " was not found", page("&Arg01=file9" & m_data.FileId & "&Arg02=" & m_data.FolderId))
+        Assert.Contains("Nothing to download", page(""))
+        ' The message is HTML-encoded.
+        Assert.Contains("9&lt;b&gt;", page("&Arg01=file9%3Cb%3E&Arg02=" & m_data.FolderId))
+    End Sub
 End Class
