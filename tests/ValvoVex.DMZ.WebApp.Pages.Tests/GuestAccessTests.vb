@@ -13,20 +13,27 @@ Public Class GuestAccessTests
         Return New WebApp.SILGuestAccess().GetHTML(c.Request, c.Response, c.Session, Nothing)
     End Function
 
-    <Fact>
-    Public Sub Guest_OpensThePackageByItsAccessCode_AWrongCodeIsAskedAgain()
+    ''' <summary>The test user posts a package to a guest address: its ID, and in code the guest's access code.</summary>
+    Private Function PostToGuest(subject As String, guest As String, ByRef code As String) As String
         Dim g As New SILGlobals("WebAppPagesTests")
         g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
         g.InitVariables(False)
         Assert.True(g.objUser.ActAsUser(m_data.UserId))
-        Dim subject = "Plans " & m_data.Tag
         Dim toList As New SILMsgRecipientList()
-        toList.Add(New SILUnregMsgRecipient With {.ID = "guest-" & m_data.Tag & "@example.com"})
+        toList.Add(New SILUnregMsgRecipient With {.ID = guest})
         Dim id = g.objEngine.msgEngine.MsgPost(subject, toList, "", New CleanedMessage("See you", True), "", "0", "", "0", "0", "0", "", "",
                                                False, False, False, Nothing, False, Nothing, "", 0)
         Assert.True(id <> "0", g.objEngine.ErrorDescription)
-        Dim code = g.objWrap.GetValue("SELECT AccessCode FROM guestmsgaccess WHERE MsgID=" & id, "AccessCode")
+        code = g.objWrap.GetValue("SELECT AccessCode FROM guestmsgaccess WHERE MsgID=" & id, "AccessCode")
         g.CleanupVariables()
+        Return id
+    End Function
+
+    <Fact>
+    Public Sub Guest_OpensThePackageByItsAccessCode_AWrongCodeIsAskedAgain()
+        Dim subject = "Plans " & m_data.Tag
+        Dim code As String = Nothing
+        Dim id = PostToGuest(subject, "guest-" & m_data.Tag & "@example.com", code)
 
         ' The code signs the guest on to answer the package; the guest's session then shows it.
         Dim guest As New Browser()
@@ -36,6 +43,8 @@ Public Class GuestAccessTests
         Assert.True(html.Contains("<h1 class=""subject"">" & subject & "</h1>"), html)
 
         ' Removing one attachment of the answer keeps the others listed on the compose form.
+        Dim g As New SILGlobals("WebAppPagesTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
         g.InitVariables(False)
         Assert.True(g.objUser.ActAsUser(m_data.AdminId))
         Dim newId = 0, type = 50, parentNumber = 0, inherit = 0, path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot()
@@ -66,17 +75,8 @@ Public Class GuestAccessTests
 
     <Fact>
     Public Sub Guest_WithTheJavaWizardOn_ChoosesToGoOnWithItOrWithout()
-        Dim g As New SILGlobals("WebAppPagesTests")
-        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
-        g.InitVariables(False)
-        Assert.True(g.objUser.ActAsUser(m_data.UserId))
-        Dim toList As New SILMsgRecipientList()
-        toList.Add(New SILUnregMsgRecipient With {.ID = "wiz-" & m_data.Tag & "@example.com"})
-        Dim id = g.objEngine.msgEngine.MsgPost("Wizard " & m_data.Tag, toList, "", New CleanedMessage("Hi", True), "", "0", "", "0", "0", "0", "", "",
-                                               False, False, False, Nothing, False, Nothing, "", 0)
-        Assert.True(id <> "0", g.objEngine.ErrorDescription)
-        Dim code = g.objWrap.GetValue("SELECT AccessCode FROM guestmsgaccess WHERE MsgID=" & id, "AccessCode")
-        g.CleanupVariables()
+        Dim code As String = Nothing
+        PostToGuest("Wizard " & m_data.Tag, "wiz-" & m_data.Tag & "@example.com", code)
 
         ' The registry is the server's: the setting is put back at once (through the key the site reads).
         Dim sil = ValvoVex.DMZ.Core.RegUtility.OpenSILRoot(True)
