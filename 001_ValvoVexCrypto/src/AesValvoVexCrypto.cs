@@ -61,7 +61,7 @@ public class AesValvoVexCrypto : SerializableSymmetricAlgorithm
     {
       // The key size is derived from the array length, so a 24-byte key becomes 192 bits. A
       // rejected key has already been stored when the exception is thrown.
-      KeyValue = value;
+      KeyValue = (byte[])value.Clone();
       KeySizeValue = KeyValue.Length * 8;
       ValidateKeySize();
     }
@@ -79,9 +79,9 @@ public class AesValvoVexCrypto : SerializableSymmetricAlgorithm
   /// </summary>
   public override ISerializableCryptoTransform CreateSerializableDecryptor(byte[] rgbKey, byte[] rgbIV)
   {
-    KeyValue = rgbKey;
+    KeyValue = (byte[])rgbKey.Clone();
     KeySizeValue = rgbKey.Length * 8;
-    IVValue = rgbIV;
+    IVValue = (byte[])rgbIV?.Clone();
     return CreateSerializableDecryptor();
   }
 
@@ -106,9 +106,9 @@ public class AesValvoVexCrypto : SerializableSymmetricAlgorithm
 
   public override ISerializableCryptoTransform CreateSerializableEncryptor(byte[] rgbKey, byte[] rgbIV)
   {
-    KeyValue = rgbKey;
+    KeyValue = (byte[])rgbKey.Clone();
     KeySizeValue = rgbKey.Length * 8;
-    IVValue = rgbIV;
+    IVValue = (byte[])rgbIV?.Clone();
     return CreateSerializableEncryptor();
   }
 

@@ -65,6 +65,21 @@ namespace ValvoVex.Crypto.Tests
     }
 
     [Fact]
+    public void AesLeavesTheCallersKeyAndIVUsableAfterDispose()
+    {
+      var key = Enumerable.Range(1, 32).Select(i => (byte)i).ToArray();
+      var iv = Enumerable.Range(100, 16).Select(i => (byte)i).ToArray();
+      byte[] cipher;
+      using (var aes = new AesValvoVexCrypto(LicenseKey) { Key = key, IV = iv })
+        cipher = Run(aes.CreateEncryptor(), Data);
+      // Each instance wipes its own copy of the key and IV when disposed, not the caller's arrays.
+      using (var aes = new AesValvoVexCrypto(LicenseKey))
+        Assert.Equal(Data, Run(aes.CreateDecryptor(key, iv), cipher));
+      using (var aes = new AesValvoVexCrypto(LicenseKey))
+        Assert.Equal(cipher, Run(aes.CreateEncryptor(key, iv), Data));
+    }
+
+    [Fact]
     public void AesEcbWithoutPaddingRoundTripsWholeBlocksOnly()
     {
       var key = Key.Take(16).ToArray();
