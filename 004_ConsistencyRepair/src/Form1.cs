@@ -183,10 +183,12 @@ namespace ConsistencyRepair
                 while ((curLine = file.ReadLine()) != null)
                 {
                     // Each line must begin with a command word. A blank line yields an empty
-                    // array, so indexing it would throw. commandargs is declared inside the loop,
+                    // array, so it is skipped. commandargs is declared inside the loop,
                     // so each lambda below keeps its own line's arguments rather than the last one
                     // read.
                     var commandargs = ParseCommandArgs(curLine);
+                    if (commandargs.Length == 0)
+                        continue;
                     var item = new ListViewItem();
                     switch (commandargs[0].ToLower())
                     {

@@ -109,6 +109,8 @@ namespace ConsistencyRepair.Tests
                 TestProgram.RunMono(scheduler, "ConsistencyCheck.exe", "", Path.Combine(Root, "registry"), out _);
                 Assert.Contains("move \"5001|6|124\" \"5001|7|124\"", File.ReadAllText(Path.Combine(scheduler, "ConsistencyCheck.CRS")));
                 Assert.Contains("DELETE FROM files WHERE ID='126';", File.ReadAllText(Path.Combine(scheduler, "ConsistencyCheck.SQL")));
+                // A blank line in the file-store commands is passed over.
+                File.AppendAllText(Path.Combine(scheduler, "ConsistencyCheck.CRS"), "\r\n\r\n");
 
                 Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"));
                 if (Environment.GetEnvironmentVariable("DISPLAY") == null)
