@@ -172,7 +172,7 @@ namespace ValvoVex.DMZ.Application.Files.Scanning {
 		private ICollection<string> GetEncapsulatedRequestLines(string filename) {
 			// Don't need to set everything, ICAP server has (optional) "default" values, but this may matter
 			return new List<string> {
-				$"GET /{filename} HTTP/1.1",
+				$"GET /{Uri.EscapeDataString(filename ?? string.Empty)} HTTP/1.1",
 				$"Host: {_icapUri.Host}"
 			};
 		}
