@@ -97,11 +97,11 @@ namespace ValvoVex.DMZ.Application.Folders
             var folderContentResults =
                 folderContentSql.SelectUnionAllQuery(foldersSql.GetQuery(), filesSql.GetQuery());
             var content = MapAdoRecordSetToModel<FolderContentItemDto>(folderContentResults);
-            // The recordset is cleaned up only after mapping, but RecordCount is still read from
-            // it below when paging is off.
+            // The recordset is cleaned up only after mapping and after RecordCount has been read
+            // from it when paging is off.
+            SetPagingResult(result, folderContentSql, folderContentResults, message);
             folderContentResults.CleanUp();
 
-            SetPagingResult(result, folderContentSql, folderContentResults, message);
             // The page size is checked only after the query, since the result now holds the total,
             // and the content is withheld if the check fails.
             if (!message.IsPageSizeValid(result, result)) return result;
@@ -343,7 +343,7 @@ namespace ValvoVex.DMZ.Application.Folders
             }
             catch (Exception ex)
             {
-                return null;
+                throw;
             }
         }
 
