@@ -45,9 +45,9 @@ namespace ValvoVex.DMZ.Application.Organizations.KeyManagement
           !_accessChecker.CheckAllowedFileSystemConfig(result, new[] { FileSystemConfigTypes.Vfs }))
         return result;
 
-      // Normalize is called before the null check, so a null Schedule throws here instead of
-      // producing error 4400.
-      request.Schedule.Normalize();
+      // Normalize is skipped when Schedule is null, so a null Schedule also
+      // produces error 4400.
+      request.Schedule?.Normalize();
       // An invalid schedule yields error 4400 and never reaches the service.
       if (request.Schedule == null || !request.Schedule.IsValid())
       {
