@@ -26,7 +26,7 @@ namespace CheckDatabase
 			progressBar1.Maximum = m_issuestable.Rows.Count;
 
 			// Run the fix on a thread
-			Task.Factory.StartNew( RunFix );
+			this.Shown += delegate { Task.Factory.StartNew( RunFix ); };
 		}
 
 		protected void RunFix()
@@ -39,7 +39,7 @@ namespace CheckDatabase
 				DbTable table = (DbTable)dr["Table"];
 				DbTableColumn column = (DbTableColumn)dr["Column"];
 				List<KeyValuePair<string, string>> record = (List<KeyValuePair<string, string>>)dr["Record"];
-				string recordid = (string)dr["RecordID"];
+				string recordid = dr["RecordID"] as string;
 
 				// Get the value of the failing column
 				string columnvalue = record.Find( kvp => kvp.Key.Equals( column.Name ) ).Value;
@@ -51,7 +51,15 @@ namespace CheckDatabase
 				} );
 
 				// run it
-				bool fixwasok = CheckDatabaseCore.Instance.FixLongDatabaseRecord( table, column, recordid, columnvalue, column.CharLen );
+				bool fixwasok;
+				try
+				{
+					fixwasok = CheckDatabaseCore.Instance.FixLongDatabaseRecord( table, column, recordid, columnvalue, column.CharLen );
+				}
+				catch( Exception )
+				{
+					fixwasok = false;
+				}
 
 				if( !fixwasok )
 				{
