@@ -67,7 +67,7 @@ namespace CheckDatabase
 
 				// The table has no primary key, so each reported value adds a new row and never
 				// overwrites an earlier one.
-				this.issuestable.LoadDataRow(new object[]
+				this.InvokeIfNeeded(() => this.issuestable.LoadDataRow(new object[]
 				{
 					e.Table,
 					e.Table.TableName,
@@ -77,7 +77,7 @@ namespace CheckDatabase
 					recordid.Value,
 					e.Column.CharLen,
 					e.Data.Length
-				}, LoadOption.OverwriteChanges);
+				}, LoadOption.OverwriteChanges));
 			};
 		}
 
@@ -117,8 +117,11 @@ namespace CheckDatabase
 		{
 			// Load mode stays on for the whole check. EndLoadData runs in finally, so even a
 			// failed check leaves the table out of load mode.
-			this.issuestable.BeginLoadData();
-			this.issuestable.Clear();
+			this.InvokeIfNeeded(() =>
+			{
+				this.issuestable.BeginLoadData();
+				this.issuestable.Clear();
+			});
 
 			this.checkcompleted = false;
 			try
@@ -126,19 +129,19 @@ namespace CheckDatabase
 				CheckDatabaseCore.Instance.CheckLongDatabaseRecords();
 				// An empty error text tells the NoIssues page that the check succeeded. Any text
 				// there switches that page to the error layout.
-				this.txtErrors.Text = string.Empty;
+				this.InvokeIfNeeded(() => this.txtErrors.Text = string.Empty);
 				this.checkcompleted = true;
 			}
 			catch (Exception err)
 			{
 				MessageBox.Show($"Error checking database: {err.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
-				this.txtErrors.Text = $"Error checking database: {err.Message}{Environment.NewLine}{Environment.NewLine}Stack trace:{Environment.NewLine}{err.StackTrace}";
+				this.InvokeIfNeeded(() => this.txtErrors.Text = $"Error checking database: {err.Message}{Environment.NewLine}{Environment.NewLine}Stack trace:{Environment.NewLine}{err.StackTrace}");
 			}
 			finally
 			{
-				this.issuestable.EndLoadData();
 				this.InvokeIfNeeded(() =>
 				{
+					this.issuestable.EndLoadData();
 					this.lblChecking.Text = "Check complete";
 					this.btnRecheck.Enabled = true;
 					// Moves forward from the Check page. BeforeSwitchPages sends it to NoIssues
@@ -313,14 +316,14 @@ namespace CheckDatabase
 				var rowdata = new List<string>();
 				foreach(var col in dtcolumns)
 				{
-					// Each value is wrapped in double quotes as it stands.
-					rowdata.Add($"\"{row[col].ToString()}\"");
+					// Each value is wrapped in double quotes, with quotes inside it doubled.
+					rowdata.Add($"\"{row[col].ToString().Replace("\"", "\"\"")}\"");
 				}
 
 				// add the data
 				var dbcol = (DbTableColumn)row["Column"];
 				var record = (List<KeyValuePair<string, string>>)row["Record"];
-				rowdata.Add($"\"{getRecordValue(record, dbcol.Name)}\"");
+				rowdata.Add($"\"{getRecordValue(record, dbcol.Name)?.Replace("\"", "\"\"")}\"");
 
 				csv.Add(string.Join(",", rowdata.ToArray()));
 			}
@@ -341,7 +344,7 @@ namespace CheckDatabase
 					var tbl = (DbTable)row["Table"];
 					var col = (DbTableColumn)row["Column"];
 					var maxlen = (int)row["MaxLength"];
-					var recordid = (string)row["RecordID"];
+					var recordid = row["RecordID"] as string;
 					var record = (List<KeyValuePair<string, string>>)row["Record"];
 					var data = this.getRecordValue(record, col.Name);
 					var dialog = new SingleIssueDialog(tbl.TableName, col.Name, recordid, data, maxlen);
