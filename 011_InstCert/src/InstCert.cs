@@ -236,8 +236,8 @@ namespace InstCert
                     var msAdmin = new MSAdminBaseClass();
                     ShowMsg("Setting SSLCertHashID");
                     // Each metabase write is tried twice with a 2 second pause before and after
-                    // the retry. A second failure is only printed and does not change the return
-                    // value.
+                    // the retry. A second failure of the hash write gives false with ErrorString
+                    // set; a second failure of the store name write is only printed.
                     try
                     {
                         msAdmin.SetMetabaseData(SSL_CERT_HASH_ID, Path, keyValuePair);
@@ -255,6 +255,8 @@ namespace InstCert
                         {
                             ShowMsg("MSAdminBaseClass 2nd exception: " + ex2.Message);
                             System.Threading.Thread.Sleep(2000);
+                            ErrorString = "Unable to set the certificate hash for website " + WebsiteNum + ": " + ex2.Message;
+                            return false;
                         }
                     }
 

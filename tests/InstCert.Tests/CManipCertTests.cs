@@ -80,6 +80,29 @@ namespace InstCert.Tests
             Assert.Equal("My", new MSAdminBaseClass().GetMetabaseData(5511, "/W3SVC/7"));
         }
 
+        // The metabase stand-in cannot save to a folder, so both writes of the hash fail.
+        [Fact]
+        public void Install_FailsWhenTheCertificateHashCannotBeWritten()
+        {
+            using (X509Store store = new X509Store(StoreName.My, StoreLocation.CurrentUser))
+            {
+                store.Open(OpenFlags.ReadWrite);
+                store.Add(new X509Certificate2(pfx, "<pfx-password>", X509KeyStorageFlags.PersistKeySet));
+            }
+            string file = Environment.GetEnvironmentVariable("MSADMINBASE_FILE");
+            Environment.SetEnvironmentVariable("MSADMINBASE_FILE", Path.GetDirectoryName(file));
+            try
+            {
+                CManipCert cc = new CManipCert(StoreLocation.CurrentUser, StoreName.My);
+                Assert.False(cc.InstallCert("9", "InstCert Test CA", ViewerSerial()));
+                Assert.Contains("Unable to set the certificate hash for website 9", cc.ErrorString);
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("MSADMINBASE_FILE", file);
+            }
+        }
+
         [Fact]
         public void Install_FailsForAnUnknownIssuerAndWritesNothing()
         {
