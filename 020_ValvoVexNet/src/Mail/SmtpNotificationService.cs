@@ -5,6 +5,7 @@ using System.Net;
 using System.Net.Mail;
 using System.Net.Security;
 using System.Security.Cryptography.X509Certificates;
+using System.Threading;
 
 namespace ValvoVex.Net.Mail
 {
@@ -12,6 +13,7 @@ namespace ValvoVex.Net.Mail
     {
         private readonly ILogger _logger;
         private EmailNotificationSettings _settings;
+        private static readonly object CertificateCallbackLock = new object();
 
         public SmtpNotificationService(ILogger logger)
         {
@@ -45,7 +47,9 @@ namespace ValvoVex.Net.Mail
                         smtpClient.EnableSsl = true;
                         if (_settings.IgnoreCertErrors)
                         {
+                            Monitor.Enter(CertificateCallbackLock);
                             callbackReplaced = true;
+                            previousCallback = ServicePointManager.ServerCertificateValidationCallback;
 #pragma warning disable S4830 // Server certificates should be verified during SSL/TLS connections
                             ServicePointManager.ServerCertificateValidationCallback = delegate (
                                 object o,
@@ -80,6 +84,7 @@ namespace ValvoVex.Net.Mail
                 if (callbackReplaced)
                 {
                     ServicePointManager.ServerCertificateValidationCallback = previousCallback;
+                    Monitor.Exit(CertificateCallbackLock);
                 }
             }
         }
