@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Text;
 using System.Threading;
@@ -41,6 +42,12 @@ namespace ValvoVex.Net.Tests
                 Thread.Sleep(100);
             }
             return false;
+        }
+
+        private static string LineWith(string file, string text)
+        {
+            Assert.True(WaitForText(file, text));
+            return Array.Find(File.ReadAllLines(file), l => l.Contains(text));
         }
 
         [Fact]
@@ -103,6 +110,28 @@ namespace ValvoVex.Net.Tests
 
             Assert.True(WaitForText(Path.Combine(Dir, "syslog.log"), bsdText));
             Assert.True(WaitForText(Path.Combine(Dir, "syslog.log"), ietfText));
+        }
+
+        [Fact]
+        public void SyslogTimestampsSentUnderAFinnishCultureAreReadByTheSyslogServer()
+        {
+            var time = new DateTime(2024, 3, 5, 14, 7, 9, DateTimeKind.Local);
+            var bsdText = "bsd fi message " + Guid.NewGuid();
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("fi-FI");
+            try
+            {
+                var bsd = new BsdSyslogSender(Host, 5514, Facility.User, "ValvoVexTests");
+                bsd.SendMessage(Severity.Warning, time, bsdText);
+                bsd.Close();
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
+
+            // The server writes the message's own time when it can read it.
+            Assert.Contains("-03-05T14:07:09", LineWith(Path.Combine(Dir, "syslog.log"), bsdText));
         }
 
         [Fact]

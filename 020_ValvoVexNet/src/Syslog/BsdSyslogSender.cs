@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using System.Net.Sockets;
 using System.Text;
+using System.Globalization;
 
 namespace ValvoVex.Net.Syslog
 {
@@ -108,7 +109,7 @@ namespace ValvoVex.Net.Syslog
 
         private string FormatTimestamp(DateTime Timestamp)
         {
-            return String.Format("{0} {1} {2}", Timestamp.ToString("MMM"), Timestamp.Day.ToString().PadLeft(2, ' '), Timestamp.ToString("HH:mm:ss"));
+            return String.Format(CultureInfo.InvariantCulture, "{0} {1} {2}", Timestamp.ToString("MMM", CultureInfo.InvariantCulture), Timestamp.Day.ToString(CultureInfo.InvariantCulture).PadLeft(2, ' '), Timestamp.ToString("HH:mm:ss", CultureInfo.InvariantCulture));
         }
 
         private string FormatHostname()
