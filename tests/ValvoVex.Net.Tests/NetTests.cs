@@ -138,12 +138,16 @@ namespace ValvoVex.Net.Tests
         public void IetfSyslogMessageReachesTheSyslogServerOverTls()
         {
             var text = "tls message " + Guid.NewGuid();
+            var second = "second tls message " + Guid.NewGuid();
             // The server's certificate is self-signed: the sender is told to accept it.
             var tls = new TlsIetfSyslogSender(Host, 16514, Facility.User, "ValvoVexTests", true);
             tls.SendMessage(Severity.Notice, text);
+            tls.SendMessage(Severity.Notice, second);
             tls.Close();
 
-            Assert.True(WaitForText(Path.Combine(Dir, "syslog-tls.log"), text));
+            // Each message of the connection is logged on its own.
+            Assert.DoesNotContain(second, LineWith(Path.Combine(Dir, "syslog-tls.log"), text));
+            Assert.True(WaitForText(Path.Combine(Dir, "syslog-tls.log"), second));
         }
     }
 }

@@ -59,6 +59,7 @@ namespace ValvoVex.Net.Syslog
 
         protected override void SendBytes(byte[] MessageBytes)
         {
+            m_sslstream.Write(System.Text.Encoding.ASCII.GetBytes(MessageBytes.Length.ToString() + " "));
             m_sslstream.Write(MessageBytes);
             m_sslstream.Flush();
         }
