@@ -64,7 +64,7 @@ namespace Windows.Services.Iis.Metabase {
 
         /// <summary>
         /// Returns byte[], string, UInt32 or string[] depending on the stored type, or null for any
-        /// other type.
+        /// other type or when no value is stored at the path. Other metabase errors are thrown.
         /// </summary>
         public object GetMetabaseData(int metabaseDataId, string metabaseDataPath)
         {
@@ -118,6 +118,11 @@ namespace Windows.Services.Iis.Metabase {
 
                             adminBaseInterface.GetData(mdPathHandle, metabaseDataPath, ref mdRecord, out radl);
                         }
+                        else if (ce.ErrorCode != unchecked((int)0x800CC801) /* MD_ERROR_DATA_NOT_FOUND */
+                            && ce.ErrorCode != unchecked((int)0x80070003) /* ERROR_PATH_NOT_FOUND */)
+                        {
+                            throw;
+                        }
                     }
                
                     // The buffer is only read after the second call, when it has been allocated
@@ -142,7 +147,7 @@ namespace Windows.Services.Iis.Metabase {
                             Marshal.Copy(mdRecord.pbMDData, msData, 0, msData.Length);
                             // Drops the final two 2-byte nulls; for "a","b" the 12 bytes become
                             // "a\0b", which splits into {"a","b"}.
-                            metabaseData = System.Text.Encoding.Unicode.GetString(msData, 0, (int)mdRecord.dwMDDataLen - 4).Split(new Char[] { '\0' });
+                            metabaseData = mdRecord.dwMDDataLen < 4 ? new string[0] : System.Text.Encoding.Unicode.GetString(msData, 0, (int)mdRecord.dwMDDataLen - 4).Split(new Char[] { '\0' });
                             break;
                     }
                 }
