@@ -144,7 +144,7 @@ namespace ValvoVex.DMZ.Core
                 try
                 {
                     Name = DR.GetName(Index);
-                    Value = DR.GetString(Index);
+                    Value = DR[Index];
                 }
                 catch (NullReferenceException)
                 {
