@@ -233,7 +233,7 @@ namespace ValvoVex.DMZ.Core
                 {
                     throw new ArgumentException("Invalid string length");
                 }
-                encstr = encstr.ToUpper();
+                encstr = encstr.ToUpperInvariant();
                 int outputlen = encstr.Length / 8 * 5;
                 int padcount = 0;
                 // Only trailing '=' are counted as padding. A '=' earlier in the text is read as
