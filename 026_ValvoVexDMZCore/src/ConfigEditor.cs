@@ -57,6 +57,7 @@ namespace ValvoVex.DMZ.Core
         private string m_MiscStatRetention = "30", m_MiscStatInterval = "323", m_MiscStatSkipCount = "72";
         private string m_MiscIPMasks, m_MiscMaxTimeout, m_MiscMinDiskSpace, m_MiscHTTPDataTimeout;
         private SILDictionary<string, string> m_SSHServerKeys;
+        private bool m_SSHServerKeysIncomplete;
         private string m_SSHPrivateKeyFingerPrint;
         private string m_SSHPublicKeySSH2Format, m_SSHPublicKeyOpenSSHFormat;
         private string m_SSHPort;
@@ -190,7 +191,7 @@ namespace ValvoVex.DMZ.Core
         /// </summary>
         public string URLMachine
         {
-            set { m_URLMachine = value; }
+            set { m_URLMachine = value; m_IsAltered = true; }
             get { return m_URLMachine; }
         }
         /// <summary>
@@ -565,7 +566,7 @@ namespace ValvoVex.DMZ.Core
         /// </summary>
         public SILDictionary<string, string> SSHServerKeys
         {
-            set { m_SSHServerKeys = value; m_IsAltered = true; }
+            set { m_SSHServerKeys = value; m_SSHServerKeysIncomplete = false; m_IsAltered = true; }
             get { return m_SSHServerKeys; }
         }
         /// <summary>
@@ -1081,13 +1082,14 @@ namespace ValvoVex.DMZ.Core
             m_MiscMinDiskSpace = RegUtility.GetSILRegValueDef("SysCheckMinDiskSpaceMB", "1024");
             m_MiscHTTPDataTimeout = RegUtility.GetSILRegValueDef("HTTPDataTimeoutSecs", "60");
             m_SSHServerKeys = new SILDictionary<string, string>(string.Empty);
+            m_SSHServerKeysIncomplete = false;
             try
             {
                 m_SSHServerKeys.Add("(default)", RegUtility.GetSILRegValue("SSHServer", "PrivKey"));
                 using (RegistryKey k = RegUtility.OpenSILSubKey("SSHServer"))
                     new List<string>(k.GetValueNames()).FindAll(name => name.StartsWith("PrivKey-")).ForEach(name => m_SSHServerKeys.Add(name.Substring(8), RegUtility.GetSILRegValue("SSHServer", name)));
             }
-            catch { }
+            catch { m_SSHServerKeysIncomplete = true; }
             SNICOMSECLib.SNICOMSecAPIClass secAPI = new SNICOMSECLib.SNICOMSecAPIClass();
             if (m_SSHServerKeys.ContainsKey("(default)"))
             {
@@ -1196,7 +1198,7 @@ namespace ValvoVex.DMZ.Core
                 "y|twofish128-cbc," +
                 "y|blowfish-cbc," +
                 "y|3des-cbc," +
-                "y|arcfour," +
+                "n|arcfour," +
                 "y|cast128-cbc"
                 );
             m_SSHHashFunctions = RegUtility.GetSILRegValueDef("SSHServer", "SSHHashFunctions",
@@ -1216,7 +1218,7 @@ namespace ValvoVex.DMZ.Core
                 "y|diffie-hellman-group-exchange-sha256," +
                 "y|diffie-hellman-group14-sha1," +
                 "y|diffie-hellman-group-exchange-sha1," +
-                "y|diffie-hellman-group1-sha1"
+                "n|diffie-hellman-group1-sha1"
                 );
         }
 
@@ -1549,7 +1551,7 @@ namespace ValvoVex.DMZ.Core
             using (RegistryKey k = RegUtility.OpenSILSubKey("SSHServer"))
                 new List<string>(k.GetValueNames()).FindAll(name => name.StartsWith("PrivKey-")).ForEach(name =>
                 {
-                    if (!m_SSHServerKeys.ContainsKey(name.Substring(8))) RegUtility.DeleteSILRegKeyPair("SSHServer", name);
+                    if (!m_SSHServerKeysIncomplete && !m_SSHServerKeys.ContainsKey(name.Substring(8))) RegUtility.DeleteSILRegKeyPair("SSHServer", name);
                 });
             RegUtility.SetSILRegValue("SSHServer", "Port", m_SSHPort, RegistryValueKind.DWord);
             RegUtility.SetSILRegValue("SSHServer", "RestrictedBindIP", m_SSHAddress, RegistryValueKind.String);
