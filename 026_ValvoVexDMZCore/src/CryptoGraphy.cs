@@ -720,8 +720,14 @@ namespace ValvoVex.DMZ.Core
 
                 public override void Close()
                 {
-                    Finish();
-                    base.Close();
+                    try
+                    {
+                        Finish();
+                    }
+                    finally
+                    {
+                        base.Close();
+                    }
                 }
 
                 protected override void Dispose(bool disposing)
