@@ -497,7 +497,7 @@ namespace ValvoVex.DMZ.Core
                                             found = true;
 
                                             ISNICOMSecAPI secapi = new SNICOMSecAPIClass();
-                                            string certData = "Location=Localmachine" + Environment.NewLine + "Store=root" + Environment.NewLine + "SHA1Thumbprint=" + Thumbprint + Environment.NewLine;
+                                            string certData = "Location=Localmachine" + Environment.NewLine + "Store=" + (CertStoreName == "RootCert" ? "root" : store.Name) + Environment.NewLine + "SHA1Thumbprint=" + Thumbprint + Environment.NewLine;
                                             LogUtility.Log(LogLev.AllDebug, "DMZAliveAndSync: SendCertFileToStore: " + certData);
                                             // ASCII encoding yields one byte per character, so
                                             // certData.Length equals the byte count passed
@@ -590,13 +590,19 @@ namespace ValvoVex.DMZ.Core
         /// <summary>
         /// This walks the tree recursively, building the path with a trailing backslash. For
         /// example, "Standard Networks\siLock\" plus "Farm" gives "Standard Networks\siLock\Farm\".
-        /// Every value is recorded here, and the replication filter is applied only on the
+        /// Every value except binary and multi-string ones is recorded here, and the replication filter is applied only on the
         /// receiving side in Refresh.
         /// </summary>
         static private void AuditMyRegistry(string subkey, RegistryKey rkey) // used only by StoreMySettings at runtime
         {
             foreach (string k in rkey.GetValueNames())
             {
+                RegistryValueKind kind = rkey.GetValueKind(k);
+                if (kind == RegistryValueKind.Binary || kind == RegistryValueKind.MultiString)
+                {
+                    LogUtility.Log(LogLev.Warning, subkey + " - " + k + " skipped, value kind " + kind.ToString() + " cannot be stored as text");
+                    continue;
+                }
                 RegUtility.AuditSetSILReg(subkey, k, rkey.GetValue(k).ToString(), rkey.GetValueKind(k));
                 LogUtility.Log(LogLev.SomeDebug, subkey + " - " + k + "=" + rkey.GetValue(k).ToString());
             }
