@@ -76,7 +76,7 @@ namespace ValvoVex.DMZ.Core.Data
 
     private void GetCurrentRow()
     {
-      if (_datatable != null)
+      if (_datatable?.Rows.Count > 0)
       {
         var row = _datatable.Rows[_currentRowIdx];
         Fields = new DataTableFieldCollection(_datatable, row);
