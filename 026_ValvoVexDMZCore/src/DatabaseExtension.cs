@@ -38,7 +38,7 @@ namespace ValvoVex.DMZ.Core
             if (value.Contains(";") || value.Contains("'") || value.Contains("\"") || value.StartsWith(" ") || value.EndsWith(" "))
                 return "\"" + value.Replace("\"", "\"\"") + "\"";
             if (value.Contains("="))
-                value = value.Replace("=", "==");
+                return "\"" + value + "\"";
             return value;
         }
 
@@ -213,7 +213,18 @@ SELECT (CASE WHEN @Result >= 0 THEN 1 ELSE 0 END) AS ReleasedLock", EscapeValue(
                 if (index1 < 0)
                     break;
 
-                int index2 = sql.IndexOf(")", index1 + str.Length);
+                int index2 = -1;
+                int depth = 1;
+                for (int i = index1 + str.Length; i < sql.Length; i++)
+                {
+                    if (sql[i] == '(')
+                        depth++;
+                    else if (sql[i] == ')' && --depth == 0)
+                    {
+                        index2 = i;
+                        break;
+                    }
+                }
 
                 if (index2 < 0)
                     break;
@@ -254,7 +265,7 @@ SELECT (CASE WHEN @Result >= 0 THEN 1 ELSE 0 END) AS ReleasedLock", EscapeValue(
             LogUtility.Log(LogLev.AllDebug, "ValvoVexTech.DatabaseExtension.ConvertForSQLServer: Extracted query to convert: " + sql);
 
             // Add N to input, to make it a unicode string
-            inputs = inputs.Select(input => input.StartsWith("N") ? input : "N" + input).ToArray();
+            inputs = inputs.Select(input => ToUnicodeLiteral(input)).ToArray();
 
             // Convert named functions to use DBO schema
             sql = Regex.Replace(sql, @"ips_(?<funcname>\w+)\(", "dbo.ips_${funcname}(", RegexOptions.IgnoreCase);
@@ -309,7 +320,12 @@ SELECT (CASE WHEN @Result >= 0 THEN 1 ELSE 0 END) AS ReleasedLock", EscapeValue(
                         limcount = limcount.Substring(0, limcount.Length - 1);
                     }
                     sql = sql.Substring(0, limpos);
-                    sql = "SELECT TOP " + limcount + sql.Substring(6);
+                    int comma = limcount.IndexOf(',');
+                    if (comma >= 0)
+                        sql = sql + (sql.IndexOf("ORDER BY", StringComparison.OrdinalIgnoreCase) >= 0 ? "" : "ORDER BY (SELECT NULL) ")
+                            + "OFFSET " + limcount.Substring(0, comma).Trim() + " ROWS FETCH NEXT " + limcount.Substring(comma + 1).Trim() + " ROWS ONLY";
+                    else
+                        sql = "SELECT TOP " + limcount + sql.Substring(6);
                 }
             }
 
@@ -385,6 +401,15 @@ SELECT (CASE WHEN @Result >= 0 THEN 1 ELSE 0 END) AS ReleasedLock", EscapeValue(
             LogUtility.Log(LogLev.AllDebug, "ValvoVexTech.DatabaseExtension.ConvertForSQLServer: Final query: " + finalQuery);
 
             return finalQuery;
+        }
+
+        // Builds an N'...' literal, turning a double-quoted MySQL literal into a single-quoted one
+        private static string ToUnicodeLiteral(string input)
+        {
+            string body = input.StartsWith("N") ? input.Substring(1) : input;
+            if (body.StartsWith("\""))
+                body = "'" + body.Substring(1, body.Length - 2).Replace("\"\"", "\"").Replace("'", "''") + "'";
+            return "N" + body;
         }
 
         private static void ExtractQueryInputs(ref string Query, out string[] Inputs) {
