@@ -306,11 +306,17 @@ namespace ValvoVex.DMZ.Core
             //Check for Data
             if (DR != null)
             {
-                while (DR.Read())
+                try
                 {
-                    results.Add(DR[0], DR[1]);
+                    while (DR.Read())
+                    {
+                        results.Add(DR[0], DR[1]);
+                    }
                 }
-                DR.Close();
+                finally
+                {
+                    DR.Close();
+                }
             }
             return results;
         }
@@ -333,7 +339,7 @@ namespace ValvoVex.DMZ.Core
                 lnExSS = " ESCAPE '\\'";
 
             if (bEscapeAndConvertMatchString)
-                matchstr = WindowsSearchToMySQLSearch(matchstr);
+                matchstr = WindowsSearchToMySQLSearch(matchstr).Replace("'", "''");
 
             return " " + columnname + " " + (bIsNotLike ? "NOT LIKE" : "LIKE") + " " + (bQuoteMatchString ? "'" + matchstr + "'" : matchstr) + lnExSS + " ";
         }
@@ -471,6 +477,8 @@ namespace ValvoVex.DMZ.Core
                     LogUtility.Log(LogLev.AllDebug, "DbConn.GetReadOnlyConnection: Using new readonly connection");
                     return _connReadOnly;
                 }
+                _connReadOnly?.Dispose();
+                _connReadOnly = null;
             }
             LogUtility.Log(LogLev.AllDebug, "DbConn.GetReadOnlyConnection: No readonly connection parameters set, or unable to establish readonly connection; using primary connection");
             
@@ -543,7 +551,7 @@ namespace ValvoVex.DMZ.Core
                     m_conn1.Dispose();
                     m_conn1 = null;
                     //Nullify this instance if the connection is closed
-                    PrimaryConn = null;
+                    if (ReferenceEquals(PrimaryConn, this)) PrimaryConn = null;
                 }
 
                 if (m_conn2 != null)
@@ -551,6 +559,13 @@ namespace ValvoVex.DMZ.Core
                     m_conn2.Close();
                     m_conn2.Dispose();
                     m_conn2 = null;
+                }
+
+                if (_connReadOnly != null)
+                {
+                    _connReadOnly.Close();
+                    _connReadOnly.Dispose();
+                    _connReadOnly = null;
                 }
                 return true;
             }
@@ -1426,7 +1441,7 @@ SELECT {0} FROM Pager INNER JOIN {1} ON Pager.ID = {1}.ID {2} {6}",
             string resultStr = string.Empty;
             try
             {
-                IDataReader DR = DoRead_DR(query, parameters);
+                IDataReader DR = DoRead_DR(query, parameters, out reason);
                 //Check for Data
                 if (DR != null)
                 {

@@ -40,6 +40,7 @@ namespace ValvoVex.DMZ.Core.Tests
                     new Dictionary<string, object> { { "@name", "it's seven" } }));
                 // A value that is not a number reads as -1.
                 Assert.Equal(-1, conn.ReadValueAsInt("SELECT Name FROM corecheck"));
+                Assert.Equal(7, conn.ReadValueAsInt("SELECT ID FROM corecheck WHERE" + conn.BuildLikeForSQL("Name", "it's*")));
                 Assert.True(conn.DoExec("DROP TABLE corecheck"));
             }
         }
