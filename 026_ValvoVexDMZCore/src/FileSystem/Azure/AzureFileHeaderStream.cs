@@ -366,6 +366,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Azure
       else
       {
         id = _nextId;
+        _nextId = null;
       }
       try
       {
@@ -419,7 +420,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Azure
     /// </summary>
     public override void AddObjectData(System.Runtime.Serialization.SerializationInfo info)
     {
-      if (_blockBufferByteCount > 0)
+      if (_blockBufferByteCount > 0 && string.IsNullOrEmpty(_nextId))
       {
         _nextId = CreateNewBlockId();
         _blockIds.Add(_nextId);
