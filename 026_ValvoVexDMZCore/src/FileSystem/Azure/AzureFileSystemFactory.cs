@@ -47,10 +47,11 @@ namespace ValvoVex.DMZ.Core.FileSystem.Azure
                 
             var storageAccount = CloudStorageAccount.Parse(connectionString);
             var blobClient = storageAccount.CreateCloudBlobClient();
-            _blobContainer = blobClient.GetContainerReference(containerName);
+            var blobContainer = blobClient.GetContainerReference(containerName);
             // Creating the container on first use means later reads and writes do not depend on it
             // having been provisioned beforehand.
-            _blobContainer.CreateIfNotExists();
+            blobContainer.CreateIfNotExists();
+            _blobContainer = blobContainer;
         }
 
         private static string GetConnectionString(AzureBlobSettings settings)
