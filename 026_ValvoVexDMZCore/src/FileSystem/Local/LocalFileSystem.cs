@@ -486,7 +486,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Local
       }
 
       // Otherwise, it must be an unknown folder specification in the root folder
-      return new FolderPath(subPath.Take(subPath.Length - 1).ToList());
+      return new FolderPath(subPath.ToList());
     }
 
     /// <summary>
