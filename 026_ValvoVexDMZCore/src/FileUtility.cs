@@ -41,7 +41,8 @@ namespace ValvoVex.DMZ.Core
                 var tpath = fi.FullName;
                 // FullName resolves ".." before this case-sensitive prefix test. Dirs[0] must
                 // already be absolute and in normalized form, or valid paths fail too.
-                if (tpath.Length < Dirs[0].Length || tpath.Substring(0, Dirs[0].Length) != Dirs[0])
+                if (tpath.Length < Dirs[0].Length || tpath.Substring(0, Dirs[0].Length) != Dirs[0]
+                    || (tpath.Length > Dirs[0].Length && !Dirs[0].EndsWith(Path.DirectorySeparatorChar.ToString()) && tpath[Dirs[0].Length] != Path.DirectorySeparatorChar))
                 {
                     tpath = "BadPath!";
                 }
@@ -84,7 +85,7 @@ namespace ValvoVex.DMZ.Core
             }
             // The audit stores the directory relative to WebRoot. The +1 skips the separator after
             // WebRoot.
-            string path = fi.DirectoryName.Substring(SystemSettings.WebRoot.Length + 1);
+            string path = fi.DirectoryName.Length > SystemSettings.WebRoot.Length ? fi.DirectoryName.Substring(SystemSettings.WebRoot.Length + 1) : String.Empty;
             AuditWWWFiles(path, fi.Name, "DELETE");
         }
 
@@ -96,7 +97,7 @@ namespace ValvoVex.DMZ.Core
                 LogUtility.Log(LogLev.Warning, "ValvoVexTech.Utility:AuditWWWStore attempt to audit www file store on non web file: " + filename);
                 return;
             }
-            string path = fi.DirectoryName.Substring(SystemSettings.WebRoot.Length + 1);
+            string path = fi.DirectoryName.Length > SystemSettings.WebRoot.Length ? fi.DirectoryName.Substring(SystemSettings.WebRoot.Length + 1) : String.Empty;
             // The file is mirrored under SyncWWWPath with the same relative layout, overwriting
             // any earlier copy.
             string insyncpath = ConcatDirs(SystemSettings.SyncWWWPath,path);
