@@ -28,9 +28,9 @@ namespace ValvoVex.DMZ.Core
             // afterwards.
             Mask = Mask.Replace(@"*", @"@@@ASTERISK@@@");
             // \w* matches only letters, digits and underscores, so one wildcard does not span '.'
-            // or '-'. The regex is unanchored and may match any part of the host name.
-            r = new Regex(Regex.Escape(Mask)
-                .Replace(@"@@@ASTERISK@@@", @"\w*"), RegexOptions.IgnoreCase);
+            // or '-'. The regex is anchored and must match the whole host name.
+            r = new Regex(@"\A" + Regex.Escape(Mask)
+                .Replace(@"@@@ASTERISK@@@", @"\w*") + @"\z", RegexOptions.IgnoreCase);
         }
 
         /// <summary>

@@ -12,6 +12,7 @@ namespace ValvoVex.DMZ.Core.Tests
         [InlineData("10.1.2.10-20", "10.1.2.21", false)]
         [InlineData("10.1.2.10-20", "not-an-address", false)]
         [InlineData("*.example.com", "HOST.Example.com", true)]
+        [InlineData("*.example.com", "host.example.com.other.net", false)]
         [InlineData("web*.example.com", "web-1.example.com", false)]
         [InlineData("fe80:0:0:0:0:0:0:*", "fe80::1", true)]
         public void MasksMatchAddressesAndHosts(string mask, string address, bool expected)
