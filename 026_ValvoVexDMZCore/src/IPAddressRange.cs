@@ -30,6 +30,8 @@ namespace ValvoVex.DMZ.Core
         /// family (i.e. IPv4 & IPv4 or IPv6/IPv6 only).
         /// </summary>
         public readonly IPAddress EndingAddress;
+        // Set for ranges parsed from a pattern, where each octet (IPv6: each group) is bounded separately.
+        private bool OctetPattern;
         /// <summary>
         /// Property to report the address family of the instance, which will
         /// be the same for both the starting and ending address properties.
@@ -72,6 +74,20 @@ namespace ValvoVex.DMZ.Core
         /// <returns></returns>
         public bool IsInThisRange(IPAddress Addr)
         {
+            if (OctetPattern && Addr.AddressFamily == RangeAddressFamily)
+            {
+                var a = Addr.GetAddressBytes();
+                var s = StartingAddress.GetAddressBytes();
+                var e = EndingAddress.GetAddressBytes();
+                int w = a.Length == 4 ? 1 : 2;
+                for (int i = 0; i < a.Length; i += w)
+                {
+                    int x = a[i], lo = s[i], hi = e[i];
+                    if (w == 2) { x = x << 8 | a[i + 1]; lo = lo << 8 | s[i + 1]; hi = hi << 8 | e[i + 1]; }
+                    if (x < lo || x > hi) return false;
+                }
+                return true;
+            }
             // The family test must come first, because CompareAddresses throws for mixed families
             // and && stops before reaching it. Both bounds are inclusive.
             return (Addr.AddressFamily == RangeAddressFamily)
@@ -186,7 +202,9 @@ namespace ValvoVex.DMZ.Core
                         start[i] = end[i] = Convert.ToByte(Convert.ToInt32(bytestrings[i]));
                     }
                 }
-                return new IPAddressRange(new IPAddress(start), new IPAddress(end));
+                var range = new IPAddressRange(new IPAddress(start), new IPAddress(end));
+                range.OctetPattern = true;
+                return range;
             }
             catch (Exception e)
             {
@@ -251,7 +269,9 @@ namespace ValvoVex.DMZ.Core
                     if (end[i] == "") endbytes[i] = 0; else endbytes[i] = byte.Parse(end[i], NumberStyles.HexNumber);
                 }
 
-                return new IPAddressRange(new IPAddress(startbytes), new IPAddress(endbytes));
+                var range = new IPAddressRange(new IPAddress(startbytes), new IPAddress(endbytes));
+                range.OctetPattern = true;
+                return range;
             }
             catch (Exception e)
             {
