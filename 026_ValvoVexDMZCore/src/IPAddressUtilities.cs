@@ -126,6 +126,7 @@ namespace ValvoVex.DMZ.Core
                     }
                     else break;
                 }
+                if (ShortForm.StartsWith(":") && ShortForm.IndexOf(Search.ToString()) != 0) ShortForm = "0" + ShortForm;
                 // There are no zero groups and no leading one, so there is nothing to compress.
                 if (Search.Length == 1 && !ShortForm.StartsWith(":")) return ShortForm;
                 // The "zzzz" marker, which hex output cannot contain, pins the replacement to the
