@@ -166,9 +166,9 @@ namespace Priveren.ServerPackage
 		/// <param name="dest">Destination file</param>
 		public void Save(FileInfo dest)
 		{
-			// OpenWrite does not truncate, so an existing longer file would keep trailing bytes
+			// Create truncates an existing file, so no trailing bytes from a longer file remain
 			// after the new XML.
-			using (XmlTextWriter xw = new XmlTextWriter(dest.OpenWrite(), null))
+			using (XmlTextWriter xw = new XmlTextWriter(dest.Create(), null))
 			{
 				xw.Formatting = Formatting.Indented;
 
