@@ -61,22 +61,22 @@ namespace Priveren.ServerPackage
 					default:
 						throw new SimpleException("Invalid attribute for file: {0}", reader.Name);
 				}
-				// Skip to end element
-				if (!fEmpty)
-					while (reader.Read())
-					{
-						switch (reader.NodeType)
-						{
-							case XmlNodeType.Element:
-								throw new SimpleException("Invalid element: {0}", reader.Name);
-							case XmlNodeType.EndElement:
-								if (reader.Name != "Perm")
-									throw new SimpleException("Invalid element end: {0}", reader.Name);
-								else
-									return;
-						}
-					}
 			}
+			// Skip to end element
+			if (!fEmpty)
+				while (reader.Read())
+				{
+					switch (reader.NodeType)
+					{
+						case XmlNodeType.Element:
+							throw new SimpleException("Invalid element: {0}", reader.Name);
+						case XmlNodeType.EndElement:
+							if (reader.Name != "ServerX509Certificate")
+								throw new SimpleException("Invalid element end: {0}", reader.Name);
+							else
+								return;
+					}
+				}
 		}
 		/// <summary>
 		/// Marks the node Rejected when the path is empty, cannot be resolved, escapes the expand

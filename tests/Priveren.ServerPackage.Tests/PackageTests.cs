@@ -126,6 +126,24 @@ namespace Priveren.ServerPackage.Tests
         }
 
         [Fact]
+        public void ServerCertificatesOfTheSummaryAreLoaded()
+        {
+            string pkg = NewBase();
+            string xml = pkg + "-summary.xml";
+            System.IO.File.WriteAllText(xml, "<Server xmlns=\"http://xmlns.summary.example/server-data-summary/1.0\">"
+                + "<ServerX509Certificate Path=\"site.pfx\" Password=\"pfx-pass\"></ServerX509Certificate>"
+                + "<ServerX509Certificate Path=\"other.pfx\"></ServerX509Certificate>"
+                + "<SysAdmin Login=\"root1\"/></Server>");
+            new Priveren.Common.Package.PackageWriter(pkg, new[] { new Priveren.Common.Package.PackageEntry("ServerSummary.xml", new FileInfo(xml)) }).MakePackage();
+            using (PackageManager pm = new PackageManager(new FileInfo(pkg + ".zip")))
+            {
+                pm.Load();
+                Assert.Equal(new[] { "site.pfx|pfx-pass", "other.pfx|" }, pm.Summary.ServerCertificates.ConvertAll(c => c.Path + "|" + c.Password).ToArray());
+                Assert.Equal("root1", Assert.Single(pm.Summary.SysAdmins).Login);
+            }
+        }
+
+        [Fact]
         public void ImportRejectsUnknownReferencesAndClampsHostSettings()
         {
             string pkg = NewBase();
