@@ -2,6 +2,7 @@
 
 using System;
 using System.Xml;
+using System.Globalization;
 using System.Collections.Generic;
 
 using Priveren.Common.Util;
@@ -455,13 +456,17 @@ namespace Priveren.ServerPackage
                         m_Status = null;
                     }
 
-                    // When there is no expiry, m_ExpireOn is left as it was, so a value read by
-                    // Load would still be written out.
+                    // When there is no expiry, m_ExpireOn is cleared, so Save leaves out the
+                    // attribute.
                     if(m_ExpOn.HasValue == true)
                     {
                         // It's saved as UTC...
 
                         m_ExpireOn = m_ExpOn.GetValueOrDefault().ToUniversalTime().ToString("s");
+                    }
+                    else
+                    {
+                        m_ExpireOn = null;
                     }
 
                     if(m_urole == UserRole.Admin)
@@ -550,7 +555,7 @@ namespace Priveren.ServerPackage
                     {
                         try
                         {
-                            m_ExpOn = DateTime.Parse(m_ExpireOn);
+                            m_ExpOn = DateTime.Parse(m_ExpireOn, null, DateTimeStyles.AssumeUniversal);
                         }
                         catch
                         {
