@@ -23,7 +23,7 @@ namespace Priveren.Common.Database
             for (int x = 0; x < sqlvalues.Length; x++)
             {
                 object val = sqlvalues[x];
-                string realval = val.ToString();
+                string realval = val == null ? "NULL" : Convert.ToString(val, System.Globalization.CultureInfo.InvariantCulture);
                 if (val is string)
                 {
                     if (m_wsconn is OdbcConnection)
