@@ -47,8 +47,21 @@ namespace Priveren.Common.Package
         public void StartExpandOnNewThread(string destpath)
         {
             m_DestPath = destpath;
-            Thread th = new Thread(new ThreadStart(ExpandPackage));
+            Thread th = new Thread(new ThreadStart(ExpandPackageOnThread));
             th.Start();
+        }
+
+        // Thread entry: failures are reported through ExpandStatus.
+        private void ExpandPackageOnThread()
+        {
+            try
+            {
+                ExpandPackage();
+            }
+            catch (Exception)
+            {
+                m_Status = PackageProgress.Failed;
+            }
         }
 
         // Assume std destpath.
