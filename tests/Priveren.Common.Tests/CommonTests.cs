@@ -56,5 +56,17 @@ namespace Priveren.Common.Tests
             Assert.Equal(PackageProgress.Failed, reader.ExpandStatus);
             Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), "escaped.txt")));
         }
+
+        [Fact]
+        public void APackageWrittenOverALargerOneIsReadBack()
+        {
+            string pkg = Path.Combine(Path.GetTempPath(), "h13-over-" + Guid.NewGuid().ToString("N"));
+            File.WriteAllText(pkg + ".txt", "new contents");
+            File.WriteAllBytes(pkg + ".zip", new byte[200000]);
+            File.WriteAllBytes(pkg + ".zip.3des", new byte[200000]);
+            new PackageWriter(pkg, new[] { new PackageEntry("a.txt", new FileInfo(pkg + ".txt")) }, "pass-1234").MakePackage();
+            new PackageReader(pkg + ".zip.3des", "pass-1234").ExpandPackage(pkg);
+            Assert.Equal("new contents", File.ReadAllText(Path.Combine(pkg, "a.txt")));
+        }
     }
 }

@@ -54,8 +54,19 @@ namespace Priveren.Common.Package
         }
         public void StartOnNewThread()
         {
-            System.Threading.Thread thread = new System.Threading.Thread(new System.Threading.ThreadStart(MakePackage));
+            System.Threading.Thread thread = new System.Threading.Thread(new System.Threading.ThreadStart(MakePackageOnThread));
             thread.Start();
+        }
+        private void MakePackageOnThread()
+        {
+            try
+            {
+                MakePackage();
+            }
+            catch (Exception)
+            {
+                m_Status = PackageProgress.Failed;
+            }
         }
         public void MakePackage()
         {
@@ -73,7 +84,7 @@ namespace Priveren.Common.Package
             m_Status = PackageProgress.Working;
             try
             {
-                using (ZipOutputStream zipper = new ZipOutputStream(m_ZipPackage.OpenWrite()))
+                using (ZipOutputStream zipper = new ZipOutputStream(m_ZipPackage.Create()))
                 {
                     zipper.SetLevel(9);
                     foreach (PackageEntry entry in m_Entries)
@@ -96,7 +107,7 @@ namespace Priveren.Common.Package
                 if (m_Password != null)
                 {
                     ICryptoTransform enc = PackageCrypto.GetEncryptor(EncryptionOption.TripleDES, m_Password);
-                    using (CryptoStream cs = new CryptoStream(m_CryptoPackage.OpenWrite(), enc, CryptoStreamMode.Write))
+                    using (CryptoStream cs = new CryptoStream(m_CryptoPackage.Create(), enc, CryptoStreamMode.Write))
                     {
                         using (FileStream inStream = m_ZipPackage.OpenRead())
                         {
