@@ -48,10 +48,10 @@ namespace Priveren.Common.Package
         public static ICryptoTransform Get3DESDecryptor(string password)
         {
             string strIV = "<IV8BYT>"; // Secret IV data. (8 bytes)
-            byte[] btIV = System.Text.Encoding.Default.GetBytes(strIV.ToCharArray());
+            byte[] btIV = System.Text.Encoding.UTF8.GetBytes(strIV.ToCharArray());
             // password + secret key (24 bytes)
             string pwKey = (password + "<PACKAGE-KEY-PLACEHOLDER>").Substring(0,24);
-            byte[] key = System.Text.Encoding.Default.GetBytes(pwKey.ToCharArray());
+            byte[] key = System.Text.Encoding.UTF8.GetBytes(pwKey.ToCharArray());
             TripleDESCryptoServiceProvider des = new TripleDESCryptoServiceProvider();
             return des.CreateDecryptor(key, btIV);
         }
