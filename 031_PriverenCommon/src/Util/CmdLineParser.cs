@@ -126,6 +126,9 @@ namespace Priveren.Common.Util
                 // Look for new parameters (-,/ or --) and a
                 // possible enclosed value (=,:)
                 Parts = Spliter.Split(Txt,3);
+                // A token that does not begin with a marker is a value
+                if (Parts[0].Length > 0)
+                    Parts = new String[] { Txt };
 
                 switch (Parts.Length)
                 {
