@@ -65,27 +65,27 @@ namespace Priveren.Common.Util
 
         public static bool IsAtLeastVer50
         {
-            get { return g_IsVer50 || g_IsVer51 || g_IsVer52 || g_IsVer55 || g_IsVer60; }
+            get { return g_Current != null && g_Current.CompareTo(g_Ver50Min) >= 0; }
         }
 
         public static bool IsAtLeastVer51
         {
-            get { return g_IsVer51 || g_IsVer52 || g_IsVer55 || g_IsVer60; }
+            get { return g_Current != null && g_Current.CompareTo(g_Ver51Min) >= 0; }
         }
 
         public static bool IsAtLeastVer52
         {
-            get { return g_IsVer52 || g_IsVer55 || g_IsVer60; }
+            get { return g_Current != null && g_Current.CompareTo(g_Ver52Min) >= 0; }
         }
 
         public static bool IsAtLeastVer55
         {
-            get { return g_IsVer55 || g_IsVer60; }
+            get { return g_Current != null && g_Current.CompareTo(g_Ver55Min) >= 0; }
         }
 
         public static bool IsAtLeastVer60
         {
-            get { return g_IsVer60; }
+            get { return g_Current != null && g_Current.CompareTo(g_Ver60Min) >= 0; }
         }
 
         public static List<Version> QueryVersions()
