@@ -64,22 +64,22 @@ namespace Priveren.Common.Util
 
         public static bool IsAtLeastVer50
         {
-            get { return g_IsVer50 || g_IsVer60 || g_IsVer61 || g_IsVer70 || g_IsVer80; }
+            get { return g_Current != null && g_Current >= g_Ver50Min; }
         }
 
         public static bool IsAtLeastVer60
         {
-            get { return g_IsVer60 || g_IsVer61 || g_IsVer70 || g_IsVer80; }
+            get { return g_Current != null && g_Current >= g_Ver60Min; }
         }
 
         public static bool IsAtLeastVer61
         {
-            get { return g_IsVer61 || g_IsVer70 || g_IsVer80; }
+            get { return g_Current != null && g_Current >= g_Ver61Min; }
         }
 
         public static bool IsAtLeastVer70
         {
-            get { return g_IsVer70 || g_IsVer80; }
+            get { return g_Current != null && g_Current >= g_Ver70Min; }
         }
 
         public static Version QueryVersion()
