@@ -137,51 +137,60 @@ namespace LocalFsToAzureBlobs.Conversion
             // Stop ValvoVex Transfer services
             this.OnStageChange(ConversionStage.StopSvcs);
             this.OnStatusChange("Stopping ValvoVex Transfer services");
-            // Services stay stopped if any later step throws, since only the success path restarts
-            // them.
+            // Services are restarted if the copy or verification throws, before the registry is
+            // touched.
             DMZManagementUtility.StopDMZ(false);
             this.IncrementActionProgress();
             this.IncrementConversionProgress();
 
-            // Perform the actual file copies
-            this.ResetActionProgress(localFiles.Count);
-            this.OnStageChange(ConversionStage.Copy);
-            foreach (var localFile in localFiles)
+            try
             {
-                this.OnStatusChange($"Copying file {localFile} to Azure Blob Storage");
-                using (var readStream = _localFs.OpenRead(localFile))
-                using (var writeStream = _azureFs.OpenWrite(localFile))
+                // Perform the actual file copies
+                this.ResetActionProgress(localFiles.Count);
+                this.OnStageChange(ConversionStage.Copy);
+                foreach (var localFile in localFiles)
                 {
-                    // Copies in 1 MiB (1048576 byte) chunks.
-                    readStream.CopyTo(writeStream, 1048576);
+                    this.OnStatusChange($"Copying file {localFile} to Azure Blob Storage");
+                    using (var readStream = _localFs.OpenRead(localFile))
+                    using (var writeStream = _azureFs.OpenWrite(localFile))
+                    {
+                        // Copies in 1 MiB (1048576 byte) chunks.
+                        readStream.CopyTo(writeStream, 1048576);
+                    }
+                    this.IncrementActionProgress();
                 }
-                this.IncrementActionProgress();
-            }
 
-            // Now do verification for each local file (just existence check)
-            this.ResetActionProgress(localFiles.Count);
-            this.OnStageChange(ConversionStage.Verify);
-            // The cloud is listed once and then searched for each file, so each check scans this
-            // in-memory list.
-            var azureFiles = _azureFs.ListFiles(FolderPath.Root).ToList();
-            _logger.LogMessage(LogLev.Debug, $"Found {azureFiles.Count} files on Azure Blob Storage following conversion");
-            foreach (var localFile in localFiles)
-            {
-                this.OnStatusChange($"Verifying file {localFile} exists in Azure Blob Storage");
-                // Having it exist will suffice for us, though may need to go deeper in the future
-                if (!azureFiles.Exists(azFile => (IsSameOrgFolder(azFile.Folder, localFile.Folder) && azFile.FileName == localFile.FileName)))
+                // Now do verification for each local file (just existence check)
+                this.ResetActionProgress(localFiles.Count);
+                this.OnStageChange(ConversionStage.Verify);
+                // The cloud is listed once and then searched for each file, so each check scans this
+                // in-memory list.
+                var azureFiles = _azureFs.ListFiles(FolderPath.Root).ToList();
+                _logger.LogMessage(LogLev.Debug, $"Found {azureFiles.Count} files on Azure Blob Storage following conversion");
+                foreach (var localFile in localFiles)
                 {
-                    _logger.LogMessage(LogLev.Error, $"ERROR: Could not find file '{localFile}' in Azure Blob Storage.");
-                    _verifyErrors++;
+                    this.OnStatusChange($"Verifying file {localFile} exists in Azure Blob Storage");
+                    // Having it exist will suffice for us, though may need to go deeper in the future
+                    if (!azureFiles.Exists(azFile => (IsSameOrgFolder(azFile.Folder, localFile.Folder) && azFile.FileName == localFile.FileName)))
+                    {
+                        _logger.LogMessage(LogLev.Error, $"ERROR: Could not find file '{localFile}' in Azure Blob Storage.");
+                        _verifyErrors++;
+                    }
+                    this.IncrementActionProgress();
                 }
-                this.IncrementActionProgress();
+                this.IncrementConversionProgress();
+                if (_verifyErrors > 0)
+                {
+                    // Throwing here leaves the registry pointing at local storage, so the server keeps
+                    // using its original files.
+                    throw new ApplicationException($"Error verifying {_verifyErrors} of {localFiles.Count} files on Azure Blob Storage.");
+                }
             }
-            this.IncrementConversionProgress();
-            if (_verifyErrors > 0)
+            catch
             {
-                // Throwing here leaves the registry pointing at local storage, so the server keeps
-                // using its original files.
-                throw new ApplicationException($"Error verifying {_verifyErrors} of {localFiles.Count} files on Azure Blob Storage.");
+                // The status is left at the failed step, which the finish page reports.
+                DMZManagementUtility.StartDMZ(false);
+                throw;
             }
 
             // Modify the registry keys
