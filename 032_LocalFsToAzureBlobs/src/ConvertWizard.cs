@@ -32,6 +32,12 @@ namespace LocalFsToAzureBlobs
         {
             InitializeComponent();
             InitializeConversionService();
+            if (_converter == null)
+            {
+                Load += (sender, e) => Close();
+                return;
+            }
+
             InitializeComponentValues(_converter.Config);
         }
 
