@@ -1827,8 +1827,8 @@ namespace Priveren.InstallUtilsNoUI
 
                     // For example, "/Log/Transaction" becomes
                     // "descendant::nsprefix:Log/nsprefix:Transaction". Its first step matches at
-                    // any depth below the document element.
-                    xmlTransactions = xmlDoc.DocumentElement.SelectNodes("descendant::" + strXPath, nsMgr);
+                    // any depth in the document, including the document element.
+                    xmlTransactions = xmlDoc.SelectNodes("descendant::" + strXPath, nsMgr);
                 }
                 else
                 {
@@ -2122,7 +2122,7 @@ namespace Priveren.InstallUtilsNoUI
 
 
                 // Get Windows user SID.
-                strWindowsUserSid = oCurrentWindowsIdentity.Owner.ToString();
+                strWindowsUserSid = oCurrentWindowsIdentity.User.ToString();
                 if (String.IsNullOrEmpty(strWindowsUserSid))
                 {
                     strWindowsUserSid = "";
