@@ -682,7 +682,7 @@ namespace Priveren.InstallUtilsNoUI
                         {
                             strDir = vDir.PhysicalPath;
 
-                            strDir.StartsWith(@"%SystemDrive%");
+                            strDir = Environment.ExpandEnvironmentVariables(strDir);
 
                             //found exact match
                             if (string.Equals(strDir, strPathFixed, StringComparison.OrdinalIgnoreCase))

@@ -52,6 +52,17 @@ namespace Priveren.InstallUtilsNoUI.Tests
         }
 
         [Fact]
+        public void WebSiteFindFromPhysicalPath_ExpandsTheStoredVariable()
+        {
+            Environment.SetEnvironmentVariable("H8ROOT", root);
+            File.WriteAllText(appHost, File.ReadAllText(appHost).Replace("physicalPath=\"" + root, "physicalPath=\"%H8ROOT%"));
+            IIS7Utils utils = new IIS7Utils();
+            string ids = "", err = "";
+            Assert.Equal(0, utils.IIS7WebSiteFindFromPhysicalPath(root, 1, ref ids, ref err));
+            Assert.Equal("|3|", ids);
+        }
+
+        [Fact]
         public void AddHandlerMapping_AddsThenUpdatesBySiteId()
         {
             IIS7Utils utils = new IIS7Utils();
