@@ -78,7 +78,7 @@ namespace Priveren.InstallUtilsNoUI
                 return strPart1.TrimEnd(charsToTrim);
             }
             // Combine both parts.
-            return (strPart1.Trim(charsToTrim) + "\\" + strPart2.Trim(charsToTrim));
+            return (strPart1.TrimEnd(charsToTrim) + "\\" + strPart2.Trim(charsToTrim));
         }
 
         // Helper function returns information about the
