@@ -250,7 +250,7 @@ public partial class OSUtils
 
     public int IsNonUserInteractive()
     {
-        if (Environment.UserInteractive)
+        if (!Environment.UserInteractive)
         {
             return 1;
         }
