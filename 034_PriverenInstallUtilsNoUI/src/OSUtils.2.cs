@@ -166,7 +166,7 @@ namespace Priveren.InstallUtilsNoUI
                                                               ref string strCertInfo,
                                                               ref string strErrorMsg)
         {
-            const string strSoftwareProvider = "Microsoft Enhanced Cryptographic Provider v1.0";
+            const string strSoftwareProvider = "Microsoft Software Key Storage Provider";
             bool bUseExisting = false;
             string strFixedKeyName = Helper_FixInstallShieldString(strKeyName);
             string strFixedKeyStorageProvider = Helper_FixInstallShieldString(strKeyStorageProvider);
@@ -336,6 +336,10 @@ namespace Priveren.InstallUtilsNoUI
 
                         foreach (CngAlgorithm tempBlah in availableSupportedAlgs)
                         {
+                            if (strFixedSignatureAlg.StartsWith("Rsa")
+                                ? (String.Compare(tempBlah.Algorithm, "RSA", true) != 0)
+                                : (tempBlah.Algorithm.StartsWith("ECDSA_P", StringComparison.OrdinalIgnoreCase) == false))
+                                continue;
                             availableAlg = tempBlah;
                             break;
                         }
@@ -791,7 +795,7 @@ namespace Priveren.InstallUtilsNoUI
             // and class.
             try
             {
-                twOutputFile = new StreamWriter(strOutputFile);
+                twOutputFile = new StreamWriter(strFixedOutputFile);
             }
             catch (Exception exOpenOutput)
             {
