@@ -171,7 +171,7 @@ namespace Priveren.InstallUtilsNoUI
             {
                 // The writer is created before the WMI query, so an unwritable path fails with
                 // code 2 before any WMI work.
-                tw = new StreamWriter(strOutputFile);
+                tw = new StreamWriter(strOutputFile_1);
             }
             catch (Exception ex)
             {
@@ -632,7 +632,7 @@ namespace Priveren.InstallUtilsNoUI
 
             try
             {
-                tw = new StreamWriter(strOutputFile);
+                tw = new StreamWriter(strOutputFile_1);
             }
             catch (Exception ex)
             {
@@ -1101,7 +1101,7 @@ namespace Priveren.InstallUtilsNoUI
 
             try
             {
-                tw = new StreamWriter(strOutputFile);
+                tw = new StreamWriter(strOutputFile_1);
             }
             catch (Exception ex)
             {
@@ -1200,7 +1200,7 @@ namespace Priveren.InstallUtilsNoUI
 
             try
             {
-                tw = new StreamWriter(strOutputFile);
+                tw = new StreamWriter(strOutputFile_1);
             }
             catch (Exception ex)
             {
