@@ -1106,7 +1106,7 @@ namespace Priveren.InstallUtilsNoUI
                                             // When Helper_GetProcessFromID returns null, the
                                             // Process field stays empty and the row is still
                                             // written.
-                                            pNetstat = Helper_GetProcessFromID(Convert.ToInt16(line_split[nPIDindex]));
+                                            pNetstat = Helper_GetProcessFromID(Convert.ToInt32(line_split[nPIDindex]));
                                             if (pNetstat != null)
                                             {
                                                 strProcessName = pNetstat.ProcessName;
