@@ -1092,7 +1092,7 @@ namespace Priveren.InstallUtilsNoUI
                     }
                     else
                     {
-                        IPv4InterfaceProperties ipv4Properties = ipProperties.GetIPv4Properties();
+                        IPv4InterfaceProperties ipv4Properties = nic.Supports(NetworkInterfaceComponent.IPv4) ? ipProperties.GetIPv4Properties() : null;
                     
                         if (ipv4Properties == null)
                         {
@@ -1109,7 +1109,7 @@ namespace Priveren.InstallUtilsNoUI
                             strb.AppendFormat("IPv4Properties.MaxTransmissionUnit={0}\r\n", ipv4Properties.Mtu);
                         }
 
-                        IPv6InterfaceProperties ipv6Properties = ipProperties.GetIPv6Properties();
+                        IPv6InterfaceProperties ipv6Properties = nic.Supports(NetworkInterfaceComponent.IPv6) ? ipProperties.GetIPv6Properties() : null;
                     
                         if (ipv6Properties == null)
                         {
