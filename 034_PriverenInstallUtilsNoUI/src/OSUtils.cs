@@ -789,7 +789,12 @@ namespace Priveren.InstallUtilsNoUI
                 }
                 else
                 {
-                    certificate = new X509Certificate2(certFile, password);
+                    X509KeyStorageFlags keyFlags = X509KeyStorageFlags.PersistKeySet;
+                    if (storeLocation == StoreLocation.LocalMachine)
+                    {
+                        keyFlags |= X509KeyStorageFlags.MachineKeySet;
+                    }
+                    certificate = new X509Certificate2(certFile, password, keyFlags);
                 }
             }
             catch (Exception e)
