@@ -727,7 +727,7 @@ namespace Priveren.InstallUtilsNoUI
                     {
                         oWebClient.Proxy = objWebProxy;
                     }
-                    oWebClient.OpenRead(strFixedURL);
+                    oWebClient.OpenRead(strFixedURL).Close();
                 }
                 catch (WebException OpenWebException_e)
                 {
@@ -1016,7 +1016,7 @@ namespace Priveren.InstallUtilsNoUI
                         if (eWebAuthType == WebAuthType.Basic)
                         {
                             strErrorMsg = strErrorMsg + "Authentication: Basic\r\n";
-                            oFtpWebRequest.Headers.Add("Authorization", "Basic " + strEncodedAuthCredentials);
+                            oFtpWebRequest.Credentials = new NetworkCredential(strFixedAuthUser, strFixedAuthPassword);
                         }
                         else
                         {
