@@ -223,10 +223,10 @@ namespace Priveren.InstallUtilsNoUI
                     {
                     strFinalXPath = Helper_AddPrefixToTokens(strXPathF, '/', strPrefixNs + ":");
                     // With a namespace, every step gets the prefix and the path is searched with
-                    // "descendant::" below the document element. For example, "/a/b" becomes
-                    // "descendant::nsprefix:a/nsprefix:b", which matches a at any depth, not only
+                    // "descendant-or-self::" from the document element. For example, "/a/b" becomes
+                    // "descendant-or-self::nsprefix:a/nsprefix:b", which matches a at any depth, not only
                     // at the root.
-                    fromNodes = doc.DocumentElement.SelectNodes("descendant::" + strFinalXPath, nsmgr);
+                    fromNodes = doc.DocumentElement.SelectNodes("descendant-or-self::" + strFinalXPath, nsmgr);
                     }
                 else
                     {
@@ -720,7 +720,7 @@ namespace Priveren.InstallUtilsNoUI
                                     continue;
                                     }
 
-                                if (String.Compare(reqAttribute.Value, strReqPropertyValueF, true /*case-insensitive*/) != 0)
+                                if (reqAttribute == null || String.Compare(reqAttribute.Value, strReqPropertyValueF, true /*case-insensitive*/) != 0)
                                     {
                                     // node does not have require attribute value - revert to prior node
                                     continue;
@@ -967,7 +967,7 @@ namespace Priveren.InstallUtilsNoUI
                                     }
 
 
-                                if (String.Compare(reqAttribute.Value, strReqPropertyValueF, true /*case-insensitive*/) != 0)
+                                if (reqAttribute == null || String.Compare(reqAttribute.Value, strReqPropertyValueF, true /*case-insensitive*/) != 0)
                                     {
                                     // node does not have require attribute value - revert to prior node
                                     continue;
