@@ -104,9 +104,10 @@ namespace MyToMS
                 catch (Exception ex)
                 {
                     LogUtility.Log(LogLev.Error, "Error validating conversion: " + ex.Message);
+                    Environment.Exit(1);
                 }
-                // Conversion still runs when validation throws; the failure is only logged at
-                // error level.
+                // Conversion runs only when validation passes; a failure is logged at error level
+                // and the run exits with code 1.
                 converter.DoConversion();
             }
             else
