@@ -158,9 +158,9 @@ namespace MyToMS
 
         /// <summary>
         /// Closes any open SQL Server connection first, so switching between master and the
-        /// application database never leaves the old connection open. Always uses SQL
-        /// authentication with the admin credentials, even when PrepConns built an
-        /// integrated-security string.
+        /// application database never leaves the old connection open. Uses integrated security
+        /// when the admin login is set to Windows authentication, and SQL authentication with
+        /// the admin credentials otherwise.
         /// </summary>
         public void ConnectSQLServer(SQLDBToConnectToType whichDb)
         {
@@ -168,7 +168,15 @@ namespace MyToMS
 
             try
             {
-                m_sqlConnStr = ComputeSQLAuthConnStr(whichDb);
+                m_sqlConnStr = m_cfg.MSSQLAdminAuth == SQLAuthMode.Windows
+                    ? DatabaseExtension.CreateConnectionString(
+                        SIDBEngine.SQLServer,
+                        "Server={0};Database={1};Integrated Security=True;Pooling=False",
+                        m_cfg.MSSQLServer,
+                        whichDb == SQLDBToConnectToType.MASTER_DB ? "master" : m_cfg.MSSQLDatabase,
+                        String.Empty,
+                        String.Empty)
+                    : ComputeSQLAuthConnStr(whichDb);
                 m_sqlconn = new SqlConnection(m_sqlConnStr);
                 m_sqlconn.Open();
             }
@@ -402,6 +410,7 @@ namespace MyToMS
 
                 if (m_cfg.ShouldDropAndRecreateTargetDB)
                 {
+                    m_actionprogress = new ProgressChangeEventArgs(1, 0);
                     OnStatusChange("Dropping Existing Database (if any)");
                     // The script text names the database "moveitdmz". That name is swapped for the
                     // target name before it runs. The two-minute timeout covers a slow drop.
