@@ -186,9 +186,7 @@ namespace ValvoVex.Net.Radius
 			EndPoint	rad_end;
 			IPEndPoint	endpt;
 				
-			Socket s = new Socket(AddressFamily.InterNetwork, 
-								  SocketType.Dgram, 
-								  ProtocolType.Udp);
+			Socket s = null;
 				
 			try
 			{
@@ -202,6 +200,9 @@ namespace ValvoVex.Net.Radius
 				{
 					throw new ApplicationException(string.Format("Could not resolve {0} into an ip address", hostname), e);
 				}
+				s = new Socket(endpt.AddressFamily, 
+								  SocketType.Dgram, 
+								  ProtocolType.Udp);
 				s.Connect(endpt);
 				
 				s.Send(requestBytes);
@@ -225,8 +226,14 @@ namespace ValvoVex.Net.Radius
 			}
 			finally 
 			{
-				s.Shutdown(SocketShutdown.Both);
-				s.Close();
+				if (s != null)
+				{
+					if (s.Connected)
+					{
+						s.Shutdown(SocketShutdown.Both);
+					}
+					s.Close();
+				}
             
 			}
 		} // private byte [] QueryRadiusX
