@@ -274,7 +274,7 @@ namespace ValvoVex.Net.Radius
 							// The vendor length counts its own type and length bytes. Bad vendor
 							// data marks the result false, but the attribute is still added and
 							// parsing continues.
-							if (attrLenRemaining<2)
+							if (attrLenRemaining<2 || attrLenRemaining-2 > attribute.AttrValue.Length-6)
 							{
 								bSuccess = false;
 							}
@@ -455,14 +455,14 @@ namespace ValvoVex.Net.Radius
         {
             bool bSuccess = false;
 
-            // Matching is done on AttrVendorType; the first Vendor-Specific attribute with that
-            // type wins.
+            // Matching is done on AttrVendorID and AttrVendorType; the first Vendor-Specific
+            // attribute with that id and type wins.
             for (int i = 0; i < m_Attributes.Count; i++)
             {
                 if( ((RadiusAttribute)m_Attributes[i]).AttrType == AttrType_VendorSpecific )
                 {
                     RadiusAttribute attr = (RadiusAttribute)m_Attributes[i];
-                    if (attr.AttrVendorType==VendorType)
+                    if (attr.AttrVendorID==VendorID && attr.AttrVendorType==VendorType)
                     {
                         Result = attr.AttrVendorValue;
                         bSuccess = true;
