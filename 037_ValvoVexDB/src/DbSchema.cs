@@ -160,9 +160,9 @@ namespace ValvoVex.DB
                         // The type is written lowercase, and loading parses it case-insensitively,
                         // so the value round-trips.
                         colele.SetAttribute("type", ColumnTypeEnumToTypeString(col.ColumnType));
-                        // Only VARCHAR writes charlen, so an NVARCHAR length is not saved, even
-                        // though column equality compares CharLen for both types.
-                        if (col.ColumnType == DbTableColumnType.VARCHAR)
+                        // VARCHAR and NVARCHAR write charlen, since column equality compares
+                        // CharLen for both types.
+                        if (col.ColumnType == DbTableColumnType.VARCHAR || col.ColumnType == DbTableColumnType.NVARCHAR)
                             colele.SetAttribute("charlen", col.CharLen.ToString());
                         colele.SetAttribute("allownull", col.AllowNull ? "true" : "false");
                         // A null default means no default and the attribute is left out; loading
@@ -194,6 +194,8 @@ namespace ValvoVex.DB
                             // attribute is left out.
                             if (col.SubPart > 0)
                                 colele.SetAttribute("subpart", col.SubPart.ToString());
+                            if (col.IsIncluded)
+                                colele.SetAttribute("include", "true");
                             indele.AppendChild(colele);
                         }
                         tableele.AppendChild(indele);
