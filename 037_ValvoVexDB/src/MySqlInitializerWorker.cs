@@ -322,9 +322,9 @@ namespace ValvoVex.DB
 
         public override IDataReader GetRecordsExceedingDataLength(DbSchema.DbTable table, DbSchema.DbTableColumn column, int maxlen)
         {
-            // LENGTH counts bytes, so a multibyte UTF-8 value can be over maxlen while having
-            // fewer characters.
-            return DoReadQuery("SELECT * FROM {0} WHERE LENGTH({1}) > {2}",
+            // CHAR_LENGTH counts characters, so multibyte UTF-8 values are measured by character
+            // count.
+            return DoReadQuery("SELECT * FROM {0} WHERE CHAR_LENGTH({1}) > {2}",
                 EscapeName(table.TableName),
                 EscapeName(column.Name),
                 maxlen.ToString());
@@ -340,7 +340,7 @@ namespace ValvoVex.DB
         public override bool AnyRecordsExceedDataLength(DbSchema.DbTable table, DbSchema.DbTableColumn column, int maxlen)
         {
             // LIMIT 1 stops at the first matching row, since only existence is needed.
-            using (IDataReader dr = DoReadQuery("SELECT 1 FROM {0} WHERE LENGTH({1}) > {2} LIMIT 1", EscapeName(table.TableName), EscapeName(column.Name), maxlen))
+            using (IDataReader dr = DoReadQuery("SELECT 1 FROM {0} WHERE CHAR_LENGTH({1}) > {2} LIMIT 1", EscapeName(table.TableName), EscapeName(column.Name), maxlen))
             {
                 return dr.Read();
             }
@@ -604,8 +604,8 @@ namespace ValvoVex.DB
 
             foreach (DbSchema.DbTableIndexColumn col in index.Columns)
             {
-                // Index column names are not backtick-quoted here, unlike column names elsewhere.
-                string pcol = col.ColumnName;
+                // Index column names are backtick-quoted here, like column names elsewhere.
+                string pcol = EscapeName(col.ColumnName);
                 // A positive SubPart adds a prefix length, for example name(20) to index only the
                 // first 20 characters.
                 if (col.SubPart > 0)

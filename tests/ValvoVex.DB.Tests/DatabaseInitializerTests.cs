@@ -74,5 +74,23 @@ namespace ValvoVex.DB.Tests
                 Assert.Equal(0L, Convert.ToInt64(Scalar(conn, "SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_SCHEMA='vvdb_test' AND TABLE_NAME='users' AND COLUMN_NAME='Email'")));
             }
         }
+
+        [Fact]
+        public void Update_ShortensAColumnWhoseAccentedTextFitsInCharacters()
+        {
+            using (var conn = Open())
+            {
+                var init = new DatabaseInitializer(conn);
+                init.Populate(SchemaFile);
+                Scalar(conn, "ALTER TABLE users MODIFY COLUMN RealName varchar(400) CHARACTER SET utf8");
+                Scalar(conn, "INSERT INTO users (Username, RealName) VALUES ('accented', REPEAT('\u00e9', 200))");
+
+                DbSchema schema = DbSchema.LoadFromXMLFile(SchemaFile);
+                schema.Version++;
+                init.Update(schema);
+
+                Assert.Equal(200L, Convert.ToInt64(Scalar(conn, "SELECT CHAR_LENGTH(RealName) FROM users WHERE Username='accented'")));
+            }
+        }
     }
 }
