@@ -460,7 +460,7 @@ GROUP BY stats.object_id", table.TableName);
             long dbsize = -1;
             // Size is counted in 8 KB pages and type 0 keeps only data files, e.g. 1280 pages
             // gives 10,485,760 bytes.
-            var r = DoReadQuery("SELECT CAST(SUM(size) * 8192 AS BIGINT) AS DatabaseSize FROM sys.database_files WHERE type=0");
+            var r = DoReadQuery("SELECT SUM(CAST(size AS BIGINT)) * 8192 AS DatabaseSize FROM sys.database_files WHERE type=0");
             if (r.Read())
             {
                 dbsize = r.GetInt64(0);
