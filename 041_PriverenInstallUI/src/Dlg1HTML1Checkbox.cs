@@ -109,7 +109,7 @@ namespace Priveren.InstallUI
                 // href does nothing.
                 System.Text.RegularExpressions.Regex link = new System.Text.RegularExpressions.Regex("href=\\\"(.+?)\\\"");
                 String strHref = link.Match((sender as System.Windows.Forms.HtmlElement).OuterHtml).Groups[1].Value;
-                if (String.IsNullOrEmpty(strHref) == false)
+                if (String.IsNullOrEmpty(strHref) == false && IsWebOrMailLink(strHref))
                 {
                     try
                     {
@@ -125,6 +125,16 @@ namespace Priveren.InstallUI
             {
                 MessageBox.Show("An error occurred while attempting to open web browser:\r\n" + exc.ToString());
             }
+        }
+
+        private static bool IsWebOrMailLink(String strHref)
+        {
+            Uri uri;
+            if (Uri.TryCreate(strHref, UriKind.Absolute, out uri) == false)
+            {
+                return false;
+            }
+            return uri.Scheme == Uri.UriSchemeHttp || uri.Scheme == Uri.UriSchemeHttps || uri.Scheme == Uri.UriSchemeMailto;
         }
 
         /// <summary>
