@@ -266,11 +266,15 @@ namespace Priveren.InstallUI
                 MessageBox.Show(this, m_strMsgEnterPort, m_strMsgBoxTitle, MessageBoxButtons.OK);
                 return;
             }
+            if (backgroundWorker_TestCnx.IsBusy)
+            {
+                return;
+            }
             // Set a flag to prevent the dialog from closing while we test the connection:
             bTestInProgress = true;
 
             // Initiate our background thread to test the connection:
-            backgroundWorker_TestCnx.RunWorkerAsync();
+            backgroundWorker_TestCnx.RunWorkerAsync(textBox_Address.Text);
         }
 
         private void backgroundWorker_TestCnx_DoWork(object sender, System.ComponentModel.DoWorkEventArgs e)
@@ -278,15 +282,19 @@ namespace Priveren.InstallUI
             // Any error while disabling the controls is ignored, so the connection test still
             // runs.
             bool bConnected = false;
+            string strAddress = (string)e.Argument;
             // Disable buttons while we test:
             try
             {
-                label_TestStatus.Text = "";
-                strTestResult = "";
-                button_TestConnection.Enabled = false;
-                button_Next.Enabled = false;
-                button_Back.Enabled = false;
-                linkLabel_Cancel.Enabled = false;
+                this.Invoke((MethodInvoker)delegate
+                {
+                    label_TestStatus.Text = "";
+                    strTestResult = "";
+                    button_TestConnection.Enabled = false;
+                    button_Next.Enabled = false;
+                    button_Back.Enabled = false;
+                    linkLabel_Cancel.Enabled = false;
+                });
             }
             catch
             {
@@ -299,7 +307,7 @@ namespace Priveren.InstallUI
             {
                 // IPAddress.Parse throws on anything that is not a literal IPv4 or IPv6 address.
                 // That exception is what sends hostnames to the DNS branch below.
-                tryAddress = IPAddress.Parse(textBox_Address.Text);
+                tryAddress = IPAddress.Parse(strAddress);
                 if (tryAddress != null)
                 {
                     bIPVersion = true;
@@ -318,8 +326,8 @@ namespace Priveren.InstallUI
                 {
                     // Notify the user which IP we are attempting to connect to:
                     StringBuilder sb = new StringBuilder();
-                    sb.AppendFormat(m_strMsgConnecting, textBox_Address.Text);
-                    label_TestStatus.Text = sb.ToString();
+                    sb.AppendFormat(m_strMsgConnecting, strAddress);
+                    this.Invoke((MethodInvoker)delegate { label_TestStatus.Text = sb.ToString(); });
 
                     // Create an IPEndPoint from our IPAddress:
                     IPEndPoint ep = new IPEndPoint(tryAddress, iCentralSitePort);
@@ -355,15 +363,15 @@ namespace Priveren.InstallUI
                 try
                 {
                     StringBuilder sb = new StringBuilder();
-                    sb.AppendFormat(m_strMsgResolvingHostname, textBox_Address.Text);
-                    label_TestStatus.Text = sb.ToString();
+                    sb.AppendFormat(m_strMsgResolvingHostname, strAddress);
+                    this.Invoke((MethodInvoker)delegate { label_TestStatus.Text = sb.ToString(); });
 
-                    local = Dns.GetHostEntry(textBox_Address.Text);
+                    local = Dns.GetHostEntry(strAddress);
                     if (local == null)
                     {
                         // The early returns leave strTestResult holding the failure text.
                         // RunWorkerCompleted still runs, shows it and re-enables the buttons.
-                        strTestResult = m_strMsgCnxFailed + "\nFailed to resolve hostname '" + textBox_Address.Text + "': unknown error.";
+                        strTestResult = m_strMsgCnxFailed + "\nFailed to resolve hostname '" + strAddress + "': unknown error.";
                         return;
                     }
                 }
@@ -371,7 +379,7 @@ namespace Priveren.InstallUI
                 {
                     // The exception text is appended to the message so the user sees why
                     // resolution failed.
-                    strTestResult = m_strMsgCnxFailed + "\nFailed to resolve hostname '" + textBox_Address.Text + "':\n" + ex.ToString();
+                    strTestResult = m_strMsgCnxFailed + "\nFailed to resolve hostname '" + strAddress + "':\n" + ex.ToString();
                     return;
                 }
 
@@ -387,7 +395,7 @@ namespace Priveren.InstallUI
                         // Notify the user which IP we are attempting to connect to:
                         StringBuilder sb = new StringBuilder();
                         sb.AppendFormat(m_strMsgConnecting, ip.ToString());
-                        label_TestStatus.Text = sb.ToString();
+                        this.Invoke((MethodInvoker)delegate { label_TestStatus.Text = sb.ToString(); });
 
                         // Create an IPEndPoint from our IPAddress:
                         IPEndPoint ep = new IPEndPoint(ip, iCentralSitePort);
