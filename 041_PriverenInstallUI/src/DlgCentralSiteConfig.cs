@@ -122,7 +122,7 @@ namespace Priveren.InstallUI
             if ((string.Compare(textBox_Password.Text, textBox_Confirm.Text)) != 0)
             {
                 System.Windows.Forms.MessageBox.Show(this,
-                    m_strMsg_PasswordsDontMatch, m_strMsgBoxTitle_PasswordsDontMatch,
+                    m_strMismatchErrMsg, m_strMismatchMsgBoxTitle,
                     System.Windows.Forms.MessageBoxButtons.OK);
                 this.DialogResult = System.Windows.Forms.DialogResult.None;
                 return;
