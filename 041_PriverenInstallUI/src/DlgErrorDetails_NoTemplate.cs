@@ -108,8 +108,8 @@ namespace Priveren.InstallUI
             // Load detailed error log
             if (!String.IsNullOrEmpty(m_strSourceFile_Details) && File.Exists(m_strSourceFile_Details))
             {
-                // Uri requires an absolute path; a relative path here throws and is not caught.
-                Uri uri = new Uri(m_strSourceFile_Details);
+                // Uri requires an absolute path, so a relative path is resolved against the working directory first.
+                Uri uri = new Uri(Path.GetFullPath(m_strSourceFile_Details));
                 webBrowser_Details.Navigate(uri);
             }
 
