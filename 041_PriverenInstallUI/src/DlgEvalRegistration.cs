@@ -327,6 +327,7 @@ namespace Priveren.InstallUI
 
 			// The lists are built only here, so a second call would add every item again.
 			InitComboBoxItemLists();
+			string strShownCountryID = m_strSelectedCountryID;
 			if(listCountries.Count > 0)
 			{
 				comboBox_Country.DataSource = listCountries;
@@ -334,11 +335,11 @@ namespace Priveren.InstallUI
 					comboBox_Country.SelectedItem = listCountries[0];
 				else
 					comboBox_Country.SelectedItem = FindItemByID(listCountries, m_strSelectedCountryID);
+				strShownCountryID = string.IsNullOrEmpty(m_strSelectedCountryID) ? listCountries[0].ID : FindItemByID(listCountries, m_strSelectedCountryID).ID;
 			}
-			// This follows m_strSelectedCountryID, not the item shown. An empty or unmatched ID
-			// shows the first country but still loads the reseller types. USA and CAN fall through
+			// This follows the country shown in the country box. USA and CAN fall through
 			// to the reseller types when their own list is empty.
-			if (m_strSelectedCountryID == cstrCountryID_USA && listStates.Count > 0)
+			if (strShownCountryID == cstrCountryID_USA && listStates.Count > 0)
 			{
 				comboBox_StateProvinceReseller.DataSource = listStates;
 				if (string.IsNullOrEmpty(m_strSelectedStateID))
@@ -346,7 +347,7 @@ namespace Priveren.InstallUI
 				else
 					comboBox_StateProvinceReseller.SelectedItem = FindItemByID(listStates, m_strSelectedStateID);
 			}
-			else if (m_strSelectedCountryID == cstrCountryID_Canada && listProvinces.Count > 0)
+			else if (strShownCountryID == cstrCountryID_Canada && listProvinces.Count > 0)
 			{
 				comboBox_StateProvinceReseller.DataSource = listProvinces;
 				if (string.IsNullOrEmpty(m_strSelectedProvinceID))
@@ -476,8 +477,8 @@ namespace Priveren.InstallUI
 		}
 
 		/// <summary>
-		/// Runs only on user picks, not on DataSource changes. Indexing [0] assumes the target list
-		/// is not empty. An IndexOutOfRangeException from an empty list is not caught here.
+		/// Runs only on user picks, not on DataSource changes. Indexing [0] assumes the reseller type
+		/// list is not empty. An IndexOutOfRangeException from an empty list is not caught here.
 		/// </summary>
 		private void comboBox_Country_SelectionChangeCommitted(object sender, EventArgs e)
 		{
@@ -496,12 +497,12 @@ namespace Priveren.InstallUI
 				if (country.ID == cstrCountryID_USA)
 				{
 					comboBox_StateProvinceReseller.DataSource = listStates;
-					comboBox_StateProvinceReseller.SelectedItem = listStates[0];
+					comboBox_StateProvinceReseller.SelectedItem = listStates.Count > 0 ? listStates[0] : null;
 				}
 				else if (country.ID == cstrCountryID_Canada)
 				{
 					comboBox_StateProvinceReseller.DataSource = listProvinces;
-					comboBox_StateProvinceReseller.SelectedItem = listProvinces[0];
+					comboBox_StateProvinceReseller.SelectedItem = listProvinces.Count > 0 ? listProvinces[0] : null;
 				}
 				else
 				{
