@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 
 namespace Priveren.InstallUI
@@ -27,8 +28,9 @@ namespace Priveren.InstallUI
         {
 			string strRtf = strPlainTextWithTags;
 
-			// Braces are RTF group delimiters, so literal braces in the input are escaped first,
-			// before the link tags below add real braces.
+			// Backslashes and braces are RTF control characters, so literal ones in the input are
+			// escaped first (backslashes before braces), before the link tags below add real braces.
+			strRtf = strRtf.Replace("\\", "\\\\");
 			strRtf = strRtf.Replace("{", "\\{");
 			strRtf = strRtf.Replace("}", "\\}");
 
@@ -60,7 +62,8 @@ namespace Priveren.InstallUI
 			strRtf = strRtf.Replace("</i>", " \\i0 ");
 
 			// Each link restarts a color table and opens a HYPERLINK field; the text up to </link>
-			// becomes the field instruction, and "}}" closes the field and its group.
+			// becomes both the field instruction and the shown result, and "}}" closes the field and its group.
+			strRtf = Regex.Replace(strRtf, "<link>(.*?)</link>", "<link>$1}{\\fldrslt $1</link>");
 			strRtf = strRtf.Replace("<link>", "{\\colortbl ;\\red0\\green0\\blue238;}{\\field{\\*\\fldinst HYPERLINK ");
 			strRtf = strRtf.Replace("</link>", "}}");
 
