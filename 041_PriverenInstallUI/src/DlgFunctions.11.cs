@@ -1095,7 +1095,7 @@ namespace Priveren.InstallUI
                 }
 
                 // Now set local in/out vars into the dialog
-                dlg.m_strSelectedReasonIDs = strUninstReasonIDs;
+                dlg.m_strSelectedReasonIDs = strInUninstReasonIDsString;
                 dlg.m_strGeneralComment = strInCommentString;
 
                 if (dicInitData.TryGetValue(INIT_OPTION_MSG_BOX_TITLE1, out strOption))
