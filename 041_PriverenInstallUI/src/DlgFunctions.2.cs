@@ -22,7 +22,7 @@ namespace Priveren.InstallUI
         /// <param name="strGraphicsFile">Path to the graphic (bitmap) that's to be displayed next to message text.</param>
         /// <param name="strText">Message window text.</param>
         /// <param name="strButtonCaptions">Pipe-delimited button captions.</param>
-        /// <param name="strClickedButtonCaption">Reserved for the caption of the clicked button; currently not assigned.</param>
+        /// <param name="strClickedButtonCaption">Returns the caption of the clicked button.</param>
         /// <param name="strErrorMsg">Returls error message if the function fails. Not neccessarily for debugging.</param>
         /// <returns>
         /// The integer result. 0 on success, non-0 on failure. If the function fails, check the strErrorMsg 
@@ -185,6 +185,7 @@ namespace Priveren.InstallUI
 
             // Button IDs start at 1 and give each button both its name suffix and its tab order,
             // so tab order follows caption order.
+            string strClickedCaption = null;
             Int32 iButtonID = 1;
             foreach (string strButtonCaption in strArrButtons)
             {
@@ -230,6 +231,8 @@ namespace Priveren.InstallUI
                 newButton.Font = buttonFont;
                 newButton.TextAlign = ContentAlignment.MiddleCenter;
                 newButton.Text = strButtonCaption;
+                newButton.DialogResult = System.Windows.Forms.DialogResult.OK;
+                newButton.Click += delegate(object sender, EventArgs e) { strClickedCaption = ((Button)sender).Text; };
                 newButton.PerformLayout();
 
                 // Add button to list. Buttons are control objects, we can add them in layout panels.
@@ -475,6 +478,11 @@ namespace Priveren.InstallUI
                     return 3;
                 }
                 break;
+            }
+
+            if (strClickedCaption != null)
+            {
+                strClickedButtonCaption = strClickedCaption;
             }
 
             #endregion
