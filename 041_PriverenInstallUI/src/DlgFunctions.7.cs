@@ -94,6 +94,9 @@ namespace Priveren.InstallUI
                 if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX1_CAPTION, out strCaption)) dlg.m_strTextbox1Caption = strCaption;
                 if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX2_CAPTION, out strCaption)) dlg.m_strTextbox2Caption = strCaption;
                 if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX3_CAPTION, out strCaption)) dlg.m_strTextbox3Caption = strCaption;
+                if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX4_CAPTION, out strCaption)) dlg.m_strTextbox4Caption = strCaption;
+                if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX5_CAPTION, out strCaption)) dlg.m_strTextbox5Caption = strCaption;
+                if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX6_CAPTION, out strCaption)) dlg.m_strTextbox6Caption = strCaption;
                 if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX1_MAX_LENGTH, out strCaption)) dlg.m_strTextbox1MaxLength = strCaption;
                 if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX2_MAX_LENGTH, out strCaption)) dlg.m_strTextbox2MaxLength = strCaption;
                 if (XmlData.TryGetValue(INIT_OPTION_TEXTBOX3_MAX_LENGTH, out strCaption)) dlg.m_strTextbox3MaxLength = strCaption;
