@@ -45,9 +45,9 @@ namespace Priveren.InstallUI
             //
 
             strConfig = Helper_FixInstallShieldString(strConfig);
-            // The return value is discarded here, so strDropDownBoxesItems reaches the split below
-            // exactly as the caller passed it. It is not the fixed string.
-            Helper_FixInstallShieldString(strDropDownBoxesItems);
+            // The fixed string replaces strDropDownBoxesItems, so the split below works on the
+            // converted text.
+            strDropDownBoxesItems = Helper_FixInstallShieldString(strDropDownBoxesItems);
             // The caller's ref strings are fixed into separate locals. The originals stay
             // untouched until the dialog returns, so an early -1 return never hands back
             // half-converted values.
@@ -649,7 +649,7 @@ namespace Priveren.InstallUI
                     DlgSerialNumber_Obj.m_strComboBox_DropdownCaption = strValue;
 
                 // Items are separated by '|' and empty items are skipped. For example, "A||B|"
-                // yields A and B. The fixed string is used here, unlike in the registration
+                // yields A and B. The fixed string is used here, as in the registration
                 // dialog.
                 if (strSelections.Length > 0)
                 {
