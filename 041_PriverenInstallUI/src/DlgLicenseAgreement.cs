@@ -308,7 +308,7 @@ namespace Priveren.InstallUI
 
 			// Reset on every print so a second print starts from the first page; the PrintPage
 			// handler consumes this copy. With no file loaded, an empty document is printed.
-			strStringToPrint = strEULAText ?? "";
+			strStringToPrint = (strEULAText != null) ? richTextBox_EULA.Text : "";
 			pdPrintDoc.Print();
 		}
 

@@ -38,5 +38,6 @@ namespace Priveren.InstallUI.Tests
                 Assert.Contains("Installed to C:\\Program Files\\Priveren", Field<RichTextBox>(dlg, "richTextBox_Explanation").Text);
             }
         }
+
     }
 }
