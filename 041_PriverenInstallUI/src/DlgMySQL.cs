@@ -246,6 +246,7 @@ namespace Priveren.InstallUI
             this.textBox_AdminPass.Name = "textBox_AdminPass";
             this.textBox_AdminPass.Size = new System.Drawing.Size(251, 21);
             this.textBox_AdminPass.TabIndex = 37;
+            this.textBox_AdminPass.UseSystemPasswordChar = true;
             // 
             // labelUserNamePass
             // 
@@ -271,6 +272,7 @@ namespace Priveren.InstallUI
             this.textBox_UserPass.Name = "textBox_UserPass";
             this.textBox_UserPass.Size = new System.Drawing.Size(251, 21);
             this.textBox_UserPass.TabIndex = 40;
+            this.textBox_UserPass.UseSystemPasswordChar = true;
             // 
             // button_Browse
             // 
