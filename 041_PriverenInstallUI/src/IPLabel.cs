@@ -28,6 +28,7 @@ namespace Priveren.InstallUI
         private string m_SupportDir;
         private TextAlign m_VerticalTextAlign;
         private bool cacheisstale;
+        private bool htmlpending;
 
         #endregion
 
@@ -237,6 +238,11 @@ namespace Priveren.InstallUI
                     + "<body><div {2}><p class=\"{3}\">{4}</p></div></body></html>", style, head, cssdivclass, m_CSSClass, m_Text);
                 // The write is followed by a DocumentCompleted event, in which the stale flag
                 // triggers a single full refresh.
+                if (this.Document == null)
+                {
+                    htmlpending = true;
+                    return;
+                }
                 this.Document.OpenNew(true).Write(htmldoc);
                 cacheisstale = true;
                 LogString("HTML : " + htmldoc);
@@ -255,6 +261,12 @@ namespace Priveren.InstallUI
         private void OnWebBrowserDocumentCompleted(object sender, WebBrowserDocumentCompletedEventArgs e)
         {
             LogString("Document Complete");
+            if (htmlpending)
+            {
+                htmlpending = false;
+                SetHTML();
+                return;
+            }
             if (cacheisstale)
             {
                 LogString("Refresh Cache");
