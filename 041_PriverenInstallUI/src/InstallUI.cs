@@ -287,7 +287,7 @@ namespace Priveren.InstallUI {
                     if (iTimeout < 5) { iTimeout = 5; }                       /* Smallest possible timeout: 5 seconds. */
                     if (iTimeout > (86400)) { iTimeout = (86400); }     /* Max.: 1 day. */
                 
-                    pProcess.WaitForExit(iTimeout * 1000);
+                    if (pProcess.WaitForExit(iTimeout * 1000)) { pProcess.WaitForExit(); }
                 }
             } catch (Exception exc) {
                 strErrorMsg = "Exception occurred while waiting for the process to exit: " + exc.ToString();
@@ -310,7 +310,7 @@ namespace Priveren.InstallUI {
                         System.IO.StreamWriter swFile_StdOut = new System.IO.StreamWriter(strTheStdOutFile, true);
                         swFile_StdOut.AutoFlush = true;
 
-                        swFile_StdOut.Write(sbRunProcessStdOutAndStdErr.ToString());
+                        lock (sbRunProcessStdOutAndStdErr) { swFile_StdOut.Write(sbRunProcessStdOutAndStdErr.ToString()); }
 
                         swFile_StdOut.Close();
                     } catch (Exception exc) {
@@ -371,7 +371,7 @@ namespace Priveren.InstallUI {
             
             try {
                 if (String.IsNullOrEmpty(e.Data) == false) {
-                    sbRunProcessStdOutAndStdErr.Append(e.Data + System.Environment.NewLine);
+                    lock (sbRunProcessStdOutAndStdErr) { sbRunProcessStdOutAndStdErr.Append(e.Data + System.Environment.NewLine); }
                 }
             } catch { }
             
@@ -383,7 +383,7 @@ namespace Priveren.InstallUI {
 
             try {
                 if (String.IsNullOrEmpty(e.Data) == false) {
-                    sbRunProcessStdOutAndStdErr.Append(e.Data + System.Environment.NewLine);
+                    lock (sbRunProcessStdOutAndStdErr) { sbRunProcessStdOutAndStdErr.Append(e.Data + System.Environment.NewLine); }
                 }
             } catch { }
 
