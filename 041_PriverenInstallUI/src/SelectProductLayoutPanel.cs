@@ -131,6 +131,8 @@ namespace Priveren.InstallUI
 
             this.ColumnCount = 1;
             this.ColumnStyles.Add(new ColumnStyle(SizeType.AutoSize));
+
+            this.ResumeLayout();
         }
 
         public SelectProductLayoutPanel(DlgSelectProducts3.structProduct Product, int nOffset)
