@@ -284,6 +284,7 @@ namespace Priveren.InstallUI
 
 				// Sends the WM_COPYDATA message.
 				SendMessage(intptrWindow, WM_COPYDATA, IntPtr.Zero, ptrCopyData);
+				Marshal.FreeHGlobal(copyData.lpData);
 
 				// Frees pointer to unmanaged memory - HGlobal used in AllocHGlobal.
 				// Warning: Do not free this prior to sending the message - the called process might still being
@@ -2205,6 +2206,7 @@ namespace Priveren.InstallUI
 					{
 						strErrorMsg = strErrorMsg + "Authentication: Basic" + "\r\n";
 						fwrDlRequest.Headers.Add("Authorization", "Basic " + strAuthorizationHeader);
+						fwrDlRequest.Credentials = new System.Net.NetworkCredential(strFixedParam_AuthUser, strFixedParam_AuthPassword);
 					}
 					else
 					{
