@@ -82,5 +82,30 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
             Assert.Equal(1001, ended.ErrorCode);
             Assert.Equal(50, ended.CurrentBytes);
         }
+
+        [Fact]
+        public void SearchTermsStartingWithOrAndTrailingSpacesStillFilter()
+        {
+            AutoMapper.Mapper.Reset();
+            ServiceManager.ConfigureAutoMapper();
+            var clock = new ManualClock();
+            var manager = new TransfersManager(clock, new NoLog(), new NoCounters());
+            manager.Init(0, 2000, 30 * TimeSpan.TicksPerSecond, 60 * TimeSpan.TicksPerSecond);
+            var handler = new XferStatusUpdateApiHandler(manager, new NoLog(), clock);
+            foreach (var (id, login, file) in new[] { (1L, "carol", "notes.txt"), (2L, "oran", "big.iso") })
+                handler.InitXferStatus(new XferStatusInitThrift
+                {
+                    XferId = id, OrgId = 1, UserId = login, UserLoginName = login, UserRealName = login, UserIP = "127.0.0.1",
+                    TimeStarted = clock.Now.ToString("yyyy-MM-dd HH:mm:ss.ff", CultureInfo.InvariantCulture),
+                    TotalBytes = 100, FileId = "f" + id, Filename = file, FolderId = "d", FolderPath = "/Home/" + login, AgentBrand = "", AgentVersion = ""
+                });
+            var reporting = new XferReportingApiHandler(manager, new NoLog(), clock);
+            string[] Found(string search) => reporting.GetXferStatusAll(new XferStatusRequest { Page = 1, PerPage = 25, Search = search })
+                .Statuses.Select(s => s.UserLoginName).ToArray();
+
+            Assert.Equal(new[] { "oran" }, Found("oran"));
+            Assert.Equal(new[] { "carol" }, Found("carol "));
+            Assert.Equal(new[] { "carol", "oran" }, Found("carol or oran").OrderBy(n => n).ToArray());
+        }
     }
 }

@@ -412,7 +412,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Handlers
                     isSearchingForUserInQuotes = true;
 
                 }
-                else
+                else if (!string.IsNullOrWhiteSpace(splitQuery[i]))
                 {
                     listOfUsersToBeFiltered.Add(splitQuery[i].Trim());
                 }
@@ -426,9 +426,9 @@ namespace ValvoVex.DMZ.XferStatusServer.Handlers
             {
                 // Terms between "or" words are ANDed; each "or" closes the current group and
                 // starts a new one from the unfiltered query. For "a b or c" the results are
-                // matches for a and b plus matches for c, with duplicates removed. Any term that
-                // merely begins with "or" also acts as a separator.
-                if (!user.StartsWith(orSeparator))
+                // matches for a and b plus matches for c, with duplicates removed. Only a term that
+                // is exactly "or" acts as a separator.
+                if (user != orSeparator)
                 {
                     // Each term can match login name, real name, folder or file name. The address
                     // test uses the whole search string, not the term.
