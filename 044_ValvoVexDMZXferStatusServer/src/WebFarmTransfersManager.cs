@@ -117,11 +117,12 @@ namespace ValvoVex.DMZ.XferStatusServer
         {
             // close the old rec, create a new one with a new ID
             long previousHistRecordId = _histRecordId;
-            // The new id is stored before the check, so a result of zero or below becomes the
-            // current record id though the old data is not moved.
-            _histRecordId = _statusDao.InsertNewHistRecord(_farmNode);
-            if (_histRecordId > 0)
+            // The new id is stored only when it is above zero; otherwise the current record id
+            // stays in use and the old data is not moved.
+            long newHistRecordId = _statusDao.InsertNewHistRecord(_farmNode);
+            if (newHistRecordId > 0)
             {
+                _histRecordId = newHistRecordId;
                 // atomic exchange of old records with new records.
                 var oldRecords = Interlocked.Exchange(ref _histStatusInMemData, new ConcurrentDictionary<long, XferStatusDto>());
 
