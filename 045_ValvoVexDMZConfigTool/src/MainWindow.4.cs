@@ -266,7 +266,7 @@ namespace ValvoVex.DMZ.ConfigTool
 				if (frm.ShowDialog() == DialogResult.OK)
 				{
 					// Check for UNC change
-					if (!m_Config.PathFiles.Equals(frm.UNC))
+					if (!unc.Equals(frm.UNC))
 					{
 						// Also updates the path box so the displayed path matches the new UNC.
 						m_Config.PathFiles = txtPathFiles.Text = frm.UNC;

@@ -159,6 +159,25 @@ namespace ValvoVex.DMZ.ConfigTool.Tests
                     m_DialogHandler = null;
                     OnUI(() => Field<Button>("btnDBMyTest").PerformClick());
                     Assert.Equal("All database connection tests failed.", WaitForMessage());
+
+                    // Changing only the share's user name keeps a local files path.
+                    string filesPath = null, filesPathAfter = null;
+                    OnUI(() => filesPath = Field<TextBox>("txtPathFiles").Text);
+                    m_DialogHandler = form =>
+                    {
+                        AllControls(form).OfType<TextBox>().ElementAt(1).Text = "cfgtool-share";
+                        form.AcceptButton.PerformClick();
+                    };
+                    OnUI(() =>
+                    {
+                        Field<TabControl>("tabControl1").SelectedTab = Field<TabPage>("tabPaths");
+                        Field<Button>("btnPathsFilesAdvanced").PerformClick();
+                    });
+                    m_DialogHandler = null;
+                    OnUI(() => filesPathAfter = Field<TextBox>("txtPathFiles").Text);
+                    Assert.False(string.IsNullOrEmpty(filesPath));
+                    Assert.Equal(filesPath, filesPathAfter);
+                    Assert.Equal("cfgtool-share", Field<ValvoVex.DMZ.Core.ConfigEditor>("m_Config").PathFilesUsername);
                 }
                 finally
                 {
