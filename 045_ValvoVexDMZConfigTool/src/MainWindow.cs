@@ -599,8 +599,12 @@ namespace ValvoVex.DMZ.ConfigTool
             }
             finally
             {
-                // Load worked or failed, either way, turn UI back on
-                this.Invoke(new GenericDelegate(this.LoadConfigEnd));
+                // Load worked or failed, either way, turn UI back on, unless the window is already gone
+                try
+                {
+                    this.Invoke(new GenericDelegate(this.LoadConfigEnd));
+                }
+                catch (InvalidOperationException) when (this.IsDisposed || !this.IsHandleCreated) { }
             }
         }
 
