@@ -43,7 +43,7 @@ namespace ValvoVex.Automation.DatabaseConnectionProvider
                 return "\"" + value.Replace("\"", "\"\"") + "\"";
 
             if (value.Contains("="))
-                value = value.Replace("=", "==");
+                return "\"" + value + "\"";
 
             return value;
         }
