@@ -867,8 +867,7 @@ namespace ValvoVex.Automation.DatabaseConnectionProvider
                         this.Logger.Log(LogLev.Debug, "User: " + settings[SettingsKeys.User]);
                     }
 
-                    var passwordValue = key.GetValue(Constants.SIL_REGVAL_ODBC_PASSWORD) ??
-                                        key.GetValue(Constants.SIL_REGVAL_ODBC_OLD_USER);
+                    var passwordValue = key.GetValue(Constants.SIL_REGVAL_ODBC_PASSWORD);
                     if (passwordValue == null)
                     {
                         this.Logger?.Log(LogLev.AllDebug, FuncName + ": Password is not present");

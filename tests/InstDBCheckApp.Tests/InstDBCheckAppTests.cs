@@ -64,6 +64,16 @@ namespace InstDBCheckApp.Tests
         }
 
         [Fact]
+        public void Check_TakesNoPasswordFromTheOldUserValue()
+        {
+            WriteKey(@"Software\ZenbeZo\ValvoVexCentral", "Dialect", "MYSQL", "StatsDSN", "DSN=vvdbcheck;");
+            WriteKey(@"SOFTWARE\ODBC\ODBC.INI\vvdbcheck", "Server", "localhost", "Database", "vvdb_check", "User", "vvdbtest");
+            string outFile = Path.Combine(Bin, "dbcheck-olduser-out.txt");
+            Assert.Equal(0, Run("-schemafile:DatabaseSchema.xml -outfile:" + outFile + " -application:automation"));
+            Assert.DoesNotContain("Credentials", File.ReadAllText(outFile));
+        }
+
+        [Fact]
         public void MissingOutfile_ShowsUsageAndExitsWith1()
         {
             Assert.Equal(1, Run("-schemafile:DatabaseSchema.xml"));
