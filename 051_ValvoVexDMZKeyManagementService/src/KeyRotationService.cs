@@ -105,9 +105,12 @@ namespace ValvoVex.DMZ.KeyManagementService
 				}
 
 				var newState = serviceKeyRotationInfo.State;
-				// With an enabled schedule, the clock decides the state. A rotation stopped
-				// mid-run may restart paused, or a paused one may restart running.
-				if (serviceKeyRotationInfo.RotationState?.Schedule.Enabled ?? false)
+				// With an enabled schedule, the clock decides the state of an unfinished rotation
+				// that is not manually paused. A rotation stopped mid-run may restart paused, or a
+				// schedule-paused one may restart running.
+				if ((serviceKeyRotationInfo.RotationState?.Schedule.Enabled ?? false) &&
+					serviceKeyRotationInfo.State != ApplicationKeyRotationState.RotationComplete &&
+					serviceKeyRotationInfo.State != ApplicationKeyRotationState.RotationPaused)
 				{
 					newState = RotationSchedulerService.GetStateFromSchedule(serviceKeyRotationInfo.RotationState.Schedule, _dateTimeProvider.GetNow());
 				}
@@ -583,16 +586,16 @@ namespace ValvoVex.DMZ.KeyManagementService
 
 		/// <summary>
 		/// Registers a cancel source per org before any estimator runs, so CancelEstimate and
-		/// Shutdown can reach it. Dictionary.Add throws if the org already has an entry, so a
-		/// second estimate for the same org cannot start while one is still running.
+		/// Shutdown can reach it. A new run replaces the entry left by an earlier, cancelled run
+		/// for the same org, and each run removes only its own entry.
 		/// </summary>
 		private async Task<EstimateInfo> DoRotationEstimate(int orgId)
 		{
+			// Create a token for canceling the rotation estimation process
+			var estimationCancelTokenSource = new CancellationTokenSource();
 			try
 			{
-				// Create a token for canceling the rotation estimation process
-				var estimationCancelTokenSource = new CancellationTokenSource();
-				_estimationCancelTokenSources.Add(orgId, estimationCancelTokenSource);
+				_estimationCancelTokenSources[orgId] = estimationCancelTokenSource;
 
 				var estimators = _estimatorFactory.GetEstimators(orgId);
 
@@ -614,17 +617,28 @@ namespace ValvoVex.DMZ.KeyManagementService
 
 				return AggregateEstimateDetails(results);
 			}
-			catch (TaskCanceledException)
+			catch (OperationCanceledException)
 			{
 				_logger.Debug($"{nameof(KeyRotationService)}.{nameof(DoRotationEstimate)}: Estimation tasks cancelled");
+				throw;
+			}
+			catch (Exception ex)
+			{
+				_logger.Error($"{nameof(KeyRotationService)}.{nameof(DoRotationEstimate)}: Caught exception while performing key rotation estimate");
+				_logger.Exception($"{nameof(KeyRotationService)}.{nameof(DoRotationEstimate)}", ex);
 				throw;
 			}
 			finally
 			{
 				// Removing the source in finally keeps a cancelled or failed estimate from leaving
-				// a stale entry that would block the next Add. ProcessKeyRotationEstimate removes
-				// it again, which is harmless because Remove on a missing key just returns false.
-				_estimationCancelTokenSources.Remove(orgId);
+				// a stale entry. Only this run's own source is removed, so a newer run's entry
+				// stays. ProcessKeyRotationEstimate removes it again, which is harmless because
+				// Remove on a missing key just returns false.
+				if (_estimationCancelTokenSources.TryGetValue(orgId, out var registeredSource) &&
+					registeredSource == estimationCancelTokenSource)
+				{
+					_estimationCancelTokenSources.Remove(orgId);
+				}
 			}
 		}
 
