@@ -327,8 +327,8 @@ namespace ValvoVex.DMZ.KeyManagementService.Rotation
         }
 
         /// <summary>
-        /// Adds one parameter per ID column, named after the column. The parameters dictionary must
-        /// not already hold those names.
+        /// Adds one parameter per ID column, named after the column. A parameter already held under
+        /// one of those names is overwritten.
         /// </summary>
         private string GetIdFieldsWhereClause(EncryptedDatabaseFieldTableRow lastConvertedField,
             Dictionary<string, object> parameters)
@@ -342,8 +342,8 @@ namespace ValvoVex.DMZ.KeyManagementService.Rotation
             // OR ([InstID] = the last record's InstID AND [EventID or UserID] is greater than the last record's EventID/UserID)
             for (var idFieldWritten = 0; idFieldWritten < lastConvertedField.IdColumnValues.Count; idFieldWritten++)
             {
-                parameters.Add(lastConvertedField.IdColumnValues[idFieldWritten].Key,
-                    lastConvertedField.IdColumnValues[idFieldWritten].Value);
+                parameters[lastConvertedField.IdColumnValues[idFieldWritten].Key] =
+                    lastConvertedField.IdColumnValues[idFieldWritten].Value;
                 var idSubWhereParts = new List<string>();
                 // The inner loop builds the X > LastValue as well as the X = LastValue AND Y > LastValue parts of the query,
                 // where X and Y are ID fields, and LastValues are query parameters
