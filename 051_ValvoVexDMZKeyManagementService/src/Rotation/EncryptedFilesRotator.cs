@@ -205,9 +205,17 @@ namespace ValvoVex.DMZ.KeyManagementService.Rotation
 
             var newKeyFilePath = new DataFilePath(filePath.Folder, $"{filePath.FileName}{NewKeyFileSuffix}");
 
-            // Remove newkey file if it already exists
+            // If the newkey file already exists and the original is gone, an earlier run stopped
+            // before the move, so finish the move. Otherwise remove the stale newkey file.
             if (_fileSystem.Exists(newKeyFilePath))
             {
+                if (!_fileSystem.Exists(filePath))
+                {
+                    _fileSystem.Move(newKeyFilePath, filePath);
+                    rotatedBytes = 0;
+                    Logger.Debug($"{nameof(EncryptedFilesRotator)}.{nameof(RotateFile)}:   completed earlier rename, finished rotating file");
+                    return;
+                }
                 _fileSystem.DeleteSecure(newKeyFilePath);
             }
 
