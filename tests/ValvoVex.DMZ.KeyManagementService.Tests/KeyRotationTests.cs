@@ -77,6 +77,18 @@ namespace ValvoVex.DMZ.KeyManagementService.Tests
         }
 
         [Fact]
+        public void AWindowOpenAllWeekEndsAtTheLastDayOfTheWeekAhead()
+        {
+            var allWeek = new Application.Contracts.KeyManagement.KeyRotationSchedule { Enabled = true };
+            foreach (System.DayOfWeek day in Enum.GetValues(typeof(System.DayOfWeek)))
+                allWeek.Days[day] = new Application.Contracts.KeyManagement.RotationScheduleDay { EndHours = 23, EndMinutes = 59 };
+
+            // Wednesday noon: the chain of days ends on the Tuesday after, at 23:59.
+            Assert.Equal(new DateTime(2026, 12, 22, 23, 59, 0),
+                Scheduler.RotationSchedulerService.GetNextScheduledBreakpoint(allWeek, new DateTime(2026, 12, 16, 12, 0, 0)));
+        }
+
+        [Fact]
         public void RotationWithoutScheduleReEncryptsFilesAndValuesUnderTheNewKey()
         {
             // First the rows out and the test's own registry in (TestServer), then the organization's key.

@@ -206,7 +206,8 @@ namespace ValvoVex.DMZ.KeyManagementService.Scheduler
             if (days.TryGetValue(endDay, out daySchedule)
                 && IsEndOfDay(daySchedule)
                 && days.TryGetValue(nextDay, out RotationScheduleDay nextDaySchedule) 
-                && IsStartOfDay(nextDaySchedule)) // Found overnight schedule
+                && IsStartOfDay(nextDaySchedule)
+                && nextDay != now.DayOfWeek) // Found overnight schedule
             {
                 return CheckOvernightSchedule(days, nextDaySchedule, nextDay, now);
             }
