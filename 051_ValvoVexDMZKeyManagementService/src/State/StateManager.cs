@@ -111,9 +111,12 @@ namespace ValvoVex.DMZ.KeyManagementService.State
 
         public IEnumerable<KeyRotationStateContainer> GetAllStates()
         {
-            // Returns the live collection without refreshing from the database and without taking
-            // the lock.
-            return _stateContainer.Values;
+            // Returns a snapshot of the collection, taken under the lock, without refreshing from
+            // the database.
+            lock (_lock)
+            {
+                return _stateContainer.Values.ToArray();
+            }
         }
 
         public KeyRotationStateContainer GetState(int orgId)
@@ -466,22 +469,25 @@ namespace ValvoVex.DMZ.KeyManagementService.State
 
                     _logger.Debug($"{nameof(StateManager)}.{nameof(RefreshState)}: Found serialized state data" + (_webfarmSettings.IsInWebfarm ? $" for webfarm node {nodeId}" : ""));
 
-                    if (nodeId == _webfarmSettings.NodeId)
+                    lock (_lock)
                     {
-                        // This node's own row is only read during Initialize. Finding it means the
-                        // update query has to be used from now on.
-                        MergeStates(_stateContainer, deserializedState);
-                        _stateIsStored = true;
-                    }
-                    else
-                    {
-                        // Removes every entry of the other node before merging, so orgs that node
-                        // has reset or dropped also disappear here.
-                        foreach (var orgId in _stateContainer.Where(kvp => kvp.Value.NodeId == nodeId).Select(kvp => kvp.Key).ToArray())
+                        if (nodeId == _webfarmSettings.NodeId)
                         {
-                            _stateContainer.Remove(orgId);
+                            // This node's own row is only read during Initialize. Finding it means the
+                            // update query has to be used from now on.
+                            MergeStates(_stateContainer, deserializedState);
+                            _stateIsStored = true;
                         }
-                        MergeStates(_stateContainer, deserializedState);
+                        else
+                        {
+                            // Removes every entry of the other node before merging, so orgs that node
+                            // has reset or dropped also disappear here.
+                            foreach (var orgId in _stateContainer.Where(kvp => kvp.Value.NodeId == nodeId).Select(kvp => kvp.Key).ToArray())
+                            {
+                                _stateContainer.Remove(orgId);
+                            }
+                            MergeStates(_stateContainer, deserializedState);
+                        }
                     }
 
                     rs.MoveNext();
