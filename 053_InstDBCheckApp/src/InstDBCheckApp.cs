@@ -118,6 +118,11 @@ namespace InstDBCheckApp
                 // Look for new parameters (-,/ or --) and a
                 // possible enclosed value (=,:)
                 parts = splitter.Split(txt, 3);
+                // An unprefixed token after a pending name is its value, even if it holds ':' or '='.
+                if (parm != null && parts.Length > 1 && parts[0].Length > 0)
+                {
+                    parts = new string[] { txt };
+                }
 
                 // One part means no prefix or separator, so the token is a value. Two means a bare
                 // parameter name. Three means a name with an attached value.
