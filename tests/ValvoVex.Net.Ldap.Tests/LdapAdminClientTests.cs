@@ -9,9 +9,9 @@ public class LdapAdminClientTests
     private const string Server = "ldap://127.0.0.1:3899/dc=vvtest,dc=local";
     private const string Admin = "cn=admin,dc=vvtest,dc=local";
 
-    private static LdapAdminClient Client(string password = "secret")
+    private static LdapAdminClient Client(string password = "secret", string server = Server)
     {
-        var client = new LdapAdminClient(Server, Admin, password);
+        var client = new LdapAdminClient(server, Admin, password);
         client.UserObjClass = "inetOrgPerson";
         client.UsernameField = "uid";
         client.EmailField = "mail";
@@ -27,6 +27,14 @@ public class LdapAdminClientTests
         Assert.Equal("uid=jdoe,ou=people,dc=vvtest,dc=local", user["mi:dn"]);
         Assert.Equal(new object[] { "John Doe" }, (object[])user["cn"]);
         Assert.Equal(new object[] { "jdoe@vvtest.local" }, (object[])user["mail"]);
+    }
+
+    [Fact]
+    public void AServerGivenAsHostAndPortWithoutSchemeIsSearched()
+    {
+        Hashtable user = Client(server: "127.0.0.1:3899/dc=vvtest,dc=local").SearchForUsername("jdoe");
+
+        Assert.Equal("uid=jdoe,ou=people,dc=vvtest,dc=local", user["mi:dn"]);
     }
 
     [Fact]

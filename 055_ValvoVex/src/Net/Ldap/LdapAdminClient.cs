@@ -84,17 +84,17 @@ namespace ValvoVex.Net.Ldap
             // Save path, check for ldaps://.  Set _usessl if ldaps://.
             char[] seps = { ':' };
 			string[] splitprefix = path.Split(seps, 2);
-			if (splitprefix.Length == 1)
+			if (splitprefix.Length == 1 || !splitprefix[1].StartsWith("//"))
 			{
-                _path = "LDAP://" + splitprefix[0];
+                _path = "LDAP://" + path;
             }
 			else
 			{
                 // The scheme is always rewritten to LDAP: because ADSI has no LDAPS provider; SSL
                 // is carried by _useSSL and applied as Encryption in _bindtopath.
                 _path = "LDAP:" + splitprefix[1];
-                // Any scheme other than LDAPS, including a host:port with no scheme, leaves
-                // _useSSL false and is still prefixed with "LDAP:".
+                // Any scheme other than LDAPS leaves _useSSL false and is still prefixed with
+                // "LDAP:".
                 if ("LDAPS" == splitprefix[0].ToUpper())
 				{
                     _useSSL = true;
@@ -457,6 +457,7 @@ namespace ValvoVex.Net.Ldap
 						_errorMessage = "Error accessing PropertyNames collection for LDAP entry '" + dn + "': " + ex.ToString() + ":" + ex.Message;
 						_addErrorMessage("GetEntryByDN: " + _errorMessage);
                     }
+					entry.Close();
 				}
 			}
 			else
