@@ -1451,6 +1451,7 @@ namespace ValvoVex.DMZ.API
             StringBuilder theFilesToSend = new StringBuilder();
             String theRecipValue;
             String theFileID;
+            bool theUploadsOK = true;
 
             /*Make sure each recipient is sent to properly per what type it is.*/
             if (Message.Recipients != null && Message.Recipients.Count > 0)
@@ -1500,10 +1501,14 @@ namespace ValvoVex.DMZ.API
                         /*Upload the data buffer attachment to the message attachments folder.*/
                         theFileID = FileUploadFromBuffer((Byte[])val, filekey, "0", string.Empty);
                         // An attachment whose upload returns "0" is left out of the ID list; the
-                        // check on the error code below is what stops the post.
+                        // upload flag checked below is what stops the post.
                         if (theFileID != "0")
                         {
                             Utils.Text.DelimitAppend(theFilesToSend, theFileID, ",");
+                        }
+                        else
+                        {
+                            theUploadsOK = false;
                         }
                     }
                     else
@@ -1517,12 +1522,16 @@ namespace ValvoVex.DMZ.API
                         {
                             Utils.Text.DelimitAppend(theFilesToSend, theFileID, ",");
                         }
+                        else
+                        {
+                            theUploadsOK = false;
+                        }
                     }
                 }
             }
 
             /*Only proceed if the upload of attachments all work out.*/
-            if (commservice.Response.ErrorCode.Equals(0))
+            if (theUploadsOK)
             {
                 /*Make the transaction call to post the message.*/
                 RequestParams rp = new RequestParams()
