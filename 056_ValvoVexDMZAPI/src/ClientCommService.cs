@@ -366,9 +366,11 @@ namespace ValvoVex.DMZ.API
 			Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToHandle", "Returning '{0}' as download report for notification ID '{1}'.", 
 				m_response.ErrorCode.Equals(0) ? "1" : "0",
 				NotificationID);
+			ResponseContainer downloadresult = m_response;
 
 			response = sendRequest(theRequestObject);
 			response.Close();
+			m_response = downloadresult;
 
 			return m_response.ErrorCode.Equals(0);
 		}
@@ -426,6 +428,7 @@ namespace ValvoVex.DMZ.API
 				m_response.ErrorDescription = "Error downloading file: " + e.Message;
 				Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToStream", "Caught exception finishing lump stream: " + e.Message);
 			}
+			response.Close();
 
 			// Third step: Send download report back to server
 			string NotificationID = Utils.Web.getHeader(response.Headers, "X-siLock-NotificationID");
@@ -438,9 +441,11 @@ namespace ValvoVex.DMZ.API
 			Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToStream", "Returning '{0}' as download report for notification ID '{1}'.", 
 				m_response.ErrorCode.Equals(0) ? "1" : "0",
 				NotificationID);
+			ResponseContainer downloadresult = m_response;
 
 			response = sendRequest(theRequestObject);
 			response.Close();
+			m_response = downloadresult;
 
 			return m_response.ErrorCode.Equals(0);
 		}
