@@ -92,6 +92,15 @@ namespace ValvoVex.DMZ.API
 		public override void Flush()
 		{
 			processBuffer();
+
+			if ( m_Buffer.Length != 0 )
+			{
+				byte[] lump = makeLump( m_Buffer, null );
+				m_Out.Write( lump, 0, lump.Length );
+				m_Buffer = new byte[0];
+			}
+
+			m_Out.Flush();
 		}
 
 		/// <summary>
