@@ -163,9 +163,9 @@ namespace ValvoVex.DMZ.API
 				{
 					val = (uint)input[offset + a]; // convert to unsigned
 					// Each byte is treated as unsigned and weighted by 256^a, so {0x01,0x02,0,0}
-					// gives 0x0201 = 513. A top byte of 0x80 or more goes through a double-to-int
-					// cast that overflows.
-					result = result + (int)(val * Math.Pow(256, a));
+					// gives 0x0201 = 513. A top byte of 0x80 or more sets the sign bit, giving a
+					// negative value.
+					result = result + unchecked((int)(val << (8 * a)));
 				}
 				return result;
 			}
@@ -248,8 +248,10 @@ namespace ValvoVex.DMZ.API
 						{
 							// A char outside ASCII becomes several UTF-8 bytes, each written as
 							// its own =XX. For example 'é' gives "=C3=A9". A surrogate pair is
-							// encoded one half at a time.
-							byte[] bytes = MIMEENCODING.GetBytes(chars, i, 1);
+							// encoded together as one character.
+							int n = (char.IsHighSurrogate(c) && i + 1 < chars.Length && char.IsLowSurrogate(chars[i + 1])) ? 2 : 1;
+							byte[] bytes = MIMEENCODING.GetBytes(chars, i, n);
+							i += n - 1;
 							foreach (var b in bytes)
 							{
 								output.Append("=" + ((b).ToString("X").PadLeft(2, '0')));
@@ -480,10 +482,9 @@ namespace ValvoVex.DMZ.API
 					{
 						doc.Save(zip);
 					}
-					// GetBuffer returns the whole internal buffer, which can be longer than the
-					// bytes written. The Base64 text may therefore carry trailing zero bytes. The
-					// deflater is disposed first so its final block reaches ms.
-					return Convert.ToBase64String(ms.GetBuffer());
+					// ToArray returns only the bytes written, and works after the stream is
+					// closed. The deflater is disposed first so its final block reaches ms.
+					return Convert.ToBase64String(ms.ToArray());
 				}
 			}
 		}
