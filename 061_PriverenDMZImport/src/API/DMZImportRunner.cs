@@ -870,12 +870,14 @@ namespace Priveren.DMZ.Import.API
                                         string polname = "Expiration Policy for " + userlogin;
                                         // Make sure name is not in use, add a numeric on the end until it isn't
                                         long count = m_DMZConn.ExecuteScalarAsLong("SELECT COUNT(*) FROM expirationpolicies WHERE Name = {0}", polname);
-                                        // The name gets the current count added until it is
+                                        // The name gets an increasing number added until it is
                                         // unique: if "…bob" already exists, the next name tried is
                                         // "…bob1".
+                                        long suffix = 0;
                                         while( count > 0 )
                                         {
-                                            polname = "Expiration Policy for " + userlogin + count.ToString();
+                                            suffix++;
+                                            polname = "Expiration Policy for " + userlogin + suffix.ToString();
                                             count = m_DMZConn.ExecuteScalarAsLong("SELECT COUNT(*) FROM expirationpolicies WHERE Name = {0}", polname);
                                         }
                                         // The name is cut to 250 characters after the uniqueness
