@@ -129,7 +129,8 @@ namespace Priveren.DMZ.Import
 
                 // Encryption reports status 0 on success; any nonzero status stops the read loop.
                 int status = Crypto.EncryptToFileStart(hostid, display);
-                int read = 0, total = 0;
+                int read = 0;
+                long total = 0;
 
                 while (status == 0)
                 {
@@ -138,7 +139,7 @@ namespace Priveren.DMZ.Import
                         break;
 
                     status = Crypto.EncryptToFileContinueArray(m_buffer, read);
-                    // An int total overflows for files over about 2 GB.
+                    // A long total holds sizes of files over about 2 GB.
                     total += read;
                 }
 
