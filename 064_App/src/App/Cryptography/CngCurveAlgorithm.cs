@@ -696,7 +696,7 @@ namespace App.Cryptography {
             if (applyCofactor && curve.kz > 1) {
                 FieldInt scalarCopy = new FieldInt();
                 FieldInt.D(ref scalarCopy, scalarValue);
-                for (int index = 2; index < curve.kz; ++index) {
+                for (int index = 1; index < curve.kz; ++index) {
                     FieldInt.V(scalarValue, scalarCopy, scalarValue);
                 }
             }
