@@ -166,10 +166,11 @@ namespace App.Cryptography
                 else if (parts[index].Equals(".."))
                 {
                     parts[index] = null;
-                    // ".." clears the previous part too; at index 0 it is just dropped, so the
+                    // ".." clears the nearest earlier kept part too; with none it is just dropped, so the
                     // path cannot rise above its start. For "a/./b/../c" the kept parts are a and
                     // c, giving "/a/c".
-                    if (index > 0) parts[index - 1] = null;
+                    for (int back = index - 1; back >= 0; back--)
+                        if (parts[back] != null) { parts[back] = null; break; }
                 }
             }
             return JoinPath(parts);
@@ -552,18 +553,18 @@ namespace App.Cryptography
                 return ;
             }
             SftpPacket last = (SftpPacket)queue.u();
-            if (last.j(1) < priority)
+            if (last.j(1) <= priority)
             {
                 queue.Add(packet);
             }
             else
             {
-                // Otherwise the packet is placed after the last queued packet of lower priority,
-                // so equal priorities keep arrival order; with none lower it goes to the front.
+                // Otherwise the packet is placed after the last queued packet of lower or equal
+                // priority, so equal priorities keep arrival order; with none such it goes to the front.
                 for (int index = queue.m() - 2; index >= 0; index--)
                 {
                     SftpPacket current = (SftpPacket)queue.c(index);
-                    if (current.j(1) < priority)
+                    if (current.j(1) <= priority)
                     {
                         queue.o(packet, index + 1);
                         return ;
@@ -660,7 +661,11 @@ namespace App.Cryptography
                     }
                     else
                     {
-                        if (overwrite)
+                        if (offset > 0)
+                        {
+                            flags = 2;
+                        }
+                        else if (overwrite)
                         {
                             flags = 1;
                         }
@@ -728,11 +733,12 @@ namespace App.Cryptography
             // differ; length then becomes the converted size.
             if (transferMode == 1 && HasDifferentBytes(localEol, remoteEol))
             {
-                // Conversion always starts at data index 0, while start is then applied to the
-                // converted bytes.
-                converted = ReplaceBytes(data, localEol, remoteEol, length);
+                // Conversion covers only the length bytes that begin at start.
+                byte[] segment = new byte[length];
+                ArrayHelper.N(data, start, segment, 0, length);
+                converted = ReplaceBytes(segment, localEol, remoteEol, length);
                 length = converted.Length;
-                packet.R(converted, start, length);
+                packet.R(converted, 0, length);
 
             }
             else
