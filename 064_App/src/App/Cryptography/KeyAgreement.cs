@@ -71,8 +71,9 @@ namespace App.Cryptography {
 		/// <exclude />
 		public void SetPrivateValueAndDerive(BigNumber privateValue)
 		{
-			// Setting a new private value does not clear SharedSecret, so a secret cached from an
-			// earlier exchange is still returned until it is replaced.
+			// Setting a new private value clears SharedSecret, so a secret cached from an
+			// earlier exchange is computed again on the next read.
+			SharedSecret = null;
 			PrivateValue = privateValue;
 			// The public value is g raised to the private value mod p. Generator and Modulus must
 			// already be set, or this fails on null.
@@ -83,6 +84,7 @@ namespace App.Cryptography {
 		public virtual void SetPeerPublicValue(byte[] value)
 		{
 			BigNumber peerValue = new BigNumber(1, value);
+			SharedSecret = null;
 			// Where the peer value lands depends on the subclass: the forward form keeps it in
 			// SecondValue, the reverse form in FirstValue.
 			AssignSecondValue(peerValue);
