@@ -1441,14 +1441,16 @@ namespace App.Cryptography
       foreach (System.Windows.Forms.ListViewItem item in listView.Items)
       {
         KeyItem cur=(KeyItem)item.Tag;
-        // Entries are matched by name, not thumbprint. If several certificates share a name, each
-        // match gets selected, and currentCert ends up as the last one.
-        if (StringUtil.StringEquals(aCert.getName(), cur.getName()))
+        // Entries are matched by name and thumbprint, so certificates sharing a name are told
+        // apart, and the first match is kept.
+        if (StringUtil.StringEquals(aCert.getName(), cur.getName())
+          && StringUtil.StringEquals(aCert.getThumbprintMD5(), cur.getThumbprintMD5()))
         {
           item.Selected=true;
           item.Focused=true;
           currentCert=cur;
           ClearButton.Enabled=OkButton.Enabled = true;
+          break;
         }
       }
     }
