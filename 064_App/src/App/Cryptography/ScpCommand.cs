@@ -614,6 +614,13 @@ internal sealed class ScpCommand : TransferSession {
       }
     }
   
+    if (sendQueue.m() == 0) {
+      mu();
+      while (!mK()) {
+        Connection.qD();
+      }
+    }
+
     while (sendQueue.m() != 0 && !Connection.GetLocalIdentification()) {
       // Label - the local path of the file, empty when uploading from a stream
       // Description - the remote file name
@@ -642,7 +649,7 @@ internal sealed class ScpCommand : TransferSession {
               modes = new string[] {directoryMode};
               Connection.OnStartTransfer(Tag, 0, entry.Label, "", entry.Description, modes);
   
-              header = "D" + modes[0] + " 0 " + QuoteIfNeeded(entry.EncodingName) + RuntimeConstants.LineFeed;
+              header = "D" + modes[0] + " 0 " + entry.EncodingName + RuntimeConstants.LineFeed;
               I(ByteBufferHelper.EQ(header));
             } else {  // end of dir event
               header = "E" + RuntimeConstants.LineFeed;
@@ -663,7 +670,7 @@ internal sealed class ScpCommand : TransferSession {
               if (!ByteBufferHelper.EW(timeReply)) throw new SshException(1103, "SCP protocol error. " + timeReply + ".");
             }
   
-            string fileHeader = "C" + modes[0] + " " + entry.MaxBytes + " " + QuoteIfNeeded(entry.Description) + RuntimeConstants.LineFeed;
+            string fileHeader = "C" + modes[0] + " " + entry.MaxBytes + " " + entry.Description + RuntimeConstants.LineFeed;
             I(ByteBufferHelper.EQ(fileHeader));
             string fileReply = ReadResponse(false);
             if (!ByteBufferHelper.EW(fileReply)) {
@@ -700,7 +707,9 @@ internal sealed class ScpCommand : TransferSession {
             int read = 0;
             try {
               read = entry.Owner.h(buffer, 0, buffer.Length);
-            } catch (Exception) {}
+            } catch (Exception ex) {
+              throw new SshException(ex);
+            }
 
             if (read >= 0) {
               // An empty read still passes through this path, so an entry with zero length can
