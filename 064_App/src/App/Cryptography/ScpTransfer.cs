@@ -438,7 +438,7 @@ internal sealed class ScpTransfer : SshConnection
             RaiseStartTransfer(0, localPath, "", remoteItemPath, permissions);
             // D line opens a remote directory with the configured directory mode and a zero size;
             // the matching E line closes it after the recursive call.
-            parts = new string[] {"D", permissions[0], " 0 ", QuoteIfNeeded(name), "\n"};
+            parts = new string[] {"D", permissions[0], " 0 ", name, "\n"};
             string line = String.Concat(parts);
             SendChannelBuffer(channel, ByteBufferHelper.EQ(line));
             this.UploadDirectory(pattern, localPath, remoteItemPath);
@@ -527,7 +527,7 @@ internal sealed class ScpTransfer : SshConnection
     string fileLine;
     // C line: mode, byte length, then the name, for example "C0600 1234 a.txt" followed by a line
     // feed.
-    object[] fileParts = new object[] {"C", permissions[0], " ", length, " ", QuoteIfNeeded(remoteName), "\n"};
+    object[] fileParts = new object[] {"C", permissions[0], " ", length, " ", remoteName, "\n"};
     fileLine = String.Concat(fileParts);
     SendChannelBuffer(channel, ByteBufferHelper.EQ(fileLine));
 
@@ -910,8 +910,8 @@ internal sealed class ScpTransfer : SshConnection
             RaiseEndTransfer(1, currentLocalPath, currentRemoteFile, currentRemotePath);
           }
           catch (SshException e) {
-            // The failure is kept in zq so the file times are still updated; only code 201 is
-            // rethrown below.
+            // The failure is kept in zq so the file times are still updated; only code 201, or any
+            // failure of a single-file download, is rethrown below.
             zq = e;
           } finally {
             receivingFile = false;
@@ -933,7 +933,7 @@ internal sealed class ScpTransfer : SshConnection
           // Times are applied after the stream closes, since closing could otherwise change the
           // modification time again.
           this.UpdateFileTimes(currentLocalPath, false);
-          if (zq != null && zq.c() == 201) {
+          if (zq != null && (zq.c() == 201 || !multiple)) {
             throw zq;
           }
         }
