@@ -566,7 +566,8 @@ namespace App.Cryptography {
                 SetHandleAttributes(handleId, name, attributes[index], status);
                 names[index] = name[0];
                 longNames[index] = namePrefix;
-                if ((status[0] == 1)) {
+                if (((status[0] == 1) 
+                            || (status[0] == 9))) {
                     count = index;
                     break;
                 }
@@ -871,10 +872,10 @@ namespace App.Cryptography {
                                     / blockSize))));
                     for (int index = 0; (index < blockCount); index++) {
                         if ((index == (blockCount - 1))) {
-                            hash.H(FileHelpers.ComputeHash(filePath, (startOffset + (index * blockSize)), (length - (index * blockSize)), algorithm));
+                            hash.H(FileHelpers.ComputeHash(filePath, (startOffset + (((long)index) * blockSize)), (length - (((long)index) * blockSize)), algorithm));
                         }
                         else {
-                            hash.H(FileHelpers.ComputeHash(filePath, (startOffset + (index * blockSize)), blockSize, algorithm));
+                            hash.H(FileHelpers.ComputeHash(filePath, (startOffset + (((long)index) * blockSize)), blockSize, algorithm));
                         }
 
                     }
@@ -1417,6 +1418,8 @@ namespace App.Cryptography {
                     catch (System.IO.IOException ex) {
                         message = ("Can't read from file \"" + (handle.GetFullPath() + ("\": " + SshException.Q(ex))));
                         q(305, message);
+                        status[0] = 4;
+                        SetLastPath(message);
                     }
 
                 }
@@ -1479,15 +1482,15 @@ namespace App.Cryptography {
             string localPath;
             string localNewPath;
             LocalFileInfo file;
+            ForwardRenameRequest(GetConnectionId(), GetUserName(), path, newPath, flags, true, status);
+            if ((status[0] != 0)) {
+                return;
+            }
+
             if (this.GetKeepAliveCountMax()) {
                 try {
                     localPath = ResolveFullPath(path);
                     localNewPath = ResolveFullPath(newPath);
-                    ForwardRenameRequest(GetConnectionId(), GetUserName(), localPath, localNewPath, flags, true, status);
-                    if ((status[0] != 0)) {
-                        return;
-                    }
-
                     file = new LocalFileInfo(localPath);
                     if ((file.y(new LocalFileInfo(localNewPath)) == false)) {
                         status[0] = 4;
