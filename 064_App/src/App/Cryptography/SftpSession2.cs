@@ -1759,8 +1759,9 @@ namespace App.Cryptography
                   target.Write(data);
                 }
               }
-              catch (IOException)
+              catch (IOException ex)
               {
+                throw new SshException(ex);
               }
             }
             int percent = operation.LastActivityTicks == 0L ? -1 : (int)((double)operation.RetryCount / (double)operation.LastActivityTicks * 100d);
@@ -1976,8 +1977,9 @@ namespace App.Cryptography
                   operation.WriteCount = operation.GetIdCount() == 0 ? 7 : 6;
                 }
               }
-              catch (IOException)
+              catch (IOException ex)
               {
+                throw new SshException(ex);
               }
             }
             if (operation.WriteCount == 5) operation.WriteCount = 6;
@@ -2236,6 +2238,7 @@ namespace App.Cryptography
       string handle = packet.ReadString();
       long offset = packet.ReadInt64();
       int length = packet.ReadInt32();
+      if (length < 0 || length > MaxPacketLength) length = MaxPacketLength;
       int[] status = new int[1];
       byte[] buffer = new byte[length];
       int read = fileHandler == null ? 0 : fileHandler.OnReadFile(handle, offset, length, buffer, status);
