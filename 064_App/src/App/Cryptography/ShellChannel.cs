@@ -271,10 +271,14 @@ namespace App.Cryptography
           {
             case 0:
               {
-                // An empty command leaves the state at 0 and, without cancellation, the loop
-                // repeats this case with no exit.
+                // An empty command leaves the state at 0 under cancellation; without cancellation
+                // the run ends with nothing sent.
                 if (ByteBufferHelper.IsNullOrEmpty(this.GetCommandText()))
+                {
+                  if (!this.CancelRequested)
+                    this.StatusCode = 3;
                   break;
+                }
 
                 if (this.CancelRequested)
                   base.Tag = this.Connection.NextOperationId();
