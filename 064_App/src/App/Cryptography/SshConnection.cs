@@ -1683,6 +1683,10 @@ namespace App.Cryptography
 					LogInfo("The server host key is expired.(valid after: " + FormatUnixTime(validAfter) + "  valid before: " + FormatUnixTime(validBefore) + ").");
 					result["Result"] = "False";
 				}
+				else if (type != 2 || !HasCertPrincipal(principals, base.GetLocalIdentification())) {
+					LogInfo("The server host key certificate is not a host certificate for this host.");
+					result["Result"] = "False";
+				}
 				else {
 					int signedLength = reader.p();
 					reader.y();
@@ -1691,10 +1695,17 @@ namespace App.Cryptography
 					keyReader = new SftpPacket(signatureData);
 					string signatureType = keyReader.Q();
 					byte[] signatureValue = keyReader.W();
+					string signatureHash = "SHA1";
+					if (ByteBufferHelper.R(signatureType, "rsa-sha2-256")) {
+						signatureHash = "SHA256";
+					}
+					else if (ByteBufferHelper.R(signatureType, "rsa-sha2-512")) {
+						signatureHash = "SHA512";
+					}
 					if (!CryptoProvider.t(new System.Security.Cryptography.RSAParameters() {
 						Exponent = caExponent,
 						Modulus = caModulus
-					}, signatureValue, signedData, "SHA1")) {
+					}, signatureValue, signedData, signatureHash)) {
 						LogInfo("Failed to verify signed host key.");
 						result["Result"] = "False";
 					}
@@ -1710,6 +1721,16 @@ namespace App.Cryptography
 				result["Result"] = "False";
 			}
 			return result;
+		}
+
+		private bool HasCertPrincipal(byte[] principals, string host)
+		{
+			if (principals == null || principals.Length == 0) return true;
+			SftpPacket reader = new SftpPacket(principals);
+			while (reader.p() < principals.Length) {
+				if (ByteBufferHelper.R(reader.Q(), host)) return true;
+			}
+			return false;
 		}
 
 		private bool ProcessKeyExchangePacket(SftpPacket packet)
@@ -1884,7 +1905,7 @@ namespace App.Cryptography
 
 		protected internal override void OnChannelOpenRequest(string channelType, string channelId, byte[] data, bool[] accept)
 		{
-			if (authHost != null) {
+			if (clientHost != null) {
 				clientHost.FireSSHChannelOpenRequest(channelType, channelId, data, accept);
 			}
 		}
