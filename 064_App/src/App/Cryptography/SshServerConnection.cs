@@ -571,10 +571,10 @@ flags = value;
       if (!ByteBufferHelper.R(method, "none")) {
         string[] allowed = ByteBufferHelper.j(methods[0], ",");
         bool hasSignature = false;
-        // A method not in the allowed list gets a failure here and then another from the failure
-        // branch below, so two failures are sent for one request.
+        // A method not in the allowed list is left unaccepted, so the failure branch below sends
+        // the one failure reply for this request.
         if (!ByteBufferHelper.w(allowed, method)) {
-          SendAuthFailure(methods, false);
+          accepted[0] = false;
         }
         else if (ByteBufferHelper.R(method, "password")) {
           hasSignature = request.u();
@@ -619,8 +619,18 @@ flags = value;
               hasSignature = request.u();
               keyAlgorithm = request.Q();
               keyBlob = request.W();
+              if (SshSessionBase.IsX509Algorithm(keyAlgorithm)) {
+                keyText = ByteBufferHelper.Er(ByteBufferHelper.J(keyBlob, "CERTIFICATE", 4));
+              }
+              else {
+                keyText = ByteBufferHelper.Er(ByteBufferHelper.J(keyBlob, "SSH2 PUBLIC KEY", 4));
+              }
+              accepted[0] = false;
+              if (ByteBufferHelper.R(method, "publickey")) {
+                CheckAuthentication(user, service, method, keyText, accepted, partial, methods, keyAlgorithm);
+              }
             }
-            if (hasSignature) {
+            if (hasSignature && accepted[0]) {
               CertificateData key;
               if (SshSessionBase.IsX509Algorithm(keyAlgorithm)) {
                 key = new CertificateData(keyBlob);
@@ -669,6 +679,7 @@ flags = value;
               if (!accepted[0]) break;
               answerCount++;
             }
+            if (answerCount < promptIndex) accepted[0] = false;
             if (accepted[0]) {
               if (promptIndex >= GetEncryptionAlgorithms().m()) {
                 CheckAuthentication(user, service, "keyboard-interactive", "", accepted, partial, methods, "");
