@@ -61,7 +61,7 @@ namespace App.Cryptography {
 			string description;
 
 			if (value == '"') inQuotes = !inQuotes;
-			if (inQuotes) return false;
+			if (inQuotes && value != 0x07) return false;
 
 			// Window title sequences run until BEL (0x07), so letters in the title must not end
 			// them.
