@@ -142,9 +142,10 @@ namespace App.Cryptography
 		internal int SetLimit(int value)
 		{
 			size = value;
-			// Only the bound used by Enqueue and IsFull changes; the backing array keeps its
-			// original 128 slots. Shrinking below the current count makes IsFull false while
-			// Enqueue still refuses, and raising it past 128 lets Enqueue index beyond the array.
+			if (value > items.Length)
+				Array.Resize(ref items, value);
+			// The backing array grows when the bound exceeds it and never shrinks. Shrinking below
+			// the current count makes IsFull false while Enqueue still refuses.
 			return 0;
 		}
 
