@@ -188,16 +188,18 @@ namespace AddToFarm
             FSPassword = EncryptUtility.Decrypt(fileenc, SIL_REGVAL_DB_MYSQL_PW_ENC_KEY);
 
             // Azure File System
-            AzureBlobSettings.Account = INIUtility.ReadINIFileEntry("AZUREBLOBSTORAGE", "StorageAccount", ConfigFilePath);
-            AzureBlobSettings.Container = INIUtility.ReadINIFileEntry("AZUREBLOBSTORAGE", "Container", ConfigFilePath);
+            string account = INIUtility.ReadINIFileEntry("AZUREBLOBSTORAGE", "StorageAccount", ConfigFilePath);
+            string container = INIUtility.ReadINIFileEntry("AZUREBLOBSTORAGE", "Container", ConfigFilePath);
             string key = INIUtility.ReadINIFileEntry("AZUREBLOBSTORAGE", "Key", ConfigFilePath);
             // Blob storage is enabled only when account, container and key are all non-blank;
             // otherwise IsEnabled keeps the value from the current configuration.
-            if (!string.IsNullOrWhiteSpace(AzureBlobSettings.Account)
-                && !string.IsNullOrWhiteSpace(AzureBlobSettings.Container)
+            if (!string.IsNullOrWhiteSpace(account)
+                && !string.IsNullOrWhiteSpace(container)
                 && !string.IsNullOrWhiteSpace(key))
             {
                 AzureBlobSettings.IsEnabled = true;
+                AzureBlobSettings.Account = account;
+                AzureBlobSettings.Container = container;
                 AzureBlobSettings.Key = EncryptUtility.Decrypt(key, SIL_REGVAL_DB_MYSQL_PW_ENC_KEY);
             }
         }
