@@ -540,16 +540,18 @@ namespace AddToFarm
 			// Process files
 			foreach (FileInfo fi in src.GetFiles())
 			{
+				bool existed = File.Exists(Path.Combine(dest.FullName, fi.Name));
 				try
 				{
 					// CopyTo without overwrite throws IOException when the target exists, so files
-					// already on the share are kept and skipped. Other exceptions pass up and
-					// abort the copy step.
+					// already on the share are kept and skipped. Other exceptions, and an I/O error
+					// on a file not there before, pass up and abort the copy step.
 					fi.CopyTo(Path.Combine(dest.FullName, fi.Name));
 					if (OnFileCopy != null) OnFileCopy();
 				}
 				catch (IOException)
 				{
+					if (!existed) throw;
 					LogUtility.Log(LogLev.Normal, "Will not overwrite file {0}", Path.Combine(dest.FullName, fi.Name));
 				}
 			}
