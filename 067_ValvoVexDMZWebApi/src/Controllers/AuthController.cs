@@ -95,9 +95,20 @@ namespace ValvoVex.DMZ.WebApi.Controllers
         [ResponseType(typeof(PagedModel<PublicIdPInformationModel>))]
         public IHttpActionResult IdentityProvidersList([FromUri] IdentityProvidersListRequest request)
         {
+            // No query values leave the request null, so the defaults apply, as for a request
+            // with none of them given.
+            if (request is null)
+            {
+                request = new IdentityProvidersListRequest();
+            }
+
             // An OrgId of -1 means the caller's own organization, e.g. -1 with OrgID "7" becomes
-            // 7. Any other value, including 0, is passed through unchanged. int.Parse throws if
-            // OrgID is not an integer.
+            // 7. Any other value, including 0, is passed through unchanged. An OrgID that is not
+            // an integer is a bad request.
+            if (request.OrgId == -1 && !int.TryParse(_globals.OrgID, out _))
+            {
+                return BadRequest();
+            }
             request.OrgId = request.OrgId == -1 ? int.Parse(_globals.OrgID) : request.OrgId; // If -1 then use user's org
             var result = _getIdentityProvidersHandler.Handle(request);
             // This endpoint allows anonymous callers, so each IdPInformationDto is mapped to
