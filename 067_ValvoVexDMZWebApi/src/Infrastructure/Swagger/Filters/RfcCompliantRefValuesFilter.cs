@@ -22,14 +22,37 @@ namespace ValvoVex.DMZ.WebApi.Infrastructure.Swagger.Filters
             foreach (var newDefinition in newDefinitions)
             {
                 schemaRegistry.Definitions.Add(newDefinition);
+                FormatRefs(newDefinition.Value);
             }
 
-            // Response refs are rewritten to the new keys so they still resolve.
+            if (operation.parameters != null)
+            {
+                foreach (var parameter in operation.parameters)
+                {
+                    FormatRefs(parameter.schema);
+                }
+            }
+
+            // Definition, parameter and response refs are rewritten to the new keys so they still resolve.
             foreach (var response in operation.responses)
             {
-                if (response.Value.schema?.@ref != null)
+                FormatRefs(response.Value.schema);
+            }
+        }
+
+        private void FormatRefs(Schema schema)
+        {
+            if (schema == null) return;
+            if (schema.@ref != null)
+            {
+                schema.@ref = ApplyRFC3986Format(schema.@ref);
+            }
+            FormatRefs(schema.items);
+            if (schema.properties != null)
+            {
+                foreach (var property in schema.properties.Values)
                 {
-                    response.Value.schema.@ref = ApplyRFC3986Format(response.Value.schema.@ref);
+                    FormatRefs(property);
                 }
             }
         }
