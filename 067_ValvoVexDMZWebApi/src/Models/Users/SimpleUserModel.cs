@@ -63,7 +63,7 @@ namespace ValvoVex.DMZ.WebApi.Models.Users
 
         public System.Uri GetUrl(Infrastructure.LinkBuilder.IApiLinkBuilder linkBuilder, IResourceModel model)
         {
-            UserDetailsModel detailModel = (UserDetailsModel)model;
+            SimpleUserModel detailModel = (SimpleUserModel)model;
             Application.Contracts.Users.UserRequest input = new Application.Contracts.Users.UserRequest
             {
                 Id = detailModel.ID
