@@ -53,7 +53,7 @@ namespace ValvoVex.DMZ.WebApi.Models.Users
 
         public System.Uri GetUrl(Infrastructure.LinkBuilder.IApiLinkBuilder linkBuilder, IResourceModel model)
         {
-            UserDetailsModel user = (UserDetailsModel)model;
+            SimpleUserModel user = (SimpleUserModel)model;
             return linkBuilder.GetLink<UsersController>(c =>
                 c.GetUser(new Application.Contracts.Users.UserRequest { Id = user.ID }));
         }
