@@ -80,6 +80,11 @@ namespace UpdateMITForGW
                 // Every flag consumes the following argument as its value and skips over it. Flags
                 // may come in any order, and a later repeat overwrites an earlier one.
                 string cmdl = CommandLineArgs[ix];
+                if (ix == loopTo)
+                {
+                    arg_err = true;
+                    break;
+                }
                 switch (cmdl)
                 {
                     case "-successfile":
@@ -220,6 +225,8 @@ namespace UpdateMITForGW
             if (!siGlobs.objWrap.DoUpdateQuery(sSQL))
             {
                 Msg = "Unable to remove hostpermits: " + Information.Err().Description;
+                retCode = 10;
+                return retCode;
             }
             else
             {
