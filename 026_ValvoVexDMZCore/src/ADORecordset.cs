@@ -529,7 +529,7 @@ namespace ValvoVex.DMZ.Core
         public bool MoveNextResultSet()
         {
             // This requires a reader; DR is null in table mode.
-            bool b = DR.NextResult();
+            bool b = !DR.IsClosed && DR.NextResult();
             m_RecordCount = 0;
             // The count is reset for the new result and stays valid only if that result turns out
             // empty.
