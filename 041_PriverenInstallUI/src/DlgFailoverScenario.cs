@@ -35,11 +35,13 @@ namespace Priveren.InstallUI {
             InitializeComponent();
             // Initialize built-in control properties:
             m_strExplanation = "";
+            m_strOption1Caption = "";
+            m_strOption2Caption = "";
         }
 
         /// <summary>
-        /// Always returns 0. Callers must set m_strOption1Caption and m_strOption2Caption first,
-        /// since their Length is read with no null check.
+        /// Always returns 0. m_strOption1Caption and m_strOption2Caption start empty, so an
+        /// unset caption keeps the designer text.
         /// </summary>
         public int InitDialogInstance() {
             int iRetCode = 0;

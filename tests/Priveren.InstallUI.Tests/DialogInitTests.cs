@@ -39,5 +39,15 @@ namespace Priveren.InstallUI.Tests
             }
         }
 
+        [Fact]
+        public void FailoverScenario_ExplanationOnly_KeepsDesignerCaptions()
+        {
+            using (var dlg = new DlgFailoverScenario())
+            {
+                dlg.m_strExplanation = "Choose the failover scenario.";
+                Assert.Equal(0, dlg.InitDialogInstance());
+                Assert.Equal("Failover Scenario 1", Field<RadioButton>(dlg, "radioButton_Option1").Text);
+            }
+        }
     }
 }
