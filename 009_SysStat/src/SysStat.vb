@@ -80,7 +80,7 @@ Public Class SysStat
     Private RunNumber As Long
 
     Private CurRunTime As DateTime
-    Private CurRunErrors As System.Text.StringBuilder
+    Private CurRunErrors As New System.Text.StringBuilder
 
     Private emailFrom As String
     Private emailTo As String
@@ -612,7 +612,7 @@ Public Class SysStat
         Dim result As String
         Dim query As String
 
-        query = "SELECT COUNT(*) AS TotalActiveSessions FROM activesessions WHERE LastTouch > TIMESTAMPADD(MINUTE,-5,CURDATE())"
+        query = "SELECT COUNT(*) AS TotalActiveSessions FROM activesessions WHERE LastTouch > TIMESTAMPADD(MINUTE,-5,NOW())"
         result = siGlobs.objWrap.GetValue(query, "TotalActiveSessions", False)
         If result = String.Empty Then
             Return "-1"
@@ -681,7 +681,7 @@ Public Class SysStat
                 ' The process is recognized by a loaded module, not by its name. Reading Modules
                 ' of another process can throw, and the catch below then moves on to the next
                 ' instance.
-                If ProcessContainsModule(proc, "SNIEncryption.dll") Then
+                If ProcessContainsModule(proc, "midmz.dll") Then
                     ' ... and if it contains the DMZ, it's our process.
                     siGlobs.objDebug.Log(LogLev.ProgramStatus, $"{NameOf(GetDMZProcessName)}: Found midmz.dll in process '{basename}{instancenumberstr}'")
                     Return basename & instancenumberstr
@@ -854,8 +854,12 @@ Public Class SysStat
             ' Used space is total minus free: 500 GB total with 120 GB free gives 380 GB.
             total = GetRootTotalBytes(rootpath)
             free = GetRootFreeBytes(rootpath)
+            If total = -1 OrElse free = -1 Then
+                Return -1
+            End If
             Return total - free
         End If
+        Return -1
     End Function
 
     'this will work even on 2000, unlike previously-tried methods.

@@ -10,6 +10,9 @@ Public Class SysStatTests
             conn.Open()
             Exec(conn, "INSERT INTO sysstats (StatTime,ResilNode) VALUES (TIMESTAMPADD(DAY,-40,NOW()),9009)")
             Dim lastId = CLng(Exec(conn, "SELECT MAX(ID) FROM sysstats"))
+            ' A session last touched half an hour ago is no longer active.
+            Exec(conn, "DELETE FROM activesessions WHERE SessionID='sysstat009'")
+            Exec(conn, "INSERT INTO activesessions (SessionID,InstID,Username,LastTouch) VALUES ('sysstat009',0,'sysstat009',TIMESTAMPADD(MINUTE,-30,NOW()))")
 
             Dim lockFile = Path.Combine(Path.GetTempPath(), "vvdmz-sysstat-" & Guid.NewGuid().ToString("N") & ".lock")
             ' The server's settings, with the folder sizes (files, MySQLDir, logs) counted on every pass.
@@ -47,6 +50,8 @@ Public Class SysStatTests
             Dim dataBytes = New DirectoryInfo(CStr(Exec(conn, "SELECT @@datadir"))).EnumerateFiles("*", SearchOption.AllDirectories).Sum(Function(f) f.Length)
             Assert.InRange(CLng(Exec(conn, "SELECT DBSpaceUsed FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")), dataBytes \ 2, dataBytes * 2)
             Assert.Equal(0L, CLng(Exec(conn, "SELECT COUNT(*) FROM sysstats WHERE ResilNode=9009")))
+            Assert.True(CLng(Exec(conn, "SELECT SessionsActive FROM sysstats WHERE ID > " & lastId & " ORDER BY ID LIMIT 1")) <= CLng(Exec(conn, "SELECT COUNT(*) FROM activesessions WHERE SessionID<>'sysstat009'")))
+            Exec(conn, "DELETE FROM activesessions WHERE SessionID='sysstat009'")
         End Using
     End Sub
 
