@@ -557,21 +557,21 @@ Module EmailNotify
 
             'Next convert the possibly virtual folderpath from the Log table into the barefoot hashed real folderpath
             MyCurrentFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(MyFolderPath, True, "")
+            ' A virtual path that no folder resolves to is stored in BadVirtualFolders for
+            ' the rest of the pass. Later rows then skip straight to the real path without
+            ' retrying it, and this row falls back to Folders.FolderPath.
+            If MyCurrentFolder Is Nothing Then
+                ' this folder path from Log's VirtualFolderPath isn't valid, so skip it for the rest of this run
+                BadVirtualFolders.Add(MyFolderPath)
+                MyFolderPath = CStr(FolderList.Fields("FolderPath").Value)
+                MyCurrentFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(MyFolderPath, True, "")
+            End If
             ' A path is resolved and registered once per user group. Its key is the Log's
             ' VirtualFolderPath when that is set and not already known to be unresolvable;
             ' otherwise it is Folders.FolderPath. Files are grouped under that key, so two virtual
             ' paths to one folder become two Folder elements.
             If Not FolderPathDict.ContainsKey(MyFolderPath) Then
                 If Not FoldersToFolderIDs.ContainsKey(MyFolderPath) Then
-                    ' A virtual path that no folder resolves to is stored in BadVirtualFolders for
-                    ' the rest of the pass. Later rows then skip straight to the real path without
-                    ' retrying it, and this row falls back to Folders.FolderPath.
-                    If MyCurrentFolder Is Nothing Then
-                        ' this folder path from Log's VirtualFolderPath isn't valid, so skip it for the rest of this run
-                        BadVirtualFolders.Add(MyFolderPath)
-                        MyFolderPath = CStr(FolderList.Fields("FolderPath").Value)
-                        MyCurrentFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(MyFolderPath, True, "")
-                    End If
 
                     ' The functional folder supplies the ID and reminder settings written to the
                     ' stamps; the resolved folder supplies the ID and hash shown in the email.
@@ -899,15 +899,15 @@ Module EmailNotify
             If MyFolderPath <> String.Empty Then
                 'Convert the folder path in the dictionary into its leaf IDs for building email send links
                 MyCurrentFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(MyFolderPath, True, "")
+                ' A permission path that does not resolve falls back to
+                ' Folders.FolderPath, as in the sender pass.
+                If MyCurrentFolder Is Nothing Then
+                    BadVirtualFolders.Add(MyFolderPath)
+                    MyFolderPath = CStr(FolderList.Fields("FolderPath").Value)
+                    MyCurrentFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(MyFolderPath, True, "")
+                End If
                 If Not FolderPathDict.ContainsKey(MyFolderPath) Then
                     If Not FoldersToFolderIDs.ContainsKey(MyFolderPath) Then
-                        ' A permission path that does not resolve falls back to
-                        ' Folders.FolderPath, as in the sender pass.
-                        If MyCurrentFolder Is Nothing Then
-                            BadVirtualFolders.Add(MyFolderPath)
-                            MyFolderPath = CStr(FolderList.Fields("FolderPath").Value)
-                            MyCurrentFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(MyFolderPath, True, "")
-                        End If
 
                         FoldersToFunctionalFolderIDs.Add(MyFolderPath, siGlobs.objEngine.folderEngine.FolderGetFunctional(MyCurrentFolder))
                         ' Check if we just got this path from the Log table
@@ -1191,8 +1191,6 @@ Module EmailNotify
 
             ' Track each failure to figure out the requested VirtualFolderPath
             If MyCurrentFolder Is Nothing Then
-                ' Unlike the other passes, this check runs on every row, not only on the first row
-                ' of a path.
                 BadVirtualFolders.Add(MyFolderPath)
                 MyFolderPath = CStr(FolderList.Fields("FolderPath").Value)
                 MyCurrentFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(MyFolderPath, True, "")
