@@ -135,6 +135,7 @@ Module ArchiveLog
             RS.MoveNext()
             i += 1
         Loop
+        RS.CleanUp()
         RS = Nothing
         Return SuccessCount
     End Function
@@ -170,30 +171,35 @@ Module ArchiveLog
             'Pull out individual elements
             bArchiveCurLog = True '2008-12-02 Since we process instnum by instnum.
             InstID = RS("InstID").Value
-            ' Empty and 0 are skipped because ListInstitutions already handled those records under
-            ' Inst 0.
-            If InstID = "" Or InstID = "0" Then 'Do nothing for these, as the logs are already in the current org.
+            ' Empty, 0 and negative IDs are skipped because ListInstitutions already handled those
+            ' records under Inst 0.
+            If InstID = "" OrElse InstID = "0" OrElse InstID.StartsWith("-") Then 'Do nothing for these, as the logs are already in the current org.
             Else
                 Dim tmp As String = "Logrec of institution " & InstID
                 siGlobs.objDebug.Log(60, ModFunc & tmp)
                 If (Not siGlobs.objWrap.Exists("SELECT ID FROM Institutions WHERE ID='" & InstID & "';", False)) Then
-                    ShowMsg("Organization #" & InstID & " does not exist - proceeding with archive and deletion of old logs")
+                    If LogFolderID = "" Then
+                        ShowMsg("Institution 0 has no /Archive/Log folder. Skipping logs of Organization #" & InstID)
+                    Else
+                        ShowMsg("Organization #" & InstID & " does not exist - proceeding with archive and deletion of old logs")
 
-                    Dim CountSQL As String = "SELECT Count(*) as Tally FROM " & LogTableName & " WHERE InstID='" & InstID & "';"
-                    Dim NumDoomed As String = DBWrapLog.GetValue(CountSQL, "", False)
-                    If NumDoomed = "*ERROR*" Then
-                        '*ERROR* could imply we have an issue with our tables.
-                        RS.CleanUp()
-                        Return 20
+                        Dim CountSQL As String = "SELECT Count(*) as Tally FROM " & LogTableName & " WHERE InstID='" & InstID & "';"
+                        Dim NumDoomed As String = DBWrapLog.GetValue(CountSQL, "", False)
+                        If NumDoomed = "*ERROR*" Then
+                            '*ERROR* could imply we have an issue with our tables.
+                            RS.CleanUp()
+                            Return 20
+                        End If
+                        ShowMsg(NumDoomed & " log records to be archived to Inst 0")
+                        WhereSQL = "FROM " & LogTableName & " WHERE InstID = '" & InstID & "';"
+                        ArchiveLogsForASingleOrg(False, CLng(NumDoomed), "Deleted Org #" & InstID, ModFunc, InstID, WhereSQL, "TODAY", LogFolderID, SuccessCount)
                     End If
-                    ShowMsg(NumDoomed & " log records to be archived to Inst 0")
-                    WhereSQL = "FROM " & LogTableName & " WHERE InstID = '" & InstID & "';"
-                    ArchiveLogsForASingleOrg(False, CLng(NumDoomed), "Deleted Org #" & InstID, ModFunc, InstID, WhereSQL, "TODAY", LogFolderID, SuccessCount)
                 End If
             End If
             RS.MoveNext()
             CntLogInst = CntLogInst + 1
         Loop
+        RS.CleanUp()
         RS = Nothing
         Return SuccessCount
     End Function
@@ -228,18 +234,19 @@ Module ArchiveLog
                 siGlobs.objUser.ActAsAutomation(0)
             End If
 
-            ' Each pass re-runs the same WHERE clause with only a LIMIT and no offset, so it
-            ' relies on the previous pass's DELETE having removed the rows it just archived.
+            ' Each pass re-runs the same WHERE clause with ORDER BY ID and a LIMIT but no offset,
+            ' so it relies on the previous pass's DELETE having removed the rows it just archived.
             ' Example: 25000 records with a batch size of 10000 give three chunks of 10000, 10000
             ' and 5000.
             For Dosed = 0 To NumDoomed - 1 Step DoomBreak
                 Chunk += 1
-                ' The last chunk takes only the remainder. The LIMIT is added by replacing every
-                ' ';' in WhereSQL, so WhereSQL must end in one ';' and contain no other.
+                ' The last chunk takes only the remainder. The ORDER BY and LIMIT are added by
+                ' replacing every ';' in WhereSQL, so WhereSQL must end in one ';' and contain no
+                ' other.
                 Splosh = CLng(siGlobs.objUtility.LesserOf(NumDoomed - Dosed, DoomBreak))
 
                 'Get array from :log: of archive and delete qty LIMIT DoomBreak.SQL
-                SQL = Replace("SELECT * " & WhereSQL, ";", " LIMIT " & CStr(Splosh) & ";")
+                SQL = Replace("SELECT * " & WhereSQL, ";", " ORDER BY ID LIMIT " & CStr(Splosh) & ";")
 
                 If bArchiveCurLog Then
                     'Get XML from SQL
@@ -279,9 +286,10 @@ Module ArchiveLog
                 Else
                     MyMsg = "Failed to delete " & CStr(Splosh) & " log records from Organization '" & InstName & "'"
                     ShowMsg(MyMsg, LogLev.Errors)
-                    ' A failed delete only worsens FuncError; the loop still goes on to the next
-                    ' batch.
+                    ' A failed delete worsens FuncError. When archiving it also stops this
+                    ' organization; otherwise the loop goes on to the next batch.
                     FuncError = siGlobs.objUtility.WorseOf(FuncError, 20)
+                    If bArchiveCurLog Then Return FuncError
                 End If
 
                 ' Pauses after every batch, including the last; the pause comes from
@@ -363,6 +371,7 @@ Module ArchiveLog
 
         'usage is ArchiveLog [-remoteserver server -remoteengine engine -remotedb db -remoteuser user -remotepw pw]
         For idx = 1 To cmdLineArr.Length - 1
+            If idx = cmdLineArr.Length - 1 Then CommandLineError()
             If cmdLineArr(idx) = "-remoteserver" Then
                 idx = idx + 1
                 ExplicitRemoteServer = cmdLineArr(idx)

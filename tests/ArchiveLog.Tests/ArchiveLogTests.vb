@@ -28,10 +28,14 @@ Public Class ArchiveLogTests
     Public Sub ArchiveLog_DeletesLogRowsOlderThanTheHistoryTime()
         Using local = Open("vvdmz")
             PrepareOrg(local, local, 0)
+            ' A negative organization ID falls under organization 0, which keeps its log.
+            Exec(local, "INSERT INTO log (LogTime,Action,InstID,Username) VALUES (TIMESTAMPADD(DAY,-5,NOW()),'user_signon',-7017,'system')")
             Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-archivelog")
             Dim output = TestProgram.RunInFreshFolder(workDir, "ArchiveLog.exe")
             Assert.True(File.Exists(Path.Combine(workDir, "ArchiveLog.ok")), output)
             Assert.Equal("new", CStr(Exec(local, "SELECT GROUP_CONCAT(Username) FROM log WHERE InstID=7017")))
+            Assert.Equal(1L, CLng(Exec(local, "SELECT COUNT(*) FROM log WHERE InstID=-7017")))
+            Exec(local, "DELETE FROM log WHERE InstID=-7017")
         End Using
     End Sub
 
