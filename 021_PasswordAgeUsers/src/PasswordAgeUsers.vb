@@ -120,9 +120,9 @@ Module PasswordAgeUsers
                     "PasswordChangeStamp) ,'%Y%m%d') = DATE_FORMAT(CURRENT_TIMESTAMP,'%Y%m%d') ) ) ;", MyInst)
 
                 ' We must test for WarnExpireTime Here
-                MyCode = ListUsers(UserSQL, InstText, NoteSig, TechName, TechPhone, TechEmail, InstName, AuthMethod, NoXPassword, UserList, InstFlags, InstEmail, InstStylesheet)
+                MyCode = siGlobs.objUtility.WorseOf(MyCode, CInt(ListUsers(UserSQL, InstText, NoteSig, TechName, TechPhone, TechEmail, InstName, AuthMethod, NoXPassword, UserList, InstFlags, InstEmail, InstStylesheet)))
                 If (UserList <> "") Then
-                    MyCode = ListAdmins(InstText, MyInst, InstName, NoteSig, TechName, TechPhone, TechEmail, UserList, InstEmail, InstFlags, InstStylesheet)
+                    MyCode = siGlobs.objUtility.WorseOf(MyCode, CInt(ListAdmins(InstText, MyInst, InstName, NoteSig, TechName, TechPhone, TechEmail, UserList, InstEmail, InstFlags, InstStylesheet)))
                 End If
             End If
 
