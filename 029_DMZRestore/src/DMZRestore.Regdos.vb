@@ -142,6 +142,7 @@ Partial Module DMZRestore
                     WriteDebug("MySQL command: " & .FileName & " " & .Arguments.Replace("--password=" & sDBPassword, "--password=(suppressed)"))
                 End With
                 p.Start()
+                Dim errTask As System.Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
                 WriteDebug("Writing database dump file to MySQL client process")
 
                 ' write lines to standard input
@@ -157,10 +158,11 @@ Partial Module DMZRestore
 
                 p.WaitForExit()
                 WriteDebug("MySQL command exited with code " & CStr(p.ExitCode))
-                ' Only exit codes above zero count as failure; stderr is read only in that case.
+                ' Only exit codes above zero count as failure; stderr, drained from the start, is shown
+                ' only in that case.
                 If (p.ExitCode > 0) Then
                     WriteError("MySQL returned non-zero error code " & p.ExitCode())
-                    WriteError("MySQL error output:" & Environment.NewLine & p.StandardError.ReadToEnd)
+                    WriteError("MySQL error output:" & Environment.NewLine & errTask.Result)
                     ErrorCode = 1
                     retval = False
                 End If
@@ -373,7 +375,7 @@ Partial Module DMZRestore
         ' their own message.
         Try
             For Each oRestoreSubDirInfo In oRestoreDirInfo.GetDirectories
-                RestoreAllInDir(New DirectoryInfo(oDMZTemplateDirInfo.FullName & "\" & oRestoreSubDirInfo.Name), oRestoreSubDirInfo)
+                RestoreAllInDir(oDMZTemplateDirInfo.CreateSubdirectory(oRestoreSubDirInfo.Name), oRestoreSubDirInfo)
             Next
         Catch x As Exception
             WriteError("Error restoring custom templates: " & x.Message)
