@@ -253,6 +253,11 @@ Module DMZRestore
             ' Native MySQL table files (users.MYD) mean the files are copied straight into the
             ' data directory. Any other content is taken to be an SQL dump. An empty Database
             ' directory turns the database restore off entirely.
+            If Not Directory.Exists(sTempDir & "\Database") Then
+                WriteError("Error extracting Transfer backup file: no Database directory was found in the archive")
+                ErrorCode = 1
+                Exit Do
+            End If
             If Directory.GetFiles(sTempDir & "\Database").Length > 0 Then
                 If File.Exists(sTempDir & "\Database\users.MYD") Then
                     bBackupDatabaseFiles = True
@@ -571,18 +576,19 @@ Module DMZRestore
                 End If
 
                 ' Move all of these files
-                For Each FileObj In dirFromFolder.GetFiles
+                For Each FileObj In If(dirFromFolder.Exists, dirFromFolder.GetFiles, New FileInfo() {})
                     Try
                         ' If MoveTo fails, a copy without overwrite plus a delete is tried. If
-                        ' that fails too, the file stays silently in the old directory.
+                        ' that fails too, the error is logged and the file stays in the old directory.
                         FileObj.MoveTo(dirToFolder.FullName & "\" & FileObj.Name)
                     Catch MoveException As System.Exception
                         WriteDebug("Cannot move " & FileObj.FullName & " to " & dirToFolder.FullName & " - trying COPY instead.")
                         Try
                             FileObj.CopyTo(dirToFolder.FullName & "\" & FileObj.Name)
                             FileObj.Delete()
-                        Catch
-
+                        Catch CopyException As System.Exception
+                            WriteError("Cannot move " & FileObj.FullName & " to " & dirToFolder.FullName & ": " & CopyException.Message)
+                            ErrorCode = 1
                         End Try
                     End Try
                 Next
@@ -677,7 +683,7 @@ Module DMZRestore
 
         ' NOW we need to drop the appropriate database
         Try
-            For Each strFilename In Directory.GetFiles(sTempDir & "\Database")
+            For Each strFilename In Directory.GetFiles(sDBDataLocation & sDBName)
                 FileObj = New FileInfo(strFilename)
                 ' Appending ".xxx" makes sure IndexOf finds a dot even for names without an
                 ' extension. The name up to the first dot, lower-cased, is compared with the
