@@ -286,11 +286,26 @@ Friend Module DMZBackup
                 WriteOutput("Zipping backup files to " & sZipFile)
 
                 ' The archiver runs from inside the temp folder with "*", so entries are stored as
-                ' Registry\..., Database\... and so on, with no temp-path prefix. Shell waits for
-                ' the archiver to finish before returning.
+                ' Registry\..., Database\... and so on, with no temp-path prefix. The archiver is
+                ' waited for and its exit code checked; the folder is left again even if it fails.
                 ChDir(sTempDir)
-                Shell(sZipCmd & """" & sZipFile & """ *", AppWinStyle.Hide, True)
-                ChDir(sCurDir)
+                Try
+                    Dim iExeEnd As Integer = sZipCmd.IndexOf("""", 1)
+                    Dim prcZip As New Process
+                    prcZip.StartInfo.FileName = sZipCmd.Substring(1, iExeEnd - 1)
+                    prcZip.StartInfo.Arguments = sZipCmd.Substring(iExeEnd + 1) & """" & sZipFile & """ *"
+                    prcZip.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    prcZip.StartInfo.UseShellExecute = False
+                    prcZip.Start()
+                    prcZip.WaitForExit()
+                    If prcZip.ExitCode <> 0 Then
+                        WriteError("Archiver returned non-zero error code " & prcZip.ExitCode.ToString)
+                        ErrorCode = 1
+                    End If
+                    prcZip.Close()
+                Finally
+                    ChDir(sCurDir)
+                End Try
             Catch ex As Exception
                 WriteError("Error creating backup archive: " & ex.Message)
                 ErrorCode = 1
@@ -819,7 +834,12 @@ Finish:
         For I As Integer = 0 To strSubKeys.GetUpperBound(0)
             If Not skipSubKeys.Contains(strSubKeys(I)) Then
                 ' Skipped subkeys are not entered, so everything below them is also left out.
-                ParseRegKey(RegEntry.OpenSubKey(strSubKeys(I)), fsReg)
+                Dim subKey As RegistryKey = RegEntry.OpenSubKey(strSubKeys(I))
+                Try
+                    ParseRegKey(subKey, fsReg)
+                Finally
+                    If subKey IsNot Nothing Then subKey.Close()
+                End Try
             Else
                 WriteDebug("Skipping " & RegEntry.Name & "\" & strSubKeys(I))
             End If
@@ -846,16 +866,6 @@ Finish:
     Public Function BackupDatabase() As Boolean
         Dim bStatus As Boolean = True
         Dim arTables As New List(Of String)()
-
-        Dim fsDBDump As TextWriter
-        Try
-            ' Create a database dumpfile for output
-            fsDBDump = File.CreateText(sTempDir & "\Database\ValvoVexDMZ_Database.sql")
-        Catch ex As Exception
-            WriteError("Error opening database backup file: " & ex.Message)
-            ErrorCode = 1
-            Return False
-        End Try
 
         Using odbc As DbConn = New DbConn(m_dbsettings)
             Dim rf As ValvoVex.DMZ.Core.Data.RecordSetFactory = New ValvoVex.DMZ.Core.Data.RecordSetFactory(odbc)
@@ -885,6 +895,18 @@ Finish:
             End Using
         End Using
 
+        ' The dump file is opened only once the table list is read, so a failed connection or
+        ' query leaves no open writer behind.
+        Dim fsDBDump As TextWriter
+        Try
+            ' Create a database dumpfile for output
+            fsDBDump = File.CreateText(sTempDir & "\Database\ValvoVexDMZ_Database.sql")
+        Catch ex As Exception
+            WriteError("Error opening database backup file: " & ex.Message)
+            ErrorCode = 1
+            Return False
+        End Try
+
 
         ' The password argument is added only when one is set.
         Dim cmd As String = "--user=" & QuoteArgument(sDBUsername)
@@ -912,6 +934,7 @@ Finish:
         WriteDebug("MySQLDump command: " & prcMySQLDump.StartInfo.FileName & " " & prcMySQLDump.StartInfo.Arguments.Replace("--password=" & QuoteArgument(sDBPassword), "--password=(suppressed)"))
 
         prcMySQLDump.Start()
+        Dim errTask As System.Threading.Tasks.Task(Of String) = prcMySQLDump.StandardError.ReadToEndAsync()
 
 
         ' New Char(65536) has 65537 elements, because VB sizes by upper bound. Only 65536 are read
@@ -938,7 +961,7 @@ Finish:
         Else
             ' MySQLDump returned an error
             WriteError("MySQLDump returned non-zero error code " & prcMySQLDump.ExitCode.ToString)
-            WriteError("MySQLDump error output:" & vbCrLf & prcMySQLDump.StandardError.ReadToEnd)
+            WriteError("MySQLDump error output:" & vbCrLf & errTask.Result)
             ErrorCode = 1
             bStatus = False
         End If
@@ -1368,9 +1391,11 @@ Finish:
         ' Temporary Solution - Decrypt/Encrypt Files
         Dim strOriginalServerXml As String = strMobileTomcatBackupDir & "\conf\server.xml"
         Dim strEncryptedServerXml As String = strMobileTomcatBackupDir & "\conf\encr_server.xml"
+        Dim fis As FileStream = Nothing
+        Dim fos As FileStream = Nothing
         Try
-            Dim fis As New FileStream(strOriginalServerXml, FileMode.Open, FileAccess.Read)
-            Dim fos As New FileStream(strEncryptedServerXml, FileMode.Create, FileAccess.Write)
+            fis = New FileStream(strOriginalServerXml, FileMode.Open, FileAccess.Read)
+            fos = New FileStream(strEncryptedServerXml, FileMode.Create, FileAccess.Write)
 
             ' File length does not exceed the value of a 32 bit Integer Type:
             Dim sha As Sha256ValvoVexCrypto = New Sha256ValvoVexCrypto("<crypto-license-key>")
@@ -1403,6 +1428,9 @@ Finish:
             WriteError("Error encrypting Mobile files: " & ex.Message)
             ErrorCode = 1
             Return False
+        Finally
+            If fis IsNot Nothing Then fis.Close()
+            If fos IsNot Nothing Then fos.Close()
         End Try
         Try
             ' Removes the plaintext server.xml only from the backup copy, after encr_server.xml is
