@@ -375,7 +375,8 @@ Module ArchiveMessages
                 End If
 
                 ' The audit entry is written whether or not the archive was recorded. ErrStatus is
-                ' 0 on success and 2040 on a failed insert.
+                ' 0 on success and 2040 when the archive was not recorded.
+                If Not deletesOk Then ErrStatus = 2040
                 siGlobs.objEngine.LogAuditLong(AuditLogActions.File.File_Add, InstID, "Automation", PackagesFolderID, FolderPackgesPath, NewGUID, zipPrefix, "", "", "SCRIPT", ErrStatus, "", "", "y", "", MyMsg, FileLength, "", "", 0, "", "", "", "")
 
             End If   ' If ArchiveMessages
@@ -433,6 +434,7 @@ Module ArchiveMessages
                             NumDeleted += 1
                         End If
                     Else
+                        ErrStatus = 2040
                         MyMsg = MyPre & String.Format("Error deleting message file {0}: {1}", docsPath, delRes.Error.Description)
                         SignalError(MyMsg)
                     End If
@@ -594,6 +596,7 @@ Module ArchiveMessages
                             NumDeleted += 1
                         End If
                     Else
+                        ErrStatus = 2040
                         MyMsg = MyPre & String.Format("Error deleting attachment file {0}: {1}", attPath, delRes.Error.Description)
                         SignalError(MyMsg)
                     End If
