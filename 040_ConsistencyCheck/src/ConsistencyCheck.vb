@@ -391,6 +391,7 @@ Module ConsistencyCheck
                                             NewError(MyErrorText, MyErrorSQL)
                                             Skip = True
                                         End If
+                                        errorcode = siGlobs.objUtility.WorseOf(errorcode, 20)
                                     End If
                                 End If
                             End If
@@ -448,7 +449,7 @@ Module ConsistencyCheck
                     If Skip Then
                         NewError(MyErrorText, "")
                     Else
-                        Dim NewPIR As String = CStr(IIf(CDbl(ParentParentInheritRights) = 0, ParentID, ParentParentInheritRights))
+                        Dim NewPIR As String = CStr(IIf(ParentParentInheritRights = "" OrElse CDbl(ParentParentInheritRights) = 0, ParentID, ParentParentInheritRights))
                         ' Dictionary.Add throws if the same folder ID is added twice. Each row
                         ' reaches at most one of the three Add calls.
                         ReplaceParentInheritRights.Add(ID, NewPIR)
@@ -531,7 +532,7 @@ Module ConsistencyCheck
             If InstInstID = "" Then
                 Dim MyErrorText As String
                 MyErrorText = $"{FUNCNAME}: {Realname} ({Username}) InstID ({InstID}) is invalid."
-                MyErrorSQL = "DELETE FROM Users WHERE Username='" & Username & "';"
+                MyErrorSQL = "DELETE FROM Users WHERE Username='" & Username.Replace("'", "''") & "';"
                 NewError(MyErrorText, MyErrorSQL)
                 errorcode = siGlobs.objUtility.WorseOf(errorcode, 20)
             End If
@@ -964,6 +965,7 @@ Module ConsistencyCheck
                         NewError(MyMsg, MyErrorSQL, MyErrorBAT)
                         FileDeleted = True
                     End If
+                    errorcode = siGlobs.objUtility.WorseOf(errorcode, 20)
                 End If
             End If
 
@@ -1084,6 +1086,7 @@ Module ConsistencyCheck
                     NewError(MyErrorText, MyErrorSQL)
                     Skip = True
                 End If
+                errorcode = siGlobs.objUtility.WorseOf(errorcode, 20)
             End If
 
             MyRecordset.MoveNext()
@@ -1774,7 +1777,7 @@ Module ConsistencyCheck
                 Continue For
             End If
 
-            If filesToIgnore.Contains(thumbnailFileFromDatabase.FileName) Then
+            If filesToIgnore.Contains(thumbnailFileInPath.FileName) Then
                 Continue For
             End If
 
