@@ -51,9 +51,7 @@ Partial Module CreateTables
 
     rs = Nothing
     strSQL = "SELECT ID FROM institutions ORDER BY ID ASC"
-    siGlobs.objWrap.DoReadQuery(strSQL, rs, True, True)
-
-    If Not rs Is Nothing Then
+    If siGlobs.objWrap.DoReadQuery(strSQL, rs, True, True) AndAlso Not rs Is Nothing Then
       Do While Not rs.EOF
         iInstID = rs("ID").Value
         ' FolderAddRoot takes no institution argument, so the session switches to this institution
@@ -123,8 +121,8 @@ Partial Module CreateTables
 
         If success Then
           'Move the Outbox and Upload Queue Folder Cols
-          success = success And siGlobs.objEngine.folderEngine.FolderFSCreateFolder(Integer.Parse(iInstID), Integer.Parse(lOutBaseFolderId))
-          success = success And siGlobs.objEngine.folderEngine.FolderFSCreateFolder(Integer.Parse(iInstID), Integer.Parse(lFuncBaseFolderId))
+          If lOutBaseFolderId <> String.Empty Then success = success And siGlobs.objEngine.folderEngine.FolderFSCreateFolder(Integer.Parse(iInstID), Integer.Parse(lOutBaseFolderId))
+          If lFuncBaseFolderId <> String.Empty Then success = success And siGlobs.objEngine.folderEngine.FolderFSCreateFolder(Integer.Parse(iInstID), Integer.Parse(lFuncBaseFolderId))
           If success = False Then
             rs.CleanUp()
             Convert_DistributionIsRoot = False
@@ -137,6 +135,10 @@ Partial Module CreateTables
         End If
         rs.MoveNext()
       Loop
+      rs.CleanUp()
+    Else
+      Convert_DistributionIsRoot = False
+      Exit Function
     End If
 
     ' This runs once for all institutions, after the loop, because the loop finds each base folder
@@ -236,9 +238,7 @@ Partial Module CreateTables
     strSQL = "SELECT authsources.ID,authsources.LDAPUsernameField,authsources.UserFullname,institutions.HomeNameConv FROM authsources " & _
              "LEFT JOIN institutions ON authsources.InstID=institutions.ID " & _
              "WHERE authsources.SourceType=" & CStr(2) & " AND authsources.LDAPAuthType=" & CStr(1)
-    siGlobs.objWrap.DoReadQuery(strSQL, rs, True, True)
-
-    If Not rs Is Nothing Then
+    If siGlobs.objWrap.DoReadQuery(strSQL, rs, True, True) AndAlso Not rs Is Nothing Then
 
       Do While Not rs.EOF
         ' HomeNameConv 1 puts the full-name field value in as plain text. Other values wrap the
@@ -250,11 +250,13 @@ Partial Module CreateTables
                  "' WHERE ID='" & rs("ID").Value & "'"
 
         If Not siGlobs.objWrap.DoUpdateQuery(strSQL, Nothing) Then
+          rs.CleanUp()
           Return False
         End If
 
         rs.MoveNext()
       Loop
+      rs.CleanUp()
 
     Else
       ' A failed read fails the script and leaves it unmarked.
@@ -460,7 +462,7 @@ Partial Module CreateTables
     ShowStatusMsg(sMsg)
 
     ' Set institution options appropriately according to their "open" setting (no more secret)
-    siGlobs.objWrap.DoReadQuery("SELECT ID,TemporaryUsers,TempUserOpts,TempUserDomainMaskRule,TempUserDomainMasks FROM institutions", rec, True, True)
+    If Not siGlobs.objWrap.DoReadQuery("SELECT ID,TemporaryUsers,TempUserOpts,TempUserDomainMaskRule,TempUserDomainMasks FROM institutions", rec, True, True) OrElse rec Is Nothing Then Return False
     ' {0} is the institution ID, {1} the send-password flag and {2} the separate-notification
     ' flag. Asking for a password is switched on for every institution.
     Dim updateSQL As String = "UPDATE institutions SET AllowSendToUnregRecip=TemporaryUsers," & _
@@ -489,11 +491,13 @@ Partial Module CreateTables
       End If
 
       If Not siGlobs.objWrap.DoUpdateQuery(String.Format(updateSQL, instID, sendPass, sepCredNotifs), Nothing) Then
+        rec.CleanUp()
         Return False
       End If
 
       rec.MoveNext()
     Loop
+    rec.CleanUp()
 
     ' Set user options now according to the formerly institution level "open" setting
     updateSQL = "UPDATE users SET AllowSendToUnregRecip=CanCreateTempUsers"
