@@ -60,6 +60,7 @@ Partial Module CreateTables
 
             myReader.MoveNext()
         End While
+        myReader.CleanUp()
 
         'Updating the scriptsrun key in the sil registry, it prevents the script from running next time on updating
         MarkScriptAsRun(scriptsrun, scriptkey)
@@ -180,6 +181,7 @@ Partial Module CreateTables
                     strSQL = String.Format("UPDATE users SET PassHistory={0} WHERE Username={1}", siGlobs.objWrap.QuoteForSQL(SILUtility.ListJoin(historyList, ",")), siGlobs.objWrap.QuoteForSQL(CStr(myReader("Username").Value)))
                     If Not siGlobs.objWrap.DoUpdateQuery(strSQL) Then
                         siGlobs.objDebug.Log(DebugLevels.DL_Errors, scriptkey & ": Error updating users table")
+                        myReader.CleanUp()
                         Return False
                     End If
                 End If
@@ -188,6 +190,7 @@ Partial Module CreateTables
 
             myReader.MoveNext()
         End While
+        myReader.CleanUp()
 
         'Updating the scriptsrun key in the sil registry, it prevents the script from running next time on updating
         MarkScriptAsRun(scriptsrun, scriptkey)
@@ -486,6 +489,7 @@ Partial Module CreateTables
                 siGlobs.objDebug.Log(DebugLevels.DL_Errors, scriptkey & ": Error adding password policy")
                 ' Policies inserted for earlier institutions stay in place. The key is not marked,
                 ' so a later run inserts another default policy for them.
+                myReader.CleanUp()
                 Return False
             End If
 
@@ -496,16 +500,19 @@ Partial Module CreateTables
                 strSQL2 = String.Format(strUpdateSql, instID, passwordPolicyID)
                 If Not siGlobs.objWrap.DoUpdateQuery(strSQL2) Then
                     siGlobs.objDebug.Log(DebugLevels.DL_Errors, scriptkey & ": Error updating default password policy")
+                    myReader.CleanUp()
                     Return False
                 End If
                 strSQL2 = String.Format(strUserUpdateSql, instID, passwordPolicyID)
                 If Not siGlobs.objWrap.DoUpdateQuery(strSQL2) Then
                     siGlobs.objDebug.Log(DebugLevels.DL_Errors, scriptkey & ": Error updating user password policy")
+                    myReader.CleanUp()
                     Return False
                 End If
             End If
             myReader.MoveNext()
         End While
+        myReader.CleanUp()
 
         MarkScriptAsRun(scriptsrun, scriptkey)
         Return True
