@@ -392,6 +392,9 @@ Partial Module CreateTables
             Return ReturnStat
         End If
         ReturnStat = CInt(SetDirectoryPermissions(AdminsGroup, ErrStr))
+        If siGlobs.objUtility.IsWorseThan(ReturnStat, 40) Then
+            Return ReturnStat
+        End If
         ReturnStat = CInt(SetDirectoryPermissions("SYSTEM", ErrStr))
         Return ReturnStat
     End Function
@@ -462,9 +465,17 @@ Partial Module CreateTables
                         End If
                         rsUsers.MoveNext()
                     Loop
+                    If siGlobs.objUtility.IsWorseThan(ReturnStat, 40) Then
+                        rsInst.CleanUp()
+                        Exit Do
+                    End If
+                    rsUsers.CleanUp()
                 End If
                 rsInst.MoveNext()
             Loop
+            If Not siGlobs.objUtility.IsWorseThan(ReturnStat, 40) Then
+                rsInst.CleanUp()
+            End If
         End If
 
         ShowStatusMsg(" ")
