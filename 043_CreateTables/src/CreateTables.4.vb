@@ -124,6 +124,7 @@ Partial Module CreateTables
                 errcode = 10
                 ErrStr = "I couldn't setup Automation Rights -- has the database been updated?"
             End Try
+            If SignalErrorIfBad(errcode, ErrStr) Then Return
 
             errcode = AddInst0(Inst0PW, ErrStr) : If SignalErrorIfBad(errcode, ErrStr) Then Return
 
@@ -417,7 +418,7 @@ Partial Module CreateTables
                 "WHERE Users.Username=NewFiles.Username GROUP BY NewFiles.Username"
             If Not siGlobs.objWrap.DoReadQuery(SQLStmt, RS, True, True) Then Return False
             Do Until RS.EOF
-                SQLStmt = "UPDATE NewFiles SET InstID='" & RS("InstID").Value & "' WHERE Username='" & RS("Username").Value & "'"
+                SQLStmt = "UPDATE NewFiles SET InstID='" & RS("InstID").Value & "' WHERE Username='" & EscapeSqlText(RS("Username").Value) & "'"
                 If Not siGlobs.objWrap.DoUpdateQuery(SQLStmt) Then
                     RS.CleanUp()
                     Return False
@@ -509,7 +510,7 @@ Partial Module CreateTables
                 If FolderTypeToFolderPreficies.ContainsKey(FolderType) Then
                     FolderPath = FolderTypeToFolderPreficies.Item(FolderType) & "/" & RS("Name").Value
 
-                    SQLStmt = "UPDATE Folders SET FolderPath='" & FolderPath & "' WHERE ID='" & RS("ID").Value & "'"
+                    SQLStmt = "UPDATE Folders SET FolderPath='" & EscapeSqlText(FolderPath) & "' WHERE ID='" & RS("ID").Value & "'"
                     If Not siGlobs.objWrap.DoUpdateQuery(SQLStmt) Then
                         RS.CleanUp()
                         Return False
@@ -538,7 +539,7 @@ Partial Module CreateTables
                 If ParentID = 0 Then 'only update if we reached a root level folder.  If not we encountered an error or this is an orphaned folder
                     'add prefix
                     FolderPath = FolderTypeToFolderPreficies.Item(RS("FolderType").Value) & "/" & FolderPath
-                    SQLStmt = "UPDATE Folders SET FolderPath='" & FolderPath & "' WHERE ID='" & RS("ID").Value & "'"
+                    SQLStmt = "UPDATE Folders SET FolderPath='" & EscapeSqlText(FolderPath) & "' WHERE ID='" & RS("ID").Value & "'"
                     If Not siGlobs.objWrap.DoUpdateQuery(SQLStmt) Then
                         RS.CleanUp()
                         Return False
