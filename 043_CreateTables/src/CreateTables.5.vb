@@ -58,6 +58,7 @@ Partial Module CreateTables
 
 					FileOwnersRS.MoveNext()
 				End While
+				FileOwnersRS.CleanUp()
 
 				'Grab info for all files that aren't viewed by all folder-mates
 				sql = "SELECT DISTINCT FileID FROM FolderFile"
@@ -94,6 +95,7 @@ Partial Module CreateTables
 
 					FileOwnersRS.MoveNext()
 				End While
+				FileOwnersRS.CleanUp()
 			End If
 
 			MarkScriptAsRun(scriptsrun, scriptname)
@@ -214,6 +216,7 @@ Partial Module CreateTables
 
 				FileNameRS.MoveNext()
 			End While
+			FileNameRS.CleanUp()
 
 			MarkScriptAsRun(scriptsrun, scriptname)
 		End If
@@ -306,6 +309,7 @@ Partial Module CreateTables
 
 				LogRS.MoveNext()
 			End While
+			LogRS.CleanUp()
 
 			MarkScriptAsRun(scriptsrun,scriptname)
 		End If
@@ -346,7 +350,7 @@ Partial Module CreateTables
 			While EmailNoteRS.EOF = False
 				'Change 0x00000001, reply to mail, 0x00000010, forward mail, to new equivalent value
 				If (CInt(EmailNoteRS("EmailNoteFlags").Value) And 1L) > 0 Then
-					updateclause = CInt(EmailNoteRS("EmailNoteFlags").Value) + 16.0
+					updateclause = CInt(EmailNoteRS("EmailNoteFlags").Value) Or 16
 
 					sql = "UPDATE Institutions SET EmailNoteFlags='" & updateclause & "' WHERE ID='" & EmailNoteRS("ID").Value & "'"
 					If siGlobs.objWrap.DoUpdateQuery(sql, Nothing) = False Then
@@ -357,6 +361,7 @@ Partial Module CreateTables
 
 				EmailNoteRS.MoveNext()
 			End While
+			EmailNoteRS.CleanUp()
 
 			MarkScriptAsRun(scriptsrun, scriptname)
 		End If
@@ -416,6 +421,7 @@ Partial Module CreateTables
 
 				FolderRS.MoveNext()
 			End While
+			FolderRS.CleanUp()
 
 			MarkScriptAsRun(scriptsrun, scriptname)
 		End If
@@ -466,6 +472,7 @@ Partial Module CreateTables
 
 				HFQuotaRS.MoveNext()
 			End While
+			HFQuotaRS.CleanUp()
 
 			MarkScriptAsRun(scriptsrun, scriptname)
 		End If
