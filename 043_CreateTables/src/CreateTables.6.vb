@@ -330,7 +330,9 @@ Partial Module CreateTables
         ' set it for all entities
         Dim sql As String = "SELECT Username, InstID, TempPassword FROM users WHERE TempPassword <> '';"
         Dim adoRS As ValvoVex.DMZ.Core.ADORecordset = Nothing
-        siGlobs.objWrap.DoReadQuery(sql, adoRS, True, True)
+        If siGlobs.objWrap.DoReadQuery(sql, adoRS, True, True) = False Then
+            Return False ' bail on error
+        End If
 
         Dim currStoredTempword As String
         Dim decryptedTempPassword As String
@@ -360,7 +362,10 @@ Partial Module CreateTables
 
             ' Single quotes in the username are doubled so the WHERE clause stays well-formed.
             sql = "UPDATE users SET TempPassword='" & encryptedTempPassword & "' WHERE username='" & username.Replace("'", "''") & "' AND InstID=" & instid & ";"
-            siGlobs.objWrap.DoUpdateQuery(sql, Nothing)
+            If siGlobs.objWrap.DoUpdateQuery(sql, Nothing) = False Then
+                adoRS.CleanUp()
+                Return False ' signal failure
+            End If
 
             ' Counts every row processed.
             NumUpdatedTempUsers += 1
