@@ -163,6 +163,8 @@ Partial Module CreateTables
             objRS.MoveNext()
         End While
 
+        objRS.CleanUp()
+
         ' mark the script as run
         MarkScriptAsRun(scriptsrun, ScriptName)
 
