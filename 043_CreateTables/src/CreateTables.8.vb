@@ -74,12 +74,13 @@ Partial Module CreateTables
 			If Not (objRS Is Nothing) Then
 				Do Until objRS.EOF
 					RecID = CStr(objRS("ID").Value)
+					SQLstring = String.Empty
 
 					Select Case ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Action").Value)
 
 						Case "user_add", "user_addaddr", "user_deladdr", "user_delete", "user_xattch", "user_xdetails", "user_xmultiso", _
 						  "folder_adduser", "folder_deluser"
-							SQLstring = "UPDATE Log SET TargetID='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value) & "',TargetName='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm2").Value) & "' WHERE ID='" & RecID & "';"
+							SQLstring = "UPDATE Log SET TargetID='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value)) & "',TargetName='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm2").Value)) & "' WHERE ID='" & RecID & "';"
 
 						' "...(user_emailnote, user_suspended)...new user's name, last day of grace period, username, e-mail address, institution, user (who did it)."
 						' "...(user_xssh)...user's name, typeof key or blank if only some previously defined keys were deleted, username, institution, user (who did it)."
@@ -89,35 +90,35 @@ Partial Module CreateTables
 							' does user exist already?
 							If hUsernameRealName.ContainsKey(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value)) Then
 								' use realname
-								SQLstring = "UPDATE Log SET TargetID='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value) & "',TargetName='" & _
-								  hUsernameRealName(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value)) & "' " & _
+								SQLstring = "UPDATE Log SET TargetID='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value)) & "',TargetName='" & _
+								  EscapeSqlText(hUsernameRealName(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value))) & "' " & _
 								  "WHERE ID='" & RecID & "'" & _
 								  ";"
 							Else
-								SQLstring = "UPDATE Log SET TargetID='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value) & "' WHERE ID='" & RecID & "';"
+								SQLstring = "UPDATE Log SET TargetID='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm1").Value)) & "' WHERE ID='" & RecID & "';"
 							End If
 
 						' "...(usrgrp_mbradd, usrgrp_mbrdel)...usergroup name, username of user added or deleted, usergroup owner's username, usergroup's owner's institution, user (who did it)."
 						Case "usrgrp_mbradd", "usrgrp_mbrdel"
 							' the uname who was added is at Parm3
-							SQLstring = "UPDATE Log SET TargetID='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm3").Value) & "',TargetName='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm4").Value) & "' WHERE ID='" & RecID & "';"
+							SQLstring = "UPDATE Log SET TargetID='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm3").Value)) & "',TargetName='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Parm4").Value)) & "' WHERE ID='" & RecID & "';"
 
 						' these Action types have the username at the Username column
 						Case "user_addldap", "user_addradius"
 							' does user exist already?
 							If hUsernameRealName.ContainsKey(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Username").Value)) Then
 								' use realname
-								SQLstring = "UPDATE Log SET TargetID='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Username").Value) & "',TargetName='" & _
-								  hUsernameRealName(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Username").Value)) & "' " & _
+								SQLstring = "UPDATE Log SET TargetID='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Username").Value)) & "',TargetName='" & _
+								  EscapeSqlText(hUsernameRealName(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Username").Value))) & "' " & _
 								  "WHERE ID='" & RecID & "'" & _
 								  ";"
 							Else
-								SQLstring = "UPDATE Log SET TargetID='" & ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Username").Value) & "' WHERE ID='" & RecID & "';"
+								SQLstring = "UPDATE Log SET TargetID='" & EscapeSqlText(ValvoVex.DMZ.ClassLib.SILDBWrap.MakeNonNull(objRS("Username").Value)) & "' WHERE ID='" & RecID & "';"
 							End If
 
 					End Select
 
-					If Not siGlobs.objWrap.DoUpdateQuery(SQLstring) Then
+					If SQLstring <> String.Empty AndAlso Not siGlobs.objWrap.DoUpdateQuery(SQLstring) Then
 						objRS.CleanUp()
 						Return False
 					End If
@@ -278,6 +279,7 @@ Partial Module CreateTables
 				Do Until objRS.EOF
 					FullName = FileUtility.ConcatDirs(SiteFilesDir, CStr(objRS("InstID").Value), CStr(objRS("ID").Value))
 					Try
+						If Not Directory.Exists(FullName) Then Throw New DirectoryNotFoundException(FullName)
 						FSCreate_dtm = Directory.GetCreationTime(FullName)
 						FSCreate_stamp = siGlobs.objWrap.FormatDate(FSCreate_dtm, False)
 
