@@ -74,6 +74,7 @@ Partial Module CreateTables
 
                     rstOne.MoveNext()
                 End While
+                rstOne.CleanUp()
             End If
             ' Done.  Flag script as complete.
             MarkScriptAsRun(scriptsrun, TheScriptName)
@@ -109,10 +110,14 @@ Partial Module CreateTables
             siGlobs.objWrap.DoReadQuery(sSql, rstOne, True, True)
             If Not rstOne Is Nothing Then
                 ' Cycle through each organization
-                While Not rstOne.EOF
-                    siGlobs.objEngine.orgEngine.InstAddDefaultReports(CStr(rstOne.Field("ID").Value))
-                    rstOne.MoveNext()
-                End While
+                Try
+                    While Not rstOne.EOF
+                        siGlobs.objEngine.orgEngine.InstAddDefaultReports(CStr(rstOne.Field("ID").Value))
+                        rstOne.MoveNext()
+                    End While
+                Finally
+                    rstOne.CleanUp()
+                End Try
             End If
             ' Done.  Flag script as complete.
             MarkScriptAsRun(scriptsrun, TheScriptName)
@@ -374,7 +379,7 @@ Partial Module CreateTables
             If sUserEmail = "" Then
                 sSql = "UPDATE users SET Email='',ReceivesNotification='0' WHERE Email='unknown@localhost' And Permission='" & CStr(40) & "';"
             Else
-                sSql = "UPDATE users SET Email='" & sUserEmail & "' WHERE Email='unknown@localhost' And Permission='" & CStr(40) & "';"
+                sSql = "UPDATE users SET Email='" & EscapeSqlText(sUserEmail) & "' WHERE Email='unknown@localhost' And Permission='" & CStr(40) & "';"
             End If
             If Not siGlobs.objWrap.DoUpdateQuery(sSql) Then
                 Return False 'Fail
@@ -555,6 +560,7 @@ Partial Module CreateTables
 
                     rstOne.MoveNext()
                 End While
+                rstOne.CleanUp()
             End If
 
             ' Done.  Flag script as complete.
@@ -605,6 +611,7 @@ Partial Module CreateTables
 
                     rstOne.MoveNext()
                 End While
+                rstOne.CleanUp()
             End If
 
             ' Since the homefolder owners are set by username, change them to
