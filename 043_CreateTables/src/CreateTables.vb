@@ -140,9 +140,11 @@ Partial Module CreateTables
 				'Determine the integer percent of progress
 				Dim percent As Integer
                 ' progressCurrent and progressTotal are Integers, but "/" divides as Double and
-                ' CInt rounds half to even, so 1 of 8 gives 12.5, which becomes 12. progressTotal
-                ' must be nonzero by this point, because this line sits outside the Try.
-                percent = CInt(progressCurrent / progressTotal * 100)
+                ' CInt rounds half to even, so 1 of 8 gives 12.5, which becomes 12. Until the
+                ' first database progress event sets progressTotal, the percent stays 0.
+                If progressTotal <> 0 Then
+                    percent = CInt(progressCurrent / progressTotal * 100)
+                End If
 
                 'Write the progress percentage to the progress file
                 Try
@@ -257,7 +259,7 @@ Partial Module CreateTables
 
 			appExitStatus = SILConst.EXIT_ERROR
 
-			siGlobs.objDebug.Log(appExitStatus, ModName & "** Error opening connection to database")
+			siGlobs.objDebug.Log(SILConst.LOGGING_FATALERR, ModName & "** Error opening connection to database")
 
 			InitializeGlobals = appExitStatus
 			Exit Function
