@@ -519,7 +519,9 @@ Module DeletePendingUsers
         Dim SQL = "SELECT COUNT(*) AS Tally FROM files WHERE UploadUsername='" & Username & "';"
         Dim Result As String = siGlobs.objWrap.GetValue(SQL, "")
         If Result = "*ERROR*" Then
-            Return 0
+            'An unknown count is treated as a remaining reference
+            ShowMsg($"{ModName}.{NameOf(CountFilesForUser)}: Error counting files for user {Username}", LogLev.ERR)
+            Return "1"
         End If
         Return Result
     End Function
@@ -528,7 +530,7 @@ Module DeletePendingUsers
         Dim Result As String = siGlobs.objWrap.GetValue(SQL, "")
 
         If Result = "*ERROR*" Then
-            Return 0
+            Return 1 'An unknown count is treated as a remaining reference
         End If
         Return Result
 
@@ -538,7 +540,7 @@ Module DeletePendingUsers
         Dim Result As String = siGlobs.objWrap.GetValue(SQL, "")
 
         If Result = "*ERROR*" Then
-            Return 0
+            Return 1 'An unknown count is treated as a remaining reference
         End If
         Return Result
 
@@ -547,7 +549,7 @@ Module DeletePendingUsers
         Dim SQL = "SELECT COUNT(*) AS Tally FROM log WHERE Username='" & Username & "';"
         Dim Result As String = siGlobs.objWrap.GetValue(SQL, "")
         If Result = "*ERROR*" Then
-            Return 0
+            Return 1 'An unknown count is treated as a remaining reference
         End If
         Return Result
     End Function
