@@ -450,9 +450,11 @@ Module SysCheck
                     sbWebErrs.Append("<weberror><transaction>" & machineURL & "</transaction><errmsg>" &
                                      SILUtility.XHTMLClean(strHumanPingError, True) & "</errmsg><sameerror>1</sameerror>" & "<timestamp>" & sThisTime & "</timestamp><timestamp2>" & sHumanPingSecond & "</timestamp2></weberror>")
                 Else
-                    sbWebErrs.Append("<weberror><transaction>" & machineURL & "</transaction><errmsg>" &
-                                    SILUtility.XHTMLClean(strHumanPingError, True) & "</errmsg><sameerror>0</sameerror>" &
-                                    "<timestamp>" & sThisTime & "</timestamp></weberror>")
+                    If strHumanPingError <> String.Empty Then
+                        sbWebErrs.Append("<weberror><transaction>" & machineURL & "</transaction><errmsg>" &
+                                        SILUtility.XHTMLClean(strHumanPingError, True) & "</errmsg><sameerror>0</sameerror>" &
+                                        "<timestamp>" & sThisTime & "</timestamp></weberror>")
+                    End If
                     sbWebErrs.Append("<weberror><transaction>" & machineURL & "</transaction><errmsg>" &
                                     SILUtility.XHTMLClean(MyMsg, True) & "</errmsg><sameerror>0</sameerror>" &
                                     "<timestamp>" & sHumanPingSecond & "</timestamp></weberror>")
@@ -470,9 +472,11 @@ Module SysCheck
                                      SILUtility.XHTMLClean(strISAPIError, True) & "</errmsg><sameerror>1</sameerror><timestamp>" &
                                      sISAPIFirst & "</timestamp><timestamp2>" & sISAPISecond & "</timestamp2></weberror>")
                 Else
-                    sbWebErrs.Append("<weberror><transaction>" & transferURL & "</transaction><errmsg>" &
-                                    SILUtility.XHTMLClean(strISAPIError, True) & "</errmsg><sameerror>0</sameerror><timestamp>" &
-                                    sISAPIFirst & "</timestamp></weberror>")
+                    If strISAPIError <> String.Empty Then
+                        sbWebErrs.Append("<weberror><transaction>" & transferURL & "</transaction><errmsg>" &
+                                        SILUtility.XHTMLClean(strISAPIError, True) & "</errmsg><sameerror>0</sameerror><timestamp>" &
+                                        sISAPIFirst & "</timestamp></weberror>")
+                    End If
                     sbWebErrs.Append("<weberror><transaction>" & transferURL & "</transaction><errmsg>" &
                                     SILUtility.XHTMLClean(MyMsg, True) & "</errmsg><sameerror>0</sameerror><timestamp>" &
                                     sISAPISecond & "</timestamp></weberror>")
