@@ -88,6 +88,7 @@ namespace Priveren.InstallUI
             this.textBox_Password.Location = new System.Drawing.Point(225, 375);
             this.textBox_Password.MaxLength = 512;
             this.textBox_Password.Name = "textBox_Password";
+            this.textBox_Password.PasswordChar = '*';
             this.textBox_Password.Size = new System.Drawing.Size(340, 21);
             this.textBox_Password.TabIndex = 5;
             // 
