@@ -51,6 +51,8 @@ namespace Priveren.InstallUI
 			this.m_strExplanation = "";
 			this.m_strOption1Description = "";
 			this.m_strOption2Description = "";
+			this.m_strOption1Caption = "";
+			this.m_strOption2Caption = "";
 		}
 
 		public int InitDialogInstance()
@@ -58,8 +60,8 @@ namespace Priveren.InstallUI
 			int result = 0;
 			base.InitTemplateDialogInstance();
 			this.label_Explanation.Text = this.m_strExplanation;
-			// Option captions are never null-checked here, so callers must set them before this
-			// call; an empty caption keeps the designer text.
+			// Option captions start empty in the constructor; an empty caption keeps the designer
+			// text.
 			if (this.m_strOption1Caption.Length > 0)
 			{
 				this.radioButton_Option1.Text = this.m_strOption1Caption;
