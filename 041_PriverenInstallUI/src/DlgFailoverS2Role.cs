@@ -26,9 +26,8 @@ namespace Priveren.InstallUI
 
         public string m_strExplanation;
         /// <summary>
-        /// Captions, unlike descriptions, are not defaulted in the constructor. All three must be
-        /// set before InitDialogInstance reads their Length. An empty caption keeps the designer
-        /// text.
+        /// Captions, like descriptions, start empty in the constructor. An empty caption keeps the
+        /// designer text.
         /// </summary>
         public string m_strOption1Caption;
         public string m_strOption1Description;
@@ -51,6 +50,9 @@ namespace Priveren.InstallUI
             m_strOption1Description = "";
             m_strOption2Description = "";
             m_strOption3Description = "";
+            m_strOption1Caption = "";
+            m_strOption2Caption = "";
+            m_strOption3Caption = "";
 
             m_bDisableOption1 = false;
             m_bDisableOption2 = false;
