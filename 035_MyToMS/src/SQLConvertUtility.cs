@@ -313,6 +313,7 @@ namespace MyToMS
         public void DoConversion()
         {
             OnStageChange(ConvertStage.Start);
+            bool servicesStopped = false;
 
             try
             {
@@ -398,6 +399,7 @@ namespace MyToMS
                     OnStageChange(ConvertStage.StopSvcs);
                     OnStatusChange("Stopping ValvoVex Transfer services");
                     DMZManagementUtility.StopDMZ(false);
+                    servicesStopped = true;
                     IncrementActionProgress();
                     IncrementConversionProgress();
                 }
@@ -609,8 +611,8 @@ namespace MyToMS
                                 if (myreader.GetInt32(0) != tableCounts[table.TableName])
                                 {
                                     OnStatusChange("ERROR: Row counts do not match in table " + table.TableName);
-                                    // Returning here skips the registry switch and the service
-                                    // restart, and ReallyDone stays false.
+                                    // Returning here skips the registry switch, and ReallyDone
+                                    // stays false; the finally below starts the services again.
                                     return;
                                 }
                             }
@@ -815,8 +817,8 @@ namespace MyToMS
                     }
                     else
                     {
-                        // Thrown to the outer catch, which reports it. The services are not
-                        // restarted on this path.
+                        // Thrown to the outer catch, which reports it. The finally below
+                        // starts the services again.
                         throw new Exception("Unable to connect to SQL Server database to record registry changes");
                     }
                 }
@@ -829,6 +831,7 @@ namespace MyToMS
                     m_actionprogress = new ProgressChangeEventArgs(1, 0);
                     OnStageChange(ConvertStage.StartSvcs);
                     OnStatusChange("Starting ValvoVex Transfer services");
+                    servicesStopped = false;
                     DMZManagementUtility.StartDMZ(false);
                     IncrementActionProgress();
                     IncrementConversionProgress();
@@ -847,6 +850,13 @@ namespace MyToMS
             {
                 OnStatusChange("Error during conversion: " + x.Message);
                 LogUtility.Log(LogLev.ERROR, x.StackTrace);
+            }
+            finally
+            {
+                // Services stopped above are started again when the conversion stops early or
+                // fails, so the server is not left down; the status keeps the error.
+                if (servicesStopped)
+                    DMZManagementUtility.StartDMZ(false);
             }
 
             // Runs on success, on every early return, and after errors, because the returns leave
