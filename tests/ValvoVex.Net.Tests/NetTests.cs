@@ -117,6 +117,7 @@ namespace ValvoVex.Net.Tests
         {
             var time = new DateTime(2024, 3, 5, 14, 7, 9, DateTimeKind.Local);
             var bsdText = "bsd fi message " + Guid.NewGuid();
+            var ietfText = "ietf fi message " + Guid.NewGuid();
             var culture = Thread.CurrentThread.CurrentCulture;
             Thread.CurrentThread.CurrentCulture = new CultureInfo("fi-FI");
             try
@@ -124,6 +125,9 @@ namespace ValvoVex.Net.Tests
                 var bsd = new BsdSyslogSender(Host, 5514, Facility.User, "ValvoVexTests");
                 bsd.SendMessage(Severity.Warning, time, bsdText);
                 bsd.Close();
+                var ietf = new UdpIetfSyslogSender(Host, 5514, Facility.User, "ValvoVexTests");
+                ietf.SendMessage(Severity.Notice, time, ietfText);
+                ietf.Close();
             }
             finally
             {
@@ -132,6 +136,7 @@ namespace ValvoVex.Net.Tests
 
             // The server writes the message's own time when it can read it.
             Assert.Contains("-03-05T14:07:09", LineWith(Path.Combine(Dir, "syslog.log"), bsdText));
+            Assert.Contains("-03-05T14:07:09", LineWith(Path.Combine(Dir, "syslog.log"), ietfText));
         }
 
         [Fact]

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net.Sockets;
 using System.Text;
+using System.Globalization;
 
 namespace ValvoVex.Net.Syslog
 {
@@ -64,8 +65,8 @@ namespace ValvoVex.Net.Syslog
 
         private string FormatTimestamp(DateTime Timestamp)
         {
-            string date = Timestamp.ToString("yyyy-MM-dd");
-            string time = Timestamp.ToString("HH:mm:ss.ffK");
+            string date = Timestamp.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
+            string time = Timestamp.ToString("HH:mm:ss.ffK", CultureInfo.InvariantCulture);
             return String.Format("{0}T{1}", date, time);
         }
         
