@@ -395,7 +395,7 @@ namespace Priveren.InstallUtilsNoUI
             if (strNamespaceF.Length > 0)
                 {
                 strFinalXPath = Helper_AddPrefixToTokens(strXPathF, '/', strPrefixNs + ":");
-                fromNodes = doc.DocumentElement.SelectNodes("descendant::" + strFinalXPath, nsmgr);
+                fromNodes = doc.DocumentElement.SelectNodes("descendant-or-self::" + strFinalXPath, nsmgr);
                 }
             else
                 {
@@ -626,7 +626,7 @@ namespace Priveren.InstallUtilsNoUI
                 if (strNamespaceF.Length > 0)
                     {
                     strFinalXPath = Helper_AddPrefixToTokens(strParentNodeXPathF, '/', strPrefixNs + ":");
-                    fromNodes = doc.DocumentElement.SelectNodes("descendant::" + strFinalXPath, nsmgr);
+                    fromNodes = doc.DocumentElement.SelectNodes("descendant-or-self::" + strFinalXPath, nsmgr);
                     }
                 else
                     {
@@ -876,7 +876,7 @@ namespace Priveren.InstallUtilsNoUI
                 if (strNamespaceF.Length > 0)
                     {
                     strFinalXPath = Helper_AddPrefixToTokens(strParentNodeXPathF, '/', strPrefixNs + ":");
-                    fromNodes = doc.DocumentElement.SelectNodes("descendant::" + strFinalXPath, nsmgr);
+                    fromNodes = doc.DocumentElement.SelectNodes("descendant-or-self::" + strFinalXPath, nsmgr);
                     }
                 else
                     {
