@@ -416,15 +416,20 @@ namespace ValvoVex.DMZ.Cryptography.Contracts
         {
             if (!_open) return;
 
-            if (finish) Finish();
+            try
+            {
+                if (finish) Finish();
+            }
+            finally
+            {
+                _open = false;
 
-            _open = false;
+                // close out base stream
+                _baseStream.Close();
 
-            // close out base stream
-            _baseStream.Close();
-
-            // and this
-            base.Close();
+                // and this
+                base.Close();
+            }
         }
 
         protected override void Dispose(bool disposing)
