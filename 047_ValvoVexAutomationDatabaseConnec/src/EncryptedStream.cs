@@ -391,10 +391,16 @@ namespace ValvoVex.Automation.DatabaseConnectionProvider
         {
             if (!_open) return;
 
-            if (finish) Finish();
-            _open = false;
-            _baseStream.Close();
-            base.Close();
+            try
+            {
+                if (finish) Finish();
+            }
+            finally
+            {
+                _open = false;
+                _baseStream.Close();
+                base.Close();
+            }
         }
 
         protected override void Dispose(bool disposing)
