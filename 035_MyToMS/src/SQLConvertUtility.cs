@@ -168,15 +168,7 @@ namespace MyToMS
 
             try
             {
-                m_sqlConnStr = m_cfg.MSSQLAdminAuth == SQLAuthMode.Windows
-                    ? DatabaseExtension.CreateConnectionString(
-                        SIDBEngine.SQLServer,
-                        "Server={0};Database={1};Integrated Security=True;Pooling=False",
-                        m_cfg.MSSQLServer,
-                        whichDb == SQLDBToConnectToType.MASTER_DB ? "master" : m_cfg.MSSQLDatabase,
-                        String.Empty,
-                        String.Empty)
-                    : ComputeSQLAuthConnStr(whichDb);
+                m_sqlConnStr = ComputeAdminConnStr(whichDb);
                 m_sqlconn = new SqlConnection(m_sqlConnStr);
                 m_sqlconn.Open();
             }
@@ -881,6 +873,25 @@ namespace MyToMS
         }
 
         /// <summary>
+        /// Admin connection to master or the configured application database: integrated security
+        /// when the admin login uses Windows authentication, SQL authentication otherwise.
+        /// </summary>
+        private String ComputeAdminConnStr(SQLDBToConnectToType whichDb)
+        {
+            if (m_cfg.MSSQLAdminAuth == SQLAuthMode.Windows)
+            {
+                return DatabaseExtension.CreateConnectionString(
+                    SIDBEngine.SQLServer,
+                    "Server={0};Database={1};Integrated Security=True;Pooling=False",
+                    m_cfg.MSSQLServer,
+                    whichDb == SQLDBToConnectToType.MASTER_DB ? "master" : m_cfg.MSSQLDatabase,
+                    String.Empty,
+                    String.Empty);
+            }
+            return this.ComputeSQLAuthConnStr(whichDb);
+        }
+
+        /// <summary>
         /// set but don't connect conn strings for MyConn and SQLConn
         /// </summary>
         public void PrepConns()
@@ -896,20 +907,7 @@ namespace MyToMS
                 m_cfg.MySQLUser,
                 m_cfg.MySQLPassword);
 
-            if (m_cfg.MSSQLAdminAuth == SQLAuthMode.Windows)
-            {
-                m_sqlConnStr = DatabaseExtension.CreateConnectionString(
-                    SIDBEngine.SQLServer,
-                    "Server={0};Database={1};Integrated Security=True;Pooling=False",
-                    m_cfg.MSSQLServer,
-                    "master",
-                    String.Empty,
-                    String.Empty);
-            }
-            else
-            {
-                m_sqlConnStr = this.ComputeSQLAuthConnStr(SQLDBToConnectToType.MASTER_DB);
-            }
+            m_sqlConnStr = ComputeAdminConnStr(SQLDBToConnectToType.MASTER_DB);
 
             // For example, a mirror of "sql2" adds "Failover Partner=sql2;". An empty mirror adds
             // nothing.
