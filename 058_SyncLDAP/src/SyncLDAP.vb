@@ -213,6 +213,7 @@ Module SyncLDAP
                 Next
                 ldapDebugStr = "Skipping Org " & OrgID & " because we found one or more duplicate LoginName and/or Group Name values"
                 SignalError(ldapDebugStr)
+                errcode = 20
                 Exit Sub
             End If
             ldapDateStamp = DateTime.Now
@@ -295,6 +296,7 @@ Module SyncLDAP
                 Dim BuildFilterStr As String
                 Dim LdapGroupNameList As List(Of String)
                 Dim OneGroupName As String
+                AllLDAPGroups = Nothing
 
                 If LDAPGroupMembershipLocation = 1 Then
                     If DMZPrimaryServer.LastIndexOf("/") > 8 Then

@@ -38,4 +38,59 @@ Public Class SyncLDAPTests
         End Using
     End Sub
 
+    ' An organization whose users share a login name is skipped, and the run then reports errors
+    ' instead of writing SyncLDAP.ok. The source of org 7058 (test above) is removed, so that nothing
+    ' else keeps the success file away.
+    <Fact>
+    Public Sub SyncLDAP_SkipsAnOrgWithDuplicateLoginNames_AndReportsErrors()
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            ResetOrg7158(conn)
+            Exec(conn, "DELETE FROM authsources WHERE InstID=7058")
+            Exec(conn, "INSERT INTO authsources (ID,InstID,Name,SourceType,Priority,Enabled,AutoSyncUserScheduler,AutoCreateUserScheduler,LDAPAuthType,LDAPServerType," &
+                 "PrimaryServer,LDAPUserObjClass,LDAPUsernameField,DefaultUserAuthMethod,LDAPGroupMembershipLocation,LDAPGroupMaskRule,LDAPGroupCheckMaskRule,ExpireUnauthorizedUsers) VALUES " &
+                 "(715801,7158,'Test directory',2,1,1,1,0,1,0,'ldap://127.0.0.1:3899/ou=people,dc=vvtest,dc=local','inetOrgPerson','uid','10',0,1,2,1)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,Status,Deleted,Permission,AuthSourceID,ReceivesNotification,PassHistory,LangUser) VALUES " &
+                 "('sl158a','twin',7158,'Twin A','','active',0,10,0,0,'','en'),('sl158b','twin',7158,'Twin B','','active',0,10,0,0,'','en')")
+
+            Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-syncldap")
+            Dim output = TestProgram.RunInFreshFolder(workDir, "SyncLDAP.exe")
+
+            Assert.Contains("Skipping Org 7158", output)
+            Assert.False(File.Exists(Path.Combine(workDir, "SyncLDAP.ok")))
+        End Using
+    End Sub
+
+    ' Two sources in one organization: the first reads group members (location 1, check rule 1, no
+    ' check masks: an empty member list), the second reads memberships from its users (location 0)
+    ' and adds new users. The second still searches the whole directory (jdoe and JSmith), not the
+    ' member list the first one made.
+    <Fact>
+    Public Sub SyncLDAP_SecondSource_DoesNotUseTheGroupMembersOfTheFirst()
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            ResetOrg7158(conn)
+            Exec(conn, "INSERT INTO authsources (ID,InstID,Name,SourceType,Priority,Enabled,AutoSyncUserScheduler,AutoCreateUserScheduler,LDAPAuthType,LDAPServerType," &
+                 "PrimaryServer,PrimaryAdminLogin,PrimaryAdminPassword,LDAPUserObjClass,LDAPUsernameField,UserFullname,UserEmail,UserNotes,UserHomeFolder,IgnoreBlankEmail," &
+                 "DefaultUserAuthMethod,LDAPGroupMembershipBehavior,LDAPGroupMembershipLocation,LDAPGroupMembershipField,LDAPGroupMaskRule,LDAPGroupCheckMaskRule,ExpireUnauthorizedUsers) VALUES " &
+                 "(715801,7158,'Groups source',2,1,1,1,0,1,0,'ldap://127.0.0.1:3899/ou=people,dc=vvtest,dc=local','cn=admin,dc=vvtest,dc=local','secret'," &
+                 "'inetOrgPerson','uid','[cn]','[mail]','','',0,'10',0,1,'',1,1,0)," &
+                 "(715802,7158,'Users source',2,2,1,1,1,1,0,'ldap://127.0.0.1:3899/ou=people,dc=vvtest,dc=local','cn=admin,dc=vvtest,dc=local','secret'," &
+                 "'inetOrgPerson','uid','[cn]','[mail]','','',0,'10',0,0,'memberOf',1,2,0)")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,Status,Deleted,Permission,AuthSourceID,ReceivesNotification,PassHistory,LangUser) VALUES " &
+                 "('sl158doe','jdoe',7158,'Old Name','','active',0,10,715802,0,'','en')")
+
+            Dim output = TestProgram.RunInFreshFolder(Path.Combine(Path.GetTempPath(), "vvdmz-syncldap"), "SyncLDAP.exe")
+
+            Assert.Matches("\(715802\) with PrimaryPath=[^\r\n]*\r?\n[^\r\n]*Found 2 LDAP users", output)
+        End Using
+    End Sub
+
+    Private Shared Sub ResetOrg7158(conn As MySqlConnection)
+        For Each t In {"log WHERE InstID=7158", "institutions WHERE ID=7158", "users WHERE InstID=7158", "authsources WHERE InstID=7158"}
+            Exec(conn, "DELETE FROM " & t)
+        Next
+        Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,AuthMethod,PassLength) VALUES (7158,'LDAP org 2','','',100,10,8)")
+    End Sub
+
 End Class
