@@ -423,6 +423,9 @@ Module TamperCheck
                     ShowMsg("Executing: " & SQL)
                     If Not siGlobs.objWrap.DoReadQuery(SQL, rs, False, True) Then
                         AppendResultsThisOrg("Cannot read log table. ")
+                        If Not IsNothing(rs) Then
+                            rs.CleanUp()
+                        End If
                         Return False
                     End If
 
@@ -640,7 +643,7 @@ Module TamperCheck
 
 
         If bGoodSoFar And Not bGot1st Then
-            AppendResultsThisOrg("I did not find the expected first record with ID " & CStr(FirstID) & ".")
+            AppendResultsThisOrg("I did not find the expected first record with ID " & CStr(StartIDOrig) & ".")
             AppendResultsThisOrg("Some records may have been deleted.")
             m_bProbCanBeFixedViaReset = True
             bGoodSoFar = False
@@ -680,8 +683,8 @@ Module TamperCheck
 
         ' If we checked this org out, then we need to reset tamper pointer files so we don't check it again...
         If Not bGoodSoFar Then
-            ' This flag is module-level and is only ever set, never cleared. Once any org sets it,
-            ' every later failing org also takes this branch.
+            ' This flag is module-level. It is cleared at the start of each org's check, so it
+            ' reflects only problems found for the current org.
             If m_bProbCanBeFixedViaReset Then
                 ' Both -nofix and -checkorg set m_bSuppressReset.
                 If m_bSuppressReset Then
@@ -739,6 +742,7 @@ Module TamperCheck
 
         ' Ensure we know which org we're checking
         m_CurOrgName = OrgName
+        m_bProbCanBeFixedViaReset = False
         ClearResultsThisOrg()
         AppendResultsThisOrg("Checking for tampering in " & m_CurOrgName)
         m_aryCheckedRangesAll.Add(m_CurOrgName & " Audit Log")
