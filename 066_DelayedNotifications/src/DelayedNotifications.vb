@@ -87,6 +87,7 @@ Module DelayedNotifications
             ' An empty result means no pending packages were found for this user, so no email and
             ' no audit entry are produced.
             sb.Append(ReadMessages(rs("Username").Value))
+            If errcode <> 40 Then Return errcode
             If sb.Length > 0 Then
                 ' Looked up after SetLang, so this text is in the recipient's language.
                 gw = siGlobs.objI11N.GetMsg(70016)
@@ -135,6 +136,8 @@ Module DelayedNotifications
 
                 ' This counts one per recipient email sent, not one per package.
                 If emailID = 0 Then TotalEmails = TotalEmails + 1
+                If emailID = 3510 Then SkippedEmails = SkippedEmails + 1
+                If emailID <> 0 AndAlso emailID <> 3510 Then ProblemEmails = ProblemEmails + 1
 
                 ' add entry in audit log
                 Dim xmlDoc As System.Xml.XmlDocument = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlDocumentFromString(iComp)
@@ -163,9 +166,9 @@ Module DelayedNotifications
         Loop
         ' Runs after every user has been processed and whatever the send results were. Rows whose
         ' email failed, or whose sender was filtered out above, are removed too and are not
-        ' retried. ReadAddresses returns 40 whatever happens here.
+        ' retried. ReadAddresses returns the status left after this step.
         RemoveDelayedNotifications()
-        Return 40
+        Return errcode
     End Function
 
     Sub RemoveDelayedNotifications()

@@ -54,4 +54,53 @@ Public Class DelayedNotificationsTests
         End Using
     End Sub
 
+    ' One due receipt in organization 7067, whose reply address is given; the run's output and whether
+    ' it wrote its .ok marker.
+    Private Shared Function RunWithOneDueReceipt(replyAddress As String, registryStore As String) As String
+        Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
+            conn.Open()
+            For Each t In {"log WHERE InstID=7067", "institutions WHERE ID=7067", "users WHERE InstID=7067", "files WHERE InstID=7067", "delayednotifications WHERE MessageID LIKE '7067%'"}
+                Exec(conn, "DELETE FROM " & t)
+            Next
+            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,FormResponseEmail) VALUES (7067,'Second org','https://dmz.example','[ORGNAME] team','" & replyAddress & "')")
+            Exec(conn, "INSERT INTO users (Username,LoginName,InstID,RealName,Email,EmailFormat,Status,Deleted,ReceivesNotification,LangUser,PassHistory) VALUES " &
+                 "('dn067send','sender067',7067,'Sue Sender','sender067@dmz.example',0,'active',0,1,'en','')")
+            Exec(conn, "INSERT INTO files (ID,InstID,UploadUsername,UploadComment,UploadStamp,OriginalFilename,FileSize) VALUES (706701,7067,'dn067send','Budget',TIMESTAMPADD(HOUR,-3,NOW()),'',0)")
+            Exec(conn, "INSERT INTO delayednotifications (MessageID,DetailID,UserName,Downloaded,NotificationDate) VALUES ('706701',706701,'dn067send',TIMESTAMPADD(HOUR,-2,NOW()),TIMESTAMPADD(MINUTE,-5,NOW()))")
+            Dim workDir = Path.Combine(Path.GetTempPath(), "vvdmz-delayednotifications")
+            If Directory.Exists(workDir) Then Directory.Delete(workDir, True)
+            Directory.CreateDirectory(workDir)
+            Dim psi As New Diagnostics.ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DelayedNotifications.exe") & """") With {.WorkingDirectory = workDir}
+            If registryStore IsNot Nothing Then psi.EnvironmentVariables("MONO_REGISTRY_PATH") = registryStore
+            Dim output = TestProgram.Run(psi)
+            Exec(conn, "DELETE FROM delayednotifications WHERE MessageID LIKE '7067%'")
+            Return output & If(File.Exists(Path.Combine(workDir, "DelayedNotifications.ok")), "[ok written]", "")
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub DelayedNotifications_ReportsAFailedSend_AndWritesNoOkMarker()
+        ' An organization without a reply address: the mail cannot be made, so the send fails.
+        Dim output = RunWithOneDueReceipt("", Nothing)
+        Assert.Contains("DelayedNotifications: 1 errors out of 0 Emails Sent.", output)
+        Assert.DoesNotContain("[ok written]", output)
+    End Sub
+
+    <Fact>
+    Public Sub DelayedNotifications_ReportsSkippedMails_WhenNoMailServerIsConfigured()
+        ' A copy of the machine's registry store without EmailServer.
+        Dim store = Path.Combine(Path.GetTempPath(), "vvdmz-delayednotifications-registry")
+        If Directory.Exists(store) Then Directory.Delete(store, True)
+        For Each f In Directory.GetFiles("/etc/mono/registry", "*", SearchOption.AllDirectories)
+            Dim target = store & f.Substring("/etc/mono/registry".Length)
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            File.Copy(f, target)
+        Next
+        Dim values = Path.Combine(store, "LocalMachine/software/standard networks/silock/values.xml")
+        File.WriteAllText(values, Text.RegularExpressions.Regex.Replace(File.ReadAllText(values), "<value name=""EmailServer""\s[^>]*>[^<]*</value>", ""))
+        Dim output = RunWithOneDueReceipt("org7067@dmz.example", store)
+        Assert.Contains("DelayedNotifications: 1 Emails Skipped. No SMTP Server configured.", output)
+        Assert.DoesNotContain("[ok written]", output)
+    End Sub
+
 End Class
