@@ -37,4 +37,13 @@ Public Class SamlTests
         Assert.Equal("Could not determine SAML Identity Provider to respond to: Unrecognized SAML Identity Provider entity ID &#39;https://idp.example/&#39;",
                      m_site.Get("0/SAML/SLO/HTTP-Redirect?SAMLRequest=" & Uri.EscapeDataString(Convert.ToBase64String(deflated.ToArray()))))
     End Sub
+
+    <Fact>
+    Public Sub SingleLogout_RequestWithoutDestination_IsRefusedPlainly()
+        ' Destination is optional in SAML; without it the message is not taken as meant for this handler.
+        Dim xml = "<samlp:LogoutRequest xmlns:samlp=""urn:oasis:names:tc:SAML:2.0:protocol"" xmlns:saml=""urn:oasis:names:tc:SAML:2.0:assertion"" " &
+                  "ID=""_r2"" Version=""2.0""><saml:Issuer>https://idp.example/</saml:Issuer><saml:NameID>alice</saml:NameID></samlp:LogoutRequest>"
+        Assert.Equal("Could not determine SAML Identity Provider to respond to: SAML message destination mismatch",
+                     m_site.Get("0/SAML/SLO/HTTP-Post", form:="SAMLRequest=" & Uri.EscapeDataString(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(xml)))))
+    End Sub
 End Class

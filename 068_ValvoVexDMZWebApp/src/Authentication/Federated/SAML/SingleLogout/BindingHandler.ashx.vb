@@ -318,7 +318,7 @@ Public MustInherit Class BindingHandler
         ' GetLeftPart(Path) drops the query. The destination must equal scheme, host, port and
         ' path, ignoring case, so a different host alias or port fails.
         Dim handlerUrl As String = Globals.MyRequest.Url.GetLeftPart(UriPartial.Path)
-        If MessageDestination.ToLower = handlerUrl.ToLower Then
+        If MessageDestination IsNot Nothing AndAlso MessageDestination.ToLower = handlerUrl.ToLower Then
             Return True
         End If
         Globals.objDebug.Log(30, String.Format("BindingHandler.ValidateDestination: SAML message destination ({0}) does not match this handler ({1})", MessageDestination, handlerUrl))
