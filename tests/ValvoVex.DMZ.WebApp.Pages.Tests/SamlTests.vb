@@ -1,11 +1,13 @@
 ''' <summary>The SAML metadata and single logout handlers at their paths on the running site, for an organization without SAML configured.</summary>
 Public Class SamlTests
-    Implements IClassFixture(Of SiteHost)
+    Implements IClassFixture(Of SiteHost), IClassFixture(Of PagesData)
 
     Private ReadOnly m_site As SiteHost
+    Private ReadOnly m_data As PagesData
 
-    Public Sub New(site As SiteHost)
+    Public Sub New(site As SiteHost, data As PagesData)
         m_site = site
+        m_data = data
         ' The host announces itself before its listener starts: wait until the port takes a connection.
         For attempt = 1 To 100
             Try
@@ -45,5 +47,19 @@ Public Class SamlTests
                   "ID=""_r2"" Version=""2.0""><saml:Issuer>https://idp.example/</saml:Issuer><saml:NameID>alice</saml:NameID></samlp:LogoutRequest>"
         Assert.Equal("Could not determine SAML Identity Provider to respond to: SAML message destination mismatch",
                      m_site.Get("0/SAML/SLO/HTTP-Post", form:="SAMLRequest=" & Uri.EscapeDataString(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(xml)))))
+    End Sub
+
+    <Fact>
+    Public Sub Signon_IdentityProviderWithoutSignonService_GoesToTheSignonPage()
+        Dim g As New SILGlobals("WebAppPagesTests")
+        g.InitGlobals(CType(Nothing, ValvoVex.DMZ.Core.ILogger))
+        g.InitVariables(False)
+        Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO fedidps (InstID, Name, IdPID) VALUES (@i, 'IdP without endpoints', @e)",
+            New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}, {"@e", "https://idp.example/" & m_data.Tag}}))
+        g.CleanupVariables()
+        Dim status = 0, location As String = Nothing
+        m_site.Get("samlsignon.aspx?OrgID=" & m_data.OrgId, Nothing, status, Nothing, location)
+        Assert.Equal(302, status)
+        Assert.Contains("human.aspx?OrgID=" & m_data.OrgId, location)
     End Sub
 End Class

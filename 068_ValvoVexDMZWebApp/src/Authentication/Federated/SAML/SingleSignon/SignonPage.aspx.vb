@@ -136,6 +136,11 @@ Public Class SignonPage
                     ' The first enabled endpoint wins, so the order of SingleSignonEndpoints
                     ' decides which one is used.
                     Dim endpoint As EndpointInformation = idp.SingleSignonEndpoints.Find(Function(endpointinfo) endpointinfo.Enabled)
+                    If endpoint Is Nothing Then
+                        objGlobals.objDebug.Log(30, "No enabled SSO endpoint for the selected IdP; redirecting to human interface")
+                        RedirectToHuman()
+                        Return
+                    End If
 
                     ' Create an authentication request.
                     Dim authnRequest As New AuthnRequest()
