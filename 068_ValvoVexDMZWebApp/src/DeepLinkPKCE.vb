@@ -38,8 +38,8 @@ Public Class DeepLinkPKCE
 
     Public Function GenerateError(errorDescription As String) As String
         Dim deepLink As New StringBuilder(_deepLinkUrl)
-        ' errorDescription is placed in the link as given.
-        deepLink.Append($"?error={errorDescription}")
+        ' errorDescription is escaped before it is placed in the link.
+        deepLink.Append($"?error={Uri.EscapeDataString(If(errorDescription, ""))}")
         _globals.objDebug.Log(60, $"{NameOf(GenerateError)}: Error link generated for deep link url '{_deepLinkUrl}' Error '{errorDescription}'")
         Return deepLink.ToString()
     End Function

@@ -62,4 +62,14 @@ Public Class SamlTests
         Assert.Equal(302, status)
         Assert.Contains("human.aspx?OrgID=" & m_data.OrgId, location)
     End Sub
+
+    <Fact>
+    Public Sub Signon_FailureForADesktopClient_IsInItsDeepLink()
+        ' No SAML response posted: the client named by the relay state gets the reason as one query value.
+        Dim status = 0, location As String = Nothing
+        m_site.Get("0/SAML/SSO/HTTP-Post", Nothing, status, "RelayState=" & Uri.EscapeDataString("client=desktop&code_challenge=abc"), location)
+        Assert.Equal(302, status)
+        Assert.Equal("valvovex://?error=Unable%20to%20parse%20SAML%20response", location)
+        Assert.Equal("Unable to parse SAML response", HttpUtility.ParseQueryString(New Uri(location).Query)("error"))
+    End Sub
 End Class
