@@ -199,7 +199,7 @@ Public Class DownloadHandler
     Finally
       Globals.objDebug.Log(DebugLogValues.DMZunexpected, $"{NameOf(DownloadHandler)}: Finished")
       Globals.CleanupVariables()
-      _activeTransferUpdateService.Close()
+      _activeTransferUpdateService?.Close()
     End Try
   End Sub
 
@@ -303,6 +303,7 @@ Public Class DownloadHandler
           ' order, before Finish. Select alone is lazy and would write nothing. Files that fail
           ' return 0 and are simply absent from the archive.
           Dim usedXferIds = fileIds.Select(Function(fileId) AddFileToZipStream(fileId, String.Empty, parentFolder, hasDuplicates, zipStream)).ToList()
+          usedXferIds.AddRange(folderIds.SelectMany(Function(folderId) AddFolderToZipStream(folderId, String.Empty, parentFolder, zipStream)))
           ' Finish writes the zip central directory. It must come before the hash is taken so
           ' that the hash covers the complete archive.
           zipStream.Finish()
@@ -346,7 +347,7 @@ Public Class DownloadHandler
 
       ' Added only after the entry is fully written, so later updates report it at its full
       ' size.
-      _activeTransfersToUpdate.Add(xferId, fileDownloadReply.FileSize)
+      If xferId > 0 Then _activeTransfersToUpdate.Add(xferId, fileDownloadReply.FileSize)
 
       ' Log file as downloaded
       Dim logId = fileDownloadHandler.LogResult(Nothing)
@@ -421,18 +422,21 @@ Public Class DownloadHandler
     Dim buffer(chunkSize - 1) As Byte
     Dim longNowBytesTransferred As Long = 0
     Dim nextChunk As Integer
-    Do
-      ' Read returns 0 only at end of stream. Shorter reads are written as they come.
-      nextChunk = inputStream.Read(buffer, 0, buffer.Length)
-      If nextChunk > 0 Then
-        ' This is a running total for this file, not the size of the last chunk.
-        longNowBytesTransferred += CType(nextChunk, Long)
-        outputStream.Write(buffer, 0, nextChunk)
-        UpdateTransfers(xferId, longNowBytesTransferred)
-      End If
-    Loop While nextChunk > 0
-    ' The input is closed only when copying completes without an exception.
-    inputStream.Close()
+    Try
+      Do
+        ' Read returns 0 only at end of stream. Shorter reads are written as they come.
+        nextChunk = inputStream.Read(buffer, 0, buffer.Length)
+        If nextChunk > 0 Then
+          ' This is a running total for this file, not the size of the last chunk.
+          longNowBytesTransferred += CType(nextChunk, Long)
+          outputStream.Write(buffer, 0, nextChunk)
+          UpdateTransfers(xferId, longNowBytesTransferred)
+        End If
+      Loop While nextChunk > 0
+    Finally
+      ' The input is closed whether or not copying completes.
+      inputStream.Close()
+    End Try
   End Sub
 
   Private Sub UpdateTransfers(xferId As Long, currentBytes As Long)
