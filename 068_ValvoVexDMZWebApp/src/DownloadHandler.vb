@@ -79,6 +79,8 @@ Public Class DownloadHandler
             If (String.IsNullOrEmpty(pubLink) AndAlso (user = String.Empty Or user = "Anonymous")) Then
                 'send them to Human.aspx instead to log in
                 RedirectToHuman(strWebAppPath)
+            ElseIf (user = String.Empty AndAlso Not String.IsNullOrWhiteSpace(pubLink)) Then
+                ' No session user: the public link block below acts as anonymous in the link's org.
             ElseIf (user = "Anonymous") Then
                 Globals.objUser.ActAsAnonymousInInst(CInt(Globals.OrgID))
             ElseIf (user = "Guest") Then
@@ -230,7 +232,7 @@ Public Class DownloadHandler
     ''' parameters. For example, "a b;c.txt" becomes "a%20b%3Bc.txt".
     ''' </summary>
     Private Shared Function EncodeContentDispositionFilenameStar(fileName As String) As String
-        Return HttpUtility.UrlPathEncode(fileName).Replace(",", "%2C").Replace(";", "%3B")
+        Return HttpUtility.UrlPathEncode(fileName.Replace("%", "%25").Replace("?", "%3F")).Replace(",", "%2C").Replace(";", "%3B")
     End Function
 
     ''' <summary>
@@ -426,6 +428,7 @@ Public Class DownloadHandler
         Dim bytesRead As Integer
         Dim totBytes As Long = 0
 
+        Try
         Do
             bytesRead = inputStream.Read(buffer, 0, buffer.Length)
 
@@ -438,8 +441,10 @@ Public Class DownloadHandler
             End If
         Loop While (bytesRead > 0)
 
+        Finally
         ' The input stream is closed here; callers do not close result.FileStream themselves.
         inputStream.Close()
+        End Try
     End Sub
 
     Private Sub UpdateTransfers(xferId As Long, currentBytes As Long)

@@ -92,4 +92,20 @@ Public Class DownloadHandlerTests
         End Using
         g.CleanupVariables()
     End Sub
+
+    <Fact>
+    Public Sub PublicLink_DownloadsTheFileWithoutASession_UnderItsName()
+        Dim content = Encoding.UTF8.GetBytes("Price list " & Guid.NewGuid().ToString())
+        Dim fileId = Upload("50% off.txt", content)
+        Dim g = MachinePayload.Globals()
+        Assert.True(g.objUser.ActAsUser(m_data.UserId))
+        Dim link = g.objEngine.publicLinkEngine.CreateFilePublicLink(fileId, "1", ValvoVex.DMZ.Application.Contracts.PublicLink.ExpirationTypeEnum.Day, Nothing)
+        Assert.True(link IsNot Nothing, g.objEngine.ErrorDescription)
+        g.CleanupVariables()
+
+        ' A visitor who opens the link directly: no session names a user.
+        Dim one = Download("Arg04=" & HttpUtility.UrlEncode(link.Id))
+        Assert.Equal(content, one.ReplyBody.ToArray())
+        Assert.Equal("attachment; filename=""50% off.txt""; filename*=UTF-8''50%25%20off.txt", one.ReplyHeaders("Content-Disposition"))
+    End Sub
 End Class
