@@ -226,9 +226,14 @@ Public Class SILDownloadReport
                     ' Every transaction other than reportexport runs the report whose ID is Arg01.
                     Case Else
                         Dim orgId As Integer
+                        Dim reportId As Integer
+
+                        ' An empty or non-numeric Arg01 leaves the ID at 0, so the engine reports
+                        ' the failure below.
+                        Integer.TryParse(siGlobs.Arg01, reportId)
 
                         ReportContent = siGlobs.objEngine.reportEngine.ReportRun(
-                            CInt(siGlobs.Arg01),
+                            reportId,
                             OutputFormat,
                             String.Empty,
                             ReportFilename,

@@ -45,4 +45,11 @@ Public Class GraphAndReportTests
         Assert.NotEqual(0, missing.ErrorCode)
         Assert.True(String.IsNullOrEmpty(missing.ReportContent))
     End Sub
+
+    <Fact>
+    Public Sub DownloadReport_WithANonNumericReportID_RecordsAnError()
+        Dim admin As New Browser()
+        admin.Signon(m_data, m_data.AdminLogin)
+        Assert.NotEqual(0, Report(admin, "transaction=reportrun&Arg01=abc&csrftoken=" & admin.Value("CsrfToken")).ErrorCode)
+    End Sub
 End Class
