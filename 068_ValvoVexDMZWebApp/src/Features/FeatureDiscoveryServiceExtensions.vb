@@ -57,7 +57,7 @@ Module FeatureDiscoveryServiceExtensions
         End If
 
         ' Both sides are Boolean?, so a match needs a stored state equal to the requested one.
-        Return features(featureName) = isEnabled
+        Return Nullable.Equals(features(featureName), isEnabled)
     End Function
 
 End Module
