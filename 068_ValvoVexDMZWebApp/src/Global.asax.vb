@@ -19,7 +19,7 @@ Public Class GlobalAsax
 
     Public Sub Application_Error(sender As [Object], e As EventArgs)
         Dim Globals As New SILGlobals
-        Globals.InitGlobals(Request, Response, Session, Application)
+        Globals.InitGlobals(Request, Response, Context.Session, Application)
         Globals.InitVariables(True)
         Globals.objUtility.XSLPath = SystemSettings.XSLPathRoot
         Globals.objDebug.Log(50, "---------------------- Global.asax Application_Error ------------------------")

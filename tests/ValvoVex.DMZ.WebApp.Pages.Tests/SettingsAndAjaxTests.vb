@@ -40,6 +40,12 @@ Public Class SettingsAndAjaxTests
         Assert.Contains("You are not signed on.", m_site.Get("DownloadFile.aspx?Arg01=1"))
     End Sub
 
+    <Fact>
+    Public Sub MissingPage_GetsTheSitesErrorPage()
+        ' The error comes before the request has a session.
+        Assert.Contains("<h1>Error</h1><p>The file &#39;/nosuchpage.aspx&#39; does not exist.</p>", m_site.Get("nosuchpage.aspx"))
+    End Sub
+
     Private Function TestSettings(browser As Browser, query As String) As String
         Dim c = browser.Context("testsettings.aspx", query)
         Return New SILTestSettings().ReturnTestResultsHTML(c.Request, c.Response, c.Session, Nothing, Nothing)
