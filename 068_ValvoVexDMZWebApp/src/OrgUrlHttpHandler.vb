@@ -60,7 +60,7 @@ Implements IHttpHandler.IsReusable
         Dim fullRequestPath As String = context.Request.Path
         ' For example, with application path "/" and request "/1234/folder", this gives
         ' "1234/folder" and org ID "1234".
-        Dim relativeRequestPath = fullRequestPath.Remove(0, appPath.Length)
+        Dim relativeRequestPath = fullRequestPath.Remove(0, appPath.Length).TrimStart("/"c)
         m_globals.objDebug.Log(60, $"OrgUrlHttpHandler: Calculated relative request path '{relativeRequestPath}' from full request path '{fullRequestPath}'")
 
         'having the application path part of the request path makes it easier to prepare the relative paths

@@ -77,4 +77,30 @@ Public Class SiteTests
             host.WaitForExit()
         End Try
     End Sub
+
+    ''' <summary>A handler of the site's org paths (as the SAML, monitor and download handlers), showing the org ID it found.</summary>
+    Private Class OrgPathHandler
+        Inherits WebApp.OrgUrlHttpHandler
+
+        Public Overrides ReadOnly Property IsReusable As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+        Public ReadOnly Property Org As String
+            Get
+                Return UrlOrgID
+            End Get
+        End Property
+    End Class
+
+    <Fact>
+    Public Sub OrgPath_GivesTheOrgID_AlsoInAVirtualDirectory()
+        For Each appPath In {"/", "/app"}
+            Dim handler As New OrgPathHandler()
+            handler.ProcessRequest(New Web.HttpContext(New Web.Hosting.SimpleWorkerRequest(appPath, Path.GetTempPath(), "1234/SAML/Metadata.xml", "", New StringWriter())))
+            Assert.Equal("1234", handler.Org)
+        Next
+    End Sub
 End Class
