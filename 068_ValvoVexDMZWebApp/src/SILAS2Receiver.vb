@@ -457,6 +457,7 @@ Public Class SILAS2Receiver
                     FuncError = 30
                     ErrorCode = siGlobs.objEngine.ErrorCode
                     ErrorString = siGlobs.objEngine.ErrorDescription
+                    If bResponseRequested AndAlso Not bUseFSForMDNs Then MDNRemove(sTempFileID)
                 End If
             Else
                 FuncError = 20
@@ -591,9 +592,14 @@ Public Class SILAS2Receiver
 
                 If Not bUseFSForMDNs Then
                     MDNRemove(sTempFileID)
+                ElseIf File.Exists(sMDNFilePath & ".tmp") Then
+                    Dim nDelErr As Integer = 0, sDelErr As String = ""
+                    If 40 <> siGlobs.objUtility.DeleteFileSecure(sMDNFilePath & ".tmp", nDelErr, sDelErr) Then
+                        siGlobs.objDebug.Log(20, FuncName & "Error deleting pending MDN temp file: " & nDelErr & ": " & sDelErr)
+                    End If
                 End If
 
-                siGlobs.MyResponse.AddHeader("Content-Length", CStr(MyHTML.Length))
+                If FuncError = 40 Then siGlobs.MyResponse.AddHeader("Content-Length", CStr(MyHTML.Length))
             Else
                 siGlobs.objDebug.Log(60, FuncName & "No response reqeusted")
             End If
@@ -627,9 +633,16 @@ ExitProcessAS2Post:
 
         If (siGlobs.MyApplicationState IsNot Nothing) AndAlso (siGlobs.MyApplicationState.Item("FileToMDN") Is Nothing) Then
             ' Need to create a synchronized table and store it in Application.  
-            ' There are no locks needed for Application-level state vars because Hashtable.Synchronized
-            siGlobs.MyApplicationState.Item("FileToMDN") = Hashtable.Synchronized(New Hashtable())
-            siGlobs.objDebug.Log(40, "AS2Receiver: Created new FileToMDN table")
+            ' Creation is done under the Application lock; later accesses need no locks because Hashtable.Synchronized
+            siGlobs.MyApplicationState.Lock()
+            Try
+                If siGlobs.MyApplicationState.Item("FileToMDN") Is Nothing Then
+                    siGlobs.MyApplicationState.Item("FileToMDN") = Hashtable.Synchronized(New Hashtable())
+                    siGlobs.objDebug.Log(40, "AS2Receiver: Created new FileToMDN table")
+                End If
+            Finally
+                siGlobs.MyApplicationState.UnLock()
+            End Try
         End If
 
         Try
