@@ -529,8 +529,6 @@ Public Class SILGuestAccess
         If siGlobs.objUtility.ShouldSendToWizInitial(True) Then
           siGlobs.Arg11 = m_nextform
           m_nextform = "wizinitial"
-        Else
-          m_nextform = "pkgreply"
         End If
 
       Case "secmsgreply"

@@ -35,10 +35,10 @@ Public Class GuestAccessTests
         Dim code As String = Nothing
         Dim id = PostToGuest(subject, "guest-" & m_data.Tag & "@example.com", code)
 
-        ' The code signs the guest on to answer the package; the guest's session then shows it.
+        ' The code signs the guest on and opens the package; the guest's session then shows it.
         Dim guest As New Browser()
         Dim html = Page(guest, "transaction=msgpassword&Arg06=" & code)
-        Assert.True(html.Contains("Answer to: " & subject), html)
+        Assert.True(html.Contains("<h1 class=""subject"">" & subject & "</h1>") AndAlso Not html.Contains("Answer to: "), html)
         html = Page(guest, "Arg06=" & code)
         Assert.True(html.Contains("<h1 class=""subject"">" & subject & "</h1>"), html)
 
@@ -71,6 +71,10 @@ Public Class GuestAccessTests
         html = Page(stranger, "transaction=msgpassword&Arg06=wrong" & code)
         Assert.DoesNotContain(subject, html)
         Assert.Contains("name=""Arg06""", html)
+
+        ' A wrong password for a right code asks for the password again.
+        html = Page(New Browser(), "transaction=msgpassword&Arg06=" & code & "&Arg01=wrong")
+        Assert.Contains("name=""Arg06"" value=""" & code & """", html)
     End Sub
 
     <Fact>
