@@ -197,7 +197,7 @@ Partial Public Class SILMachine
                             xmlFile = FileDownloadMachine(siGlobs.Arg01, siGlobs.Arg02)
                             blnIsSuccess = True
                         Else
-                            Dim bundleIDs(1) As String
+                            Dim bundleIDs(0) As String
                             bundleIDs(0) = siGlobs.Arg01
                             xmlFile = BundleDownloadMachine(bundleIDs, 1, siGlobs.Arg02)
                             If siGlobs.objEngine.ErrorCode = 0 Then
