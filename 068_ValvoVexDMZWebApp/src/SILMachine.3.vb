@@ -88,6 +88,7 @@ Partial Public Class SILMachine
         Dim dblMyFormat As Double
         Dim bSuccess As Boolean
         Dim MyDebugLevel As Integer = 40
+        Try
         ' CDbl throws on a non-numeric format, so the request fails before any file is read.
         dblMyFormat = CDbl(MyFormat)
 
@@ -122,8 +123,10 @@ Partial Public Class SILMachine
             D1ContentElement1.AppendChild(D1ContentElement2)
         End If
 
+        Finally
         'Reset timeout
         siGlobs.objEngine.DBTimeout = OldTimeout
+        End Try
 
         'BundleDownloadMachine XML Message looks like:
         '<?xml version="1.0" encoding="ISO-8859-1"?>
