@@ -174,6 +174,9 @@ Partial Public Class SILMachine
 						ErrorDescription = siGlobs.objI11N.GetMsg(60038)
 						siGlobs.objEngine.LogAuditLong(AuditLogActions.Security.SecuritySSHLoginFail2, siGlobs.objUser.InstID.ToString, siGlobs.objUser.Username, "", "", "", "", "", "", siGlobs.objUser.IPAddress, ErrorCode, KeyHash, "", "", "", ErrorDescription, "", "", "", 0, "", "", "", "")
 						siGlobs.objUser.LogAccessFail(siGlobs.objUser.Username, siGlobs.objUser.InstID, siGlobs.objUser.IPAddress)
+					Else
+						' Access is allowed WITHOUT a key, but a password is then required.
+						KeyOK = "1"
 					End If
 				ElseIf siGlobs.objWrap.Exists("SELECT 1 FROM Certinfo WHERE Username='" & Replace(siGlobs.objUser.Username, "'", "''") & "' AND CertType=1 AND DataType=4 AND CertData='" & Replace(KeyHash, "'", "''") & "'", False) Then
 					' Good key!  We're done!
@@ -347,7 +350,9 @@ Partial Public Class SILMachine
 				siGlobs.objDebug.Log(50, "------ " & CallingPage & " called for org SAML signon info.")
 				Dim OrgID As String = siGlobs.Arg01
 				If String.IsNullOrEmpty(OrgID) Then OrgID = siGlobs.OrgID
-				siGlobs.objUser.GetInstInfo(Integer.Parse(OrgID), False)
+				Dim ParsedOrgID As Integer = 0
+				Integer.TryParse(OrgID, ParsedOrgID)
+				siGlobs.objUser.GetInstInfo(ParsedOrgID, False)
 				objXMLDoc = MakeXMLReplySkeleton(0, String.Empty)
 				Dim oPayload As XmlElement = objXMLDoc.CreateElement("Payload")
 

@@ -120,6 +120,21 @@ Public Class MachineTransactionTests
     End Function
 
     <Fact>
+    Public Sub SshKeyCheck_WithoutAKey_AsksForThePassword()
+        ' The file transfer server's key check when the client offers no key, where the organization
+        ' requires no key and no password beside a key: the user must then give the password.
+        Dim plusPW = MachinePayload.Db("SELECT DefaultSSHCertPlusPW AS V FROM institutions WHERE ID=" & m_data.OrgId)
+        MachinePayload.Db("UPDATE institutions SET DefaultSSHCertPlusPW=0 WHERE ID=" & m_data.OrgId)
+        Try
+            Dim check = Machine("sshkeycheck", args:={"", "missing"})
+            Assert.Equal("0", Code(check))
+            Assert.Equal("1", check.SelectSingleNode("//Payload/PWRequired").InnerText)
+        Finally
+            MachinePayload.Db("UPDATE institutions SET DefaultSSHCertPlusPW=" & If(plusPW = "", "NULL", plusPW) & " WHERE ID=" & m_data.OrgId)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Gate_RefusesEveryTransactionWithoutALicence()
         Dim reply = Machine("folderlist", licensed:=False)
         Assert.Equal("3400", Code(reply))
