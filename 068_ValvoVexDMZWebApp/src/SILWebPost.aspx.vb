@@ -272,14 +272,17 @@ Public Class SILWebPost
                     For Each FolderID As String In DestFolderIDs
                       Dim MyFileID As Integer
                       '35936: changed FileSaveBuffer call args to pass isWebFiles part of SQL insert field list.
-                      FuncError = siGlobs.objEngine.fileEngine.FileSaveBuffer(Int32.Parse(FolderID), AgentBrand, AgentVersion, 5, _
+                      Dim SaveError As Integer = siGlobs.objEngine.fileEngine.FileSaveBuffer(Int32.Parse(FolderID), AgentBrand, AgentVersion, 5, _
                                                                               4, Comment, CLng(FileSize), OrigFileName, PostIP, objTran.BufferOut, MyFileID, False, False)
 
-                      ErrorString = siGlobs.objEngine.ErrorDescription
+                      If FolderID = PrimaryFolderID Then
+                        FuncError = SaveError
+                        ErrorString = siGlobs.objEngine.ErrorDescription
+                      End If
                       Audited = True
 
 
-                      If FuncError = 40 Then 'OK
+                      If SaveError = 40 Then 'OK
                         siGlobs.objSession.SetValue("MyPostHash", FileMD5)
                         siGlobs.objSession.SetValue("MyPostFolderIDs", Join(DestFolderIDs.ToArray, ""))
                         siGlobs.objDebug.Log(40, FuncName & "Posted Web Form in Folder (FileID=" & MyFileID & " FolderID=" & FolderID & " InstID=" & TempInstID & ")")

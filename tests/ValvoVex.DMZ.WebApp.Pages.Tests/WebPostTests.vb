@@ -63,4 +63,29 @@ Public Class WebPostTests
         Assert.Equal("1", g.objWrap.GetValue("SELECT COUNT(*) FROM files WHERE FolderID=" & folderId, "COUNT(*)"))
         g.CleanupVariables()
     End Sub
+
+    <Fact>
+    Public Sub Post_IntoAnAdditionalFolderToo_IsJudgedByItsPrimaryFolder()
+        Dim g = Db()
+        Dim good = WebPostFolder(g, "Primary " & m_data.Tag)
+        Dim bad = WebPostFolder(g, "Unwritable " & m_data.Tag)
+        Assert.True(g.objWrap.DoUpdateQuery("UPDATE folders SET ResponsePath='https://example.com/posted' WHERE ID IN (@g, @b)",
+            New Dictionary(Of String, Object) From {{"@g", good}, {"@b", bad}}))
+        ' A file stands where one folder's store would be, so nothing can be saved into that folder.
+        Dim store = Path.Combine(ValvoVex.DMZ.Core.SystemSettings.FilesBaseDir, CStr(m_data.OrgId), CStr(bad))
+        If Directory.Exists(store) Then Directory.Delete(store, True)
+        Directory.CreateDirectory(Path.GetDirectoryName(store))
+        File.WriteAllText(store, "")
+        Try
+            Dim location As String = Nothing
+            Post("silock:orgid=" & m_data.OrgId & "&silock:folderid=" & good & "&silock:additionfolderids=" & bad & "&name=Ann", location)
+            Assert.Equal("https://example.com/posted", location)
+            Dim page = Post("silock:orgid=" & m_data.OrgId & "&silock:folderid=" & bad & "&silock:additionfolderids=" & good & "&name=Bob", location)
+            Assert.Null(location)
+            Assert.Contains("error occurred while accepting this file", page)
+        Finally
+            File.Delete(store)
+        End Try
+        g.CleanupVariables()
+    End Sub
 End Class
