@@ -19,7 +19,7 @@ Public Class ViewFile
             If (objView.HeaderContentDisposition <> String.Empty) Then
                 Response.AddHeader("Content-Disposition", objView.HeaderContentDisposition)
             End If
-            Response.BinaryWrite(objView.MemStream.GetBuffer())
+            Response.BinaryWrite(objView.MemStream.ToArray())
         End If
     End Sub
 

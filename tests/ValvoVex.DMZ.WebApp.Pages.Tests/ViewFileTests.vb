@@ -41,10 +41,25 @@ Public Class ViewFileTests
         g.InitVariables(False)
         Assert.Equal("0", CStr(g.objWrap.GetValue("SELECT COUNT(*) AS N FROM newfiles WHERE FileID=" & fileId, "N")))
         g.CleanupVariables()
+        ' The page itself sends the file's bytes and nothing after them.
+        Dim c = admin.Context("ViewFile.aspx", "Arg01=" & fileId & "&Arg02=2")
+        CType(New ViewFilePage(), IHttpHandler).ProcessRequest(c)
+        Assert.Equal("PNG-CONTENT", admin.Written(c))
 
         ' An end user without rights in that folder sees the error page instead.
         Dim user As New Browser()
         user.Signon(m_data, m_data.UserLogin)
         Assert.Empty(View(user, "Arg01=" & fileId & "&Arg02=2", type1))
     End Sub
+
+    ''' <summary>The page as ViewFile.aspx sets it up (AutoEventWireup="false": Page_Load runs once).</summary>
+    Private Class ViewFilePage
+        Inherits WebApp.ViewFile
+
+        Protected Overrides ReadOnly Property SupportAutoEvents As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+    End Class
 End Class
