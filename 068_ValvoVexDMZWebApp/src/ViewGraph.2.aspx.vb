@@ -21,7 +21,7 @@ Public Class ViewGraph
             Response.AddHeader("Content-Disposition", objGraph.HeaderContentDisposition)
         End If
 
-        Response.BinaryWrite(objGraph.MemStream.GetBuffer())
+        Response.BinaryWrite(objGraph.MemStream.ToArray())
     End Sub
 
 End Class
