@@ -137,7 +137,7 @@ Public Class SILGraph
                     _OutputBytes = GenericGIF()
             End Select
 
-            _MemStream.Write(_OutputBytes, 0, _OutputBytes.Length)
+            If Not _OutputBytes Is Nothing Then _MemStream.Write(_OutputBytes, 0, _OutputBytes.Length)
 
             ' ContentType is actually hard coded above to "image/gif", otherwise we could set it here
 
@@ -199,6 +199,7 @@ Public Class SILGraph
                 x2 = x + ddWidth * (CType(Data1(i), Double) / MaxData)
                 If x2 = x Then x2 = x + 1
                 MyGraph.DrawLine(MyBarPen, x, y2 + LineOffset, x2, y2 + LineOffset)
+                MyBarPen.Dispose()
             End If
 
             If Not Data2 Is Nothing Then
@@ -206,6 +207,7 @@ Public Class SILGraph
                 x2 = x + ddWidth * (CType(Data2(i), Double) / MaxData)
                 If x2 = x Then x2 = x + 1
                 MyGraph.DrawLine(MyBarPen, x, y2 + LineOffset + DataLineWidth + Spacing, x2, y2 + LineOffset + DataLineWidth + Spacing)
+                MyBarPen.Dispose()
             End If
 
             If Not Data3 Is Nothing Then
@@ -213,6 +215,7 @@ Public Class SILGraph
                 x2 = x + ddWidth * (CType(Data3(i), Double) / MaxData)
                 If x2 = x Then x2 = x + 1
                 MyGraph.DrawLine(MyBarPen, x, y2 + LineOffset + (DataLineWidth + Spacing) * 2, x2, y2 + LineOffset + (DataLineWidth + Spacing) * 2)
+                MyBarPen.Dispose()
             End If
 
             If Not Data4 Is Nothing Then
@@ -220,15 +223,18 @@ Public Class SILGraph
                 x2 = x + ddWidth * (CType(Data4(i), Double) / MaxData)
                 If x2 = x Then x2 = x + 1
                 MyGraph.DrawLine(MyBarPen, x, y2 + LineOffset + (DataLineWidth + Spacing) * 3, x2, y2 + LineOffset + (DataLineWidth + Spacing) * 3)
+                MyBarPen.Dispose()
             End If
 
             MyGraph.DrawString(Labels(i), myFont, AxisLabelBrush, x, y)
         Next
-        MyGraph = Nothing
+        MyGraph.Dispose()
+        myFont.Dispose()
 
         MyBitMap.Save(MyStream, Imaging.ImageFormat.Gif)
+        MyBitMap.Dispose()
 
-        Return MyStream.GetBuffer()
+        Return MyStream.ToArray()
 
     End Function
 
@@ -389,11 +395,14 @@ Public Class SILGraph
         If Not Data3 Is Nothing Then DrawLineData(MyGraph, Data3, NSamples, Data3Color, DataLineWidth, Width1, HStep, hFloor, VBott, MaxCeiling, MinFloor, TenPower)
         If Not Data2 Is Nothing Then DrawLineData(MyGraph, Data2, NSamples, Data2Color, DataLineWidth, Width1, HStep, hFloor, VBott, MaxCeiling, MinFloor, TenPower)
         If Not Data1 Is Nothing Then DrawLineData(MyGraph, Data1, NSamples, Data1Color, DataLineWidth, Width1, HStep, hFloor, VBott, MaxCeiling, MinFloor, TenPower)
-        MyGraph = Nothing
+        MyGraph.Dispose()
+        MyBarPen.Dispose()
+        myFont.Dispose()
 
         MyBitMap.Save(MyStream, Imaging.ImageFormat.Gif)
+        MyBitMap.Dispose()
 
-        Return MyStream.GetBuffer()
+        Return MyStream.ToArray()
     End Function
 
     Private Function DrawColorBar(ByVal Width As Integer, ByVal Spacing As Integer, ByVal NSamples As Integer, ByVal DataLineWidth As Integer, ByRef Data() As Long, ByVal DataColor() As Brush) As Byte()
@@ -406,6 +415,7 @@ Public Class SILGraph
         For i = 0 To NSamples - 1
             DispMax = DispMax + Data(i)
         Next
+        If DispMax = 0 Then DispMax = 1
         siGlobs.objDebug.Log(ClassLib.DebugLevels.Debug_Lev6_Maximum_Detail, "DispMax=" & DispMax)
 
         Dim MyStream As New System.IO.MemoryStream
@@ -422,10 +432,11 @@ Public Class SILGraph
             siGlobs.objDebug.Log(ClassLib.DebugLevels.Debug_Lev6_Maximum_Detail, "x=" & xL & " xW=" & xW & " xLast=" & xLast)
             MyGraph.FillRectangle(MyBrush, xL + Spacing, Spacing, xW + Spacing, Spacing + DataLineWidth)
         Next
-        MyGraph = Nothing
+        MyGraph.Dispose()
 
         MyBitMap.Save(MyStream, Imaging.ImageFormat.Gif)
-        Return MyStream.GetBuffer()
+        MyBitMap.Dispose()
+        Return MyStream.ToArray()
     End Function
 
     Private Sub DrawLineData(ByRef MyG As Graphics, ByRef MyData() As String, ByVal NNN As Integer, ByVal MyColor As Color, ByVal MyWidth As Integer, ByVal xRule As Integer, ByVal xEleWidth As Integer, ByVal xFloor As Integer, ByVal xHeight As Integer, ByVal MaxData As Long, ByVal MinData As Long, ByVal TenPower As Long)
@@ -439,6 +450,7 @@ Public Class SILGraph
             y2 = xFloor - CInt((MyData(i + 1) - MinData) * xHeight / AdjMaxData)
             MyG.DrawLine(MyPen, x1, y1, x2, y2)
         Next
+        MyPen.Dispose()
     End Sub
 
 #Region "Graph Functions"
@@ -451,8 +463,11 @@ Public Class SILGraph
         Dim MyFont As New System.Drawing.Font(FontFamily.GenericSansSerif, 12, FontStyle.Regular)
         MyGraph.Clear(Color.White)
         MyGraph.DrawString("ValvoVex Transfer Graph Viewer", MyFont, Brushes.Green, 2, 2)
+        MyGraph.Dispose()
+        MyFont.Dispose()
         MyBitMap.Save(MyStream, Imaging.ImageFormat.Gif)
-        Return MyStream.GetBuffer()
+        MyBitMap.Dispose()
+        Return MyStream.ToArray()
     End Function
 
     Function CurrentDiskUsage() As Byte()

@@ -24,6 +24,18 @@ Public Class GraphAndReportTests
         Assert.Equal("GIF8", Text.Encoding.ASCII.GetString(gif, 0, 4))
     End Sub
 
+    <Fact>
+    Public Sub ViewGraph_EndsEachImageAtItsTrailer_AlsoForAnEmptyDisk()
+        Dim browser As New Browser()
+        browser.Signon(m_data, m_data.UserLogin)
+        For Each query In {"Arg01=currentdiskusage&Arg04=150&Arg05=0&Arg06=0&Arg07=0&Arg08=0&Arg09=0",
+                           "Arg01=cpugraph&Arg04=300&Arg05=0,10,20,30&Arg06=a,b,c,d&Arg07=100"}
+            Dim gif = Graph(browser, query)
+            Assert.Equal("GIF8", Text.Encoding.ASCII.GetString(gif, 0, 4))
+            Assert.Equal(&H3B, CInt(gif(gif.Length - 1)))
+        Next
+    End Sub
+
     Private Shared Function Report(browser As Browser, query As String) As WebApp.SILDownloadReport
         Dim c = browser.Context("DownloadReport.aspx", query)
         Dim r As New WebApp.SILDownloadReport()
