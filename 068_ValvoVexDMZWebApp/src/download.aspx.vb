@@ -414,6 +414,8 @@ Public Class SILDownload
                                         ErrorDescription = siGlobs.objEngine.ErrorDescription
                                     End If
                                 Case Else
+                                    ErrorCode = 2060
+                                    ErrorDescription = siGlobs.objI11N.GetMsg(50005, GetFilesInFolder, DownloadMode)
                                     siGlobs.objDebug.Log(20, cwStr & "Unsupported bundle type:" & GetFilesInFolder)
                             End Select
                             If ErrorCode = 0 Then

@@ -41,4 +41,12 @@ Public Class DownloadTests
         Assert.True(String.IsNullOrEmpty(filename))
         Assert.Equal(2058, Download(admin, "Arg01=not-a-file&Arg02=31&Arg04=0", filename).ErrorCode)
     End Sub
+
+    <Fact>
+    Public Sub Bundle_InAFormatOtherThanCsvOrXml_IsRefused()
+        Dim admin As New Browser()
+        admin.Signon(m_data, m_data.AdminLogin)
+        Dim filename As String = Nothing
+        Assert.Equal(2060, Download(admin, "Arg01=1&Arg02=5&Arg04=1", filename).ErrorCode)
+    End Sub
 End Class
