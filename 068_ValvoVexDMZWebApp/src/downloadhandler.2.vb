@@ -98,6 +98,8 @@ Public Class DownloadHandler
                 ' Redirect ends the response with a ThreadAbortException, which the SILException
                 ' catch does not handle; the Finally block still runs cleanup.
                 RedirectToHuman(webAppPath)
+            ElseIf username = String.Empty AndAlso Not String.IsNullOrWhiteSpace(publicLinkId) Then
+                ' No session user: the public link block below sets the anonymous identity.
             ElseIf username = "Anonymous" Then
                 Globals.objUser.ActAsAnonymousInInst(CInt(Globals.OrgID))
             ElseIf username = "Guest" Then
@@ -216,7 +218,9 @@ Public Class DownloadHandler
             Globals.CleanupVariables()
             ' Runs even after a failed or redirected request, closing the service created at the
             ' start.
-            Me._activeTransferUpdateService.Close()
+            If Me._activeTransferUpdateService IsNot Nothing Then
+                Me._activeTransferUpdateService.Close()
+            End If
         End Try
     End Sub
 
@@ -474,6 +478,7 @@ Public Class DownloadHandler
 
         Dim n As Integer
         Dim totalBytes As Long = 0
+        Try
         Do
             n = inputStream.Read(buf, 0, buf.Length)
             If n > 0 Then
@@ -484,8 +489,10 @@ Public Class DownloadHandler
             End If
         Loop While n > 0
 
-        ' The input stream is closed here; the output stream is left open for the caller.
-        inputStream.Close()
+        Finally
+            ' The input stream is closed here; the output stream is left open for the caller.
+            inputStream.Close()
+        End Try
     End Sub
 
     Private Sub UpdateTransfers(ByVal xferId As Long, ByVal currentBytes As Long)
