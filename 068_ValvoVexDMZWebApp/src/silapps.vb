@@ -325,7 +325,7 @@ Public Class SILTestSettings
             RetStr += "Be sure to save your authentication source settings if you have not already." & vbCrLf & vbCrLf
             RetStr += "Diagnostic messages" & vbCrLf
             RetStr += "-------------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(adminClient.DiagnosticMessages, True)
+            RetStr += adminClient.DiagnosticMessages
         Catch ex As Exception
             RetStr = "Test Failed: " & adminClient.ErrorMessage & vbCrLf & vbCrLf
             RetStr += "Exception message" & vbCrLf
@@ -333,10 +333,10 @@ Public Class SILTestSettings
             RetStr += ex.Message & vbCrLf & vbCrLf
             RetStr += "Errors reported" & vbCrLf
             RetStr += "---------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(adminClient.ErrorMessages, True) & vbCrLf & vbCrLf
+            RetStr += adminClient.ErrorMessages & vbCrLf & vbCrLf
             RetStr += "Diagnostic messages" & vbCrLf
             RetStr += "-------------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(adminClient.DiagnosticMessages, True)
+            RetStr += adminClient.DiagnosticMessages
         End Try
 
         siGlobs.objDebug.Log(40, RetStr)
@@ -366,11 +366,11 @@ Public Class SILTestSettings
             If Not (UserHashTable Is Nothing) Then
                 ' A template that resolves to an empty string is reported as a successful search
                 ' that could not derive a login string.
-                Dim mLoginString = siGlobs.objUtility.XHTMLClean(siGlobs.objUtility.ProcessMacros(ldapUserLoginTemplate, UserHashTable, SILUtility.ProcessMacros_UseMask.All, False), True)
+                Dim mLoginString = siGlobs.objUtility.ProcessMacros(ldapUserLoginTemplate, UserHashTable, SILUtility.ProcessMacros_UseMask.All, False)
 
                 If mLoginString <> "" Then
                     RetStr = "Test Successful" & vbCrLf & vbCrLf
-                    RetStr += "Found username '" & siGlobs.objUtility.XHTMLClean(siGlobs.objUtility.ProcessMacros("[" & ldapUsernameField & "]", UserHashTable, SILUtility.ProcessMacros_UseMask.None, False), True) & "'" & vbCrLf
+                    RetStr += "Found username '" & siGlobs.objUtility.ProcessMacros("[" & ldapUsernameField & "]", UserHashTable, SILUtility.ProcessMacros_UseMask.None, False) & "'" & vbCrLf
                     RetStr += "Derived login string '" & mLoginString & "'" & vbCrLf & vbCrLf
                     RetStr += "Be sure to save your authentication source settings if you have not already." & vbCrLf & vbCrLf
                 Else
@@ -382,7 +382,7 @@ Public Class SILTestSettings
 
             RetStr += "Diagnostic messages" & vbCrLf
             RetStr += "-------------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(searchClient.DiagnosticMessages, True)
+            RetStr += searchClient.DiagnosticMessages
 
         Catch ex As Exception
             ' Unlike the other tests, this appends to RetStr. Any text written inside the try
@@ -393,10 +393,10 @@ Public Class SILTestSettings
             RetStr += ex.Message & vbCrLf & vbCrLf
             RetStr += "Errors reported" & vbCrLf
             RetStr += "---------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(searchClient.ErrorMessages, True) & vbCrLf & vbCrLf
+            RetStr += searchClient.ErrorMessages & vbCrLf & vbCrLf
             RetStr += "Diagnostic messages" & vbCrLf
             RetStr += "-------------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(searchClient.DiagnosticMessages, True)
+            RetStr += searchClient.DiagnosticMessages
         End Try
 
         siGlobs.objDebug.Log(40, RetStr)
@@ -424,11 +424,11 @@ Public Class SILTestSettings
                 RetStr = "Connection successful, but unable to authenticate user" & vbCrLf & vbCrLf
                 RetStr += "Errors reported" & vbCrLf
                 RetStr += "---------------" & vbCrLf
-                RetStr += siGlobs.objUtility.XHTMLClean(ldapClient.ErrorMessages, True) & vbCrLf & vbCrLf
+                RetStr += ldapClient.ErrorMessages & vbCrLf & vbCrLf
             End If
             RetStr += "Diagnostic messages" & vbCrLf
             RetStr += "-------------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            RetStr += ldapClient.DiagnosticMessages
         Catch ex As Exception
             RetStr = "Test Failed: " & ldapClient.ErrorMessage & vbCrLf & vbCrLf
             RetStr += "Exception message" & vbCrLf
@@ -436,10 +436,10 @@ Public Class SILTestSettings
             RetStr += ex.Message & vbCrLf & vbCrLf
             RetStr += "Errors reported" & vbCrLf
             RetStr += "---------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(ldapClient.ErrorMessages, True) & vbCrLf & vbCrLf
+            RetStr += ldapClient.ErrorMessages & vbCrLf & vbCrLf
             RetStr += "Diagnostic messages" & vbCrLf
             RetStr += "-------------------" & vbCrLf
-            RetStr += siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            RetStr += ldapClient.DiagnosticMessages
         End Try
 
         siGlobs.objDebug.Log(40, RetStr)

@@ -68,6 +68,17 @@ Public Class SettingsAndAjaxTests
     End Sub
 
     <Fact>
+    Public Sub TestSettings_LdapReport_IsEscapedOnce()
+        ' Nothing listens on the port: the connect test fails and reports its diagnostics.
+        Dim admin As New Browser()
+        admin.Signon(m_data, m_data.AdminLogin)
+        Dim page = TestSettings(admin, "transaction=testextauth&Arg01=advldap_connect&Arg02=" & HttpUtility.UrlEncode("ldap://127.0.0.1:1/dc=example") &
+            "&Arg03=" & HttpUtility.UrlEncode("cn=admin,dc=example") & "&Arg08=uid&csrftoken=" & admin.Value("CsrfToken"))
+        Assert.Contains("Test Failed", page)
+        Assert.Contains("Received MacroList: &#39;uid&#39;", page)
+    End Sub
+
+    <Fact>
     Public Sub AddressBookWindow_ForTheSignedOnUserOnly()
         Dim browser As New Browser()
         Dim c = browser.Context("viewaddrbook.aspx", "")
