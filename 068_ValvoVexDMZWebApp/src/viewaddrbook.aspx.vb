@@ -56,10 +56,11 @@ Public Class SILViewAddrBook
     Catch t As Threading.ThreadAbortException
       m_globs.CleanupVariables()
     Catch ex As SILException
-      ' The error text becomes the page body. Any other exception yields an empty page.
+      ' The error text becomes the page body. Any other exception is logged and yields a generic error text.
       HTML = ex.ErrorDescription
     Catch ex As Exception
-
+      m_globs.objDebug.Log(50, "viewaddrbook.aspx error: " & ex.ToString())
+      HTML = "An unexpected error occurred."
     End Try
 
     m_globs.CleanupVariables()
