@@ -259,7 +259,7 @@ Public Class DownloadHandler
     ''' v2.pdf" becomes "my%20report%2C%20v2.pdf".
     ''' </summary>
     Private Shared Function EncodeContentDispositionFilenameStar(fileName As String) As String
-        Return HttpUtility.UrlPathEncode(fileName).Replace(",", "%2C").Replace(";", "%3B")
+        Return HttpUtility.UrlPathEncode(fileName.Replace("%", "%25").Replace("?", "%3F")).Replace(",", "%2C").Replace(";", "%3B")
     End Function
 
     Private Sub DownloadSingleFile(ByVal fileId As String, ByVal parentFolder As SILFolder, ByVal publicLinkId As String)
