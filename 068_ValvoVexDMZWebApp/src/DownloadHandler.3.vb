@@ -240,7 +240,7 @@ Public Class DownloadHandler
     '                                                                 Path encoding is "%" + hex, allowed in filename* value
     '      Path encoding preserves "comma", "slash", "semicolon"      Convert "comma" to "%2C"
     '                          |-----------------|                     |  Convert "semicolon" to "%3B"
-    Return HttpUtility.UrlPathEncode(fileName).Replace(",", "%2C").Replace(";", "%3B")
+    Return HttpUtility.UrlPathEncode(fileName.Replace("%", "%25").Replace("?", "%3F")).Replace(",", "%2C").Replace(";", "%3B")
   End Function
 
   Private Sub DownloadSingleFile(fileId As String, parentFolder As SILFolder)
