@@ -192,7 +192,7 @@ Public Class DownloadHandler
         Finally
             Globals.objDebug.Log(60, String.Format("{0}: Finished", GetType(DownloadHandler).Name))
             Globals.CleanupVariables()
-            _activeTransferUpdateService.Close()
+            _activeTransferUpdateService?.Close()
         End Try
     End Sub
 
