@@ -458,6 +458,10 @@ Public Class SILAS2Receiver
                     ErrorCode = siGlobs.objEngine.ErrorCode
                     ErrorString = siGlobs.objEngine.ErrorDescription
                     If bResponseRequested AndAlso Not bUseFSForMDNs Then MDNRemove(sTempFileID)
+                    If bResponseRequested AndAlso bUseFSForMDNs Then
+                        Dim nDelErr As Integer = 0, sDelErr As String = ""
+                        siGlobs.objUtility.DeleteFileSecure(sMDNFilePath & ".tmp", nDelErr, sDelErr)
+                    End If
                 End If
             Else
                 FuncError = 20
