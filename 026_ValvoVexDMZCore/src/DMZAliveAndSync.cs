@@ -603,7 +603,7 @@ namespace ValvoVex.DMZ.Core
                     LogUtility.Log(LogLev.Warning, subkey + " - " + k + " skipped, value kind " + kind.ToString() + " cannot be stored as text");
                     continue;
                 }
-                RegUtility.AuditSetSILReg(subkey, k, rkey.GetValue(k).ToString(), rkey.GetValueKind(k));
+                RegUtility.AuditSetSILReg(subkey, k, rkey.GetValue(k).ToString(), kind);
                 LogUtility.Log(LogLev.SomeDebug, subkey + " - " + k + "=" + rkey.GetValue(k).ToString());
             }
             foreach (string b in rkey.GetSubKeyNames())
