@@ -4,7 +4,8 @@
 // The site's bin/ must hold AspNetHost.exe too (the ASP.NET domain loads the host type from there);
 // it is copied in at start when missing or older. With --https the port speaks TLS with the
 // certificate Mono's HttpListener takes from ~/.config/.mono/httplistener/<port>.cer/.pvk; a
-// self-signed one for CN=localhost is made there with Mono's makecert when none is there.
+// self-signed one for CN=localhost is made there with Mono's makecert when none is there, and made
+// again while its key is one that Mono's TLS (btls) cannot use.
 // The listener asks the client for its certificate; the one given reaches the page as IIS hands it on
 // (Request.ClientCertificate: the worker request's GetClientCertificate and the CERT_* server variables).
 
@@ -13,6 +14,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Security.Cryptography;
 using System.Threading;
 using System.Web;
 using System.Web.Hosting;
@@ -58,12 +60,27 @@ namespace AspNetHost
             string dir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "httplistener");
             string cer = Path.Combine(dir, port + ".cer");
             string pvk = Path.Combine(dir, port + ".pvk");
-            if (File.Exists(cer) && File.Exists(pvk))
+            if (File.Exists(cer) && File.Exists(pvk) && KeyServesTls(pvk))
             {
                 return true;
             }
 
             Directory.CreateDirectory(dir);
+            for (int attempt = 0; attempt < 10; attempt++)
+            {
+                if (MakeCertificate(cer, pvk) && KeyServesTls(pvk))
+                {
+                    Console.WriteLine("Made a self-signed certificate for CN=localhost: " + cer);
+                    return true;
+                }
+            }
+            Console.Error.WriteLine("makecert could not make " + cer);
+            return false;
+        }
+
+        private static bool MakeCertificate(string cer, string pvk)
+        {
+            File.Delete(pvk); // makecert takes the key in a .pvk that is there
             var start = new ProcessStartInfo("makecert", "-r -n CN=localhost -sv \"" + pvk + "\" \"" + cer + "\"")
             {
                 UseShellExecute = false,
@@ -73,14 +90,22 @@ namespace AspNetHost
             {
                 makecert.StandardOutput.ReadToEnd();
                 makecert.WaitForExit();
-                if (makecert.ExitCode != 0 || !File.Exists(cer))
-                {
-                    Console.Error.WriteLine("makecert could not make " + cer);
-                    return false;
-                }
+                return makecert.ExitCode == 0 && File.Exists(cer) && File.Exists(pvk);
             }
-            Console.WriteLine("Made a self-signed certificate for CN=localhost: " + cer);
-            return true;
+        }
+
+        /// <summary>
+        /// Whether Mono's TLS can serve with the key: the listener hands its values on zero-padded to
+        /// their full length, and btls drops every handshake with a key whose private exponent or CRT
+        /// value is shorter than that (a few keys in a hundred). Read with Mono.Security, as the listener reads it.
+        /// </summary>
+        private static bool KeyServesTls(string pvk)
+        {
+            Type privateKey = Type.GetType("Mono.Security.Authenticode.PrivateKey, Mono.Security, Version=4.0.0.0, Culture=neutral, PublicKeyToken=0738eb9f132ed756", true);
+            object key = privateKey.GetMethod("CreateFromFile", new[] { typeof(string) }).Invoke(null, new object[] { pvk });
+            var rsa = (RSA)privateKey.GetProperty("RSA").GetValue(key);
+            RSAParameters p = rsa.ExportParameters(true);
+            return new[] { p.D, p.P, p.Q, p.DP, p.DQ, p.InverseQ }.All(value => value[0] != 0);
         }
     }
 
