@@ -13,10 +13,7 @@ Public Class SyncLDAPTests
     Public Sub SyncLDAP_UpdatesUsersFromTheDirectory_AndExpiresThoseNoLongerThere()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
-            For Each t In {"log WHERE InstID=7058", "institutions WHERE ID=7058", "users WHERE InstID=7058", "authsources WHERE InstID=7058"}
-                Exec(conn, "DELETE FROM " & t)
-            Next
-            Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,AuthMethod,PassLength) VALUES (7058,'LDAP org','','',100,10,8)")
+            ResetOrg(conn, 7058, "LDAP org")
             Exec(conn, "INSERT INTO authsources (ID,InstID,Name,SourceType,Priority,Enabled,AutoSyncUserScheduler,AutoCreateUserScheduler,LDAPAuthType,LDAPServerType," &
                  "PrimaryServer,PrimaryAdminLogin,PrimaryAdminPassword,LDAPUserObjClass,LDAPUsernameField,UserFullname,UserEmail,UserNotes,UserHomeFolder,IgnoreBlankEmail," &
                  "DefaultUserAuthMethod,LDAPGroupMembershipBehavior,LDAPGroupMembershipLocation,LDAPGroupMaskRule,LDAPGroupCheckMaskRule,ExpireUnauthorizedUsers) VALUES " &
@@ -45,7 +42,7 @@ Public Class SyncLDAPTests
     Public Sub SyncLDAP_SkipsAnOrgWithDuplicateLoginNames_AndReportsErrors()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
-            ResetOrg7158(conn)
+            ResetOrg(conn, 7158, "LDAP org 2")
             Exec(conn, "DELETE FROM authsources WHERE InstID=7058")
             Exec(conn, "INSERT INTO authsources (ID,InstID,Name,SourceType,Priority,Enabled,AutoSyncUserScheduler,AutoCreateUserScheduler,LDAPAuthType,LDAPServerType," &
                  "PrimaryServer,LDAPUserObjClass,LDAPUsernameField,DefaultUserAuthMethod,LDAPGroupMembershipLocation,LDAPGroupMaskRule,LDAPGroupCheckMaskRule,ExpireUnauthorizedUsers) VALUES " &
@@ -69,7 +66,7 @@ Public Class SyncLDAPTests
     Public Sub SyncLDAP_SecondSource_DoesNotUseTheGroupMembersOfTheFirst()
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
-            ResetOrg7158(conn)
+            ResetOrg(conn, 7158, "LDAP org 2")
             Exec(conn, "INSERT INTO authsources (ID,InstID,Name,SourceType,Priority,Enabled,AutoSyncUserScheduler,AutoCreateUserScheduler,LDAPAuthType,LDAPServerType," &
                  "PrimaryServer,PrimaryAdminLogin,PrimaryAdminPassword,LDAPUserObjClass,LDAPUsernameField,UserFullname,UserEmail,UserNotes,UserHomeFolder,IgnoreBlankEmail," &
                  "DefaultUserAuthMethod,LDAPGroupMembershipBehavior,LDAPGroupMembershipLocation,LDAPGroupMembershipField,LDAPGroupMaskRule,LDAPGroupCheckMaskRule,ExpireUnauthorizedUsers) VALUES " &
@@ -86,11 +83,12 @@ Public Class SyncLDAPTests
         End Using
     End Sub
 
-    Private Shared Sub ResetOrg7158(conn As MySqlConnection)
-        For Each t In {"log WHERE InstID=7158", "institutions WHERE ID=7158", "users WHERE InstID=7158", "authsources WHERE InstID=7158"}
-            Exec(conn, "DELETE FROM " & t)
+    ' The organization without rows of its own: no log, users or sources, only its institutions row.
+    Private Shared Sub ResetOrg(conn As MySqlConnection, orgId As Integer, name As String)
+        For Each t In {"log WHERE InstID=", "institutions WHERE ID=", "users WHERE InstID=", "authsources WHERE InstID="}
+            Exec(conn, "DELETE FROM " & t & orgId)
         Next
-        Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,AuthMethod,PassLength) VALUES (7158,'LDAP org 2','','',100,10,8)")
+        Exec(conn, "INSERT INTO institutions (ID,Name,BaseURL,NoteSig,SchemeID,AuthMethod,PassLength) VALUES (" & orgId & ",'" & name & "','','',100,10,8)")
     End Sub
 
 End Class
