@@ -6,7 +6,7 @@ using ValvoVex.DMZ.Core.Win32;
 using ValvoVex.DMZ.Crosscutting.Contracts;
 using ValvoVex.Licensing;
 using ValvoVex.Net.Mail;
-using ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix;
+using ValvoVex.Net.Ssh.GatewayTunnel.IPWorksSSH;
 
 namespace ValvoVex.DMZ.GatewayTunnelService
 {
@@ -27,7 +27,7 @@ namespace ValvoVex.DMZ.GatewayTunnelService
             var logger = new FileLogger("GatewayTunnelService");
             var configProvider = new DefaultConfigurationProvider();
             var timerProvider = new DefaultTimerProvider();
-            var connectorFactory = new RaldaRixGatewayTunnelConnectorFactory();
+            var connectorFactory = new IPWorksSSHGatewayTunnelConnectorFactory();
             var notificationFactory = new SmtpNotificationServiceFactory();
 
             try

@@ -11,7 +11,7 @@ using ValvoVex.DMZ.Crosscutting.Contracts.Settings;
 using ValvoVex.Licensing;
 using ValvoVex.Net.Mail;
 using ValvoVex.Net.Ssh.GatewayTunnel;
-using ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix;
+using ValvoVex.Net.Ssh.GatewayTunnel.IPWorksSSH;
 using Xunit;
 
 namespace ValvoVex.DMZ.GatewayTunnelService.Tests
@@ -81,7 +81,7 @@ namespace ValvoVex.DMZ.GatewayTunnelService.Tests
         private class CountingFactory : IGatewayTunnelConnectorFactory
         {
             public int Calls;
-            public IGatewayTunnelConnector GetConnector(ILogger logger) { Calls++; return new RaldaRixGatewayTunnelConnectorFactory().GetConnector(logger); }
+            public IGatewayTunnelConnector GetConnector(ILogger logger) { Calls++; return new IPWorksSSHGatewayTunnelConnectorFactory().GetConnector(logger); }
         }
 
         private static Process StartGateway()
@@ -138,7 +138,7 @@ namespace ValvoVex.DMZ.GatewayTunnelService.Tests
             var settings = new Settings();
             var timers = new ManualTimers();
             var manager = new ServiceManager(new GatewayLicence(), new ListLogger(), settings, timers,
-                new RaldaRixGatewayTunnelConnectorFactory(), new SmtpNotificationServiceFactory());
+                new IPWorksSSHGatewayTunnelConnectorFactory(), new SmtpNotificationServiceFactory());
             var gateway = StartGateway();
             try
             {

@@ -7,7 +7,7 @@ using System.Threading;
 using ValvoVex.DMZ.Core;
 using ValvoVex.DMZ.Crosscutting.Contracts.Settings;
 using ValvoVex.Net.Ssh.GatewayTunnel;
-using ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix;
+using ValvoVex.Net.Ssh.GatewayTunnel.IPWorksSSH;
 using Xunit;
 
 namespace ValvoVex.Net.Ssh.GatewayTunnel.Tests
@@ -45,7 +45,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.Tests
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
             int localPort = ((IPEndPoint)listener.LocalEndpoint).Port;
-            var connector = new RaldaRixGatewayTunnelConnectorFactory().GetConnector(new ListLogger());
+            var connector = new IPWorksSSHGatewayTunnelConnectorFactory().GetConnector(new ListLogger());
             string acceptedKey = null;
             connector.NewHostKeyAccepted += (s, e) => acceptedKey = e.NewHostKeyFingerprint;
             connector.Initialize(Settings(22280, localPort, null));
@@ -81,7 +81,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.Tests
         public void HostKeyOtherThanSavedOneIsRefused()
         {
             var logger = new ListLogger();
-            var connector = new RaldaRixGatewayTunnelConnectorFactory().GetConnector(logger);
+            var connector = new IPWorksSSHGatewayTunnelConnectorFactory().GetConnector(logger);
             var changes = new List<ConnectorState>();
             connector.StateChanged += (s, e) => changes.Add(e.NewState);
             connector.Initialize(Settings(22282, 9, "00:11:22:33:44:55:66:77:88:99:aa:bb:cc:dd:ee:ff"));

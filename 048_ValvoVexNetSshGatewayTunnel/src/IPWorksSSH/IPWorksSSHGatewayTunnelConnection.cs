@@ -6,9 +6,9 @@ using ValvoVex.DMZ.Crosscutting.Contracts.Settings;
 using System.Threading.Tasks;
 using System.Threading;
 
-namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
+namespace ValvoVex.Net.Ssh.GatewayTunnel.IPWorksSSH
 {
-	internal class RaldaRixGatewayTunnelConnection: GatewayTunnelConnection
+	internal class IPWorksSSHGatewayTunnelConnection: GatewayTunnelConnection
 	{
 		private const string IPWORKS_LICENSE = "YOUR_IPWORKS_RUNTIME_LICENSE";
 		private const int KEEPALIVE_INTERVAL_SECS = 300; // 5 minutes between each SSH keep-alive message
@@ -19,13 +19,13 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 		private const int TASK_WAIT_MS = 60000; // 1 minute to wait for the async task to complete before cancelling it
 		private const int CHANNEL_TIMEOUT_SECS = 600; // 10 minutes to timeout a connection if no data is received
 		private const string TUNNEL_SSH_USER = "administrator";
-		private nsoftware.RaldaRix.Sshreversetunnel _client;
+		private nsoftware.IPWorksSSH.Sshreversetunnel _client;
 		private readonly List<GatewayForwardedPortSettings> _portSettings;
 		private Task _clientLoopTask;
 		private CancellationTokenSource _cancelSource;
 		private readonly string _thisConnectionDescription;
 
-		public RaldaRixGatewayTunnelConnection(ILogger logger, GatewayConnectionSettings settings)
+		public IPWorksSSHGatewayTunnelConnection(ILogger logger, GatewayConnectionSettings settings)
 		: base(logger, settings)
 		{
 			_portSettings = GetEnabledForwardedPorts().ToList();
@@ -40,7 +40,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 
 		public override void OpenTunnels()
 		{
-			var thisMethodDesc = "RaldaRixGatewayTunnelConnection.OpenTunnels (" + _thisConnectionDescription + ")";
+			var thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.OpenTunnels (" + _thisConnectionDescription + ")";
 			ChangeState(ConnectorState.Starting);
 			InitClient();
 
@@ -70,7 +70,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 
 		public override void CloseTunnels()
 		{
-			var thisMethodDesc = "RaldaRixGatewayTunnelConnection.CloseTunnels ("+ _thisConnectionDescription +")";
+			var thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.CloseTunnels ("+ _thisConnectionDescription +")";
 
 			if (_client == null)
 			{
@@ -102,11 +102,11 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 			byte[] privateKeyBytes = KeyUtility.GetPrivateKeyBytes(Settings.GatewaySshPrivateKey);
 
 			// Create the client
-			_client = new nsoftware.RaldaRix.Sshreversetunnel
+			_client = new nsoftware.IPWorksSSH.Sshreversetunnel
 			{
-				SSHAuthMode = nsoftware.RaldaRix.SshreversetunnelSSHAuthModes.amPublicKey,
+				SSHAuthMode = nsoftware.IPWorksSSH.SshreversetunnelSSHAuthModes.amPublicKey,
 				SSHUser = TUNNEL_SSH_USER,
-				SSHCert = new nsoftware.RaldaRix.Certificate(privateKeyBytes),
+				SSHCert = new nsoftware.IPWorksSSH.Certificate(privateKeyBytes),
 				RuntimeLicense = IPWORKS_LICENSE
 			};
 
@@ -126,15 +126,15 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 			_client.OnDisconnected += HandleClientDisconnect;
 		}
 
-		private void HandleServerHostKeyAuthentication(object sender, nsoftware.RaldaRix.SshreversetunnelSSHServerAuthenticationEventArgs e)
+		private void HandleServerHostKeyAuthentication(object sender, nsoftware.IPWorksSSH.SshreversetunnelSSHServerAuthenticationEventArgs e)
 		{
 			e.Accept = IsHostKeyValid(e.Fingerprint);
 			// We don't log here because the SSH client does for us when it receives a new host key
 		}
 
-		private void HandleClientError(object sender, nsoftware.RaldaRix.SshreversetunnelErrorEventArgs e)
+		private void HandleClientError(object sender, nsoftware.IPWorksSSH.SshreversetunnelErrorEventArgs e)
 		{
-			string thisMethodDesc = "RaldaRixGatewayTunnelConnection.HandleClientError ("+ _thisConnectionDescription +")";
+			string thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.HandleClientError ("+ _thisConnectionDescription +")";
 
 			// Ignore local TCP errors - this happens when connections are established on the forwarded port; TCP errors here are normally
 			// indicative of the connection failing before it reaches ValvoVex DMZ
@@ -148,7 +148,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 			ChangeState(ConnectorState.Error);
 		}
 
-		private void HandleClientDisconnect(object sender, nsoftware.RaldaRix.SshreversetunnelDisconnectedEventArgs e)
+		private void HandleClientDisconnect(object sender, nsoftware.IPWorksSSH.SshreversetunnelDisconnectedEventArgs e)
 		{
 			// Assume a disconnect event is normal during stop
 			if (State == ConnectorState.Stopping)
@@ -156,14 +156,14 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 				return;
 			}
 
-			string thisMethodDesc = "RaldaRixGatewayTunnelConnection.HandleClientDisconnect ("+ _thisConnectionDescription +")";
+			string thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.HandleClientDisconnect ("+ _thisConnectionDescription +")";
 			Logger.Error(thisMethodDesc + ": SSH client reported an unexpected disconnect: " + e.Description); // Description is typically blank
 			ChangeState(ConnectorState.Error);
 		}
 
 		private bool TryClientConnect()
 		{
-			string thisMethodDesc = "RaldaRixGatewayTunnelConnection.TryClientConnect ("+ _thisConnectionDescription +")";
+			string thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.TryClientConnect ("+ _thisConnectionDescription +")";
 
 			try
 			{
@@ -183,7 +183,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 
 		private bool TryStartForwardedPort(GatewayForwardedPortSettings forwardedPortSettings)
 		{
-			string thisMethodDesc = "RaldaRixGatewayTunnelConnection.TryStartForwardedPort (" + _thisConnectionDescription + ")";
+			string thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.TryStartForwardedPort (" + _thisConnectionDescription + ")";
 
 			try
 			{
@@ -215,8 +215,8 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 
 		private void RunClientLoop()
 		{
-			string thisMethodDesc = "RaldaRixGatewayTunnelConnection.RunClientLoop ("+ _thisConnectionDescription + ")";
-			string doClientLoopDesc = "RaldaRixGatewayTunnelConnection.DoClientLoop ("+ _thisConnectionDescription +")";
+			string thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.RunClientLoop ("+ _thisConnectionDescription + ")";
+			string doClientLoopDesc = "IPWorksSSHGatewayTunnelConnection.DoClientLoop ("+ _thisConnectionDescription +")";
 
 			_cancelSource = new CancellationTokenSource();
 
@@ -236,7 +236,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 					{
 						_client.DoEvents();
 					}
-					catch (nsoftware.RaldaRix.RaldaRixSshreversetunnelException e)
+					catch (nsoftware.IPWorksSSH.IPWorksSSHSshreversetunnelException e)
 					{
 						Logger.Error(doClientLoopDesc + ": Caught an exception processing ssh tunnel events");
 						Logger.Exception(doClientLoopDesc, e);
@@ -255,7 +255,7 @@ namespace ValvoVex.Net.Ssh.GatewayTunnel.RaldaRix
 				return; // not started
 			}
 
-			string thisMethodDesc = "RaldaRixGatewayTunnelConnection.StopClientLoop ("+ _thisConnectionDescription + ")";
+			string thisMethodDesc = "IPWorksSSHGatewayTunnelConnection.StopClientLoop ("+ _thisConnectionDescription + ")";
 
 			Logger.Debug(thisMethodDesc + ": Stopping client loop");
 			_cancelSource.Cancel();

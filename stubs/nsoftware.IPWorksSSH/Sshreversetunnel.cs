@@ -13,7 +13,7 @@ using System.Threading;
 using Renci.SshNet;
 using Renci.SshNet.Common;
 
-namespace nsoftware.RaldaRix
+namespace nsoftware.IPWorksSSH
 {
     /// <summary>
     /// Client authentication modes. Only public-key logon is used here.
@@ -78,9 +78,9 @@ namespace nsoftware.RaldaRix
         public string Description { get; }
     }
 
-    public class RaldaRixSshreversetunnelException : Exception
+    public class IPWorksSSHSshreversetunnelException : Exception
     {
-        public RaldaRixSshreversetunnelException(string message, Exception inner) : base(message, inner)
+        public IPWorksSSHSshreversetunnelException(string message, Exception inner) : base(message, inner)
         {
         }
     }
@@ -140,7 +140,7 @@ namespace nsoftware.RaldaRix
         {
             if (SSHCert == null)
             {
-                throw new RaldaRixSshreversetunnelException("No SSHCert set for public key logon", null);
+                throw new IPWorksSSHSshreversetunnelException("No SSHCert set for public key logon", null);
             }
 
             try
@@ -165,7 +165,7 @@ namespace nsoftware.RaldaRix
             }
             catch (Exception e) when (e is SshException || e is SocketException || e is IOException)
             {
-                throw new RaldaRixSshreversetunnelException("SSH logon to " + SSHHost + ":" + SSHPort + " failed: " + e.Message, e);
+                throw new IPWorksSSHSshreversetunnelException("SSH logon to " + SSHHost + ":" + SSHPort + " failed: " + e.Message, e);
             }
         }
 
@@ -185,7 +185,7 @@ namespace nsoftware.RaldaRix
             }
             catch (Exception e) when (e is SshException || e is SocketException || e is InvalidOperationException)
             {
-                throw new RaldaRixSshreversetunnelException("Forwarding " + address + ":" + port + " failed: " + e.Message, e);
+                throw new IPWorksSSHSshreversetunnelException("Forwarding " + address + ":" + port + " failed: " + e.Message, e);
             }
         }
 
@@ -234,7 +234,7 @@ namespace nsoftware.RaldaRix
             }
             catch (Exception e) when (e is SshException || e is SocketException || e is ObjectDisposedException)
             {
-                throw new RaldaRixSshreversetunnelException("SSH logoff failed: " + e.Message, e);
+                throw new IPWorksSSHSshreversetunnelException("SSH logoff failed: " + e.Message, e);
             }
         }
 
