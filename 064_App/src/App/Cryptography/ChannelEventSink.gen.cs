@@ -3,8 +3,8 @@ namespace App.Cryptography {
 
     using System;
 
-    using nsoftware.RaldaRix.System;
-    using nsoftware.RaldaRix;
+    using nsoftware.IPWorksSSH.System;
+    using nsoftware.IPWorksSSH;
 
     #endregion
 

@@ -3,7 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
-using nsoftware.RaldaRix;
+using nsoftware.IPWorksSSH;
 
 namespace App.Cryptography
 {

@@ -1,9 +1,9 @@
 using System;
 
-using nsoftware.RaldaRix;
+using nsoftware.IPWorksSSH;
 using App.Cryptography;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
   /// <summary>
   /// Arguments for the Connected event; StatusCode and Description come from the connection engine
   /// when the attempt ends, whether it succeeded or failed.

@@ -1,7 +1,7 @@
 using System;
 using System.ComponentModel;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 	using App.Cryptography;
 
   /// <summary>
@@ -524,9 +524,9 @@ namespace nsoftware.RaldaRix {
     [Editor(typeof(AboutScpTypeEditor), typeof(System.Drawing.Design.UITypeEditor))]
     [Description("Information about the component. Click to visit the product web page.")]
     [ParenthesizePropertyName(true)]
-    [DefaultValue("RaldaRix 2020 - www.sshvendor.example")]
+    [DefaultValue("IPWorks SSH 2020 - www.sshvendor.example")]
 		public string About { 
-      get {	return "RaldaRix 2020 [Build 7529]"; }
+      get {	return "IPWorks SSH 2020 [Build 7529]"; }
       // The setter ignores its value, so designer-serialized text cannot change what About
       // returns.
       set {}
@@ -647,13 +647,13 @@ namespace nsoftware.RaldaRix {
     [Description("Triggers a connection or disconnection.")]
     [Category("SCP")]
 		public bool Connected {
-		  // Property accessors convert only SshException into RaldaRixScpException. Any other
+		  // Property accessors convert only SshException into IPWorksSSHScpException. Any other
 		  // exception type propagates unchanged.
 		  get {
 	      try {
 	        return obj.vh();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			// Connecting runs the license check; reading Connected does not.
@@ -662,7 +662,7 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        obj.ConnectOrDisconnect(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -684,14 +684,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return obj.GetLocalIdentification();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetFileMode(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -715,7 +715,7 @@ namespace nsoftware.RaldaRix {
 	        FirewallHandle ciphe = obj.iD();
 	        return ciphe == null ? null : new Firewall(ciphe);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
@@ -723,7 +723,7 @@ namespace nsoftware.RaldaRix {
 	        // Assigning null passes null through to the engine and does not substitute defaults.
 	        obj.Un((value != null) ? value.Unwrap() : null);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -753,14 +753,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return obj.GetMacAlgorithms();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetFingerprintHashAlgorithm(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -782,14 +782,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return obj.ip();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.Ue(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -811,14 +811,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return obj.iO();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.Ux(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -840,14 +840,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return obj.IsAuthenticated();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetOverwrite(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -869,14 +869,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return obj.GetKeepAliveCountMax();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetKeyExchangeAlgorithms(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -898,14 +898,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return obj.GetActiveChannelCount();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetRemotePath(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -930,14 +930,14 @@ namespace nsoftware.RaldaRix {
 	        CertificateData ciphe = ((SshConnection)obj).GetHostKey();
 	        return ciphe == null ? null : new Certificate(ciphe);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetHostKey((value != null) ? value.Unwrap() : null);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -970,14 +970,14 @@ namespace nsoftware.RaldaRix {
 	        // as an undefined enum member.
 	        return (ScpSSHAuthModes)(obj.GetAuthMode());
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetAuthMode((int)value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1000,7 +1000,7 @@ namespace nsoftware.RaldaRix {
 	        CertificateData ciphe = this.obj.GetLocalCertificate();
 	        return ciphe == null ? null : new Certificate(ciphe);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
@@ -1008,7 +1008,7 @@ namespace nsoftware.RaldaRix {
 	        // Null clears the certificate in the engine.
 	        this.obj.SetLocalCertificate((value != null) ? value.Unwrap() : null);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1038,14 +1038,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return ((SshSessionBase)obj).GetCompressionAlgorithms();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetCompressionAlgorithms(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1067,14 +1067,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return ((SshSessionBase)obj).GetEncryptionAlgorithms();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetEncryptionAlgorithms(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1096,14 +1096,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return ((SshSessionBase)obj).GetLocalIdentification();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetLocalKeyPassphrase(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1125,14 +1125,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return ((SshConnection)obj).GetMacAlgorithms();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetPassword(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1154,14 +1154,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return ((SshSessionBase)obj).GetActiveChannelCount();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.ApplyChannelWindowLimit(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1183,14 +1183,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return ((SshConnection)obj).GetUserName();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.SetUserName(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1212,14 +1212,14 @@ namespace nsoftware.RaldaRix {
 	      try {
 	        return ((ITimeoutSettings)obj).qa();
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 		  }
 			set {
 	      try {
 	        obj.UJ(value);
 	      } catch (SshException iphe) {
-	        throw new RaldaRixScpException(iphe);
+	        throw new IPWorksSSHScpException(iphe);
 	      }
 			}
 		}
@@ -1238,7 +1238,7 @@ namespace nsoftware.RaldaRix {
         return ((IEngineBase)obj).I(configurationString);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1254,7 +1254,7 @@ namespace nsoftware.RaldaRix {
         return obj.DecodeFromBase64(encodedPacket);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1267,7 +1267,7 @@ namespace nsoftware.RaldaRix {
         obj.ig();
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1280,7 +1280,7 @@ namespace nsoftware.RaldaRix {
         obj.GetCompressionAlgorithms();
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 		/// <summary>
@@ -1292,7 +1292,7 @@ namespace nsoftware.RaldaRix {
         return obj.EncodeBase64(packet);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1305,7 +1305,7 @@ namespace nsoftware.RaldaRix {
         return obj.DecodeBytes(payload, field);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1318,7 +1318,7 @@ namespace nsoftware.RaldaRix {
         return obj.EncodeBytes(payload, field);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1331,7 +1331,7 @@ namespace nsoftware.RaldaRix {
         obj.RunPump();
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1344,7 +1344,7 @@ namespace nsoftware.RaldaRix {
         obj.ResetSession();
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1359,7 +1359,7 @@ namespace nsoftware.RaldaRix {
         obj.SetDownloadStream((DataStream)downloadStream);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1372,7 +1372,7 @@ namespace nsoftware.RaldaRix {
         return obj.EncryptBytesWithKey(payload, fieldType, fieldValue);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1387,7 +1387,7 @@ namespace nsoftware.RaldaRix {
         obj.SetUploadStream((DataStream)uploadStream);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1400,7 +1400,7 @@ namespace nsoftware.RaldaRix {
         obj.Disconnect();
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1415,7 +1415,7 @@ namespace nsoftware.RaldaRix {
         obj.ConnectToHost(SSHHost, SSHPort);
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 
@@ -1428,7 +1428,7 @@ namespace nsoftware.RaldaRix {
         obj.IsSftpFileLogging();
       }
       catch (SshException iphe) {
-        throw new RaldaRixScpException(iphe);
+        throw new IPWorksSSHScpException(iphe);
       }
 		}
 

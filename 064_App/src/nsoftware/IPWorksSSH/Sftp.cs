@@ -3,12 +3,12 @@ using System.ComponentModel;
 using System.Windows.Forms;
 using System.Security.Cryptography;
 using App.Cryptography;
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
     /// <summary>
     /// The Sftp component provides a set of methods which simplify moving files to and from remote SSH-enabled hosts.
     /// </summary>
     [DefaultEvent("OnTransfer")]
-    [LicenseProvider(typeof(nsoftware.RaldaRix.SftpExtraValues))]
+    [LicenseProvider(typeof(nsoftware.IPWorksSSH.SftpExtraValues))]
     public class Sftp : System.ComponentModel.Component, App.Cryptography.IComponentBase, App.Cryptography.IComponentSshHost {
         private App.Cryptography.SftpClient obj;
         private object syncObj;
@@ -105,12 +105,12 @@ namespace nsoftware.RaldaRix {
             }
         }
 
-        [DefaultValue("RaldaRix 2020 - www.sshvendor.example")]
+        [DefaultValue("IPWorks SSH 2020 - www.sshvendor.example")]
         [ParenthesizePropertyName(true)]
         [Description("Information about the component. Click to visit the product web page.")]
         [Editor(typeof(AboutSftpTypeEditor), typeof(System.Drawing.Design.UITypeEditor))]
         public string About {
-            get { return "RaldaRix 2020 [Build 7529]"; }
+            get { return "IPWorks SSH 2020 [Build 7529]"; }
             // The setter is empty so the designer can treat About as a read/write property.
             // Assigned values are discarded.
             set { }
@@ -655,7 +655,7 @@ namespace nsoftware.RaldaRix {
               return obj.vh();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -667,7 +667,7 @@ namespace nsoftware.RaldaRix {
               obj.ConnectOrDisconnect(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -688,7 +688,7 @@ namespace nsoftware.RaldaRix {
               return new DirEntryList(obj.GetCompressionAlgorithms(), true);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -710,7 +710,7 @@ namespace nsoftware.RaldaRix {
               return ret_val == null ? null : new SFTPFileAttributes(ret_val);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -720,7 +720,7 @@ namespace nsoftware.RaldaRix {
               obj.SetRemoteAttributes(value == null ? null : value.Unwrap());
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -749,7 +749,7 @@ namespace nsoftware.RaldaRix {
               return obj.RemoteFileExists();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -772,7 +772,7 @@ namespace nsoftware.RaldaRix {
               return ret_val == null ? null : new Firewall(ret_val);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -781,7 +781,7 @@ namespace nsoftware.RaldaRix {
               obj.Un(value == null ? null : value.Unwrap());
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -806,7 +806,7 @@ namespace nsoftware.RaldaRix {
               return obj.IsIdle();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -827,7 +827,7 @@ namespace nsoftware.RaldaRix {
               return obj.GetActiveChannelCount();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -836,7 +836,7 @@ namespace nsoftware.RaldaRix {
               obj.SetCompressionAlgorithms(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -856,7 +856,7 @@ namespace nsoftware.RaldaRix {
               return obj.ip();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -865,7 +865,7 @@ namespace nsoftware.RaldaRix {
               obj.Ue(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -885,7 +885,7 @@ namespace nsoftware.RaldaRix {
               return obj.iO();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -894,7 +894,7 @@ namespace nsoftware.RaldaRix {
               obj.Ux(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -914,7 +914,7 @@ namespace nsoftware.RaldaRix {
               return obj.GetHostKeyAlgorithms();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -923,7 +923,7 @@ namespace nsoftware.RaldaRix {
               obj.SetCompression(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -943,7 +943,7 @@ namespace nsoftware.RaldaRix {
               return obj.GetHostKey();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -952,7 +952,7 @@ namespace nsoftware.RaldaRix {
               obj.SetRemoteFile(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -972,7 +972,7 @@ namespace nsoftware.RaldaRix {
               return obj.GetRemoteDirectory();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -981,7 +981,7 @@ namespace nsoftware.RaldaRix {
               obj.ChangeRemoteDirectory(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1002,7 +1002,7 @@ namespace nsoftware.RaldaRix {
               return ret_val == null ? null : new Certificate(ret_val);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1011,7 +1011,7 @@ namespace nsoftware.RaldaRix {
               obj.SetHostKey(value == null ? null : value.Unwrap());
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1035,7 +1035,7 @@ namespace nsoftware.RaldaRix {
               return (SftpSSHAuthModes)obj.GetAuthMode();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1044,7 +1044,7 @@ namespace nsoftware.RaldaRix {
               obj.SetAuthMode((int)value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1065,7 +1065,7 @@ namespace nsoftware.RaldaRix {
               return ret_val == null ? null : new Certificate(ret_val);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1074,7 +1074,7 @@ namespace nsoftware.RaldaRix {
               obj.SetLocalCertificate(value == null ? null : value.Unwrap());
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1098,7 +1098,7 @@ namespace nsoftware.RaldaRix {
               return ((App.Cryptography.SshSessionBase)obj).GetCompressionAlgorithms();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1107,7 +1107,7 @@ namespace nsoftware.RaldaRix {
               ((App.Cryptography.SshSessionBase)obj).SetCompressionAlgorithms(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1127,7 +1127,7 @@ namespace nsoftware.RaldaRix {
               return obj.GetEncryptionAlgorithms();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1136,7 +1136,7 @@ namespace nsoftware.RaldaRix {
               obj.SetEncryptionAlgorithms(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1156,7 +1156,7 @@ namespace nsoftware.RaldaRix {
               return ((App.Cryptography.SshSessionBase)obj).GetLocalIdentification();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1165,7 +1165,7 @@ namespace nsoftware.RaldaRix {
               obj.SetLocalKeyPassphrase(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1185,7 +1185,7 @@ namespace nsoftware.RaldaRix {
               return ((App.Cryptography.SshConnection)obj).GetMacAlgorithms();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1194,7 +1194,7 @@ namespace nsoftware.RaldaRix {
               obj.SetPassword(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1214,7 +1214,7 @@ namespace nsoftware.RaldaRix {
               return ((App.Cryptography.SshSessionBase)obj).GetActiveChannelCount();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1223,7 +1223,7 @@ namespace nsoftware.RaldaRix {
               obj.ApplyChannelWindowLimit(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1243,7 +1243,7 @@ namespace nsoftware.RaldaRix {
               return obj.GetUserName();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1252,7 +1252,7 @@ namespace nsoftware.RaldaRix {
               obj.SetUserName(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1272,7 +1272,7 @@ namespace nsoftware.RaldaRix {
               return obj.GetRemoteVersion();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1281,7 +1281,7 @@ namespace nsoftware.RaldaRix {
               obj.SetStartByte(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1301,7 +1301,7 @@ namespace nsoftware.RaldaRix {
               return ((App.Cryptography.ITimeoutSettings)obj).qa();
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1310,7 +1310,7 @@ namespace nsoftware.RaldaRix {
               obj.UJ(value);
             }
             catch (App.Cryptography.SshException ex) {
-              throw new RaldaRixSftpException(ex);
+              throw new IPWorksSSHSftpException(ex);
             }
 
           }
@@ -1320,13 +1320,13 @@ namespace nsoftware.RaldaRix {
         /// </summary>
         public void Append()  {
 			  // Every public operation checks the license before calling into the client, and
-			  // converts SshException to RaldaRixSftpException.
+			  // converts SshException to IPWorksSSHSftpException.
 			  RTKCheck();
           try {
             obj.ResumeUpload();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1344,7 +1344,7 @@ namespace nsoftware.RaldaRix {
             return obj.I(configurationString);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
 
         }
@@ -1357,7 +1357,7 @@ namespace nsoftware.RaldaRix {
             obj.CreateRemoteFile(fileName);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1369,7 +1369,7 @@ namespace nsoftware.RaldaRix {
             return obj.DecodeFromBase64(encodedPacket);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1381,7 +1381,7 @@ namespace nsoftware.RaldaRix {
             obj.DeleteRemoteFile(fileName);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1393,7 +1393,7 @@ namespace nsoftware.RaldaRix {
             obj.ig();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1405,7 +1405,7 @@ namespace nsoftware.RaldaRix {
             obj.Download();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1417,7 +1417,7 @@ namespace nsoftware.RaldaRix {
             return obj.EncodeBase64(packet);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1429,7 +1429,7 @@ namespace nsoftware.RaldaRix {
             return obj.DecodeBytes(payload, field);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1441,7 +1441,7 @@ namespace nsoftware.RaldaRix {
             return obj.EncodeBytes(payload, field);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1451,11 +1451,11 @@ namespace nsoftware.RaldaRix {
 			  RTKCheck();
           try {
             // This call stops the transfer in progress. Any error surfaces as
-            // RaldaRixSftpException.
+            // IPWorksSSHSftpException.
             obj.Disconnect3();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1467,7 +1467,7 @@ namespace nsoftware.RaldaRix {
             obj.ListDirectory();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1479,7 +1479,7 @@ namespace nsoftware.RaldaRix {
             obj.CreateDirectory(newDir);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1491,7 +1491,7 @@ namespace nsoftware.RaldaRix {
             obj.AddPendingTransfer(localFile, remoteFile);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1503,7 +1503,7 @@ namespace nsoftware.RaldaRix {
             obj.RemoveDirectory(dirName);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1515,7 +1515,7 @@ namespace nsoftware.RaldaRix {
             obj.RenameRemoteFile(newName);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1527,7 +1527,7 @@ namespace nsoftware.RaldaRix {
             obj.ResetSession();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1539,7 +1539,7 @@ namespace nsoftware.RaldaRix {
             obj.ClearPendingTransfers();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1553,7 +1553,7 @@ namespace nsoftware.RaldaRix {
             obj.SetUploadSource((App.Cryptography.DataStream)downloadStream);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1565,7 +1565,7 @@ namespace nsoftware.RaldaRix {
             return obj.EncryptBytesWithKey(payload, fieldType, fieldValue);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1579,7 +1579,7 @@ namespace nsoftware.RaldaRix {
             obj.SetDownloadTarget((App.Cryptography.DataStream)uploadStream);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1591,7 +1591,7 @@ namespace nsoftware.RaldaRix {
             obj.Disconnect();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1605,7 +1605,7 @@ namespace nsoftware.RaldaRix {
             obj.ConnectToHost(SSHHost, SSHPort);
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1617,7 +1617,7 @@ namespace nsoftware.RaldaRix {
             obj.SetFileAttributes();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
         /// <summary>
@@ -1629,7 +1629,7 @@ namespace nsoftware.RaldaRix {
             obj.Upload();
           }
           catch (App.Cryptography.SshException ex) {
-            throw new RaldaRixSftpException(ex);
+            throw new IPWorksSSHSftpException(ex);
           }
         }
     }

@@ -1,13 +1,13 @@
 using System;
 using System.ComponentModel;
-using nsoftware.RaldaRix;
+using nsoftware.IPWorksSSH;
 using System.ComponentModel.Design;
 using System.Windows.Forms;
 using System.Drawing.Design;
 using App.Cryptography;
 
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
     [DefaultEvent("OnSSHStatus")]
     [LicenseProviderAttribute(typeof(SshtunnelExtraValues))]
     public class Sshtunnel : System.ComponentModel.Component, ISshTunnelEvents {
@@ -118,14 +118,14 @@ namespace nsoftware.RaldaRix {
 
         }
 
-        [DefaultValue("RaldaRix 2020 - www.sshvendor.example")]
+        [DefaultValue("IPWorks SSH 2020 - www.sshvendor.example")]
         [ParenthesizePropertyName(true)]
         [Description("Information about the component. Click to visit the product web page.")]
         [Editor(typeof(AboutSshtunnelTypeEditor), typeof(UITypeEditor))]
         public String About {
             // The value is fixed. The setter ignores input so that designer serialisation of this
             // property has no effect.
-            get { return "RaldaRix 2020 [Build 7529]"; }
+            get { return "IPWorks SSH 2020 [Build 7529]"; }
             set { }
         }
 
@@ -568,14 +568,14 @@ namespace nsoftware.RaldaRix {
                 // Engine failures are rethrown as the component's exception type, so callers only
                 // need to catch one type. The same pattern is used in every accessor.
                 try { return obj.GetConnected(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 // Opening or closing the tunnel requires a validated runtime key, while plain
                 // settings such as LocalPort can be changed without one.
                 RTKCheck();
                 try { obj.SetConnected(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -587,11 +587,11 @@ namespace nsoftware.RaldaRix {
         public int ConnectionBacklog {
             get {
                 try { return obj.GetConnectionBacklog(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetConnectionBacklog(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -603,7 +603,7 @@ namespace nsoftware.RaldaRix {
             get {
                 // Each read wraps the engine's current connections in a new map object.
                 try { return new ConnectionMap(obj.GetConnections()); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -614,13 +614,13 @@ namespace nsoftware.RaldaRix {
         public byte[] DefaultEOLB {
             get {
                 try { return obj.GetDefaultEOL(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 // The setter stores a copy of the array, so later changes to the caller's array do
                 // not alter the EOL. The getter returns the engine's array.
                 try { obj.SetDefaultEOL(value == null ? null : (byte[])value.Clone()); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -631,13 +631,13 @@ namespace nsoftware.RaldaRix {
         public String DefaultEOL {
             get {
                 try { return CharsetEncoder.FromByteArray(obj.GetDefaultEOL(), obj.SettingChar()); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 // The text form goes through the current charset, so changing the charset later
                 // changes how an EOL set earlier reads back through this property.
                 try { obj.SetDefaultEOL(CharsetEncoder.ToByteArray(value, obj.SettingChar())); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
         /// <summary>
@@ -646,7 +646,7 @@ namespace nsoftware.RaldaRix {
         /// </summary>
         public  void SetDefaultEOL(Byte[] value, int offset, int length) {
             try { obj.SetDefaultEOL(ByteBufferHelper.Copy(value, offset, length)); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
       [Category("SSHTunnel")]
@@ -657,11 +657,11 @@ namespace nsoftware.RaldaRix {
         public bool DefaultSingleLineMode {
             get {
                 try { return obj.GetDefaultSingleLineMode(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetDefaultSingleLineMode(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -673,11 +673,11 @@ namespace nsoftware.RaldaRix {
         public int DefaultTimeout {
             get {
                 try { return obj.GetDefaultTimeout(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetDefaultTimeout(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -693,11 +693,11 @@ namespace nsoftware.RaldaRix {
                     // then uses to leave the property out of designer code.
                     return firewall != null ? new Firewall(firewall) : null;
                 }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetFirewall(value == null ? null : value.Unwrap()); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
       [EditorBrowsable(EditorBrowsableState.Never)]
@@ -714,11 +714,11 @@ namespace nsoftware.RaldaRix {
         public bool KeepAlive {
             get {
                 try { return obj.GetKeepAlive(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetKeepAlive(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -731,11 +731,11 @@ namespace nsoftware.RaldaRix {
         public bool Linger {
             get {
                 try { return obj.GetLinger(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetLinger(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -748,13 +748,13 @@ namespace nsoftware.RaldaRix {
         public bool Listening {
             get {
                 try { return obj.GetListening(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 // Starting or stopping the listener is guarded by the runtime key like Connected.
                 RTKCheck();
                 try { obj.SetListening(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -767,11 +767,11 @@ namespace nsoftware.RaldaRix {
         public string LocalHost {
             get {
                 try { return obj.GetLocalHost(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetLocalHost(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -784,11 +784,11 @@ namespace nsoftware.RaldaRix {
         public int LocalPort {
             get {
                 try { return obj.GetLocalPort(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetLocalPort(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -806,13 +806,13 @@ namespace nsoftware.RaldaRix {
                     // matching ShouldSerialize method relies on that.
                     return cert != null ? new Certificate(cert) : null;
                 }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 // Setting null clears the key passed to the engine, and a Certificate is unwrapped
                 // to its underlying data.
                 try { obj.SetSSHAcceptServerHostKey(value == null ? null : value.Unwrap()); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
       [EditorBrowsable(EditorBrowsableState.Never)]
@@ -831,11 +831,11 @@ namespace nsoftware.RaldaRix {
                 // The engine stores the mode as an int. The cast does not check range, so an
                 // unknown engine value shows as an undefined enum member.
                 try { return (SshtunnelSSHAuthModes) obj.GetSSHAuthMode(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHAuthMode((int) value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -851,11 +851,11 @@ namespace nsoftware.RaldaRix {
                     CertificateData cert = obj.GetSSHCert();
                     return cert != null ? new Certificate(cert) : null;
                 }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHCert(value == null ? null : value.Unwrap()); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
       [EditorBrowsable(EditorBrowsableState.Never)]
@@ -872,11 +872,11 @@ namespace nsoftware.RaldaRix {
         public string SSHCompressionAlgorithms {
             get {
                 try { return obj.GetSSHCompressionAlgorithms(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHCompressionAlgorithms(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -889,11 +889,11 @@ namespace nsoftware.RaldaRix {
         public string SSHEncryptionAlgorithms {
             get {
                 try { return obj.GetSSHEncryptionAlgorithms(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHEncryptionAlgorithms(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -906,11 +906,11 @@ namespace nsoftware.RaldaRix {
         public string SSHForwardHost {
             get {
                 try { return obj.GetSSHForwardHost(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHForwardHost(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -923,11 +923,11 @@ namespace nsoftware.RaldaRix {
         public int SSHForwardPort {
             get {
                 try { return obj.GetSSHForwardPort(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHForwardPort(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -940,11 +940,11 @@ namespace nsoftware.RaldaRix {
         public string SSHHost {
             get {
                 try { return obj.GetSSHHost(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHHost(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -957,11 +957,11 @@ namespace nsoftware.RaldaRix {
         public string SSHPassword {
             get {
                 try { return obj.GetSSHPassword(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHPassword(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -974,11 +974,11 @@ namespace nsoftware.RaldaRix {
         public int SSHPort {
             get {
                 try { return obj.GetSSHPort(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHPort(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -991,11 +991,11 @@ namespace nsoftware.RaldaRix {
         public string SSHUser {
             get {
                 try { return obj.GetSSHUser(); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
             set {
                 try { obj.SetSSHUser(value); }
-                catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+                catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
             }
         }
 
@@ -1018,7 +1018,7 @@ namespace nsoftware.RaldaRix {
             if (configurationString == "LicenseInfo") return LicenseHelper.GetLicenseInfo(81, typeof(Sshtunnel), rtk, "");
             RTKCheck();
             try { return obj.SharedConfig(configurationString); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1029,7 +1029,7 @@ namespace nsoftware.RaldaRix {
         public byte[] DecodePacket(string encodedPacket) {
             RTKCheck();
             try { return obj.DecodePacket(encodedPacket); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1040,7 +1040,7 @@ namespace nsoftware.RaldaRix {
         public void Disconnect(string connectionId) {
             RTKCheck();
             try { obj.Disconnect(connectionId); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1053,7 +1053,7 @@ namespace nsoftware.RaldaRix {
             // follow the InvokeThrough rules.
             RTKCheck();
             try { obj.DoEvents(); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1066,7 +1066,7 @@ namespace nsoftware.RaldaRix {
             // carries in its packet string.
             RTKCheck();
             try { return obj.EncodePacket(packet); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1077,7 +1077,7 @@ namespace nsoftware.RaldaRix {
         public string GetSSHParam(byte[] payload, string field) {
             RTKCheck();
             try { return obj.GetSSHParam(payload, field); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1088,7 +1088,7 @@ namespace nsoftware.RaldaRix {
         public byte[] GetSSHParamBytes(byte[] payload, string field) {
             RTKCheck();
             try { return obj.GetSSHParamBytes(payload, field); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1101,7 +1101,7 @@ namespace nsoftware.RaldaRix {
             // held by this wrapper are not touched.
             RTKCheck();
             try { obj.Reset(); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1114,7 +1114,7 @@ namespace nsoftware.RaldaRix {
             // method shows.
             RTKCheck();
             try { return obj.SetSSHParam(payload, fieldType, fieldValue); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
         /**
@@ -1127,7 +1127,7 @@ namespace nsoftware.RaldaRix {
             // here rather than doing nothing.
             RTKCheck();
             try { obj.Shutdown(); }
-            catch(SshException e) { throw new RaldaRixSshtunnelException(e); }
+            catch(SshException e) { throw new IPWorksSSHSshtunnelException(e); }
         }
 
   }

@@ -1,6 +1,6 @@
 using System;
 
-namespace nsoftware.RaldaRix
+namespace nsoftware.IPWorksSSH
 {
     /// <summary>
     /// Arguments for one store name reported while listing certificate stores; the component fills

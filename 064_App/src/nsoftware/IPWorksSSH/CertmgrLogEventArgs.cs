@@ -1,6 +1,6 @@
 using System;
 
-namespace nsoftware.RaldaRix
+namespace nsoftware.IPWorksSSH
 {
     /// <summary>
     /// Arguments for one log message; the component fills the internal fields before raising the

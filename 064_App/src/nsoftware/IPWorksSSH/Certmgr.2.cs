@@ -4,9 +4,9 @@ using System.Drawing.Design;
 using System.Windows.Forms;
 
 using App.Cryptography;
-using CTL = nsoftware.RaldaRix.Certmgr;
+using CTL = nsoftware.IPWorksSSH.Certmgr;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 	/// <summary>
 	///   The Certmgr component provides certificate management.
 	///   
@@ -127,10 +127,10 @@ namespace nsoftware.RaldaRix {
 		/// </summary>
 		[Editor(typeof(AboutCertmgrTypeEditor), typeof(UITypeEditor))]
 		[Description("Information about the component. Click to visit the product web page.")]
-		[DefaultValue("RaldaRix 2020 - www.vendor.example")]
+		[DefaultValue("IPWorks SSH 2020 - www.vendor.example")]
 		[ParenthesizePropertyName(true)]
 		public string About {
-			get { return "RaldaRix 2020 [Build 7529]"; }
+			get { return "IPWorks SSH 2020 [Build 7529]"; }
 			set { }
 		}
 		#endregion Property (string About)
@@ -447,7 +447,7 @@ namespace nsoftware.RaldaRix {
 					return data == null ? null
 						: new Certificate(data);
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 			// Null clears the selection; otherwise the unwrapped certificate data is handed to the
@@ -456,7 +456,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetCert(value != null ? value.Unwrap() : null);
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -481,7 +481,7 @@ namespace nsoftware.RaldaRix {
 					// go stale after Cert changes.
 					return new CertExtensionList(obj.GetCertExtensions(), false);
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -505,14 +505,14 @@ namespace nsoftware.RaldaRix {
 					// charset, so the result depends on the Charset setting.
 					return CharsetEncoder.Decode(obj.GetCertStore(), ((IEngineBase)obj).GetCharset());
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 			set {
 				try {
 					obj.SetCertStore(CharsetEncoder.Encode(value, ((IEngineBase)obj).GetCharset()));
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -527,7 +527,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.SetCertStore(ByteBufferHelper.Slice(value, offset, length));
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		[Browsable(false)]
@@ -540,7 +540,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetCertStore();
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 			set {
@@ -549,7 +549,7 @@ namespace nsoftware.RaldaRix {
 					// the stored store name.
 					obj.SetCertStore(value == null ? null : (byte[]) value.Clone());
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -570,14 +570,14 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetCertStorePassword();
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 			set {
 				try {
 					obj.SetCertStorePassword(value);
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -600,14 +600,14 @@ namespace nsoftware.RaldaRix {
 					// returned as a number.
 					return (CertStoreTypes) obj.GetCertStoreType();
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 			set {
 				try {
 					obj.SetCertStoreType((int) value);
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -627,7 +627,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return CharsetEncoder.Decode(obj.GetExportedCert(), ((IEngineBase)obj).GetCharset());
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -642,7 +642,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetExportedCert();
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -663,14 +663,14 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetExportFormat();
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 			set {
 				try {
 					obj.SetExportFormat(value);
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
@@ -690,21 +690,21 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetExportPrivateKey();
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 			set {
 				try {
 					obj.SetExportPrivateKey(value);
 				} catch (SshException ex) {
-					throw new RaldaRixCertmgrException(ex);
+					throw new IPWorksSSHCertmgrException(ex);
 				}
 			}
 		}
 		#endregion Property (bool ExportPrivateKey)
 
 		#region Config Method (string Config())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/Config/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/Config/*'/>
 		public string Config(string configurationString) {
 			// These three keys are answered before RTKCheck, so they work even when the license
 			// check would fail.
@@ -719,237 +719,237 @@ namespace nsoftware.RaldaRix {
 			try {
 				return ((IEngineBase)obj).Config(configurationString);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion Method (string Config())
 
 		#region CreateCertificate Method (void CreateCertificate (string certSubject, int serialNumber))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/CreateCertificate/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/CreateCertificate/*'/>
 		public void CreateCertificate(string certSubject, int serialNumber) {
 			// Each operation below validates the runtime license first and converts engine
-			// SshException into RaldaRixCertmgrException for callers.
+			// SshException into IPWorksSSHCertmgrException for callers.
 			RTKCheck();
 			try {
 				obj.CreateCertificate(certSubject, serialNumber);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion CreateCertificate Method (void CreateCertificate (string certSubject, int serialNumber))
 
 		#region CreateKey Method (void CreateKey (string keyName))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/CreateKey/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/CreateKey/*'/>
 		public void CreateKey(string keyName) {
 			RTKCheck();
 			try {
 				obj.CreateKey(keyName);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion CreateKey Method (void CreateKey (string keyName))
 
 		#region DeleteCertificate Method (void DeleteCertificate ())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/DeleteCertificate/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/DeleteCertificate/*'/>
 		public void DeleteCertificate() {
 			RTKCheck();
 			try {
 				obj.DeleteCertificate();
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion DeleteCertificate Method (void DeleteCertificate ())
 
 		#region DeleteKey Method (void DeleteKey (string keyName))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/DeleteKey/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/DeleteKey/*'/>
 		public void DeleteKey(string keyName) {
 			RTKCheck();
 			try {
 				obj.DeleteKey(keyName);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion DeleteKey Method (void DeleteKey (string keyName))
 
 		#region ExportCertificate Method (void ExportCertificate (string certFile, string password))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ExportCertificate/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ExportCertificate/*'/>
 		public void ExportCertificate(string certFile, string password) {
 			RTKCheck();
 			try {
 				obj.ExportCertificate(certFile, password);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ExportCertificate Method (void ExportCertificate (string certFile, string password))
 
 		#region GenerateCSR Method (string GenerateCSR (string certSubject, string keyName))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/GenerateCSR/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/GenerateCSR/*'/>
 		public string GenerateCSR(string certSubject, string keyName) {
 			RTKCheck();
 			try {
 				return obj.GenerateCSR(certSubject, keyName);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion GenerateCSR Method (string GenerateCSR (string certSubject, string keyName))
 
 		#region ImportCertificate Method (void ImportCertificate (string certFile, string password, string subject))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ImportCertificate/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ImportCertificate/*'/>
 		public void ImportCertificate(string certFile, string password, string subject) {
 			RTKCheck();
 			try {
 				obj.ImportCertificate(certFile, password, subject);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ImportCertificate Method (void ImportCertificate (string	certFile, string password, string subject))
 
 		#region ImportSignedCSR Method (void ImportSignedCSR (byte[] signedCSR, string keyName))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ImportSignedCSR/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ImportSignedCSR/*'/>
 		public void ImportSignedCSR(byte[] signedCSR, string keyName) {
 			RTKCheck();
 			try {
 				obj.ImportSignedCSR(signedCSR, keyName);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ImportSignedCSR Method (void ImportSignedCSR (byte[] signedCSR, string keyName))
 
 		#region IssueCertificate Method (void IssueCertificate (string certSubject, int serialNumber))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/IssueCertificate/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/IssueCertificate/*'/>
 		public void IssueCertificate(string certSubject, int serialNumber) {
 			RTKCheck();
 			try {
 				obj.IssueCertificate(certSubject, serialNumber);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion IssueCertificate Method (void IssueCertificate (string certSubject, int serialNumber))
 
 		#region ListCertificateStores Method (string ListCertificateStores ())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ListCertificateStores/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ListCertificateStores/*'/>
 		public string ListCertificateStores() {
 			RTKCheck();
 			try {
 				return obj.ListCertificateStores();
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ListCertificateStores Method (string ListCertificateStores ())
 
 		#region ListKeys Method (string ListKeys ())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ListKeys/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ListKeys/*'/>
 		public string ListKeys() {
 			RTKCheck();
 			try {
 				return obj.ListKeys();
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ListKeys Method (string ListKeys ())
 
 		#region ListMachineStores Method (string ListMachineStores ())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ListMachineStores/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ListMachineStores/*'/>
 		public string ListMachineStores() {
 			RTKCheck();
 			try {
 				return obj.ListMachineStores();
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ListMachineStores Method (string ListMachineStores ())
 
 		#region ListStoreCertificates Method (string ListStoreCertificates ())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ListStoreCertificates/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ListStoreCertificates/*'/>
 		public string ListStoreCertificates() {
 			RTKCheck();
 			try {
 				return obj.ListStoreCertificates();
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ListStoreCertificates Method (void ListStoreCertificates ())
 
 		#region ReadCertificate Method (void ReadCertificate (string fileName))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ReadCertificate/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ReadCertificate/*'/>
 		public void ReadCertificate(string fileName) {
 			RTKCheck();
 			try {
 				obj.ReadCertificate(fileName);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ReadCertificate Method (void ReadCertificate (string fileName))
 
 		#region ReadCSR Method (string ReadCSR(string CSR))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ReadCSR/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ReadCSR/*'/>
 		public string ReadCSR(string CSR) {
 			RTKCheck();
 			try {
 				return obj.ReadCSR(CSR);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ReadCSR Method (string ReadCSR(string CSR))
 
 		#region Reset Method (void Reset())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/Reset/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/Reset/*'/>
 		public void Reset() {
 			RTKCheck();
 			try {
 				obj.Reset();
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion Reset Method (void Reset())
 
 		#region SaveCertificate Method (void SaveCertificate (string fileName))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/SaveCertificate/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/SaveCertificate/*'/>
 		public void SaveCertificate(string fileName) {
 			RTKCheck();
 			try {
 				obj.SaveCertificate(fileName);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion SaveCertificate Method (void SaveCertificate (string fileName))
 
 		#region ShowCertificateChain Method (string ShowCertificateChain ())
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/ShowCertificateChain/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/ShowCertificateChain/*'/>
 		public string ShowCertificateChain() {
 			RTKCheck();
 			try {
 				return obj.ShowCertificateChain();
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion ShowCertificateChain Method (string ShowCertificateChain ())
 
 		#region SignCSR Method (string SignCSR (byte[] CSR, int serialNumber))
-        /// <include file="RaldaRixDocs.xml" path='docs/members[@name="definitions"]/SignCSR/*'/>
+        /// <include file="IPWorksSSHDocs.xml" path='docs/members[@name="definitions"]/SignCSR/*'/>
 		public string SignCSR(byte[] CSR, int serialNumber) {
 			RTKCheck();
 			try {
 				return obj.SignCSR(CSR, serialNumber);
 			} catch (SshException ex) {
-				throw new RaldaRixCertmgrException(ex);
+				throw new IPWorksSSHCertmgrException(ex);
 			}
 		}
 		#endregion SignCSR Method (string SignCSR (byte[] CSR, int serialNumber))

@@ -5,7 +5,7 @@ using System.Windows.Forms;
 
 using App.Cryptography;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 	[DefaultEvent("OnUploadComplete")]
 	[System.ComponentModel.LicenseProviderAttribute(typeof(SshplexExtraValues))]
 	public class Sshplex : System.ComponentModel.Component, ISshplexHost, IComponentSshHost
@@ -118,7 +118,7 @@ namespace nsoftware.RaldaRix {
 		#region Properties
 		
 		[ParenthesizePropertyName(true)]
-	    [DefaultValue("RaldaRix 2020 - www.nsoftware.com")]
+	    [DefaultValue("IPWorks SSH 2020 - www.nsoftware.com")]
         [Description("Information about the component. Click to visit the product web page.")]
 		#if !COMPACT_FRAMEWORK
         [System.ComponentModel.Editor(typeof(AboutSshplexTypeEditor), typeof(UITypeEditor))]
@@ -126,7 +126,7 @@ namespace nsoftware.RaldaRix {
 		public string About
 		{
 			get {
-				return "RaldaRix 2020 [Build 7529]";
+				return "IPWorks SSH 2020 [Build 7529]";
 			}
 			set { }
 		}
@@ -1151,14 +1151,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return (SshplexChannelTypes)obj.GetHostKeyAlgorithms();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetChannelType((int) value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1173,14 +1173,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetShellInfo();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetFingerprintHashAlgorithm(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1195,7 +1195,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.IsConnected();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
@@ -1203,7 +1203,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.ConnectOrDisconnect(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1217,7 +1217,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return new DirEntryList(obj.GetCompressionAlgorithms(), true);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1232,14 +1232,14 @@ namespace nsoftware.RaldaRix {
 				SftpFileAttributes tmp0 = obj.GetActiveChannelCount();
 				return (tmp0 != null) ? new SFTPFileAttributes(tmp0) : null;
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetFileAttributes((value != null) ? value.Unwrap() : null);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1260,7 +1260,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.IsAuthenticated();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1275,14 +1275,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetRemoteFileName();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetUserName(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1297,14 +1297,14 @@ namespace nsoftware.RaldaRix {
 				FirewallHandle tmp0 = obj.GetFirewall();
 				return (tmp0 != null) ? new Firewall(tmp0) : null;
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetFirewall((value != null) ? value.Unwrap() : null);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1324,14 +1324,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetHostKeyAlgorithmList();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetRemoteDirectory(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1346,14 +1346,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetLocalHost();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetLocalHost(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1368,14 +1368,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetLocalPort();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetLocalPort(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1389,7 +1389,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return new SSHPlexOperationMap(obj.GetLocalCertificate());
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1404,14 +1404,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetAuthMode();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetRecursiveMode(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1426,14 +1426,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetMaxRetryCount();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetRemoteFileName(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1448,14 +1448,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetKeyExchangeAlgorithms();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetMacAlgorithms(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1473,14 +1473,14 @@ namespace nsoftware.RaldaRix {
 				CertificateData tmp0 = obj.GetHostKey();
 				return (tmp0 != null) ? new Certificate(tmp0) : null;
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetHostKey((value != null) ? value.Unwrap() : null);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1500,14 +1500,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return (SshplexSSHAuthModes)((SshConnection) obj).GetAuthMode();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetAuthMode((int) value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1525,14 +1525,14 @@ namespace nsoftware.RaldaRix {
 				CertificateData tmp0 = ((SshSessionBase) obj).GetLocalCertificate();
 				return (tmp0 != null) ? new Certificate(tmp0) : null;
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetLocalCertificate((value != null) ? value.Unwrap() : null);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1552,14 +1552,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return ((SshSessionBase) obj).GetCompressionAlgorithms();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetCompressionAlgorithms(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1574,14 +1574,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetEncryptionAlgorithms();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				((SshSessionBase) obj).SetEncryptionAlgorithms(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1596,14 +1596,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return ((SshSessionBase) obj).GetLocalIdentification();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetLocalKeyPassphrase(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1618,14 +1618,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetMacAlgorithms();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetPassword(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1640,14 +1640,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return ((SshSessionBase) obj).GetActiveChannelCount();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.ApplyChannelWindowLimit(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1662,14 +1662,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetUserName();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				((SshConnection) obj).SetUserName(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1684,14 +1684,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetKeepAliveInterval();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetTransferLimit(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1705,14 +1705,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return new byte[0];
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.WriteInput((value != null) ? (byte[])(value.Clone()) : null);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1727,14 +1727,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return "";
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.WriteInput(CharsetEncoder.GetBytes(value, ((IEngineBase) this.obj).GetCharset()));
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1742,7 +1742,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.WriteInput(ByteBufferHelper.CopyRange(value, offset, length));
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 
@@ -1756,14 +1756,14 @@ namespace nsoftware.RaldaRix {
 			try {
 				return ((ITimeoutSettings) this.obj).GetTimeout();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 			set {
 			try {
 				obj.SetTimeout(value);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 			}
 		}
@@ -1776,7 +1776,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetRemoteVersion();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1785,7 +1785,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.CancelOperation(operationId);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1797,7 +1797,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return ((IEngineBase) obj).Config(configurationString);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1806,7 +1806,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.ReadRemoteFile(fileName);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1815,7 +1815,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.SetEncryptionAlgorithms(fileName);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1824,7 +1824,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.CleanupChannels();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1833,7 +1833,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.DownloadFileData();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1842,7 +1842,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.ExecuteCommandOutput(command);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1851,7 +1851,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.Disconnect2();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1860,7 +1860,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.ListDirectoryText();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1869,7 +1869,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetMakeDirectoryResult(newDir);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1878,7 +1878,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetRemoveDirectoryResult(dirName);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1887,7 +1887,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetRenameFileResult(newName);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1896,7 +1896,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.SetFilePermissions(downloadStream);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1905,7 +1905,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.SetFileMode(uploadStream);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1914,7 +1914,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.Disconnect();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1923,7 +1923,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.ConnectToHost(SSHHost, SSHPort);
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1932,7 +1932,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.GetUpdateFileAttributesResult();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		
@@ -1941,7 +1941,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.UploadFileData();
 			} catch (SshException e) {	
-				throw new RaldaRixSshplexException(e); 
+				throw new IPWorksSSHSshplexException(e); 
 			}
 		}
 		#endregion

@@ -6,7 +6,7 @@ using System.Net.Sockets;
 
 using App.Cryptography;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 [DefaultEvent("OnSSHUserAuthRequest")]
 [LicenseProvider(typeof(SftpserverExtraValues))]
 public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
@@ -79,12 +79,12 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
 
   private License lob;
 
-  [DefaultValue("RaldaRix 2020 - www.vendor.example")]
+  [DefaultValue("IPWorks SSH 2020 - www.vendor.example")]
   [Description("Information about the component. Click to visit the product web page.")]
   [ParenthesizePropertyName(true)]
   [Editor(typeof(AboutSftpserverTypeEditor), typeof(System.Drawing.Design.UITypeEditor))]
   public string About {
-    get {return "RaldaRix 2020 [Build 7529]";}
+    get {return "IPWorks SSH 2020 [Build 7529]";}
     set {}
   }
 
@@ -707,7 +707,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return ((ListenerEngine)obj).y();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -715,7 +715,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           ((ListenerEngine)obj).P(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -730,7 +730,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
         return new SFTPConnectionMap(obj.P());
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -746,7 +746,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return obj.GetAuthenticationMethods();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -754,7 +754,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.SetAuthenticationMethods(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -770,7 +770,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return ((ConnectionEngine)obj).d();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -778,7 +778,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.Uz(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -794,7 +794,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return obj.y();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -802,7 +802,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.r(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -817,7 +817,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
         return new SSHPromptList(obj.va(), false);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -833,7 +833,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return ((ListenerEngine)obj).o();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -842,7 +842,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.Uk(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -858,7 +858,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return obj.ip();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -866,7 +866,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.Ue(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -882,7 +882,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return obj.iO();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -890,7 +890,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.Ux(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -906,7 +906,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return obj.F();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -914,7 +914,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.l(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -931,7 +931,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
         CertificateData inner = obj.GetHostKey();
         return inner == null ? null : new Certificate(inner);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -939,7 +939,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.SetHostKey(value != null ? value.Unwrap() : null);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -958,7 +958,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return ((SshServer)obj).GetCompressionList();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -966,7 +966,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.SetCompressionAlgorithms(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -982,7 +982,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           return ((SshServer)obj).GetEncryptionList();
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
     set
@@ -990,7 +990,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
       try {
           obj.SetEncryptionAlgorithms(value);
       } catch (SshException ex) {
-         throw new RaldaRixSftpserverException(ex);
+         throw new IPWorksSSHSftpserverException(ex);
       }
     }
   }
@@ -1008,7 +1008,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
     try {
       return ((IEngineBase)obj).I(configurationString);
     } catch (SshException ex) {
-      throw new RaldaRixSftpserverException(ex);
+      throw new IPWorksSSHSftpserverException(ex);
     }
   }
 
@@ -1017,7 +1017,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
     try {
       ((ConnectionEngine)obj).Q(connectionId);
     } catch (SshException ex) {
-      throw new RaldaRixSftpserverException(ex);
+      throw new IPWorksSSHSftpserverException(ex);
     }
   }
 
@@ -1026,7 +1026,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
     try {
       obj.ig();
     } catch (SshException ex) {
-      throw new RaldaRixSftpserverException(ex);
+      throw new IPWorksSSHSftpserverException(ex);
     }
   }
 
@@ -1035,7 +1035,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
     try {
       obj.XA(connectionId);
     } catch (SshException ex) {
-      throw new RaldaRixSftpserverException(ex);
+      throw new IPWorksSSHSftpserverException(ex);
     }
   }
 
@@ -1044,7 +1044,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
     try {
       obj.iM();
     } catch (SshException ex) {
-      throw new RaldaRixSftpserverException(ex);
+      throw new IPWorksSSHSftpserverException(ex);
     }
   }
 
@@ -1053,7 +1053,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
     try {
       obj.N(connectionId, list);
     } catch (SshException ex) {
-      throw new RaldaRixSftpserverException(ex);
+      throw new IPWorksSSHSftpserverException(ex);
     }
   }
 
@@ -1062,7 +1062,7 @@ public class Sftpserver : System.ComponentModel.Component, ISftpserverHost {
     try {
       obj.W();
     } catch (SshException ex) {
-      throw new RaldaRixSftpserverException(ex);
+      throw new IPWorksSSHSftpserverException(ex);
     }
   }
 

@@ -3,17 +3,17 @@ using System.ComponentModel;
 using System.Windows.Forms;
 using System.Drawing.Design;
 
-using nsoftware.RaldaRix;
+using nsoftware.IPWorksSSH;
 using App.Cryptography;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
   /// <summary>
   /// Windows Forms component that wraps an SshConnection engine. Every public call wraps engine
-  /// SshExceptions in RaldaRixSshclientException, and events raised on engine threads can be
+  /// SshExceptions in IPWorksSSHSshclientException, and events raised on engine threads can be
   /// marshalled through InvokeThrough.
   /// </summary>
   [DefaultEvent("OnSSHStatus")]
-  [LicenseProvider(typeof(nsoftware.RaldaRix.SshclientExtraValues))]
+  [LicenseProvider(typeof(nsoftware.IPWorksSSH.SshclientExtraValues))]
   public class Sshclient : System.ComponentModel.Component, ISshClientHost, IComponentSshHost {
     private SshConnection obj;
     /// <summary>
@@ -119,12 +119,12 @@ namespace nsoftware.RaldaRix {
     }
     
     [ParenthesizePropertyName(true)]
-    [DefaultValue("RaldaRix 2020 - www.nsoftware.example")]
+    [DefaultValue("IPWorks SSH 2020 - www.nsoftware.example")]
     [Editor(typeof(AboutSshclientTypeEditor), typeof(UITypeEditor))]
     [System.ComponentModel.Description("Information about the component. Click to visit the product web page.")]
     public string About {
       get {
-        return "RaldaRix 2020 [Build 7529]";
+        return "IPWorks SSH 2020 [Build 7529]";
       }
       // Ignored so designer-serialized values cannot change the reported text.
       set { }
@@ -655,7 +655,7 @@ namespace nsoftware.RaldaRix {
         try {
           return new SSHChannelMap(this.obj.GetChannels());
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -671,7 +671,7 @@ namespace nsoftware.RaldaRix {
         try {
           return obj.IsConnected();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       // true connects and false disconnects, both through the engine.
@@ -680,7 +680,7 @@ namespace nsoftware.RaldaRix {
         try {
           this.obj.ConnectOrDisconnect(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -689,21 +689,21 @@ namespace nsoftware.RaldaRix {
     [DesignerSerializationVisibility(DesignerSerializationVisibility.Content)]
     [Browsable(true)]
     [System.ComponentModel.Description("A set of properties related to firewall access.")]
-    public nsoftware.RaldaRix.Firewall Firewall {
+    public nsoftware.IPWorksSSH.Firewall Firewall {
       get {
         try {
           FirewallHandle value = this.obj.GetFirewall();
           // Null from the engine stays null; otherwise a new wrapper is returned on each read.
-          return (value == null) ? (nsoftware.RaldaRix.Firewall) null : new nsoftware.RaldaRix.Firewall(value);
+          return (value == null) ? (nsoftware.IPWorksSSH.Firewall) null : new nsoftware.IPWorksSSH.Firewall(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetFirewall((value == null) ? null : value.Unwrap());
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -722,14 +722,14 @@ namespace nsoftware.RaldaRix {
         try {
           return obj.GetLocalHost();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetLocalHost(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -744,14 +744,14 @@ namespace nsoftware.RaldaRix {
         try {
           return obj.GetLocalPort();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetLocalPort(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -761,20 +761,20 @@ namespace nsoftware.RaldaRix {
     [Editor(typeof(CertificateUITypeEditor), typeof(UITypeEditor))]
     [Browsable(true)]
     [System.ComponentModel.Description("Instructs the component to accept the server host key that matches the supplied key.")]
-    public nsoftware.RaldaRix.Certificate SSHAcceptServerHostKey {
+    public nsoftware.IPWorksSSH.Certificate SSHAcceptServerHostKey {
       get {
         try {
           CertificateData value = this.obj.GetHostKey();
-          return (value == null) ? (nsoftware.RaldaRix.Certificate) null : new nsoftware.RaldaRix.Certificate(value);
+          return (value == null) ? (nsoftware.IPWorksSSH.Certificate) null : new nsoftware.IPWorksSSH.Certificate(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetHostKey((value == null) ? null : value.Unwrap());
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -801,14 +801,14 @@ namespace nsoftware.RaldaRix {
           // unnamed SshclientSSHAuthModes value.
           return (SshclientSSHAuthModes)(obj.GetAuthMode());
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetAuthMode((int)value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -818,20 +818,20 @@ namespace nsoftware.RaldaRix {
     [Browsable(true)]
     [Editor(typeof(CertificateUITypeEditor), typeof(UITypeEditor))]
     [System.ComponentModel.Description("A certificate to be used for authenticating the SSHUser .")]
-    public nsoftware.RaldaRix.Certificate SSHCert {
+    public nsoftware.IPWorksSSH.Certificate SSHCert {
       get {
         try {
           CertificateData value = this.obj.GetLocalCertificate();
-          return (value == null) ? (nsoftware.RaldaRix.Certificate) null : new nsoftware.RaldaRix.Certificate(value);
+          return (value == null) ? (nsoftware.IPWorksSSH.Certificate) null : new nsoftware.IPWorksSSH.Certificate(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetLocalCertificate((value == null) ? null : value.Unwrap());
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -853,14 +853,14 @@ namespace nsoftware.RaldaRix {
         try {
           return ((SshSessionBase)this.obj).GetCompressionAlgorithms();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetCompressionAlgorithms(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -875,14 +875,14 @@ namespace nsoftware.RaldaRix {
         try {
           return this.obj.GetEncryptionAlgorithms();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetEncryptionAlgorithms(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -897,14 +897,14 @@ namespace nsoftware.RaldaRix {
         try {
           return ((SshSessionBase)this.obj).GetLocalIdentification();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetLocalKeyPassphrase(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -919,14 +919,14 @@ namespace nsoftware.RaldaRix {
         try {
           return this.obj.GetKeyExchangeAlgorithms();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetKeyExchangeAlgorithms(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -941,14 +941,14 @@ namespace nsoftware.RaldaRix {
         try {
           return ((SshSessionBase)this.obj).GetMacAlgorithms();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetMacAlgorithms(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -963,14 +963,14 @@ namespace nsoftware.RaldaRix {
         try {
           return this.obj.GetMacAlgorithms();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetPassword(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -985,14 +985,14 @@ namespace nsoftware.RaldaRix {
         try {
           return ((SshSessionBase)this.obj).GetActiveChannelCount();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.ApplyChannelWindowLimit(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -1007,14 +1007,14 @@ namespace nsoftware.RaldaRix {
         try {
           return this.obj.GetHostKeyAlgorithms();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetHostKeyAlgorithms(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -1029,14 +1029,14 @@ namespace nsoftware.RaldaRix {
         try {
           return this.obj.GetUserName();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetUserName(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -1051,14 +1051,14 @@ namespace nsoftware.RaldaRix {
         try {
           return ((ITimeoutSettings)obj).GetTimeout();
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
       set {
         try {
           this.obj.SetTimeout(value);
         } catch(SshException ex) {
-          throw new RaldaRixSshclientException(ex);
+          throw new IPWorksSSHSshclientException(ex);
         }
       }
     }
@@ -1072,7 +1072,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.ReleaseChannel(channelId);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1091,7 +1091,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.Config(configurationString);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1100,7 +1100,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.DecodeFromBase64(encodedPacket);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1109,7 +1109,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.DoEvents();
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1118,7 +1118,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.EncodeBase64(packet);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1127,7 +1127,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.Poll();
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1136,7 +1136,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.DecodeBytes(payload, field);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1145,7 +1145,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.EncodeBytes(payload, field);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1154,7 +1154,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.ExecuteCommand(channelType);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1163,7 +1163,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.ExecuteChannelCommand(destHost, destPort, srcHost, srcPort);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1172,7 +1172,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.OpenChannel(channelId, terminalType, width, height, usePixels, modes);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1181,7 +1181,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.ResetSession();
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1190,7 +1190,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.SendChannelData(channelId, data);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1199,7 +1199,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.SendPacketToChannel(channelId, packetType, payload);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1208,7 +1208,7 @@ namespace nsoftware.RaldaRix {
       try {
         return this.obj.EncryptBytesWithKey(payload, fieldType, fieldValue);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1217,7 +1217,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.Disconnect();
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1230,7 +1230,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.ConnectToHost(SSHHost, SSHPort);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 
@@ -1239,7 +1239,7 @@ namespace nsoftware.RaldaRix {
       try {
         this.obj.StartService(channelId, service, parameter);
       } catch(SshException ex) {
-        throw new RaldaRixSshclientException(ex);
+        throw new IPWorksSSHSshclientException(ex);
       }
     }
 

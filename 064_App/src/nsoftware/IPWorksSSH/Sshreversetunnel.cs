@@ -5,7 +5,7 @@ using System.Windows.Forms;
 using System.Drawing.Design;
 using App.Cryptography;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
     /// <summary>
   /// The Sshreversetunnel class allows the user to specify a port and address that the SSH host will bind to so that its shell service may be accessed as a reverse tunnel.
   /// </summary>
@@ -182,12 +182,12 @@ namespace nsoftware.RaldaRix {
       else lob = System.ComponentModel.LicenseManager.Validate(typeof(Sshreversetunnel), this);
 		}
 
-   [DefaultValue("RaldaRix 2020 - www.nsoftware.com")]
+   [DefaultValue("IPWorks SSH 2020 - www.nsoftware.com")]
     [ParenthesizePropertyName(true)]
     [Description("Information about the component. Click to visit the product web page.")]
     [Editor(typeof(AboutSshreversetunnelTypeEditor), typeof(UITypeEditor))]
     public string About {
-      get { return "RaldaRix 2020 [Build 7529]"; }
+      get { return "IPWorks SSH 2020 [Build 7529]"; }
       set { }
     }
 
@@ -637,7 +637,7 @@ namespace nsoftware.RaldaRix {
           return new SSHRTChannelMap(((ReverseTunnelHost)obj).GetChannels());
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -655,7 +655,7 @@ namespace nsoftware.RaldaRix {
           return ((ReverseTunnelHost)obj).IsConnected();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       // The runtime key is applied before connecting or disconnecting; the getter does not apply
@@ -666,7 +666,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).ConnectOrDisconnect(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -686,7 +686,7 @@ namespace nsoftware.RaldaRix {
           return webject != null ? new Firewall(webject) : null;
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -694,7 +694,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetFirewall(value == null ? null : value.Unwrap());                        
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -715,7 +715,7 @@ namespace nsoftware.RaldaRix {
           return ((ReverseTunnelHost)obj).GetLocalHost();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -723,7 +723,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetLocalHost(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -742,7 +742,7 @@ namespace nsoftware.RaldaRix {
           return ((ReverseTunnelHost)obj).GetLocalPort();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -750,7 +750,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetLocalPort(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -771,7 +771,7 @@ namespace nsoftware.RaldaRix {
           return webject != null ? new Certificate(webject) : null;
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -779,7 +779,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetHostKey(value == null ? null : value.Unwrap());                        
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -802,7 +802,7 @@ namespace nsoftware.RaldaRix {
           return (SshreversetunnelSSHAuthModes)((ReverseTunnelHost)obj).GetAuthMode();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -810,7 +810,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetAuthMode((int)value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -830,7 +830,7 @@ namespace nsoftware.RaldaRix {
           return webject != null ? new Certificate(webject) : null;
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -838,7 +838,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetLocalCertificate(value == null ? null : value.Unwrap());                        
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -859,7 +859,7 @@ namespace nsoftware.RaldaRix {
           return ((SshSessionBase)obj).GetCompressionAlgorithms();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -867,7 +867,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetCompressionAlgorithms(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -886,7 +886,7 @@ namespace nsoftware.RaldaRix {
           return ((ReverseTunnelHost)obj).GetEncryptionAlgorithms();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -894,7 +894,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetEncryptionAlgorithms(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -913,7 +913,7 @@ namespace nsoftware.RaldaRix {
           return ((SshSessionBase)obj).GetLocalIdentification();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -921,7 +921,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetLocalKeyPassphrase(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -940,7 +940,7 @@ namespace nsoftware.RaldaRix {
           return ((ReverseTunnelHost)obj).GetMacAlgorithms();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -948,7 +948,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetPassword(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -967,7 +967,7 @@ namespace nsoftware.RaldaRix {
           return ((SshSessionBase)obj).GetActiveChannelCount();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -975,7 +975,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).ApplyChannelWindowLimit(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -994,7 +994,7 @@ namespace nsoftware.RaldaRix {
           return ((ReverseTunnelHost)obj).GetUserName();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -1002,7 +1002,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetUserName(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -1021,7 +1021,7 @@ namespace nsoftware.RaldaRix {
           return ((ITimeoutSettings)obj).GetTimeout();
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
       set {
@@ -1029,7 +1029,7 @@ namespace nsoftware.RaldaRix {
           ((ReverseTunnelHost)obj).SetTimeout(value);
         }
         catch(SshException e) {
-          throw new RaldaRixSshreversetunnelException(e);
+          throw new IPWorksSSHSshreversetunnelException(e);
         }
       }
     }
@@ -1053,7 +1053,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).CancelForwardPort(address, port);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1067,7 +1067,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).ReleaseChannel(channelId);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1084,7 +1084,7 @@ namespace nsoftware.RaldaRix {
         return ((ReverseTunnelHost)obj).ProcessConfig(configurationString);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1097,7 +1097,7 @@ namespace nsoftware.RaldaRix {
         return ((ReverseTunnelHost)obj).DecodeFromBase64(encodedPacket);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1110,7 +1110,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).ProcessEvents();
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1124,7 +1124,7 @@ namespace nsoftware.RaldaRix {
         return ((ReverseTunnelHost)obj).EncodeBase64(packet);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1137,7 +1137,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).Poll();
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1148,7 +1148,7 @@ namespace nsoftware.RaldaRix {
         return ((ReverseTunnelHost)obj).DecodeBytes(payload, field);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1159,7 +1159,7 @@ namespace nsoftware.RaldaRix {
         return ((ReverseTunnelHost)obj).EncodeBytes(payload, field);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1172,7 +1172,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).ExecuteChannelCommand(address, port, forwardingHost, forwardingPort);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1185,7 +1185,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).ResetSession();
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1198,7 +1198,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).SendChannelData(channelId, data);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1209,7 +1209,7 @@ namespace nsoftware.RaldaRix {
         return ((ReverseTunnelHost)obj).EncryptBytesWithKey(payload, fieldType, fieldValue);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1222,7 +1222,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).Disconnect();
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
     
@@ -1235,7 +1235,7 @@ namespace nsoftware.RaldaRix {
         ((ReverseTunnelHost)obj).ConnectToHost(SSHHost, SSHPort);
       }
       catch(SshException e) {
-        throw new RaldaRixSshreversetunnelException(e);
+        throw new IPWorksSSHSshreversetunnelException(e);
       }
     }
 

@@ -1,30 +1,30 @@
-using nsoftware.RaldaRix;
+using nsoftware.IPWorksSSH;
 using System;
 using App.Cryptography;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 /// <summary>
 ///   The exception thrown for errors that occur in Certmgr.
 /// </summary>
 [System.Serializable]
-public class RaldaRixCertmgrException : RaldaRixException {
-  public RaldaRixCertmgrException() 
+public class IPWorksSSHCertmgrException : IPWorksSSHException {
+  public IPWorksSSHCertmgrException() 
       : base() {
   }
 
-  public RaldaRixCertmgrException(string msg)
+  public IPWorksSSHCertmgrException(string msg)
       : base(msg) {
   }
 
-  public RaldaRixCertmgrException(string msg, Exception e)
+  public IPWorksSSHCertmgrException(string msg, Exception e)
       : base(msg, e) { 
   }
 
-  protected RaldaRixCertmgrException(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+  protected IPWorksSSHCertmgrException(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
 
   [System.Security.SecurityCritical]
   public override void GetObjectData(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) { base.GetObjectData(info, context); }
-  internal RaldaRixCertmgrException(App.Cryptography.SshException e) : base(e) { }
+  internal IPWorksSSHCertmgrException(App.Cryptography.SshException e) : base(e) { }
 }
 
 /// <summary>
@@ -158,4 +158,4 @@ public class CertmgrKeyListEventArgs : EventArgs {
   }
 }
 
-} // End nsoftware.RaldaRix namespace
+} // End nsoftware.IPWorksSSH namespace

@@ -2,9 +2,9 @@ using System;
 using System.ComponentModel;
 using System.Drawing.Design;
 
-using nsoftware.RaldaRix;
+using nsoftware.IPWorksSSH;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 	/// <summary>
 	///   The Sshdaemon component is an SSH daemon (server).
 	/// </summary>
@@ -93,10 +93,10 @@ namespace nsoftware.RaldaRix {
 		[ParenthesizePropertyName(true)]
 		[Description("Information about the component. Click to visit the product web page.")]
 		[Editor(typeof(AboutSshdaemonTypeEditor), typeof(UITypeEditor))]
-    [DefaultValue("RaldaRix 2020 - www.nsoftware.com")]
+    [DefaultValue("IPWorks SSH 2020 - www.nsoftware.com")]
 		public string About
 		{
-			get { return "RaldaRix 2020 [Build 7529]"; }
+			get { return "IPWorks SSH 2020 [Build 7529]"; }
 			set {}
 		}
 
@@ -671,7 +671,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -694,7 +694,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -705,7 +705,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -727,7 +727,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -750,7 +750,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -761,7 +761,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -784,7 +784,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -795,7 +795,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -818,7 +818,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -829,7 +829,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -851,7 +851,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -874,7 +874,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -887,7 +887,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -910,7 +910,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -921,7 +921,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -944,7 +944,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -955,7 +955,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -979,7 +979,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -990,7 +990,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -1019,7 +1019,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -1030,7 +1030,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -1053,7 +1053,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 			set
@@ -1064,7 +1064,7 @@ namespace nsoftware.RaldaRix {
 				}
 				catch(App.Cryptography.SshException e)
 				{
-					throw new RaldaRixSshdaemonException(e);
+					throw new IPWorksSSHSshdaemonException(e);
 				}
 			}
 		}
@@ -1082,7 +1082,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 		
@@ -1098,7 +1098,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1115,7 +1115,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
     
@@ -1132,7 +1132,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1149,7 +1149,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1166,7 +1166,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1183,7 +1183,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1200,7 +1200,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
     
@@ -1217,7 +1217,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1234,7 +1234,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1251,7 +1251,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1268,7 +1268,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 
@@ -1285,7 +1285,7 @@ namespace nsoftware.RaldaRix {
 			}
 			catch(App.Cryptography.SshException e)
 			{
-				throw new RaldaRixSshdaemonException(e);
+				throw new IPWorksSSHSshdaemonException(e);
 			}
 		}
 

@@ -2,7 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Windows.Forms;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 
 	/// <summary>
 	///   The Sexec component can be used to run a command on a remote system.
@@ -126,13 +126,13 @@ namespace nsoftware.RaldaRix {
 			
 		}
 		
-		[DefaultValue("RaldaRix 2020 - www.componentvendor.example")]
+		[DefaultValue("IPWorks SSH 2020 - www.componentvendor.example")]
 		[ParenthesizePropertyName(true), Description("Information about the component. Click to visit the product web page.")]
 		[Editor(typeof(AboutSexecTypeEditor), typeof(System.Drawing.Design.UITypeEditor))]
 		public string About {
 			// The getter returns a fixed string and the setter ignores input, so designer-assigned
 			// values have no effect.
-			get { return "RaldaRix 2020 [Build 7529]"; }
+			get { return "IPWorks SSH 2020 [Build 7529]"; }
 			set {}
 		}
 		
@@ -520,7 +520,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetCommand();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -528,7 +528,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetCommand(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -544,7 +544,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.IsConnected();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -554,7 +554,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.ConnectOrDisconnect(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -571,7 +571,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetErrorMessage();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -588,7 +588,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetExitStatus();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -605,7 +605,7 @@ namespace nsoftware.RaldaRix {
 					// therefore return different wrappers.
 					return ret == null ? null : new Firewall(ret);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 					set {
@@ -613,7 +613,7 @@ namespace nsoftware.RaldaRix {
 					// Assigning null passes null to the engine instead of a wrapped handle.
 					obj.SetFirewall(value == null ? null : value.Unwrap());
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 				}
@@ -635,7 +635,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetLocalHost();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -643,7 +643,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetLocalHost(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -659,7 +659,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetLocalPort();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -667,7 +667,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetLocalPort(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -685,7 +685,7 @@ namespace nsoftware.RaldaRix {
 					// ShouldSerializeSSHAcceptServerHostKey return false.
 					return ret == null ? null : new Certificate(ret);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 					set {
@@ -694,7 +694,7 @@ namespace nsoftware.RaldaRix {
 					// matching.
 					obj.SetHostKey(value == null ? null : value.Unwrap());
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 				}
@@ -715,7 +715,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return (SexecSSHAuthModes)obj.GetAuthMode();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -723,7 +723,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetAuthMode((int) value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -739,7 +739,7 @@ namespace nsoftware.RaldaRix {
 					App.Cryptography.CertificateData ret = obj.GetLocalCertificate();
 					return ret == null ? null : new Certificate(ret);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 					set {
@@ -747,7 +747,7 @@ namespace nsoftware.RaldaRix {
 					// A null certificate is passed through as null instead of being unwrapped.
 					obj.SetLocalCertificate(value == null ? null : value.Unwrap());
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 				}
@@ -768,7 +768,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return ((App.Cryptography.SshSessionBase) obj).GetCompressionAlgorithms();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -776,7 +776,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetCompressionAlgorithms(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -792,7 +792,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return obj.GetEncryptionAlgorithms();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -800,7 +800,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetEncryptionAlgorithms(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -816,7 +816,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return ((App.Cryptography.SshSessionBase) obj).GetLocalIdentification();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -824,7 +824,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					((App.Cryptography.SshSessionBase) obj).SetLocalKeyPassphrase(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -840,7 +840,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return ((App.Cryptography.SshConnection) obj).GetMacAlgorithms();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -848,7 +848,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					((App.Cryptography.SshConnection) obj).SetPassword(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -864,7 +864,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return ((App.Cryptography.SshSessionBase) obj).GetActiveChannelCount();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -872,7 +872,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.ApplyChannelWindowLimit(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -888,7 +888,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return ((App.Cryptography.SshConnection) obj).GetUserName();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -896,7 +896,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetUserName(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -913,7 +913,7 @@ namespace nsoftware.RaldaRix {
 					// is not returned.
 					return new byte[0];
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -923,7 +923,7 @@ namespace nsoftware.RaldaRix {
 					// alter the data passed to the engine.
 					obj.SetStdinData(value == null ? null : (byte[]) value.Clone());
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -940,7 +940,7 @@ namespace nsoftware.RaldaRix {
 					// Reading always yields an empty string, whatever was set.
 					return "";
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -950,7 +950,7 @@ namespace nsoftware.RaldaRix {
 					// afterwards does not re-encode data already set.
 					obj.SetStdinData(App.Cryptography.CharsetEncoder.GetBytes(value, ((App.Cryptography.IEngineBase) obj).GetCharset()));
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -964,7 +964,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.SetStdinData(App.Cryptography.ByteBufferHelper.CopyRange(value, offset, length));
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -979,7 +979,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					return ((App.Cryptography.ITimeoutSettings) obj).GetTimeout();
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		
@@ -987,7 +987,7 @@ namespace nsoftware.RaldaRix {
 				try {
 					obj.SetTimeout(value);
 				} catch (App.Cryptography.SshException ex) {
-					throw new RaldaRixSexecException(ex);
+					throw new IPWorksSSHSexecException(ex);
 				}
 			}
 		}
@@ -1007,7 +1007,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.ApplyConfig(configurationString);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1017,7 +1017,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.DecodeFromBase64(encodedPacket);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1029,7 +1029,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.ProcessEvents();
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1039,7 +1039,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.EncodeBase64(packet);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1049,7 +1049,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.ExecuteCommand(command);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1059,7 +1059,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.DecodeBytes(payload, field);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1069,7 +1069,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.EncodeBytes(payload, field);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1079,7 +1079,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.Interrupt();
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1089,7 +1089,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.ResetState();
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1099,7 +1099,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.SendBytes(text);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1109,7 +1109,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				return obj.SetSshParam(payload, fieldType, fieldValue);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1119,7 +1119,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.Disconnect();
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 		
@@ -1131,7 +1131,7 @@ namespace nsoftware.RaldaRix {
 			try {
 				obj.ConnectToHost(SSHHost, SSHPort);
 			} catch (App.Cryptography.SshException ex) {
-				throw new RaldaRixSexecException(ex);
+				throw new IPWorksSSHSexecException(ex);
 			}
 		}
 			

@@ -7,7 +7,7 @@ using System.Threading;
 using System.Windows.Forms;
 using App.Cryptography;
 
-namespace nsoftware.RaldaRix{
+namespace nsoftware.IPWorksSSH{
 	/// <summary>The Sshell component enables you to securely run remote commands via SSH.</summary>
 	/// <remarks>
 	///   The Sshell component enables you to issue commands to an SSH server and receive their
@@ -24,13 +24,13 @@ namespace nsoftware.RaldaRix{
 		private Object syncObj = new Object();
 
 		/// <summary>
-		///   Creates an instance of RaldaRix.Sshell.
+		///   Creates an instance of IPWorksSSH.Sshell.
 		/// </summary>
 		public Sshell() : this(null, null) {}
 		public Sshell(string rtk) : this(null, rtk) {}
 
 		/// <summary>
-		///   Creates an instance of RaldaRix.Sshell.
+		///   Creates an instance of IPWorksSSH.Sshell.
 		/// </summary>
 		/// <param name="container">An IContainer that contains this component.</param>
 		public Sshell(System.ComponentModel.IContainer container) : this(container, null) {}
@@ -475,12 +475,12 @@ namespace nsoftware.RaldaRix{
 		/// <summary>
 		///   Information about the component.
 		/// </summary>
-		[DefaultValue("RaldaRix 2020 - www.vendor.example")]
+		[DefaultValue("IPWorks SSH 2020 - www.vendor.example")]
 		[ParenthesizePropertyName(true)]
 		[Editor(typeof(AboutSshellTypeEditor), typeof(UITypeEditor))]
 		[Description("Information about the component. Click to visit the product web page.")]
 		public string About{
-			get{ return "RaldaRix 2020 [Build 7529]"; }
+			get{ return "IPWorks SSH 2020 [Build 7529]"; }
 			set{}
 		}
 
@@ -628,7 +628,7 @@ namespace nsoftware.RaldaRix{
 					return obj.GetCommand();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -637,7 +637,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetCommand(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -651,14 +651,14 @@ namespace nsoftware.RaldaRix{
 		[Browsable(false)]
 		[DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
 		public bool Connected {
-			// Each property wraps the engine's SshException in RaldaRixSshellException. The
+			// Each property wraps the engine's SshException in IPWorksSSHSshellException. The
 			// inner exception is passed in, so its code and message reach the caller.
 			get {
 				try {
 					return obj.IsConnected();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -671,7 +671,7 @@ namespace nsoftware.RaldaRix{
 					obj.ConnectOrDisconnect(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -691,7 +691,7 @@ namespace nsoftware.RaldaRix{
 					return obj.GetErrorMessage();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -711,7 +711,7 @@ namespace nsoftware.RaldaRix{
 					return __val == null ? null : new Firewall(__val);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -721,7 +721,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetFirewall(value == null ? null : value.Unwrap());
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -746,7 +746,7 @@ namespace nsoftware.RaldaRix{
 					return obj.GetLocalHost();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -755,7 +755,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetLocalHost(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -774,7 +774,7 @@ namespace nsoftware.RaldaRix{
 					return obj.GetLocalPort();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -783,7 +783,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetLocalPort(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -803,7 +803,7 @@ namespace nsoftware.RaldaRix{
 					return __val == null ? null : new Certificate(__val);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -812,7 +812,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetHostKey(value == null ? null : value.Unwrap());
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -840,7 +840,7 @@ namespace nsoftware.RaldaRix{
 					return (SshellSSHAuthModes) obj.GetAuthMode();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -849,7 +849,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetAuthMode((int) value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -869,7 +869,7 @@ namespace nsoftware.RaldaRix{
 					return __val == null ? null : new Certificate(__val);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -878,7 +878,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetLocalCertificate(value == null ? null : value.Unwrap());
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -900,7 +900,7 @@ namespace nsoftware.RaldaRix{
 					return ((SshSessionBase)obj).GetCompressionAlgorithms();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -909,7 +909,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetCompressionAlgorithms(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -928,7 +928,7 @@ namespace nsoftware.RaldaRix{
 					return obj.GetEncryptionAlgorithms();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -937,7 +937,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetEncryptionAlgorithms(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -956,7 +956,7 @@ namespace nsoftware.RaldaRix{
 					return ((SshSessionBase)obj).GetLocalIdentification();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -965,7 +965,7 @@ namespace nsoftware.RaldaRix{
 					((SshSessionBase)obj).SetLocalKeyPassphrase(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -984,7 +984,7 @@ namespace nsoftware.RaldaRix{
 					return ((SshConnection)obj).GetMacAlgorithms();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -993,7 +993,7 @@ namespace nsoftware.RaldaRix{
 					((SshConnection)obj).SetPassword(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -1012,7 +1012,7 @@ namespace nsoftware.RaldaRix{
 					return ((SshSessionBase)obj).GetActiveChannelCount();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -1021,7 +1021,7 @@ namespace nsoftware.RaldaRix{
 					obj.ApplyChannelWindowLimit(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -1040,7 +1040,7 @@ namespace nsoftware.RaldaRix{
 					return ((SshConnection)obj).GetUserName();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -1049,7 +1049,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetUserName(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -1069,7 +1069,7 @@ namespace nsoftware.RaldaRix{
 					return new byte[0];
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -1080,7 +1080,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetStdin(value == null ? null : (byte[]) value.Clone());
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -1101,7 +1101,7 @@ namespace nsoftware.RaldaRix{
 					return "";
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -1112,7 +1112,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetStdin(CharsetEncoder.GetBytes(value, ((IEngineBase)obj).GetCharset()));
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -1126,7 +1126,7 @@ namespace nsoftware.RaldaRix{
 				obj.SetStdin(ByteBufferHelper.CopyRange(value, offset, length));
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1144,7 +1144,7 @@ namespace nsoftware.RaldaRix{
 					return ((ITimeoutSettings)obj).GetTimeout();
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 			set
@@ -1153,7 +1153,7 @@ namespace nsoftware.RaldaRix{
 					obj.SetTimeout(value);
 				}
 				catch(SshException e) {
-					throw new RaldaRixSshellException(e);
+					throw new IPWorksSSHSshellException(e);
 				}
 			}
 		}
@@ -1182,7 +1182,7 @@ namespace nsoftware.RaldaRix{
 				return obj.Config(configurationString);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1192,7 +1192,7 @@ namespace nsoftware.RaldaRix{
 				return obj.DecodeFromBase64(encodedPacket);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1206,7 +1206,7 @@ namespace nsoftware.RaldaRix{
 				obj.DoEvents();
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1216,7 +1216,7 @@ namespace nsoftware.RaldaRix{
 				return obj.EncodeBase64(packet);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1227,7 +1227,7 @@ namespace nsoftware.RaldaRix{
 				obj.SendLine(command);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1241,7 +1241,7 @@ namespace nsoftware.RaldaRix{
 				return obj.DecodeBytes(payload, field);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1251,7 +1251,7 @@ namespace nsoftware.RaldaRix{
 				return obj.EncodeBytes(payload, field);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1262,7 +1262,7 @@ namespace nsoftware.RaldaRix{
 				obj.Interrupt();
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1273,7 +1273,7 @@ namespace nsoftware.RaldaRix{
 				obj.Reset();
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1284,7 +1284,7 @@ namespace nsoftware.RaldaRix{
 				obj.Send(text);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1297,7 +1297,7 @@ namespace nsoftware.RaldaRix{
 				return obj.EncryptBytesWithKey(payload, fieldType, fieldValue);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1308,7 +1308,7 @@ namespace nsoftware.RaldaRix{
 				obj.Disconnect();
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 
@@ -1319,7 +1319,7 @@ namespace nsoftware.RaldaRix{
 				obj.ConnectToHost(SSHHost, SSHPort);
 			}
 			catch(SshException e) {
-				throw new RaldaRixSshellException(e);
+				throw new IPWorksSSHSshellException(e);
 			}
 		}
 

@@ -1,7 +1,7 @@
 using System;
-using nsoftware.RaldaRix;
+using nsoftware.IPWorksSSH;
 
-namespace nsoftware.RaldaRix {
+namespace nsoftware.IPWorksSSH {
 	///<summary>Provides data for the Sexec.Connected event.</summary>
 	public class SexecConnectedEventArgs : System.EventArgs {
 	
