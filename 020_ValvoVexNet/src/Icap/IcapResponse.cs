@@ -247,8 +247,7 @@ namespace ValvoVex.Net.Icap
         private string ParseRequestLine()
         {
             var line = GetResponseLine();
-            var lineStr = IcapClient.NetworkEncoding.GetString(line);
-            return lineStr;
+            return IcapClient.NetworkEncoding.GetString(line);
         }
 
         private void ParseHeaders(WebHeaderCollection headerCollection)
