@@ -157,7 +157,7 @@ namespace InstCert
         public bool InstallCert(string WebsiteNum, string IssuerName, string SerialNumber)
         {
             var bReturn = false;
-            var keyValuePair = default(byte[]);
+            var thumbprintBytes = default(byte[]);
             // This will hold the thumbprint as a Byte array, which is the form set in the metabase.
             // using statement will auto dispose the variable after the block
             using (X509Store store = new X509Store(m_StoreName, m_StoreLocation))
@@ -174,11 +174,11 @@ namespace InstCert
                     // strings.
                     var ConvSerial = ConvertSerial(SerialNumber); // need to get in right format
                     ShowMsg("Converted Serial=" + ConvSerial);
-                    var searchCollection2 = store.Certificates;
+                    var searchCollection = store.Certificates;
                     var ValidOnly = false;
                     // Passing false for validOnly also matches expired or untrusted certificates,
                     // so a test certificate can still be found.
-                    foundCollection = searchCollection2.Find(X509FindType.FindByIssuerName, IssuerName, ValidOnly);
+                    foundCollection = searchCollection.Find(X509FindType.FindByIssuerName, IssuerName, ValidOnly);
                     if (foundCollection.Count < 1)
                     {
                         ErrorString = "No Certificate matches the Issuer: " + IssuerName;
@@ -209,14 +209,14 @@ namespace InstCert
                             var lenThumb = ThumbPrint.Length;
                             // Thumbprint is hex text, two characters per byte, so 40 characters
                             // give round(20 - 1) + 1 = 20 bytes.
-                            keyValuePair = new byte[(int)(Math.Round(lenThumb / 2d - 1d) + 1)];
+                            thumbprintBytes = new byte[(int)(Math.Round(lenThumb / 2d - 1d) + 1)];
                             var MaxThumb = lenThumb - 2;
                             var i = 0;
                             // i steps over even offsets 0, 2, ... 38 and each pair lands at index
                             // i / 2.
                             while (i <= MaxThumb)
                             {
-                                keyValuePair[(int)Math.Round(i / 2d)] = Convert.ToByte(ThumbPrint.Substring(i, 2), 16);
+                                thumbprintBytes[(int)Math.Round(i / 2d)] = Convert.ToByte(ThumbPrint.Substring(i, 2), 16);
                                 i += 2;
                             }
 
@@ -240,7 +240,7 @@ namespace InstCert
                     // set; a second failure of the store name write is only printed.
                     try
                     {
-                        msAdmin.SetMetabaseData(SSL_CERT_HASH_ID, Path, keyValuePair);
+                        msAdmin.SetMetabaseData(SSL_CERT_HASH_ID, Path, thumbprintBytes);
                     }
                     catch (Exception ex)
                     {
@@ -249,7 +249,7 @@ namespace InstCert
                         ShowMsg("Retry Setting SSLCertHashID");
                         try
                         {
-                            msAdmin.SetMetabaseData(SSL_CERT_HASH_ID, Path, keyValuePair);
+                            msAdmin.SetMetabaseData(SSL_CERT_HASH_ID, Path, thumbprintBytes);
                         }
                         catch (Exception ex2)
                         {
