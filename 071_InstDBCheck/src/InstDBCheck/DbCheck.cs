@@ -29,8 +29,7 @@ namespace InstDBCheck
 					// The first type in the assembly that implements the interface is used, so it
 					// needs a public parameterless constructor. If no type matches, First throws
 					// and the catch wraps that error with the DLL name.
-					IDatabaseConnectionProvider loader = (IDatabaseConnectionProvider)(Activator.CreateInstance(System.Linq.Enumerable.First<Type>(a.GetTypes(), type => typeof(IDatabaseConnectionProvider).IsAssignableFrom(type))));
-					return loader;
+					return (IDatabaseConnectionProvider)(Activator.CreateInstance(System.Linq.Enumerable.First<Type>(a.GetTypes(), type => typeof(IDatabaseConnectionProvider).IsAssignableFrom(type))));
 				}
 				catch (Exception ex)
 				{
