@@ -357,8 +357,8 @@ namespace ValvoVex.DMZ.ClassLib
         {
             int newId = 0, type = source.FolderType, parentNumber = dest.ID, inherit = 1;
             string path = string.Empty, mailbase = string.Empty, parent = dest.ID.ToString(CultureInfo.InvariantCulture);
-            bool b1 = true, b2 = true, b3 = false, b4 = false;
-            if (FolderAdd(source.Name, ref newId, ref type, ref parentNumber, ref path, ref mailbase, ref b1, ref parent, ref b2, ref b3, ref b4, ref inherit, false) == 0)
+            bool disableAutoDelete = true, inheritFolderUserPerms = true, notifyDelete = false, caseInsensitive = false;
+            if (FolderAdd(source.Name, ref newId, ref type, ref parentNumber, ref path, ref mailbase, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, false) == 0)
                 return 0;
             SILFolder copy = Visible(newId);
             DataTable files = Rows("SELECT ID FROM files WHERE FolderID=@f AND Deleted=0", P("@f", source.ID));
