@@ -82,8 +82,7 @@ namespace ValvoVex.DMZ.Core
             return
                 keyId =>
                 {
-                    var key = GetOrgKey(orgId, keyId);
-                    return key;
+                    return GetOrgKey(orgId, keyId);
                 };
         }
 

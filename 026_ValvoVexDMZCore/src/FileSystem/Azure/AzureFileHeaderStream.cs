@@ -329,8 +329,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Azure
     {
       // A GUID is always 16 bytes, so every id is 24 Base64 characters. All block ids within one
       // blob must have the same length.
-      var base64Id = Convert.ToBase64String(Guid.NewGuid().ToByteArray());
-      return base64Id;
+      return Convert.ToBase64String(Guid.NewGuid().ToByteArray());
     }
 
     private Task WriteBlock()
@@ -370,8 +369,7 @@ namespace ValvoVex.DMZ.Core.FileSystem.Azure
       }
       try
       {
-        Task uploadTask = _cloudBlockBlob.PutBlockAsync(id, ms, null);
-        return uploadTask;
+        return _cloudBlockBlob.PutBlockAsync(id, ms, null);
       }
       catch (StorageException ex)
       {
