@@ -607,13 +607,13 @@ namespace ValvoVex.DMZ.ClassLib
                         message.Attachments.Add(new Attachment(attachmentPath));
                     SILEngine.SendMail(message);
                 }
-                return 40;
+                return (int)ErrLev.eSuccess;
             }
             catch (Exception ex)
             {
                 errMsg = "Unable to send mail to " + toAddress + ": " + ex.Message;
                 m_globs?.objDebug?.Log(LogLev.Error, "SILUtility.SendEmail: " + errMsg);
-                return 30;
+                return (int)ErrLev.eWarning;
             }
         }
 

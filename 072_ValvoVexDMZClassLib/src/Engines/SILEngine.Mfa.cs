@@ -23,7 +23,7 @@ namespace ValvoVex.DMZ.ClassLib
                 from = RegUtility.GetSILRegValueDef("EmailAddrAutomation", "automation@localhost");
             string body = "Your verification code is " + code + ". It is valid for " +
                 SILCurrentUser.MfaEmailCodeLifetime.TotalMinutes.ToString(CultureInfo.InvariantCulture) + " minutes.";
-            if (m_globs.objUtility.SendEmail(session.SessionId, m_globs.objUser.Email, new MailAddress(from), "Verification code", body) != 40)
+            if (m_globs.objUtility.SendEmail(session.SessionId, m_globs.objUser.Email, new MailAddress(from), "Verification code", body) != (int)ErrLev.eSuccess)
             {
                 SetError(ERR_SMTP_SEND, "The verification code was not sent to " + m_globs.objUser.Email);
                 return false;

@@ -19,7 +19,7 @@ namespace ValvoVex.DMZ.ClassLib
         {
             var from = new MailAddress(FromAddress());
             if (isPrimary && SILUtility.isValidEmail(posterEmail) && (subject ?? string.Empty).Length + (message ?? string.Empty).Length > 0)
-                if (Globs.objUtility.SendEmail(string.Empty, posterEmail, from, subject, message) != 40)
+                if (Globs.objUtility.SendEmail(string.Empty, posterEmail, from, subject, message) != (int)ErrLev.eSuccess)
                     Globs.objDebug.Log(30, "FolderSendImmediateNewWebPostNotes: reply to " + posterEmail + " was not sent");
             DataTable users = Rows("SELECT DISTINCT users.Email FROM " + EntryRights("@f") + " INNER JOIN users ON users.Username=folderperms.Username " +
                 "WHERE users.Deleted=0 AND users.Email<>''", P("@f", folderId ?? string.Empty));

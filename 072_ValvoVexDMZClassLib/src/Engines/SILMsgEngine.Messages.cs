@@ -146,7 +146,7 @@ namespace ValvoVex.DMZ.ClassLib
                 string cc = string.Empty, bcc = string.Empty, replyTo = string.Empty;
                 bool isHtml = note.Item2 == 1;
                 if (Globs.objUtility.SendEmail(string.Empty, note.Item1, new System.Net.Mail.MailAddress(fromAddress), "New package: " + subject, ref text, ref textBody, ref isHtml,
-                        ref cc, ref bcc, ref replyTo, ref none, ref errMsg, string.Empty, null, null, string.Empty) != 40)
+                        ref cc, ref bcc, ref replyTo, ref none, ref errMsg, string.Empty, null, null, string.Empty) != (int)ErrLev.eSuccess)
                     Globs.objDebug.Log(30, "MsgPost: the notification of package " + msgId + " to " + note.Item1 + " was not sent: " + errMsg);
             }
         }
