@@ -23,17 +23,17 @@ namespace ValvoVex.DMZ.Core
                 return Dirs[0];
             }
             var combined = Dirs[0];
-            var tmp = String.Empty;
+            var part = String.Empty;
             for (int i = 1; i < Dirs.Length; i++)
             {
-                tmp = Dirs[i];
+                part = Dirs[i];
                 // A leading separator is removed because Path.Combine discards everything before a
                 // rooted part.
-                if (tmp.StartsWith(Path.DirectorySeparatorChar.ToString()) || tmp.StartsWith(Path.AltDirectorySeparatorChar.ToString()))
+                if (part.StartsWith(Path.DirectorySeparatorChar.ToString()) || part.StartsWith(Path.AltDirectorySeparatorChar.ToString()))
                 {
-                    tmp = tmp.Substring(1);
+                    part = part.Substring(1);
                 }
-                combined = Path.Combine(combined, tmp);
+                combined = Path.Combine(combined, part);
             }
             try
             {
