@@ -44,7 +44,7 @@ Public Class SILDownloadCert
             End If
 
             ' Only a result of 40 counts as a loaded user; any other value stops the request.
-            If m_globs.objUser.fillInfo(MyUsername, False, "", False) <> 40 Then
+            If m_globs.objUser.fillInfo(MyUsername, False, "", False) <> SILError.e_NoError Then
                 Throw New SILException(2050, m_globs.objI11N.GetMsg(42000))
             End If
 
@@ -176,7 +176,7 @@ Public Class SILDownloadReport
         ' Trim sends a username made only of spaces to the not-logged-in error instead of the
         ' lookup.
         If Trim(strUN) <> "" Then
-            If siGlobs.objUser.fillInfo(strUN, False, "", False) = 40 Then
+            If siGlobs.objUser.fillInfo(strUN, False, "", False) = SILError.e_NoError Then
                 siGlobs.objDebug.Log(DebugLevels.Level60_VariableDetail, msg & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & CType(siGlobs.objUser, SILUser).InstID)
 
                 ' Make sure the user is allowed to access this report (access is limited to admin or higher)

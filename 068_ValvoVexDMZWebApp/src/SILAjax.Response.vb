@@ -17,7 +17,7 @@ Partial Public Class SILAjax
             Dim MyUsername As String = m_globs.objUser.LookupActiveSession(m_globs.objSession.GetValue("MyUsername"), m_globs.objSession.SessionId, instId, accessCode)
             If m_globs.MyRequest.PathInfo.ToLower = "/csp-report" Then
                 result = ProcessRequest()
-            ElseIf MyUsername <> String.Empty AndAlso MyUsername <> "Anonymous" AndAlso m_globs.objUser.fillInfo(MyUsername) = 40 Then
+            ElseIf MyUsername <> String.Empty AndAlso MyUsername <> "Anonymous" AndAlso m_globs.objUser.fillInfo(MyUsername) = ClassLib.SILError.e_NoError Then
                 result = ProcessRequest()
             Else
                 m_globs.objDebug.Log(30, "ajax.aspx: no signed-on user in the session")

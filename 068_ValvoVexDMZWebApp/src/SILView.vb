@@ -104,7 +104,7 @@ Public Class SILView
     Dim msgpfx As String = ProcName & "Filling In User Object for Username '" & MyUsername & "':"
     ' An empty session username always ends in error 2050, even after the anonymous switch above.
     If Trim(MyUsername) <> "" Then
-      If siGlobs.objUser.fillInfo(MyUsername) = 40 Then
+      If siGlobs.objUser.fillInfo(MyUsername) = ClassLib.SILError.e_NoError Then
         siGlobs.objDebug.Log(60, msgpfx & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & siGlobs.objUser.InstID)
       Else
         ErrorDescription = siGlobs.objI11N.GetMsg(42000)

@@ -98,7 +98,7 @@ Public Class SILGraph
 
         Dim sTemp As String = "ViewGraph.aspx:Main:" & "Filling In User Object for Username '" & username & "':"
         If Trim(username) <> "" Then
-            If siGlobs.objUser.fillInfo(username, False, "", False) = 40 Then
+            If siGlobs.objUser.fillInfo(username, False, "", False) = ClassLib.SILError.e_NoError Then
                 siGlobs.objDebug.Log(ClassLib.DebugLevels.Debug_Lev6_Maximum_Detail, sTemp & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & siGlobs.objUser.InstID)
             Else 'couldn't read the database
                 ErrorDescription = siGlobs.objI11N.GetMsg(43000)

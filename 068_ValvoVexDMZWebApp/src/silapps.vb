@@ -102,7 +102,7 @@ Public Class SILTestSettings
         ' Make sure the username is not blank
         If Trim(MyUsername) <> "" Then
             ' Get the user information
-            If siGlobs.objUser.fillInfo(MyUsername, False, "", False) = 40 Then
+            If siGlobs.objUser.fillInfo(MyUsername, False, "", False) = SILError.e_NoError Then
                 siGlobs.objDebug.Log(60, FillInUserLogChunk & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & siGlobs.objUser.InstID)
                 If Not siGlobs.objUser.IsOrgAdminOrHigher() Then
                     ErrorCode = 2020

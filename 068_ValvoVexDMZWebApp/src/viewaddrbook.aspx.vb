@@ -47,7 +47,7 @@ Public Class SILViewAddrBook
       End If
 
       ' fillInfo returns 40 on success, as in the file viewer.
-      If m_globs.objUser.fillInfo(MyUsername) <> 40 Then Throw New SILException(2050, m_globs.objI11N.GetMsg(42000))
+      If m_globs.objUser.fillInfo(MyUsername) <> SILError.e_NoError Then Throw New SILException(2050, m_globs.objI11N.GetMsg(42000))
 
       xml = m_globs.objUtility.MakeTag("root", MakeStandards(), m_globs.objUser.XMLIdentity(""), m_globs.objUtility.MakeTag("Owner", m_globs.Arg01))
 
