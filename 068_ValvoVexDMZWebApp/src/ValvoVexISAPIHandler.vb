@@ -134,8 +134,7 @@ Public Class ValvoVexISAPIHandler
             Answer(3601, "The content received does not match its size or hash")
             Return
         End If
-        Dim globs = m_globals
-        Dim xfer As New SILLargeXfer(globs)
+        Dim xfer As New SILLargeXfer(m_globals)
         Dim fileId = String.Empty, err = String.Empty, type = String.Empty, desc = String.Empty, path = String.Empty, status = String.Empty
         Dim filePath As DataFilePath = Nothing
         Dim folderType As Integer
@@ -167,8 +166,7 @@ Public Class ValvoVexISAPIHandler
 
     ''' <summary>Sends the file's content in lumps, the last one carrying its SHA-1; X-siLock-FileSize gives its size.</summary>
     Private Sub Download()
-        Dim globs = m_globals
-        Dim xfer As New SILLargeXfer(globs)
+        Dim xfer As New SILLargeXfer(m_globals)
         Dim folderId As Integer, folderType As Integer
         Dim owner = "", name = "", number = "", notificationId = "", logStatus = "", ownerName = "", ownerEmail = ""
         Dim filePath As DataFilePath = Nothing
