@@ -26,8 +26,8 @@ Public Class DownloadTests
         g.InitVariables(False)
         Assert.True(g.objUser.ActAsUser(m_data.AdminId))
         Dim newId = 0, type = 50, parentNumber = 0, inherit = 0, path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot()
-        Dim b1 = True, b2 = False, b3 = False, b4 = False
-        Dim folderId = g.objEngine.folderEngine.FolderAdd("Downloads " & m_data.Tag, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Dim disableAutoDelete = True, inheritFolderUserPerms = False, notifyDelete = False, caseInsensitive = False
+        Dim folderId = g.objEngine.folderEngine.FolderAdd("Downloads " & m_data.Tag, newId, type, parentNumber, path, mail, disableAutoDelete, parent, inheritFolderUserPerms, notifyDelete, caseInsensitive, inherit, True)
         Dim fileId = ""
         Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "report.txt", 0, "", "", "figures", fileId, False, False))
         g.CleanupVariables()

@@ -48,21 +48,21 @@ Public Class GuestAccessTests
         g.InitVariables(False)
         Assert.True(g.objUser.ActAsUser(m_data.AdminId))
         Dim newId = 0, type = 50, parentNumber = 0, inherit = 0, path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot()
-        Dim b1 = True, b2 = False, b3 = False, b4 = False
-        Dim folderId = g.objEngine.folderEngine.FolderAdd("Attach " & m_data.Tag, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
-        Dim a1 = "", a2 = ""
-        Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "first.txt", 0, "", "", "one", a1, False, False))
-        Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "second.txt", 0, "", "", "two", a2, False, False))
-        g.objWrap.DoUpdateQuery("UPDATE files SET UploadUsername='Guest' WHERE ID IN (" & a1 & "," & a2 & ")", Nothing)
+        Dim disableAutoDelete = True, inheritFolderUserPerms = False, notifyDelete = False, caseInsensitive = False
+        Dim folderId = g.objEngine.folderEngine.FolderAdd("Attach " & m_data.Tag, newId, type, parentNumber, path, mail, disableAutoDelete, parent, inheritFolderUserPerms, notifyDelete, caseInsensitive, inherit, True)
+        Dim firstFileId = "", secondFileId = ""
+        Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "first.txt", 0, "", "", "one", firstFileId, False, False))
+        Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "second.txt", 0, "", "", "two", secondFileId, False, False))
+        g.objWrap.DoUpdateQuery("UPDATE files SET UploadUsername='Guest' WHERE ID IN (" & firstFileId & "," & secondFileId & ")", Nothing)
         g.CleanupVariables()
-        html = Page(guest, "transaction=secmsgpost&Arg05=removeattch&Opt06=" & a1 & "&Arg09=" & a1 & "," & a2)
+        html = Page(guest, "transaction=secmsgpost&Arg05=removeattch&Opt06=" & firstFileId & "&Arg09=" & firstFileId & "," & secondFileId)
         Assert.True(html.Contains("<li>second.txt</li>") AndAlso Not html.Contains("<li>first.txt</li>"), html)
 
         ' A package that only denies reply-all may still be answered (to its sender).
         g.InitVariables(False)
         g.objWrap.DoUpdateQuery("UPDATE messages SET NoReply=1 WHERE ID=" & id, Nothing)
         g.CleanupVariables()
-        Page(guest, "transaction=secmsgpost&Arg05=send&Arg01=Thanks&Arg04=Fine&Arg09=" & a2)
+        Page(guest, "transaction=secmsgpost&Arg05=send&Arg01=Thanks&Arg04=Fine&Arg09=" & secondFileId)
         g.InitVariables(False)
         Assert.Equal("1", CStr(g.objWrap.GetValue("SELECT COUNT(*) AS N FROM messages WHERE ParentID=" & id, "N")))
         g.CleanupVariables()

@@ -33,8 +33,8 @@ Public Class WebPostTests
         g.objUser.ActAsAutomation(m_data.OrgId)
         Dim newId = 0, type = 19, parentNumber = 0, inherit = 0, path = "", mail = ""
         parent = g.objEngine.folderEngine.FolderAddRoot()
-        Dim b1 = True, b2 = False, b3 = False, b4 = False
-        Dim folderId = g.objEngine.folderEngine.FolderAdd(name, newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Dim disableAutoDelete = True, inheritFolderUserPerms = False, notifyDelete = False, caseInsensitive = False
+        Dim folderId = g.objEngine.folderEngine.FolderAdd(name, newId, type, parentNumber, path, mail, disableAutoDelete, parent, inheritFolderUserPerms, notifyDelete, caseInsensitive, inherit, True)
         Assert.True(folderId > 0, g.objEngine.ErrorDescription)
         Assert.True(g.objWrap.DoUpdateQuery("DELETE FROM hostpermits WHERE InstID=@i AND PermitID=1", New Dictionary(Of String, Object) From {{"@i", m_data.OrgId}}))
         Assert.True(g.objWrap.DoUpdateQuery("INSERT INTO hostpermits (InstID, PermitID, Host, Rule, Priority, Comment) VALUES (@i, 1, '127.0.0.*', 1, 1, 'tests')",

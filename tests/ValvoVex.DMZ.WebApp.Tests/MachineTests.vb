@@ -49,8 +49,8 @@ Public Class SiteData
         Assert.True(g.objUser.ActAsUser(UserId))
         Dim root = g.objEngine.folderEngine.FolderAddRoot()
         Dim newId = 0, type = 50, parentNumber = 0, inherit = 0, path = "", mail = "", parent = root
-        Dim b1 = True, b2 = False, b3 = False, b4 = False
-        Dim ws = g.objEngine.folderEngine.FolderAdd("Projects", newId, type, parentNumber, path, mail, b1, parent, b2, b3, b4, inherit, True)
+        Dim disableAutoDelete = True, inheritFolderUserPerms = False, notifyDelete = False, caseInsensitive = False
+        Dim ws = g.objEngine.folderEngine.FolderAdd("Projects", newId, type, parentNumber, path, mail, disableAutoDelete, parent, inheritFolderUserPerms, notifyDelete, caseInsensitive, inherit, True)
         Assert.True(ws > 0, g.objEngine.ErrorDescription)
         FolderId = ws
         FolderPath = g.objWrap.GetValue("SELECT FolderPath FROM folders WHERE ID=" & ws, "FolderPath")
