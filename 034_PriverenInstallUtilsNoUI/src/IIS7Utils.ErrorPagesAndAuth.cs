@@ -295,7 +295,7 @@ namespace Priveren.InstallUtilsNoUI
                                                 else
                                                 {
                                                     // An error page for this status code is already defined. Override it.
-                                                    errorEntry["responseMode"] = ((int)iResponseMode);
+                                                    errorEntry["responseMode"] = iResponseMode;
                                                     // The prefix is cleared so that path alone holds the
                                                     // full page path. An old prefix would otherwise be
                                                     // combined with the new path.
@@ -324,7 +324,7 @@ namespace Priveren.InstallUtilsNoUI
                                             // entry.
                                             error["statusCode"] = lStatusCode;
                                             error["subStatusCode"] = lSubstatusCode;
-                                            error["responseMode"] = (int)iResponseMode;
+                                            error["responseMode"] = iResponseMode;
                                             error["prefixLanguageFilePath"] = "";
                                             error["path"] = strErrorPageFixed;
                                             errorCollection.Add(error);

@@ -1304,8 +1304,7 @@ namespace Priveren.InstallUtilsNoUI
                 {
                     // The value is returned as text. A boolean attribute comes back as "True" or
                     // "False".
-                    string tmp = ipSection.GetAttributeValue("enabled").ToString();
-                    strAnonymousAuthEnabled = tmp;
+                    strAnonymousAuthEnabled = ipSection.GetAttributeValue("enabled").ToString();
                     strErrorMsg = strErrorMsg + "'enabled'='" + strAnonymousAuthEnabled + "'. ";
                 }
                 catch
@@ -1317,8 +1316,7 @@ namespace Priveren.InstallUtilsNoUI
                 }
                 try
                 {
-                    string tmp = ipSection.GetAttributeValue("userName").ToString();
-                    strAnonymousAuthUser = tmp;
+                    strAnonymousAuthUser = ipSection.GetAttributeValue("userName").ToString();
                     strErrorMsg = strErrorMsg + "'userName'='" + strAnonymousAuthUser + "'. ";
                 }
                 catch

@@ -331,16 +331,16 @@ namespace Priveren.InstallUtilsNoUI
 
                         availableSupportedAlgs = tempCngProvider.GetSupportedAlgorithms();
 
-                        foreach (CngAlgorithm tempBlah in availableSupportedAlgs)
-                            strErrorMsg += "'" + tempBlah + "', ";
+                        foreach (CngAlgorithm supportedAlg in availableSupportedAlgs)
+                            strErrorMsg += "'" + supportedAlg + "', ";
 
-                        foreach (CngAlgorithm tempBlah in availableSupportedAlgs)
+                        foreach (CngAlgorithm supportedAlg in availableSupportedAlgs)
                         {
                             if (strFixedSignatureAlg.StartsWith("Rsa")
-                                ? (String.Compare(tempBlah.Algorithm, "RSA", true) != 0)
-                                : (tempBlah.Algorithm.StartsWith("ECDSA_P", StringComparison.OrdinalIgnoreCase) == false))
+                                ? (String.Compare(supportedAlg.Algorithm, "RSA", true) != 0)
+                                : (supportedAlg.Algorithm.StartsWith("ECDSA_P", StringComparison.OrdinalIgnoreCase) == false))
                                 continue;
-                            availableAlg = tempBlah;
+                            availableAlg = supportedAlg;
                             break;
                         }
 
