@@ -89,9 +89,9 @@ namespace Priveren.Common.Package
                     zipper.SetLevel(9);
                     foreach (PackageEntry entry in m_Entries)
                     {
-                        ZipEntry x = new ZipEntry(entry.Name);
-                        x.DateTime = entry.Data.CreationTimeUtc;
-                        zipper.PutNextEntry(x);
+                        ZipEntry zipEntry = new ZipEntry(entry.Name);
+                        zipEntry.DateTime = entry.Data.CreationTimeUtc;
+                        zipper.PutNextEntry(zipEntry);
                         using (FileStream inStream = entry.Data.OpenRead())
                         {
                             do
