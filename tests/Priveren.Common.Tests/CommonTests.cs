@@ -43,13 +43,13 @@ namespace Priveren.Common.Tests
         [Fact]
         public void PackageEntriesOutsideTheDestinationAreRefused()
         {
-            string zip = Path.Combine(Path.GetTempPath(), "h13-slip-" + Guid.NewGuid().ToString("N") + ".zip");
+            string zip = Path.Combine(Path.GetTempPath(), "package-slip-" + Guid.NewGuid().ToString("N") + ".zip");
             using (var zs = new ZipOutputStream(File.Create(zip)))
             {
                 zs.PutNextEntry(new ZipEntry("../escaped.txt"));
                 zs.Write(new byte[] { 65 }, 0, 1);
             }
-            string dest = Path.Combine(Path.GetTempPath(), "h13-slip-" + Guid.NewGuid().ToString("N"));
+            string dest = Path.Combine(Path.GetTempPath(), "package-slip-" + Guid.NewGuid().ToString("N"));
             var reader = new PackageReader(zip);
             SimpleException ex = Assert.Throws<SimpleException>(() => reader.ExpandPackage(dest));
             Assert.Contains("outside the destination folder", ex.Message);
@@ -60,7 +60,7 @@ namespace Priveren.Common.Tests
         [Fact]
         public void APackageWrittenOverALargerOneIsReadBack()
         {
-            string pkg = Path.Combine(Path.GetTempPath(), "h13-over-" + Guid.NewGuid().ToString("N"));
+            string pkg = Path.Combine(Path.GetTempPath(), "package-over-" + Guid.NewGuid().ToString("N"));
             File.WriteAllText(pkg + ".txt", "new contents");
             File.WriteAllBytes(pkg + ".zip", new byte[200000]);
             File.WriteAllBytes(pkg + ".zip.3des", new byte[200000]);

@@ -7,7 +7,7 @@ namespace Priveren.InstallUtilsNoUI.Tests
 {
     public class IIS7UtilsTests : IDisposable
     {
-        private readonly string root = Path.Combine(Path.GetTempPath(), "h8-034-" + Guid.NewGuid().ToString("N"));
+        private readonly string root = Path.Combine(Path.GetTempPath(), "iis7utils-" + Guid.NewGuid().ToString("N"));
         private readonly string appHost;
 
         public IIS7UtilsTests()
@@ -54,8 +54,8 @@ namespace Priveren.InstallUtilsNoUI.Tests
         [Fact]
         public void WebSiteFindFromPhysicalPath_ExpandsTheStoredVariable()
         {
-            Environment.SetEnvironmentVariable("H8ROOT", root);
-            File.WriteAllText(appHost, File.ReadAllText(appHost).Replace("physicalPath=\"" + root, "physicalPath=\"%H8ROOT%"));
+            Environment.SetEnvironmentVariable("IIS7UTILS_TEST_ROOT", root);
+            File.WriteAllText(appHost, File.ReadAllText(appHost).Replace("physicalPath=\"" + root, "physicalPath=\"%IIS7UTILS_TEST_ROOT%"));
             IIS7Utils utils = new IIS7Utils();
             string ids = "", err = "";
             Assert.Equal(0, utils.IIS7WebSiteFindFromPhysicalPath(root, 1, ref ids, ref err));

@@ -26,7 +26,7 @@ namespace Priveren.ServerPackage.Tests
 
         private static string NewBase()
         {
-            return Path.Combine(Path.GetTempPath(), "h13pkg-" + Guid.NewGuid().ToString("N"));
+            return Path.Combine(Path.GetTempPath(), "serverpackage-" + Guid.NewGuid().ToString("N"));
         }
 
         /// <summary>Writes a package of one host with a group, two users and a shared folder tree.</summary>

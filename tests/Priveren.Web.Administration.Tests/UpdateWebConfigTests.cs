@@ -13,7 +13,7 @@ namespace Priveren.Web.Administration.Tests
         [Fact]
         public void Program_WritesHandlerMappingsIntoTheApplicationsWebConfig()
         {
-            string root = Path.Combine(Path.GetTempPath(), "h8-059-" + Guid.NewGuid().ToString("N"));
+            string root = Path.Combine(Path.GetTempPath(), "webadmin-" + Guid.NewGuid().ToString("N"));
             string bin = Path.Combine(root, "bin");
             string site = Path.Combine(root, "site");
             Directory.CreateDirectory(bin);
