@@ -723,7 +723,7 @@ namespace Priveren.InstallUtilsNoUI
             co.Timeout = new TimeSpan(0, 0, 60);
 
             bool bAddFeat;
-            bool bSSFound;
+            bool bS1Found;
             bool bS2Found;
             bool bS3Found;
 
@@ -743,7 +743,7 @@ namespace Priveren.InstallUtilsNoUI
                         string strName = pname.Value.ToString();
 
                         bAddFeat = false;
-                        bSSFound = false;
+                        bS1Found = false;
                         bS2Found = false;
                         bS3Found = false;
 
@@ -761,7 +761,7 @@ namespace Priveren.InstallUtilsNoUI
                             // case-sensitive.
                             if (string.IsNullOrEmpty(strSearchStr1_1) || strName.Contains(strSearchStr1_1) == true)
                             {
-                                bSSFound = true;
+                                bS1Found = true;
                             }
 
                             if (string.IsNullOrEmpty(strSearchStr2_1) || strName.Contains(strSearchStr2_1) == true)
@@ -774,7 +774,7 @@ namespace Priveren.InstallUtilsNoUI
                                 bS3Found = true;
                             }
 
-                            if (bSSFound == true && bS2Found == true && bS3Found == true)
+                            if (bS1Found == true && bS2Found == true && bS3Found == true)
                             {
                                 bAddFeat = true;                
                             }
