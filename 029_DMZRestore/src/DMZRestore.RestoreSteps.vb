@@ -414,7 +414,7 @@ Partial Module DMZRestore
 
         ' Now copy the cert files...
         If (Directory.Exists(DMZCertificateDirectory) = True) Then
-            Dim Loop1, Loop2 As Integer
+            Dim CertsRemaining, Loop2 As Integer
             Try
                 ' First copy all the new files over
                 For Each oCertFileInfo In oRestoreDirInfo.GetFiles
@@ -423,21 +423,21 @@ Partial Module DMZRestore
                 Next
 
                 ' Now wait for the filenames to clear out
-                Loop1 = 0
+                CertsRemaining = 0
                 Loop2 = 0
                 ' Another process is expected to take the files out of the folder. There are at
                 ' most 11 checks, sleeping one second after each check that still finds files.
                 Do
-                    Loop1 = Directory.GetFiles(DMZCertificateDirectory).Length()
+                    CertsRemaining = Directory.GetFiles(DMZCertificateDirectory).Length()
                     Loop2 = Loop2 + 1
-                    If Loop1 > 0 Then
-                        WriteDebug(String.Format("Waiting for certs to be processed; {0} cert(s) remaining, loop {1} of {2}", Loop1, Loop2, 10))
+                    If CertsRemaining > 0 Then
+                        WriteDebug(String.Format("Waiting for certs to be processed; {0} cert(s) remaining, loop {1} of {2}", CertsRemaining, Loop2, 10))
                         System.Threading.Thread.Sleep(1000)
                     End If
-                Loop While (Loop1 > 0) And (Loop2 <= 10)
+                Loop While (CertsRemaining > 0) And (Loop2 <= 10)
 
                 ' A timeout is logged but does not set ErrorCode, and the step still returns True.
-                If Loop1 > 0 Then
+                If CertsRemaining > 0 Then
                     WriteError("Certs did not appear to be processed. Is the ValvoVex Transfer Helper service running?")
                 End If
 
