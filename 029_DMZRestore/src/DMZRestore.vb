@@ -1038,31 +1038,31 @@ Module DMZRestore
 
     ' GetInfoFromRegistry
     Function GetInfoFromRegistry() As Boolean
-        Dim foo As String
+        Dim regValue As String
 
         '*****************************************
         '* Set location of DMZ/database resources from registry
         '*****************************************
         Try
             ' Database location is set in the Values of key "\HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock@MySQLDir"
-            foo = RegUtility.GetSILRegValue("MySQLDir")
+            regValue = RegUtility.GetSILRegValue("MySQLDir")
             ' Example: "C:\mysql" becomes "C:\mysql\", with data at "C:\mysql\data\".
-            If Right(foo, 1) <> "\" Then foo = foo & "\"
-            sDBLocation = foo
-            foo = foo & "data\"
-            sDBDataLocation = foo
+            If Right(regValue, 1) <> "\" Then regValue = regValue & "\"
+            sDBLocation = regValue
+            regValue = regValue & "data\"
+            sDBDataLocation = regValue
 
-            foo = RegUtility.GetSILRegValue("DSN")
-            sDSN = foo
+            regValue = RegUtility.GetSILRegValue("DSN")
+            sDSN = regValue
 
-            foo = SystemSettings.NonWebRoot
-            sDMZNonWebDir = foo
+            regValue = SystemSettings.NonWebRoot
+            sDMZNonWebDir = regValue
 
-            foo = SystemSettings.FilesBaseDir
-            sDMZFilesBaseDir = foo
+            regValue = SystemSettings.FilesBaseDir
+            sDMZFilesBaseDir = regValue
 
-            foo = SystemSettings.WebRoot
-            sDMZWebDir = foo
+            regValue = SystemSettings.WebRoot
+            sDMZWebDir = regValue
 
         Catch x As Exception
             WriteError("Error reading registry: " & x.Message)
@@ -1071,11 +1071,11 @@ Module DMZRestore
         End Try
 
         ' ResilNode from "HKEY_LOCAL_MACHINE\SOFTWARE\Standard Networks\siLock\Resil DMZNode"
-        foo = RegUtility.GetSILRegValueDef("Resil", "DMZNode", String.Empty)
-        sResilNode = foo
+        regValue = RegUtility.GetSILRegValueDef("Resil", "DMZNode", String.Empty)
+        sResilNode = regValue
         '******** Override until reliability v3
-        foo = RegUtility.GetSILRegValueDef("Farm", "AppNode", String.Empty)
-        If foo <> String.Empty Then sResilNode = "0"
+        regValue = RegUtility.GetSILRegValueDef("Farm", "AppNode", String.Empty)
+        If regValue <> String.Empty Then sResilNode = "0"
 
         GetInfoFromRegistry = True
     End Function
