@@ -211,7 +211,7 @@ Module ArchiveLog
     ''' </summary>
     Function ArchiveLogsForASingleOrg(SaveToOwnOrg As Boolean, NumDoomed As Long, InstName As String, FuncName As String, InstID As String, WhereSQL As String, SQLTargDate As String, LogFolderID As String, ByRef FuncError As Integer) As Integer
         Dim bBigFile As Boolean = False
-        Dim Dosed As Long = 0, Splosh As Long = 0
+        Dim RecordsDone As Long = 0, ChunkSize As Long = 0
         Dim xmlOut As String, Chunk As Integer = 0
         Dim BigFileNo As String = Nothing
         Dim FileComment As String = "", FileTitle As String = ""
@@ -238,15 +238,15 @@ Module ArchiveLog
             ' so it relies on the previous pass's DELETE having removed the rows it just archived.
             ' Example: 25000 records with a batch size of 10000 give three chunks of 10000, 10000
             ' and 5000.
-            For Dosed = 0 To NumDoomed - 1 Step DoomBreak
+            For RecordsDone = 0 To NumDoomed - 1 Step DoomBreak
                 Chunk += 1
                 ' The last chunk takes only the remainder. The ORDER BY and LIMIT are added by
                 ' replacing every ';' in WhereSQL, so WhereSQL must end in one ';' and contain no
                 ' other.
-                Splosh = CLng(siGlobs.objUtility.LesserOf(NumDoomed - Dosed, DoomBreak))
+                ChunkSize = CLng(siGlobs.objUtility.LesserOf(NumDoomed - RecordsDone, DoomBreak))
 
                 'Get array from :log: of archive and delete qty LIMIT DoomBreak.SQL
-                SQL = Replace("SELECT * " & WhereSQL, ";", " ORDER BY ID LIMIT " & CStr(Splosh) & ";")
+                SQL = Replace("SELECT * " & WhereSQL, ";", " ORDER BY ID LIMIT " & CStr(ChunkSize) & ";")
 
                 If bArchiveCurLog Then
                     'Get XML from SQL
@@ -265,7 +265,7 @@ Module ArchiveLog
                     ' 40 is the success code here, as in SuccessCount and the final check in Main.
                     If errcode = 40 Then
                         TotalFiles += 1
-                        MyMsg = "Saved " & CStr(Splosh) & " log records as FileID #" & BigFileNo
+                        MyMsg = "Saved " & CStr(ChunkSize) & " log records as FileID #" & BigFileNo
                         ShowMsg(MyMsg)
                     Else
                         MyMsg = "Could Not Save File: " & siGlobs.objEngine.ErrorDescription
@@ -281,10 +281,10 @@ Module ArchiveLog
                 ' has already returned, so records are deleted only after FileSaveBuffer reported
                 ' 40.
                 If DBWrapLog.DoUpdateQuery(SQL, Nothing) Then
-                    MyMsg = "Deleted " & CStr(Splosh) & " log records"
+                    MyMsg = "Deleted " & CStr(ChunkSize) & " log records"
                     ShowMsg(MyMsg)
                 Else
-                    MyMsg = "Failed to delete " & CStr(Splosh) & " log records from Organization '" & InstName & "'"
+                    MyMsg = "Failed to delete " & CStr(ChunkSize) & " log records from Organization '" & InstName & "'"
                     ShowMsg(MyMsg, LogLev.Errors)
                     ' A failed delete worsens FuncError. When archiving it also stops this
                     ' organization; otherwise the loop goes on to the next batch.
