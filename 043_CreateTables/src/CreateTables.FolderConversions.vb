@@ -18,18 +18,18 @@ Partial Module CreateTables
     ''' it runs in full next time.
     ''' </summary>
     Public Function Make_RootFolderEntries(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "make_rootfolderentries"
+        Dim scriptName As String = "make_rootfolderentries"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
             ' A database created from scratch needs none of these changes, so the step is only
             ' recorded as done.
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Running Make_RootFolder_Entries...")
@@ -119,7 +119,7 @@ Partial Module CreateTables
 
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -127,16 +127,16 @@ Partial Module CreateTables
 #End Region
 #Region "Convert Admin Subscriptions"
     Public Function Convert_AdminSubs(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "conv_adminsubs"
+        Dim scriptName As String = "conv_adminsubs"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Running Convert_AdminSubs...")
@@ -149,7 +149,7 @@ Partial Module CreateTables
         If siGlobs.objWrap.DoUpdateQuery(sql, Nothing) = False Then Return False ' signal failure
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -163,16 +163,16 @@ Partial Module CreateTables
     ''' base value 5242881.
     ''' </summary>
     Public Function Convert_HomeFolderRelationship(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "conv_homefolderrelationship"
+        Dim scriptName As String = "conv_homefolderrelationship"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' set up some vars
         Dim sql As String
@@ -229,7 +229,7 @@ Partial Module CreateTables
         End While
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -239,16 +239,16 @@ Partial Module CreateTables
 
 #Region "Populate_TempUserExpireNotice"
     Public Function Populate_TempUserExpireNotice(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "pop_tempuserexpirenotice"
+        Dim scriptName As String = "pop_tempuserexpirenotice"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Populate_TempUserExpireNotice...")
@@ -262,7 +262,7 @@ Partial Module CreateTables
         If siGlobs.objWrap.DoUpdateQuery(sql, Nothing) = False Then Return False ' signal failure
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -271,16 +271,16 @@ Partial Module CreateTables
 #End Region
 #Region "Remove InheritedPermissions"
     Public Function Remove_InheritedPermissions(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "rem_inheritedperms"
+        Dim scriptName As String = "rem_inheritedperms"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Remove_InheritedPermissions...")
@@ -299,7 +299,7 @@ Partial Module CreateTables
         End If
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -313,16 +313,16 @@ Partial Module CreateTables
     ''' user's own institution.
     ''' </summary>
     Public Function Update_TempUserPasswords(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "update_tempuserpasswords"
+        Dim scriptName As String = "update_tempuserpasswords"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Update_TempUserPasswords...")
@@ -375,7 +375,7 @@ Partial Module CreateTables
         ShowStatusMsg("Updated " & NumUpdatedTempUsers & " temporary users")
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -384,16 +384,16 @@ Partial Module CreateTables
 #End Region
 #Region "Convert Web Post Folder Paths"
     Public Function Convert_WebPostFolderPaths(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "conv_webpostfolderpaths"
+        Dim scriptName As String = "conv_webpostfolderpaths"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Convert_WebPostFolderPaths...")
@@ -408,7 +408,7 @@ Partial Module CreateTables
         If siGlobs.objWrap.DoUpdateQuery(sql, Nothing) = False Then Return False ' signal failure
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -417,16 +417,16 @@ Partial Module CreateTables
 #End Region
 #Region "Add Display Profile Language Selection Bit"
     Public Function Add_DPLangSelection(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "add_dplangselection"
+        Dim scriptName As String = "add_dplangselection"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Add_DPLangSelection...")
@@ -439,7 +439,7 @@ Partial Module CreateTables
         If siGlobs.objWrap.DoUpdateQuery(sql, Nothing) = False Then Return False ' signal failure
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
@@ -448,16 +448,16 @@ Partial Module CreateTables
 #End Region
 #Region "Convert Log Ampersands"
     Public Function Convert_LogAmpersands(ByRef scriptsrun As String, ByVal SkipRun As Boolean) As Boolean
-        Dim who As String = "convert_logampersands"
+        Dim scriptName As String = "convert_logampersands"
 
         ' if skipping (db created from scratch) just mark 
         If SkipRun Then
-            MarkScriptAsRun(scriptsrun, who)
+            MarkScriptAsRun(scriptsrun, scriptName)
             Return True
         End If
 
         ' bail if not needed
-        If Not ScriptHasNotBeenRun(scriptsrun, who) Then Return True
+        If Not ScriptHasNotBeenRun(scriptsrun, scriptName) Then Return True
 
         ' say hi
         ShowStatusMsg("Convert_LogAmpersands...")
@@ -471,7 +471,7 @@ Partial Module CreateTables
         If siGlobs.objWrap.DoUpdateQuery(sql, Nothing) = False Then Return False ' signal failure
 
         ' mark as done
-        MarkScriptAsRun(scriptsrun, who)
+        MarkScriptAsRun(scriptsrun, scriptName)
 
         ' success
         Return True
