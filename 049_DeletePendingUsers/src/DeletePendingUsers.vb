@@ -133,7 +133,7 @@ Module DeletePendingUsers
                 DeleteUserAfterExpiration = Itab("DeleteUserAfterExpiration").Value
 
                 ' Find the last user expired audit log
-                SQL = "SELECT LogTime FROM Log WHERE TargetID='" & UserName & "' AND Action='" & AuditLogActions.GetActionString(CType(8038, AuditLogActions.User)) & "' AND Parm2 IN (" & SILUtility.MakeQuotedDelimString(",", "'", "accountexpired", "accountexpiredea") & ") ORDER BY LogTime DESC LIMIT 1;"
+                SQL = "SELECT LogTime FROM Log WHERE TargetID='" & UserName & "' AND Action='" & AuditLogActions.GetActionString(AuditLogActions.User.ChangeSecurityStatus) & "' AND Parm2 IN (" & SILUtility.MakeQuotedDelimString(",", "'", "accountexpired", "accountexpiredea") & ") ORDER BY LogTime DESC LIMIT 1;"
                 LastExpired = siGlobs.objWrap.GetValue(SQL, "LogTime", False)
 
                 'If there's no audit entry found, delete the user right away
@@ -305,7 +305,7 @@ Module DeletePendingUsers
                         "',LastChangeStamp=" & siGlobs.objWrap.NiceNow(False) &
                         " WHERE Username='" & Username & "';"
                     siGlobs.objWrap.DoUpdateQuery(SQL)
-                    siGlobs.objEngine.LogAuditLong(CType(8038, AuditLogActions.User), InstID, "Automation", "", "", "", "",
+                    siGlobs.objEngine.LogAuditLong(AuditLogActions.User.ChangeSecurityStatus, InstID, "Automation", "", "", "", "",
                         Username, RealName, "", 0,
                         Username, "accountexpired",
                         "", "", "", "", "", "", 0,
@@ -331,7 +331,7 @@ Module DeletePendingUsers
                         If EmailReason = 3510 Then
                             SkippedEmails += 1
                         Else
-                            siGlobs.objEngine.LogAuditLong(CType(8016, AuditLogActions.User), InstID, "Automation", "", "", "", "", Username, RealName, "", EmailReason, UserEmail, "46", "", "", EmailBody, "", "", "", 0, "", "", "", "")
+                            siGlobs.objEngine.LogAuditLong(AuditLogActions.User.SendEmailNotification, InstID, "Automation", "", "", "", "", Username, RealName, "", EmailReason, UserEmail, "46", "", "", EmailBody, "", "", "", 0, "", "", "", "")
                             TotalEmails += 1
                             If (EmailReason = 3500) Then
                                 ProblemEmails += 1
@@ -419,7 +419,7 @@ Module DeletePendingUsers
                                 If EmailReason = 3510 Then
                                     SkippedEmails += 1
                                 Else
-                                    siGlobs.objEngine.LogAuditLong(CType(8016, AuditLogActions.User), InstID, "Automation", "", "", "", "", Username, RealName, "", EmailReason, UserEmail, "46", "", "", EmailBody, "", "", "", 0, "", "", "", "")
+                                    siGlobs.objEngine.LogAuditLong(AuditLogActions.User.SendEmailNotification, InstID, "Automation", "", "", "", "", Username, RealName, "", EmailReason, UserEmail, "46", "", "", EmailBody, "", "", "", 0, "", "", "", "")
                                     TotalEmails += 1
                                     If (EmailReason = 3500) Then
                                         ProblemEmails += 1
@@ -489,7 +489,7 @@ Module DeletePendingUsers
                             ShowMsg($"{ModName}.{NameOf(ListUsers)}: Error updating database", LogLev.ERR)
                         Else
                             ShowMsg($"{ModName}.{NameOf(ListUsers)}: User '{realname}' ({name}) has been deleted.")
-                            siGlobs.objEngine.LogAuditLong(CType(8013, AuditLogActions.User), inst, "Automation", "", "", "", "", name, realname, "", 0, name, "", "", "", "", "", "", "", 0, "", "", "", "")
+                            siGlobs.objEngine.LogAuditLong(AuditLogActions.User.Delete, inst, "Automation", "", "", "", "", name, realname, "", 0, name, "", "", "", "", "", "", "", 0, "", "", "", "")
                             TotalDeleted += 1
                         End If
                     Else
@@ -680,7 +680,7 @@ Module DeletePendingUsers
                     If EmailReason = 3510 Then
                         SkippedEmails += 1
                     Else
-                        siGlobs.objEngine.LogAuditLong(CType(8016, AuditLogActions.User), InstID, "Automation", "", "", "", "", FullAdminUsername, FullAdminRealname, "", EmailReason, FullAdminEmail, "52", "", "", EmailBody, "", "", "", 0, "", "", "", "")
+                        siGlobs.objEngine.LogAuditLong(AuditLogActions.User.SendEmailNotification, InstID, "Automation", "", "", "", "", FullAdminUsername, FullAdminRealname, "", EmailReason, FullAdminEmail, "52", "", "", EmailBody, "", "", "", 0, "", "", "", "")
                         TotalEmails += 1
                         If EmailReason = 3500 Then
                             ProblemEmails += 1
@@ -752,7 +752,7 @@ Module DeletePendingUsers
                 If EmailReason = 3510 Then
                     SkippedEmails += 1
                 Else
-                    siGlobs.objEngine.LogAuditLong(CType(8016, AuditLogActions.User), InstID, "Automation", "", "", "", "", FullAdminUsername, FullAdminRealname, "", EmailReason, FullAdminEmail, "52", "", "", EmailBody, "", "", "", 0, "", "", "", "")
+                    siGlobs.objEngine.LogAuditLong(AuditLogActions.User.SendEmailNotification, InstID, "Automation", "", "", "", "", FullAdminUsername, FullAdminRealname, "", EmailReason, FullAdminEmail, "52", "", "", EmailBody, "", "", "", 0, "", "", "", "")
                     TotalEmails += 1
                     If (EmailReason = 3500) Then
                         ProblemEmails += 1
@@ -841,7 +841,7 @@ Module DeletePendingUsers
                         If EmailReason = 3510 Then
                             SkippedEmails += 1
                         Else
-                            siGlobs.objEngine.LogAuditLong(CType(8016, AuditLogActions.User), InstID, "Automation", "", "", "", "", FullAdminUsername, FullAdminRealname, "", EmailReason, FullAdminEmail, "52", "", "", EmailBody, "", "", "", 0, "", "", "", "")
+                            siGlobs.objEngine.LogAuditLong(AuditLogActions.User.SendEmailNotification, InstID, "Automation", "", "", "", "", FullAdminUsername, FullAdminRealname, "", EmailReason, FullAdminEmail, "52", "", "", EmailBody, "", "", "", 0, "", "", "", "")
                             TotalEmails += 1
                             If (EmailReason = 3500) Then
                                 ProblemEmails += 1
