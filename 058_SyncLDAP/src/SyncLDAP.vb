@@ -597,7 +597,7 @@ Module SyncLDAP
                                             ShowMsg(MyMsg)
                                             siGlobs.objDebug.Log(60, sInst & MyMsg)
                                             siGlobs.objWrap.DoUpdateQuery("UPDATE users SET Status='active',StatusNote='',LastChangeStamp=" & siGlobs.objWrap.NiceNow(False) & " WHERE Username='" & oneUserHash("Username") & "';", Nothing)
-                                            siGlobs.objEngine.LogAuditLong(CType(8038, AuditLogActions.User), OrgID, "Automation", "", "", "", "", oneUserHash("Username"), oneUserHash("RealName"), "", 0, oneUserHash("Username"), "active", "", "", "", "", "", "", 0, "", "", "", "")
+                                            siGlobs.objEngine.LogAuditLong(AuditLogActions.User.ChangeSecurityStatus, OrgID, "Automation", "", "", "", "", oneUserHash("Username"), oneUserHash("RealName"), "", 0, oneUserHash("Username"), "active", "", "", "", "", "", "", 0, "", "", "", "")
                                             ' Keeps the cached row in step with the table for the
                                             ' rest of this run.
                                             oneUserHash("Status") = "active"
@@ -913,7 +913,7 @@ SkipEditingBlock:
                                             siGlobs.objDebug.Log(60, sInst & MyMsg)
                                             qString = String.Format("UPDATE Users SET Status='{0}',StatusNote='{1}',LastChangeStamp={2} WHERE Username='{3}';", "accountexpiredea", MyMsg, siGlobs.objWrap.NiceNow(False), oneUserHash("Username"))
                                             siGlobs.objWrap.DoUpdateQuery(qString, Nothing)
-                                            siGlobs.objEngine.LogAuditLong(CType(8038, AuditLogActions.User), OrgID, "Automation", "", "", "", "", oneUserHash("Username"), oneUserHash("RealName"), "", 0, oneUserHash("Username"), "accountexpiredea", "", "", "", "", "", "", 0, "", "", "", "")
+                                            siGlobs.objEngine.LogAuditLong(AuditLogActions.User.ChangeSecurityStatus, OrgID, "Automation", "", "", "", "", oneUserHash("Username"), oneUserHash("RealName"), "", 0, oneUserHash("Username"), "accountexpiredea", "", "", "", "", "", "", 0, "", "", "", "")
                                         Else
                                             SignalError(MyMsg)
                                             siGlobs.objDebug.Log(20, sInst & MyMsg)
@@ -973,7 +973,7 @@ SkipEditingBlock:
                                     siGlobs.objDebug.Log(60, sInst & MyMsg)
                                     qString = String.Format("UPDATE Users SET Status='{0}',StatusNote='{1}',LastChangeStamp={2} WHERE Username='{3}';", "accountexpiredea", MyMsg, siGlobs.objWrap.NiceNow(False), oneUserHash("Username"))
                                     siGlobs.objWrap.DoUpdateQuery(qString, Nothing)
-                                    siGlobs.objEngine.LogAuditLong(CType(8038, AuditLogActions.User), OrgID, "Automation", "", "", "", "", oneUserHash("Username"), oneUserHash("RealName"), "", 0, oneUserHash("Username"), "accountexpiredea", "", "", "", "", "", "", 0, "", "", "", "")
+                                    siGlobs.objEngine.LogAuditLong(AuditLogActions.User.ChangeSecurityStatus, OrgID, "Automation", "", "", "", "", oneUserHash("Username"), oneUserHash("RealName"), "", 0, oneUserHash("Username"), "accountexpiredea", "", "", "", "", "", "", 0, "", "", "", "")
                                 Else
                                     SignalError(MyMsg)
                                     siGlobs.objDebug.Log(20, sInst & MyMsg)
