@@ -29,7 +29,7 @@ Module DelayedNotifications
     ''' </summary>
     Dim dt As DateTime = DateTime.Now
 
-    Dim nd As String = String.Empty
+    Dim cutoffDate As String = String.Empty
     Dim MyMsg, RootDir, RegFromAddress, RegsiLockURL As String
     Dim TotalEmails, ProblemEmails, SkippedEmails As String
     Dim TotalArchived As Long = 0, TotalDeleted As Long = 0
@@ -37,9 +37,9 @@ Module DelayedNotifications
     Function ReadAddresses() As Integer
         Dim sqlQ As String = ""
         Dim rs As ValvoVex.DMZ.Core.ADORecordset = Nothing
-        Dim gw As String = ""
+        Dim subject As String = ""
 
-        Dim iComp As String = ""
+        Dim notificationXml As String = ""
         Dim NoteTo As String = ""
 
 
@@ -47,7 +47,7 @@ Module DelayedNotifications
         ' The cutoff is formatted once and reused by ReadMessages, ReadNotifications and
         ' RemoveDelayedNotifications. This keeps the rows that are read and the rows that are
         ' deleted the same set.
-        nd = siGlobs.objWrap.FormatDateTime(dt, False)
+        cutoffDate = siGlobs.objWrap.FormatDateTime(dt, False)
 
         ShowMsg("Starting Delayed Notifications", ValvoVex.DMZ.Core.LogLev.Diagnostic)
         ' The UNION takes both the uploader and the actual sender of each pending package, so each
@@ -58,12 +58,12 @@ Module DelayedNotifications
             "dn.InstID,institutions.NoteSig " &
             "FROM ((SELECT files.UploadUsername AS Username,files.InstID " &
             "FROM delayednotifications LEFT JOIN files ON delayednotifications.MessageID=files.ID " &
-            "WHERE delayednotifications.NotificationDate < " & nd & " " &
+            "WHERE delayednotifications.NotificationDate < " & cutoffDate & " " &
             "GROUP BY files.UploadUsername,files.InstID) " &
             "UNION " &
             "(SELECT files.ActualSender AS Username,files.InstID " &
             "FROM delayednotifications LEFT JOIN files ON delayednotifications.MessageID=files.ID " &
-            "WHERE delayednotifications.NotificationDate < " & nd & " AND files.ActualSender IS NOT NULL " &
+            "WHERE delayednotifications.NotificationDate < " & cutoffDate & " AND files.ActualSender IS NOT NULL " &
             "GROUP BY files.ActualSender,files.InstID)) AS dn " &
             "LEFT JOIN users ON dn.Username=users.Username LEFT JOIN institutions ON dn.InstID=institutions.ID " &
             "WHERE users.ReceivesNotification > 0 AND users.Email != '' AND users.Status='active' AND " &
@@ -90,10 +90,10 @@ Module DelayedNotifications
             If errcode <> 40 Then Return errcode
             If sb.Length > 0 Then
                 ' Looked up after SetLang, so this text is in the recipient's language.
-                gw = siGlobs.objI11N.GetMsg(70016)
+                subject = siGlobs.objI11N.GetMsg(70016)
                 ' This XML is parsed again below for the audit log, so the Package elements from
                 ' ReadMessages must stay direct children of root.
-                iComp = ValvoVex.DMZ.ClassLib.SILUtility.MakeTag("root",
+                notificationXml = ValvoVex.DMZ.ClassLib.SILUtility.MakeTag("root",
                         ValvoVex.DMZ.ClassLib.SILUtility.MakeTag("MyUsername", rs("Username").Value),
                         ValvoVex.DMZ.ClassLib.SILUtility.MakeTag("MyLoginName", rs("LoginName").Value),
                         ValvoVex.DMZ.ClassLib.SILUtility.MakeTag("URLEncodeUserLoginName", System.Web.HttpUtility.UrlEncode(rs("LoginName").Value)),
@@ -114,23 +114,23 @@ Module DelayedNotifications
                 ' other arguments are the same in both calls.
                 If rs("EmailFormat").Value = 1 Then
                     siGlobs.objEngine.SendNotification(
-                        iComp,
+                        notificationXml,
                         41,
                         siGlobs.objUser.InstStylesheetFile,
                         rs("Username").Value,
                         rs("Email").Value,
                         siGlobs.objUser.InstFormResponseEmail,
-                        gw, rs("EmailFormat").Value, String.Empty, "iconpkg1.png", "iconintegok.png", "iconintegok.png", emailID, outEmailBody
+                        subject, rs("EmailFormat").Value, String.Empty, "iconpkg1.png", "iconintegok.png", "iconintegok.png", emailID, outEmailBody
                     )
                 Else
                     siGlobs.objEngine.SendNotification(
-                        iComp,
+                        notificationXml,
                         40,
                         siGlobs.objUser.InstStylesheetFile,
                         rs("Username").Value,
                         rs("Email").Value,
                         siGlobs.objUser.InstFormResponseEmail,
-                        gw, rs("EmailFormat").Value, String.Empty, "iconpkg1.png", "iconintegok.png", "iconintegok.png", emailID, outEmailBody
+                        subject, rs("EmailFormat").Value, String.Empty, "iconpkg1.png", "iconintegok.png", "iconintegok.png", emailID, outEmailBody
                     )
                 End If
 
@@ -140,7 +140,7 @@ Module DelayedNotifications
                 If emailID <> 0 AndAlso emailID <> 3510 Then ProblemEmails = ProblemEmails + 1
 
                 ' add entry in audit log
-                Dim xmlDoc As System.Xml.XmlDocument = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlDocumentFromString(iComp)
+                Dim xmlDoc As System.Xml.XmlDocument = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlDocumentFromString(notificationXml)
 
                 ' One audit entry is written for each package in the email, so a summary covering
                 ' three packages logs three entries.
@@ -174,7 +174,7 @@ Module DelayedNotifications
     Sub RemoveDelayedNotifications()
         ' Uses the same cutoff as the reads, so only rows that existed when the run started are
         ' deleted.
-        Dim sqlQ As String = "DELETE FROM delayednotifications WHERE NotificationDate < " & nd
+        Dim sqlQ As String = "DELETE FROM delayednotifications WHERE NotificationDate < " & cutoffDate
         If Not siGlobs.objWrap.DoUpdateQuery(sqlQ) Then
             ShowMsg("Error deleting entries from delayednotifications table", ValvoVex.DMZ.Core.LogLev.Err)
             ' Keeps whichever status is worse, so an earlier failure code is not overwritten by
@@ -204,7 +204,7 @@ Module DelayedNotifications
         SQL = "SELECT " & dn & "MessageID,files.UploadComment,files.UploadStamp,files.DLPViolation," & _
             "files.UploadUsername AS MailboxOwner " & _
             "FROM (SELECT DISTINCT MessageID FROM delayednotifications " & _
-            "WHERE NotificationDate < " & nd & ") AS dn " & _
+            "WHERE NotificationDate < " & cutoffDate & ") AS dn " & _
             "LEFT JOIN files ON " & dn & "MessageID=files.ID " & _
             "WHERE (files.UploadUsername='" & Strings.Replace(Username, "'", "''") & "' OR files.ActualSender='" & Strings.Replace(Username, "'", "''") & "') " & _
             "ORDER BY files.UploadStamp ASC"
@@ -261,7 +261,7 @@ Module DelayedNotifications
             "FROM delayednotifications AS dn " &
             "LEFT JOIN users AS recip ON dn.Username=recip.Username " &
             "LEFT JOIN files AS attch ON dn.DetailID=attch.ID " &
-            "WHERE dn.MessageID='" & Strings.Replace(MessageID, "'", "''") & "' AND dn.NotificationDate < " & nd & " " &
+            "WHERE dn.MessageID='" & Strings.Replace(MessageID, "'", "''") & "' AND dn.NotificationDate < " & cutoffDate & " " &
             "ORDER BY dn.Downloaded"
         errcode = IIf(siGlobs.objWrap.DoReadQuery(SQL, rs), 40, 20)
         If errcode <> 40 Then Return errcode
@@ -321,7 +321,7 @@ Module DelayedNotifications
         SQL = ""
         SQL = SQL & "select distinct dn.UserName, f.OriginalFilename, dn.Downloaded, f.FileSize,CAST(FORMAT(f.FileSize,0) AS CHAR) AS NiceFileSize,f.CurrentFileTypeID "
         SQL = SQL & "from delayednotifications dn, Files f "
-        SQL = SQL & "where dn.DetailID = f.ID and NotificationDate < " & nd & " and "
+        SQL = SQL & "where dn.DetailID = f.ID and NotificationDate < " & cutoffDate & " and "
         SQL = SQL & "dn.MessageID = " & MessageID
 
         SQL = SQL & " order by UserName, Downloaded "
