@@ -93,10 +93,10 @@ Module TamperCheck
                 ' not numeric.
                 If i + 2 <= UBound(Args) Then
                     Dim orgid As Integer = Integer.Parse(Args(i + 1))
-                    Dim idA As Long = Long.Parse(Args(i + 2))
+                    Dim startId As Long = Long.Parse(Args(i + 2))
                     ShowMsg("** Note: Expect some bogus errors when using -checkorg")
                     siGlobs.objUser.ActAsAutomation(orgid)
-                    DoCheckOrg(orgid.ToString(), "(unknown)", idA, "", "")
+                    DoCheckOrg(orgid.ToString(), "(unknown)", startId, "", "")
                 Else
                     Usage()
                 End If
@@ -714,7 +714,7 @@ Module TamperCheck
             ' The org's result text is cut to 64000 characters before it is written to the audit
             ' log.
             If Len(MyStr) > 64000 Then MyStr = Left(MyStr, 64000)
-            siGlobs.objEngine.LogAuditLong(CType(6001, AuditLogActions.Security), _
+            siGlobs.objEngine.LogAuditLong(AuditLogActions.Security.CheckTamperCheck, _
                                            OrgID, "Automation", _
                                            "", "", "", "", "", "", "", dwOutcome, "", "", "", "", MyStr, _
                                            "", "", "", ScanElapsedTime, "", "", "", "")
