@@ -173,7 +173,7 @@ Module SysCheck
 
         If File.Exists(Filename) = True Then
             ThisStream = New FileStream(Filename, FileMode.Open, FileAccess.Read)
-            TReader = New StreamReader(CType(ThisStream, Stream))
+            TReader = New StreamReader(ThisStream)
             ThisReadString = TReader.ReadToEnd()
             TReader.Close()
             ThisStream.Close()
@@ -191,7 +191,7 @@ Module SysCheck
         Dim Filename As String = ModName & IIf(bIsDLP, "_DLP.sts", "_AV.sts")
         If File.Exists(Filename) Then
             Dim ms As New FileStream(Filename, FileMode.Open, FileAccess.Read)
-            Dim sr As New StreamReader(CType(ms, Stream))
+            Dim sr As New StreamReader(ms)
             Dim ret As String = sr.ReadToEnd()
             sr.Close()
             ms.Close()
