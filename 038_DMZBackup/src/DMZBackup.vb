@@ -1412,14 +1412,14 @@ Finish:
             ' The upper bound is Length - 1, giving exactly Length bytes. Files over
             ' Int32.MaxValue bytes make CType throw, which is reported as an encryption error.
             Dim fileBytes(CType(fis.Length - 1, Int32)) As Byte
-            fis.Read(fileBytes, 0, CType(fileBytes.Length, Int32))
+            fis.Read(fileBytes, 0, fileBytes.Length)
             fis.Flush()
             fis.Close()
 
             ' Closing the CryptoStream writes the final block. Without Close, the encrypted file
             ' would be cut short.
             Dim cs As New CryptoStream(fos, aes.CreateEncryptor(), CryptoStreamMode.Write)
-            cs.Write(fileBytes, 0, CType(fileBytes.Length, Int32))
+            cs.Write(fileBytes, 0, fileBytes.Length)
             cs.Flush()
             cs.Close()
 
