@@ -138,8 +138,8 @@ namespace Priveren.DMZ.Import.API
         {
             // SysAdmins share the login counter with org users, because logins are checked across
             // every org. Full names are counted only in the "system" bucket.
-            string lookinto = (string)sa.Login;
-            string lookfull = (string)sa.FullName;
+            string lookinto = sa.Login;
+            string lookfull = sa.FullName;
 
             if (lookinto != null)
             {
@@ -180,8 +180,8 @@ namespace Priveren.DMZ.Import.API
         /// <returns></returns>
         public void UserValidate( ValidateContext vc, User u)
         {
-            string lookinto = (string)u.Login;
-            string lookfull = (string)u.FullName;
+            string lookinto = u.Login;
+            string lookfull = u.FullName;
 
             if (lookinto != null) { lookinto = lookinto.ToLower(); }
             if (lookfull != null) { lookfull = lookfull.ToLower(); }
@@ -519,9 +519,9 @@ namespace Priveren.DMZ.Import.API
                             // Add admin
                             this.OnStatusChange("Adding SysAdmin: {0} - {1}", admin.Login, admin.FullName);
                             // Setup vars
-                            string username = m_DMZLib.DMZStyleXMLEncode2((string)admin.Login);
-                            string realname = m_DMZLib.DMZStyleXMLEncode2((string)admin.FullName);
-                            string email = m_DMZLib.DMZStyleXMLEncode2((string)admin.Email);
+                            string username = m_DMZLib.DMZStyleXMLEncode2(admin.Login);
+                            string realname = m_DMZLib.DMZStyleXMLEncode2(admin.FullName);
+                            string email = m_DMZLib.DMZStyleXMLEncode2(admin.Email);
                             string homeFolder = "/Home/"+username;
                             string tmp = string.Empty;
                             string licplus = string.Empty;
@@ -941,7 +941,7 @@ namespace Priveren.DMZ.Import.API
                                 {
                                     if (!folder.Rejected)
                                     {
-                                        string fpath = (string)folder.Name;
+                                        string fpath = folder.Name;
                                         int foldid = 0;
                                         if (folder.Type == TopFolderType.Distribution)
                                         {
