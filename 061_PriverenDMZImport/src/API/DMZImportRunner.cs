@@ -523,7 +523,7 @@ namespace Priveren.DMZ.Import.API
                             string realname = m_DMZLib.DMZStyleXMLEncode2(admin.FullName);
                             string email = m_DMZLib.DMZStyleXMLEncode2(admin.Email);
                             string homeFolder = "/Home/"+username;
-                            string tmp = string.Empty;
+                            string newusername = string.Empty;
                             string licplus = string.Empty;
                             string userDir = string.Empty;
                             string r2 = string.Empty;
@@ -541,8 +541,8 @@ namespace Priveren.DMZ.Import.API
                             int LoginFailureLock = 3;
                             int disablereset = 3;
                             string mustchangepass = (admin.PasswordMustChange ? "1" : "0");
-                            int r3 = 40;
-                            int defaultfoldersecuritypolicyoverree = 0;
+                            int permission = SILCurrentUser.PERMISSION_SYSADMIN;
+                            int orgid = 0;
                             string password = admin.Password;
                             // Legacy password formats and missing passwords cannot go through
                             // UserAdd as they are, so the account is created with the shared
@@ -552,8 +552,8 @@ namespace Priveren.DMZ.Import.API
                             {
                                 password = m_tmppwd;
                             }
-                            if (m_DMZLib.API.userEngine.UserAdd(username, ref tmp, password, password,
-                                mustchangepass, defaultfoldersecuritypolicyoverree, realname, email, licplus, r3,
+                            if (m_DMZLib.API.userEngine.UserAdd(username, ref newusername, password, password,
+                                mustchangepass, orgid, realname, email, licplus, permission,
                                 notes, userDir, homeFolder, ref r2, ref tFolder,
                                 ref quickname, ref n, ref n2, ref preventpassreuse, ref preventloginone,
                                 LoginFailureLock, disablereset, ref certs, ref certs2, "", false) == false)
@@ -570,12 +570,12 @@ namespace Priveren.DMZ.Import.API
                                     // "!3", and 78 characters are kept. A shorter stored value
                                     // makes Substring throw, which aborts the import.
                                     m_DMZConn.ExecuteNonQuery("UPDATE users SET Password={0},PassHistory='' WHERE Username={1}",
-                                        "!3" + admin.Password.Substring(2, 78), tmp);
+                                        "!3" + admin.Password.Substring(2, 78), newusername);
                                 }
                                 else if (admin.PasswordFormat == PasswordFormat.DMZPreMD5)
                                 {
                                     m_DMZConn.ExecuteNonQuery("UPDATE users SET Password={0},PassHistory='' WHERE Username={1}",
-                                        "!3" + admin.Password, tmp);
+                                        "!3" + admin.Password, newusername);
                                 }
                             }
                         }
@@ -783,7 +783,7 @@ namespace Priveren.DMZ.Import.API
                                     string jsconfigfile = string.Empty;
                                     string licplus = "1";
                                     string userDir = string.Empty;
-                                    string required = string.Empty;
+                                    string newusername = string.Empty;
                                     homefolder = string.Empty;
                                     string notes = (user.Notes != null ? m_DMZLib.DMZStyleXMLEncode2(user.Notes) : string.Empty);
                                     bool n = true;
@@ -805,8 +805,8 @@ namespace Priveren.DMZ.Import.API
                                     }
 
                                     string mustchangepass = (user.PasswordMustChange ? "1" : "0");
-                                    int r4 = (user.UserRole==UserRole.SysAdmin?30:(user.UserRole==UserRole.Anonymous?6:10));
-                                    int r3 = h.IDLookUpInt;
+                                    int permission = (user.UserRole==UserRole.SysAdmin?30:(user.UserRole==UserRole.Anonymous?6:10));
+                                    int orgid = h.IDLookUpInt;
                                     string password = user.Password;
                                     // A user with no password at all is forced to change it,
                                     // because the account gets the shared temporary password.
@@ -818,8 +818,8 @@ namespace Priveren.DMZ.Import.API
                                         }
                                         password = m_tmppwd;
                                     }
-                                    if (m_DMZLib.API.userEngine.UserAdd(userlogin, ref required, password, password,
-                                        mustchangepass, r3, realname, email, licplus, r4, notes,
+                                    if (m_DMZLib.API.userEngine.UserAdd(userlogin, ref newusername, password, password,
+                                        mustchangepass, orgid, realname, email, licplus, permission, notes,
                                         userDir, userhome, ref memberof, ref jsconfigfile, ref fingerprint, ref n, 
                                         ref clicklicense, ref preventpassreuse, ref preventloginone, 
                                         LoginFailureLock, disablereset, ref template, ref quickname, "", false) == false)
@@ -830,18 +830,18 @@ namespace Priveren.DMZ.Import.API
                                     }
                                     // The username returned by UserAdd is the key for every later
                                     // change to this user and for the folder permissions.
-                                    user.IDLookUpStr = required;
+                                    user.IDLookUpStr = newusername;
 
                                     // Test if some old passwords exist
                                     if (user.PasswordFormat == PasswordFormat.ValvoVexV1)
                                     {
                                         m_DMZConn.ExecuteNonQuery("UPDATE users SET Password={0} WHERE Username={1}",
-                                            "!3" + user.Password.Substring(2,78), required);
+                                            "!3" + user.Password.Substring(2,78), newusername);
                                     }
                                     else if (user.PasswordFormat == PasswordFormat.DMZPreMD5)
                                     {
                                         m_DMZConn.ExecuteNonQuery("UPDATE users SET Password={0} WHERE Username={1}",
-                                            "!3" + user.Password, required);
+                                            "!3" + user.Password, newusername);
                                     }
 
                                     // Create password history
@@ -862,7 +862,7 @@ namespace Priveren.DMZ.Import.API
                                         userhist = m_DMZLib.Crypto.CreatePWHashWithInst(password, h.IDLookUpStr) + userhist;
                                     }
                                     m_DMZConn.ExecuteNonQuery("UPDATE users SET PassHistory={0} WHERE Username={1}",
-                                            userhist, required);
+                                            userhist, newusername);
                                     // Add expire policy
                                     if ( user.ExpireOn.HasValue )
                                     {
@@ -897,7 +897,7 @@ namespace Priveren.DMZ.Import.API
 
                                         string polid = m_DMZConn.ExecuteScalarAsString("SELECT ID FROM ExpirationPolicies WHERE InstID={0} AND Name={1}",
                                             h.IDLookUpInt, polname);
-                                        if (m_DMZLib.API.userEngine.UserChangeExpiration(required, polid) == false)
+                                        if (m_DMZLib.API.userEngine.UserChangeExpiration(newusername, polid) == false)
                                         {
                                             throw new SimpleException("Unable to add expiration policy for user '{0}'.", userlogin);
                                         }
@@ -908,7 +908,7 @@ namespace Priveren.DMZ.Import.API
                                         // Add Action
                                         string action = "suspended";
                                         string note = "Imported into Transfer as inactive.";
-                                        if( m_DMZLib.API.userEngine.UserChangeSecurity(required, action, note, false) == false )
+                                        if( m_DMZLib.API.userEngine.UserChangeSecurity(newusername, action, note, false) == false )
                                         {
                                             throw new SimpleException("Unable to suspend user '{0}'.", userlogin);
                                         }
@@ -917,7 +917,7 @@ namespace Priveren.DMZ.Import.API
                                     {
                                         string authtype = "4"; // set the fingerprint, ssh here for our ssh finger print addition
                                         string authcode = user.SSHFingerPrint ;
-                                        if (m_DMZLib.API.userEngine.UserCertAdd(ref required, ref authtype, ref authcode, false) == false)
+                                        if (m_DMZLib.API.userEngine.UserCertAdd(ref newusername, ref authtype, ref authcode, false) == false)
                                         {
                                             throw new SimpleException("Unable to add ssh finger print for user '{0}'.", userlogin);
                                         }
