@@ -470,8 +470,7 @@ namespace Priveren.DMZ.Import.API
                         foreach (string s in m_DMZConn.GetListOfString("SELECT Username FROM users WHERE InstID = 0 AND LoginName <> {0}", m_cfg.DMZSysAdmin))
                         {
                             this.OnStatusChange("Deleting old sysadmin from Transfer ({0})", s);
-                            string two = s;
-                            if (m_DMZLib.API.userEngine.UserDelete(two, "1") == false)
+                            if (m_DMZLib.API.userEngine.UserDelete(s, "1") == false)
                             {
                                 throw new SimpleException("Unable to delete user {0}", s);
                             }
