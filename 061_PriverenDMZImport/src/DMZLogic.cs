@@ -25,12 +25,12 @@ namespace Priveren.DMZ.Import
         public DMZLogic()
         {
             m_dmz = new ValvoVex.DMZ.ClassLib.SILGlobals();
-            HttpResponse r = null;
-            HttpRequest q = null;
-            HttpSessionState s = null;
+            HttpResponse response = null;
+            HttpRequest request = null;
+            HttpSessionState session = null;
 
             // No HTTP request, response or session exists here, so nulls are passed.
-            m_dmz.InitGlobals(ref q, ref r, ref s);
+            m_dmz.InitGlobals(ref request, ref response, ref session);
             m_dmz.InitVariables(false);
 
             // Without a database connection no later call can work, so construction fails.
@@ -120,7 +120,7 @@ namespace Priveren.DMZ.Import
                 // starts.
                 if ( API.fileUploadDownloadEngine.FileStartOfUpload( folderid, ref strDataFilepath, ref rfolderpath,
                     ref rorgid, ref ruserid, ref rfolderpath, rfilesize, ref rfilename,
-                    ref url, ref rfid, ref display, ref dfp, ref parent ) != 40 )
+                    ref url, ref rfid, ref display, ref dfp, ref parent ) != SILGlobals.SILERR_SUCCESS )
                 {
                     Logger.Log( ValvoVex.DMZ.Core.LogLev.ENGINE_STATE, "TRACE: 3" );
                     throw new SimpleException("Unable to add file '{0}', encountered an error: {1}", rfilename, API.ErrorDescription);
@@ -161,7 +161,7 @@ namespace Priveren.DMZ.Import
                     strDataFilepath = string.Empty;
                     if (API.fileUploadDownloadEngine.FileEndUploadGood(rfid, folderid, total, "",
                         strDataFilepath, rfilename, "", false, 0.0, "", "", "", "", false, false)
-                        != 40)
+                        != SILGlobals.SILERR_SUCCESS)
                     {
                         throw new SimpleException("Unable to import file '{0}', encountered an error: {1}", rfilename, API.ErrorDescription);
                     }
