@@ -73,39 +73,39 @@ public class ExportConfig
             return;
         }
         // A null resolver stops the loader from fetching external DTDs or entities.
-        XmlDocument obj = new XmlDocument
+        XmlDocument config = new XmlDocument
         {
             XmlResolver = null
         };
-        obj.Load(ConfigFilePath);
-        if (obj.DocumentElement == null)
+        config.Load(ConfigFilePath);
+        if (config.DocumentElement == null)
         {
             return;
         }
-        XmlElement xmlElement = (XmlElement)obj.SelectSingleNode("/Config/Mode");
-        if (xmlElement != null)
+        XmlElement modeElement = (XmlElement)config.SelectSingleNode("/Config/Mode");
+        if (modeElement != null)
         {
-            if (xmlElement.HasAttribute("ReviewOnly"))
+            if (modeElement.HasAttribute("ReviewOnly"))
             {
                 // Only the exact text "True" enables the flag; "true" or "1" turns it off.
-                m_reviewonly = xmlElement.GetAttribute("ReviewOnly") == "True";
+                m_reviewonly = modeElement.GetAttribute("ReviewOnly") == "True";
             }
-            if (xmlElement.HasAttribute("SkipServices"))
+            if (modeElement.HasAttribute("SkipServices"))
             {
-                m_skipservices = xmlElement.GetAttribute("SkipServices") == "True";
+                m_skipservices = modeElement.GetAttribute("SkipServices") == "True";
             }
         }
-        XmlElement xmlElement2 = (XmlElement)obj.SelectSingleNode("/Config/Package");
-        if (xmlElement2 != null)
+        XmlElement packageElement = (XmlElement)config.SelectSingleNode("/Config/Package");
+        if (packageElement != null)
         {
-            if (xmlElement2.HasAttribute("File"))
+            if (packageElement.HasAttribute("File"))
             {
                 // Relative paths resolve against the process's current directory.
-                m_package = new FileInfo(xmlElement2.GetAttribute("File"));
+                m_package = new FileInfo(packageElement.GetAttribute("File"));
             }
-            if (xmlElement2.HasAttribute("Password"))
+            if (packageElement.HasAttribute("Password"))
             {
-                m_packagepass = xmlElement2.GetAttribute("Password");
+                m_packagepass = packageElement.GetAttribute("Password");
             }
         }
     }
