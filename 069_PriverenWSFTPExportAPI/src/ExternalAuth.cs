@@ -356,12 +356,12 @@ namespace Priveren.WSFTP.Export.API
                             {
                                 // The first group opens an OR wrapper. For "A|B" the result is
                                 // (|(&...(memberOf=A))(&...(memberOf=B))).
-                                sbBuilder.AppendFormat("(|(&(objectClass=user)(objectCategory=person)(memberOf={0}))", (object)group);
+                                sbBuilder.AppendFormat("(|(&(objectClass=user)(objectCategory=person)(memberOf={0}))", group);
                                 bFirst = false;
                             }
                             else
                             {
-                                sbBuilder.AppendFormat("(&(objectClass=user)(objectCategory=person)(memberOf={0}))", (object)group);
+                                sbBuilder.AppendFormat("(&(objectClass=user)(objectCategory=person)(memberOf={0}))", group);
                             }
                         }
                         if (sbBuilder.Length > 0)
