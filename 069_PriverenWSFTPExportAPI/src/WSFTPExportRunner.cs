@@ -390,8 +390,8 @@ namespace Priveren.WSFTP.Export.API
                         //create a sysadmin
                         SysAdmin sysadmin = m_summpack.Summary.AddSysAdmin();
 
-                        String insertHostsSQL = "SELECT encrypt_passwords FROM hosts WHERE hostid = {0}";                                
-                        IpsDictionary<String, String> hostRow = m_Conn.GetDict(insertHostsSQL, hostid);
+                        String encryptPasswordsSQL = "SELECT encrypt_passwords FROM hosts WHERE hostid = {0}";                                
+                        IpsDictionary<String, String> hostRow = m_Conn.GetDict(encryptPasswordsSQL, hostid);
                         String encryptPasswords = hostRow["encrypt_passwords"];
 
                         //set a password, if applicable
