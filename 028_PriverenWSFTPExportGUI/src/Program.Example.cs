@@ -16,10 +16,10 @@ namespace Priveren.WSFTP.Export.GUI
         {
             // Snapshot the root folder first, so files that were already there are kept after the
             // install.
-            List<string> txt_files_before = new List<string>();
+            List<string> files_before = new List<string>();
             foreach (string file in Directory.GetFiles(@"C:\"))
             {
-                txt_files_before.Add(file);
+                files_before.Add(file);
             }
 
             string fileName = Path.Combine(Application.StartupPath, "vcredist_x64.exe");
@@ -34,7 +34,7 @@ namespace Priveren.WSFTP.Export.GUI
             // deleted.
             foreach (string file in Directory.GetFiles(@"C:\"))
             {
-                if (!txt_files_before.Contains(file))
+                if (!files_before.Contains(file))
                 {
                     // GetFiles returns full paths, so Path.Combine yields the path unchanged.
                     File.Delete(Path.Combine(@"C:\", file));
