@@ -50,7 +50,7 @@ namespace Priveren.DMZ.Import.Tests
         /// <summary>A package of the given hosts, each with a group, two users and a shared folder with rights.</summary>
         private string MakePackage(params string[] hosts)
         {
-            string pkg = Path.Combine(Path.GetTempPath(), "h13-import-" + m_tag);
+            string pkg = Path.Combine(Path.GetTempPath(), "dmz-import-" + m_tag);
             using (var pm = new PackageManager(new FileInfo(pkg), "imp0rt-pass"))
             {
                 SysAdmin sa = pm.Summary.AddSysAdmin();

@@ -10,15 +10,15 @@ using Xunit;
 namespace Priveren.WSFTP.Export.API.Tests
 {
     /// <summary>
-    /// The source server's tables in MariaDB (database wsftp_h13 from setup.sh, version 7.7 in the
+    /// The source server's tables in MariaDB (databases wsftp_export_* from setup.sh, version 7.7 in the
     /// registry). The runner's own connection string is stored encrypted with the source server's
     /// built-in key, which is not in the tree, so DoExport stops at Connect; the tests then read the
     /// database through their own connections, behind that step.
     /// </summary>
     public class ExportTests
     {
-        // A database of its own per run (setup.sh grants wsftp_h13_*), so runs side by side do not meet.
-        private static readonly string Db = "wsftp_h13_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+        // A database of its own per run (setup.sh grants wsftp_export_*), so runs side by side do not meet.
+        private static readonly string Db = "wsftp_export_" + Guid.NewGuid().ToString("N").Substring(0, 8);
         private static readonly string Cs = "Server=localhost;Database=" + Db + ";Uid=vvdmz;Pwd=;SslMode=None";
 
         /// <summary>The test's own connection to the source database.</summary>
@@ -76,7 +76,7 @@ INSERT INTO user_passwords VALUES (11, 'old1', '2020-01-01'), (11, 'current', '2
         {
             {
                 CreateSource();
-                string pkg = Path.Combine(Path.GetTempPath(), "h13-export-" + Guid.NewGuid().ToString("N"));
+                string pkg = Path.Combine(Path.GetTempPath(), "wsftp-export-" + Guid.NewGuid().ToString("N"));
                 using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\WOW6432Node\Priveren\Common\iFtpSvc\Server Access Method"))
                     k.SetValue("ParamValue_1", "stored-by-the-source-server");
                 using (var runner = new WSFTPExportRunner())

@@ -34,7 +34,7 @@ namespace Priveren.WSFTP.Export.GUI.Tests
                             wizard.Next();
                             Assert.Equal(1, wizard.Page);
                             Find<CheckBox>(wizard, "Review only").Checked = false;
-                            Find<TextBox>(wizard, null).Text = Path.Combine(Path.GetTempPath(), "h13-wizard-" + Guid.NewGuid().ToString("N"));
+                            Find<TextBox>(wizard, null).Text = Path.Combine(Path.GetTempPath(), "export-wizard-" + Guid.NewGuid().ToString("N"));
                             wizard.Next();
                             Assert.Equal(2, wizard.Page);
                         };
