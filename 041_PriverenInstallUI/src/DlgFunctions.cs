@@ -743,7 +743,7 @@ namespace Priveren.InstallUI
                                 owner = new Win32Window(new IntPtr(lValue));
                             }
 
-                            Helper_InitTemplateDlgVars((Dlg_Template)myDlg, dConfigData);
+                            Helper_InitTemplateDlgVars(myDlg, dConfigData);
 
                             if (dConfigData.TryGetValue(INIT_OPTION_EXPLANATION, out strTempValue2))
                             {
@@ -801,7 +801,7 @@ namespace Priveren.InstallUI
                                 owner = new Win32Window(new IntPtr(lValue));
                             }
 
-                            Helper_InitTemplateDlgVars((Dlg_Template)myDlg, dConfigData);
+                            Helper_InitTemplateDlgVars(myDlg, dConfigData);
 
                             if (dConfigData.TryGetValue(INIT_OPTION_EXPLANATION, out strTempValue2))
                             {
@@ -879,7 +879,7 @@ namespace Priveren.InstallUI
                                 owner = new Win32Window(new IntPtr(lValue));
                             }
 
-                            Helper_InitTemplateDlgVars((Dlg_Template)myDlg, dConfigData);
+                            Helper_InitTemplateDlgVars(myDlg, dConfigData);
 
                             if (dConfigData.TryGetValue(INIT_OPTION_EXPLANATION, out strTempValue2))
                             {
