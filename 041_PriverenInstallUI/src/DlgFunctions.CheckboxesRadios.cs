@@ -246,9 +246,9 @@ namespace Priveren.InstallUI {
             }
 
             // Return from IS
-            tempResult = 1;
-            if (dlgResult == DialogResult.OK) tempResult = 1;
-            if (dlgResult == DialogResult.Cancel) tempResult = 2;
+            tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.OK) tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.Cancel) tempResult = INSTALLSHIELD_CANCEL;
             // This dialog has no Retry mapping, so a Retry result from it is returned as 1.
             if (dlgResult == DialogResult.Ignore) tempResult = INSTALLSHIELD_BACK;
             return tempResult;
@@ -381,9 +381,9 @@ namespace Priveren.InstallUI {
             strSelected = dlg.m_strSelectedCheckboxes;
 
             // Return from IS
-            tempResult = 1;
-            if (dlgResult == DialogResult.OK) tempResult = 1;
-            if (dlgResult == DialogResult.Cancel) tempResult = 2;
+            tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.OK) tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.Cancel) tempResult = INSTALLSHIELD_CANCEL;
             if (dlgResult == DialogResult.Ignore) tempResult = INSTALLSHIELD_BACK;
             // Only the checkbox list maps Retry; the caller must handle INSTALLSHIELD_RETRY as an
             // extra outcome from this function.
@@ -534,9 +534,9 @@ namespace Priveren.InstallUI {
             strEdit1 = dlg.m_strEdit1;
 
             // Return from IS
-            tempResult = 1;
-            if (dlgResult == DialogResult.OK) tempResult = 1;
-            if (dlgResult == DialogResult.Cancel) tempResult = 2;
+            tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.OK) tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.Cancel) tempResult = INSTALLSHIELD_CANCEL;
             if (dlgResult == DialogResult.Ignore) tempResult = INSTALLSHIELD_BACK;
             return tempResult;
         }
@@ -669,9 +669,9 @@ namespace Priveren.InstallUI {
             }
 
             // Return from IS
-            tempResult = 1;
-            if (dlgResult == DialogResult.OK) tempResult = 1;
-            if (dlgResult == DialogResult.Cancel) tempResult = 2;
+            tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.OK) tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.Cancel) tempResult = INSTALLSHIELD_CANCEL;
             if (dlgResult == DialogResult.Ignore) tempResult = INSTALLSHIELD_BACK;
             return tempResult;
         }
@@ -801,9 +801,9 @@ namespace Priveren.InstallUI {
             }
 
             // Return from IS
-            tempResult = 1;
-            if (dlgResult == DialogResult.OK) tempResult = 1;
-            if (dlgResult == DialogResult.Cancel) tempResult = 2;
+            tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.OK) tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.Cancel) tempResult = INSTALLSHIELD_CANCEL;
             if (dlgResult == DialogResult.Ignore) tempResult = INSTALLSHIELD_BACK;
             return tempResult;
         }
@@ -950,9 +950,9 @@ namespace Priveren.InstallUI {
             }
 
             // Return from IS
-            tempResult = 1;
-            if (dlgResult == DialogResult.OK) tempResult = 1;
-            if (dlgResult == DialogResult.Cancel) tempResult = 2;
+            tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.OK) tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.Cancel) tempResult = INSTALLSHIELD_CANCEL;
             if (dlgResult == DialogResult.Ignore) tempResult = INSTALLSHIELD_BACK;
             return tempResult;
         }
@@ -1117,9 +1117,9 @@ namespace Priveren.InstallUI {
             }
 
             // Return from IS
-            tempResult = 1;
-            if (dlgResult == DialogResult.OK) tempResult = 1;
-            if (dlgResult == DialogResult.Cancel) tempResult = 2;
+            tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.OK) tempResult = INSTALLSHIELD_NEXT;
+            if (dlgResult == DialogResult.Cancel) tempResult = INSTALLSHIELD_CANCEL;
             if (dlgResult == DialogResult.Ignore) tempResult = INSTALLSHIELD_BACK;
             return tempResult;
         }

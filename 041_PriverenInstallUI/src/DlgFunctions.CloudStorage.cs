@@ -215,14 +215,14 @@ namespace Priveren.InstallUI
                 lOption1 = 2;
             }
             // Any dialog result other than OK, Cancel or Ignore is reported as next.
-            iRet = 1;
+            iRet = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
             {
-                iRet = 1;
+                iRet = INSTALLSHIELD_NEXT;
             }
             else if (result == DialogResult.Cancel)
             {
-                iRet = 2;
+                iRet = INSTALLSHIELD_CANCEL;
             }
             else if (result == DialogResult.Ignore)
             {

@@ -233,18 +233,18 @@ namespace Priveren.InstallUI
 
 
             //return the proper int value for this dialog CS_NEXT
-            iRetVal = 1;
+            iRetVal = INSTALLSHIELD_NEXT;
             if (dlgRetVal == DialogResult.OK) 
             {
-                iRetVal = 1;
+                iRetVal = INSTALLSHIELD_NEXT;
             }
             if (dlgRetVal == DialogResult.Cancel) 
             {
-                iRetVal = 2;
+                iRetVal = INSTALLSHIELD_CANCEL;
             }
             if (dlgRetVal == DialogResult.Ignore) 
             {
-                iRetVal = 12;
+                iRetVal = INSTALLSHIELD_BACK;
             }
 
 
@@ -511,18 +511,18 @@ namespace Priveren.InstallUI
 
 
             //return the proper int value for this dialog CS_NEXT
-            iRetVal = 1;
+            iRetVal = INSTALLSHIELD_NEXT;
             if (dlgRetVal == DialogResult.OK)
             {
-                iRetVal = 1;
+                iRetVal = INSTALLSHIELD_NEXT;
             }
             if (dlgRetVal == DialogResult.Cancel)
             {
-                iRetVal = 2;
+                iRetVal = INSTALLSHIELD_CANCEL;
             }
             if (dlgRetVal == DialogResult.Ignore)
             {
-                iRetVal = 12;
+                iRetVal = INSTALLSHIELD_BACK;
             }
 
 
@@ -747,18 +747,18 @@ namespace Priveren.InstallUI
 
 
             //return the proper int value for this dialog CS_NEXT
-            iRetVal = 1;
+            iRetVal = INSTALLSHIELD_NEXT;
             if (dlgRetVal == DialogResult.OK) 
             {
-                iRetVal = 1;
+                iRetVal = INSTALLSHIELD_NEXT;
             }
             if (dlgRetVal == DialogResult.Cancel) 
             {
-                iRetVal = 2;
+                iRetVal = INSTALLSHIELD_CANCEL;
             }
             if (dlgRetVal == DialogResult.Ignore) 
             {
-                iRetVal = 12;
+                iRetVal = INSTALLSHIELD_BACK;
             }
 
 
@@ -955,18 +955,18 @@ namespace Priveren.InstallUI
 
 
             //return the proper int value for this dialog CS_NEXT
-            iRetVal = 1;
+            iRetVal = INSTALLSHIELD_NEXT;
             if (dlgRetVal == DialogResult.OK) 
             {
-                iRetVal = 1;
+                iRetVal = INSTALLSHIELD_NEXT;
             }
             if (dlgRetVal == DialogResult.Cancel) 
             {
-                iRetVal = 2;
+                iRetVal = INSTALLSHIELD_CANCEL;
             }
             if (dlgRetVal == DialogResult.Ignore) 
             {
-                iRetVal = 12;
+                iRetVal = INSTALLSHIELD_BACK;
             }
 
 
@@ -1210,18 +1210,18 @@ namespace Priveren.InstallUI
 
 
             //return the proper int value for this dialog CS_NEXT
-            iRetVal = 1;
+            iRetVal = INSTALLSHIELD_NEXT;
             if (dlgRetVal == DialogResult.OK) 
             {
-                iRetVal = 1;
+                iRetVal = INSTALLSHIELD_NEXT;
             }
             if (dlgRetVal == DialogResult.Cancel) 
             {
-                iRetVal = 2;
+                iRetVal = INSTALLSHIELD_CANCEL;
             }
             if (dlgRetVal == DialogResult.Ignore) 
             {
-                iRetVal = 12;
+                iRetVal = INSTALLSHIELD_BACK;
             }
 
 
@@ -1421,18 +1421,18 @@ namespace Priveren.InstallUI
 
 
             //return the proper int value for this dialog CS_NEXT
-            iRetVal = 1;
+            iRetVal = INSTALLSHIELD_NEXT;
             if (dlgRetVal == DialogResult.OK)
             {
-                iRetVal = 1;
+                iRetVal = INSTALLSHIELD_NEXT;
             }
             if (dlgRetVal == DialogResult.Cancel)
             {
-                iRetVal = 2;
+                iRetVal = INSTALLSHIELD_CANCEL;
             }
             if (dlgRetVal == DialogResult.Ignore)
             {
-                iRetVal = 12;
+                iRetVal = INSTALLSHIELD_BACK;
             }
             // Retry is checked last, and it is the only result that gives 20.
             if (dlgRetVal == DialogResult.Retry)    //run the checks again
@@ -1592,18 +1592,18 @@ namespace Priveren.InstallUI
 
 
             //return the proper int value for this dialog CS_NEXT
-            iRetVal = 1;
+            iRetVal = INSTALLSHIELD_NEXT;
             if (dlgRetVal == DialogResult.OK)
             {
-                iRetVal = 1;
+                iRetVal = INSTALLSHIELD_NEXT;
             }
             if (dlgRetVal == DialogResult.Cancel)
             {
-                iRetVal = 2;
+                iRetVal = INSTALLSHIELD_CANCEL;
             }
             if (dlgRetVal == DialogResult.Ignore)
             {
-                iRetVal = 12;
+                iRetVal = INSTALLSHIELD_BACK;
             }
             // 20 tells the setup script to run the prerequisite checks again.
             if (dlgRetVal == DialogResult.Retry)    //run the checks again

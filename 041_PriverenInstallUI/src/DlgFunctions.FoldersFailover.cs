@@ -199,16 +199,16 @@ namespace Priveren.InstallUI
 
             // Starts at 1 so that any result other than OK, Cancel or Ignore, such as closing the
             // window another way, is reported as next.
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             // Ignore is what the back button maps to; the returned value is INSTALLSHIELD_BACK,
@@ -421,16 +421,16 @@ namespace Priveren.InstallUI
             strFolder2 = template.m_strFolder2;
 
             // Any result other than OK, Cancel or Ignore is reported as next.
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)
@@ -622,16 +622,16 @@ namespace Priveren.InstallUI
             strFile = template.m_strFile;
 
             // Any result other than OK, Cancel or Ignore is reported as next.
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)
@@ -825,16 +825,16 @@ namespace Priveren.InstallUI
             }
 
             // Any result other than OK, Cancel or Ignore is reported as next.
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)
@@ -1039,16 +1039,16 @@ namespace Priveren.InstallUI
             }
 
             // Any result other than OK, Cancel or Ignore is reported as next.
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)
@@ -1288,16 +1288,16 @@ namespace Priveren.InstallUI
             }
 
             // Any result other than OK, Cancel or Ignore is reported as next.
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)
@@ -1465,18 +1465,18 @@ namespace Priveren.InstallUI
 
             // *** AFTER the dialog has completed, pull out any user-responses that need to go back
 
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             // Each check compares against one fixed value, so at most one of them matches; a
             // result not tested here stays at 1.
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)
@@ -1654,18 +1654,18 @@ namespace Priveren.InstallUI
 
             // *** AFTER the dialog has completed, pull out any user-responses that need to go back
 
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             // Each check compares against one fixed value, so at most one of them matches; a
             // result not tested here stays at 1.
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)
@@ -1919,16 +1919,16 @@ namespace Priveren.InstallUI
             }
 
             // Any result other than OK, Cancel or Ignore is reported as next.
-            result = 1;
+            result = INSTALLSHIELD_NEXT;
 
             if (DialogResult.OK == dialogResult)
             {
-                result = 1;
+                result = INSTALLSHIELD_NEXT;
             }
 
             if (DialogResult.Cancel == dialogResult)
             {
-                result = 2;
+                result = INSTALLSHIELD_CANCEL;
             }
 
             if (DialogResult.Ignore == dialogResult)

@@ -251,11 +251,11 @@ namespace Priveren.InstallUI
 
             // Return the function value based on which button was pressed.
 
-            iFunctionRetVal = 1;
+            iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.OK)
-                iFunctionRetVal = 1;
+                iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.Cancel)
-                iFunctionRetVal = 2;
+                iFunctionRetVal = INSTALLSHIELD_CANCEL;
             // Ignore maps to the installer's Back code. The dialog must close with Ignore for Back
             // to reach the caller.
             if(clickedButton == DialogResult.Ignore)
@@ -487,11 +487,11 @@ namespace Priveren.InstallUI
 
             // Return the function value based on which button was pressed.
 
-            iFunctionRetVal = 1;
+            iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.OK)
-                iFunctionRetVal = 1;
+                iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.Cancel)
-                iFunctionRetVal = 2;
+                iFunctionRetVal = INSTALLSHIELD_CANCEL;
             // The mapping is the same as in the gateway dialog: Ignore means Back, Cancel means 2,
             // and everything else means 1.
             if(clickedButton == DialogResult.Ignore)
@@ -677,11 +677,11 @@ namespace Priveren.InstallUI
 
             // Return the function value based on which button was pressed.
 
-            iFunctionRetVal = 1;
+            iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.OK)
-                iFunctionRetVal = 1;
+                iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.Cancel)
-                iFunctionRetVal = 2;
+                iFunctionRetVal = INSTALLSHIELD_CANCEL;
             // The mapping is the same as in the gateway dialog: Ignore means Back, Cancel means 2,
             // and everything else means 1.
             if(clickedButton == DialogResult.Ignore)
@@ -882,11 +882,11 @@ namespace Priveren.InstallUI
 
             // Return the function value based on which button was pressed.
 
-            iFunctionRetVal = 1;
+            iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.OK)
-                iFunctionRetVal = 1;
+                iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.Cancel)
-                iFunctionRetVal = 2;
+                iFunctionRetVal = INSTALLSHIELD_CANCEL;
             // The mapping is the same as in the gateway dialog: Ignore means Back, Cancel means 2,
             // and everything else means 1.
             if(clickedButton == DialogResult.Ignore)
@@ -1058,11 +1058,11 @@ namespace Priveren.InstallUI
 
             // Return the function value based on which button was pressed.
 
-            iFunctionRetVal = 1;
+            iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.OK)
-                iFunctionRetVal = 1;
+                iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.Cancel)
-                iFunctionRetVal = 2;
+                iFunctionRetVal = INSTALLSHIELD_CANCEL;
             // The mapping is the same as in the gateway dialog: Ignore means Back, Cancel means 2,
             // and everything else means 1.
             if(clickedButton == DialogResult.Ignore)
@@ -1258,11 +1258,11 @@ namespace Priveren.InstallUI
 
             // Return the function value based on which button was pressed.
 
-            iFunctionRetVal = 1;
+            iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.OK)
-                iFunctionRetVal = 1;
+                iFunctionRetVal = INSTALLSHIELD_NEXT;
             if(clickedButton == DialogResult.Cancel)
-                iFunctionRetVal = 2;
+                iFunctionRetVal = INSTALLSHIELD_CANCEL;
             // The mapping is the same as in the gateway dialog: Ignore means Back, Cancel means 2,
             // and everything else means 1.
             if(clickedButton == DialogResult.Ignore)

@@ -197,9 +197,9 @@ namespace Priveren.InstallUI
             strEdit6 = dlg.m_strEdit6;
 
             // This default of 1 covers every DialogResult not listed below.
-            iReturn = 1; // Clicked "OK"
-            if (eRet == DialogResult.OK) iReturn = 1;
-            if (eRet == DialogResult.Cancel) iReturn = 2;
+            iReturn = INSTALLSHIELD_NEXT; // Clicked "OK"
+            if (eRet == DialogResult.OK) iReturn = INSTALLSHIELD_NEXT;
+            if (eRet == DialogResult.Cancel) iReturn = INSTALLSHIELD_CANCEL;
             if (eRet == DialogResult.Ignore) iReturn = INSTALLSHIELD_BACK;
 
             return (iReturn);
@@ -333,9 +333,9 @@ namespace Priveren.InstallUI
                 break;
             }
 
-            iReturn = 1; // Clicked "OK"
-            if (eRet == DialogResult.OK) iReturn = 1;
-            if (eRet == DialogResult.Cancel) iReturn = 2;
+            iReturn = INSTALLSHIELD_NEXT; // Clicked "OK"
+            if (eRet == DialogResult.OK) iReturn = INSTALLSHIELD_NEXT;
+            if (eRet == DialogResult.Cancel) iReturn = INSTALLSHIELD_CANCEL;
             if (eRet == DialogResult.Ignore) iReturn = INSTALLSHIELD_BACK;
             // Retry is mapped only on the HTML page without a checkbox. On the other pages a Retry
             // result falls back to 1.
@@ -486,9 +486,9 @@ namespace Priveren.InstallUI
                 lOption1 = 2;
             }
 
-            iReturn = 1; // Clicked "OK"
-            if (eRet == DialogResult.OK) iReturn = 1;
-            if (eRet == DialogResult.Cancel) iReturn = 2;
+            iReturn = INSTALLSHIELD_NEXT; // Clicked "OK"
+            if (eRet == DialogResult.OK) iReturn = INSTALLSHIELD_NEXT;
+            if (eRet == DialogResult.Cancel) iReturn = INSTALLSHIELD_CANCEL;
             if (eRet == DialogResult.Ignore) iReturn = INSTALLSHIELD_BACK;
 
             return (iReturn);
@@ -639,9 +639,9 @@ namespace Priveren.InstallUI
                 lOption1 = 2;
             }
 
-            iReturn = 1; // Clicked "OK"
-            if (eRet == DialogResult.OK) iReturn = 1;
-            if (eRet == DialogResult.Cancel) iReturn = 2;
+            iReturn = INSTALLSHIELD_NEXT; // Clicked "OK"
+            if (eRet == DialogResult.OK) iReturn = INSTALLSHIELD_NEXT;
+            if (eRet == DialogResult.Cancel) iReturn = INSTALLSHIELD_CANCEL;
             if (eRet == DialogResult.Ignore) iReturn = INSTALLSHIELD_BACK;
 
             return (iReturn);
@@ -777,9 +777,9 @@ namespace Priveren.InstallUI
             // the caller passed them.
             strUser = dlg.m_strUser;
             strPassword = dlg.m_strPassword;
-            iReturn = 1; // Clicked "OK"
-            if (eRet == DialogResult.OK) iReturn = 1;
-            if (eRet == DialogResult.Cancel) iReturn = 2;
+            iReturn = INSTALLSHIELD_NEXT; // Clicked "OK"
+            if (eRet == DialogResult.OK) iReturn = INSTALLSHIELD_NEXT;
+            if (eRet == DialogResult.Cancel) iReturn = INSTALLSHIELD_CANCEL;
             if (eRet == DialogResult.Ignore) iReturn = INSTALLSHIELD_BACK;
 
             return (iReturn);
@@ -915,9 +915,9 @@ namespace Priveren.InstallUI
             // return code decides whether to use them.
             strUser = dlg.m_strUser;
             strPassword = dlg.m_strPassword;
-            iReturn = 1; // Clicked "OK"
-            if (eRet == DialogResult.OK) iReturn = 1;
-            if (eRet == DialogResult.Cancel) iReturn = 2;
+            iReturn = INSTALLSHIELD_NEXT; // Clicked "OK"
+            if (eRet == DialogResult.OK) iReturn = INSTALLSHIELD_NEXT;
+            if (eRet == DialogResult.Cancel) iReturn = INSTALLSHIELD_CANCEL;
             if (eRet == DialogResult.Ignore) iReturn = INSTALLSHIELD_BACK;
 
             return (iReturn);
@@ -1077,9 +1077,9 @@ namespace Priveren.InstallUI
             strPassword1 = dlg.m_strPassword1;
             strUser2 = dlg.m_strUsername2;
             strPassword2 = dlg.m_strPassword2;
-            iReturn = 1; // Clicked "OK"
-            if (eRet == DialogResult.OK) iReturn = 1;
-            if (eRet == DialogResult.Cancel) iReturn = 2;
+            iReturn = INSTALLSHIELD_NEXT; // Clicked "OK"
+            if (eRet == DialogResult.OK) iReturn = INSTALLSHIELD_NEXT;
+            if (eRet == DialogResult.Cancel) iReturn = INSTALLSHIELD_CANCEL;
             if (eRet == DialogResult.Ignore) iReturn = INSTALLSHIELD_BACK;
 
             return (iReturn);

@@ -182,11 +182,11 @@ namespace Priveren.InstallUI
 
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			// The checks are independent ifs over mutually exclusive values, so at most one of
 			// them changes iReturn.
 			if (dlgResult == DialogResult.Ignore)
@@ -325,11 +325,11 @@ namespace Priveren.InstallUI
                 lSelectedOption = 2;
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 
@@ -472,11 +472,11 @@ namespace Priveren.InstallUI
 
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 
@@ -619,11 +619,11 @@ namespace Priveren.InstallUI
 				lOption2 = 2;
        
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 
@@ -743,11 +743,11 @@ namespace Priveren.InstallUI
 			}
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 
@@ -864,11 +864,11 @@ namespace Priveren.InstallUI
 			}
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 
@@ -1037,11 +1037,11 @@ namespace Priveren.InstallUI
             }
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 
@@ -1179,11 +1179,11 @@ namespace Priveren.InstallUI
 
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 
@@ -1344,11 +1344,11 @@ namespace Priveren.InstallUI
 				lOption2 = 2;
 
 			// return to installshield (OK or BACK)
-			iReturn = 1;
+			iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.OK)
-				iReturn = 1;
+				iReturn = INSTALLSHIELD_NEXT;
 			if (dlgResult == DialogResult.Cancel)
-				iReturn = 2;	// in win32, this is a cancel. In installscript it is "-1|BACK"
+				iReturn = INSTALLSHIELD_CANCEL;	// in win32, this is a cancel. In installscript it is "-1|BACK"
 			if (dlgResult == DialogResult.Ignore)
 				iReturn = INSTALLSHIELD_BACK;	// we use ignore to signify "BACK" button
 

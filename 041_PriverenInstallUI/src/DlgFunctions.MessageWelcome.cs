@@ -675,14 +675,14 @@ namespace Priveren.InstallUI
             }
 
             // Map result to value understood by InstallShield
-            iResult = 1;
+            iResult = INSTALLSHIELD_NEXT;
             if (eResult == DialogResult.OK)
             {
-                iResult = 1;
+                iResult = INSTALLSHIELD_NEXT;
             }
             if (eResult == DialogResult.Cancel)
             {
-                iResult = 2;
+                iResult = INSTALLSHIELD_CANCEL;
             }
             if (eResult == DialogResult.Ignore)
             {
@@ -829,14 +829,14 @@ namespace Priveren.InstallUI
             }
 
             // Map result to value understood by InstallShield
-            iResult = 1;
+            iResult = INSTALLSHIELD_NEXT;
             if (eResult == DialogResult.OK)
             {
-                iResult = 1;
+                iResult = INSTALLSHIELD_NEXT;
             }
             if (eResult == DialogResult.Cancel)
             {
-                iResult = 2;
+                iResult = INSTALLSHIELD_CANCEL;
             }
             if (eResult == DialogResult.Ignore)
             {
@@ -982,14 +982,14 @@ namespace Priveren.InstallUI
             }
 
             // Map result to value understood by InstallShield
-            iResult = 1;
+            iResult = INSTALLSHIELD_NEXT;
             if (eResult == DialogResult.OK)
             {
-                iResult = 1;
+                iResult = INSTALLSHIELD_NEXT;
             }
             if (eResult == DialogResult.Cancel)
             {
-                iResult = 2;
+                iResult = INSTALLSHIELD_CANCEL;
             }
             if (eResult == DialogResult.Ignore)
             {
@@ -1191,14 +1191,14 @@ namespace Priveren.InstallUI
             }
 
             // Map result to value understood by InstallShield
-            iResult = 1;
+            iResult = INSTALLSHIELD_NEXT;
             if (eResult == DialogResult.OK)
             {
-                iResult = 1;
+                iResult = INSTALLSHIELD_NEXT;
             }
             if (eResult == DialogResult.Cancel)
             {
-                iResult = 2;
+                iResult = INSTALLSHIELD_CANCEL;
             }
             if (eResult == DialogResult.Ignore)
             {
@@ -1379,14 +1379,14 @@ namespace Priveren.InstallUI
             }
 
             // Map result to value understood by InstallShield
-            iResult = 1;
+            iResult = INSTALLSHIELD_NEXT;
             if (eResult == DialogResult.OK)
             {
-                iResult = 1;
+                iResult = INSTALLSHIELD_NEXT;
             }
             if (eResult == DialogResult.Cancel)
             {
-                iResult = 2;
+                iResult = INSTALLSHIELD_CANCEL;
             }
             if (eResult == DialogResult.Ignore)
             {
@@ -1609,14 +1609,14 @@ namespace Priveren.InstallUI
             }
 
             // Map result to value understood by InstallShield
-            iResult = 1;
+            iResult = INSTALLSHIELD_NEXT;
             if (eResult == DialogResult.OK)
             {
-                iResult = 1;
+                iResult = INSTALLSHIELD_NEXT;
             }
             if (eResult == DialogResult.Cancel)
             {
-                iResult = 2;
+                iResult = INSTALLSHIELD_CANCEL;
             }
             if (eResult == DialogResult.Ignore)
             {

@@ -262,17 +262,17 @@ namespace Priveren.InstallUI
             strSelectedNumOfDevicesID = DlgEvalRegistration_Obj.m_strSelectedNumberOfDevicesID;
 
             // handle click on OK or Cancel buttons
-            iRet = 1;
+            iRet = INSTALLSHIELD_NEXT;
             // Any DialogResult other than OK, Cancel or Ignore falls through to 1 and is treated
             // like OK.
             if (drDialogResult == DialogResult.OK)
             {
-                iRet = 1;
+                iRet = INSTALLSHIELD_NEXT;
             }
 
             if (drDialogResult == DialogResult.Cancel)
             {
-                iRet = 2;
+                iRet = INSTALLSHIELD_CANCEL;
             }
 
             if (drDialogResult == DialogResult.Ignore)
@@ -489,7 +489,7 @@ namespace Priveren.InstallUI
                 lOption3 = 2;
 
             // handle click on OK or Cancel buttons
-            iRet = 1;
+            iRet = INSTALLSHIELD_NEXT;
             if (drDialogResult == DialogResult.OK)
             {
                 // m_Hyperlink2ClicksNext is never set in this method, so reaching this branch
@@ -500,13 +500,13 @@ namespace Priveren.InstallUI
                 }
                 else
                 {
-                    iRet = 1;
+                    iRet = INSTALLSHIELD_NEXT;
                 }
             }
 
             if (drDialogResult == DialogResult.Cancel)
             {
-                iRet = 2;
+                iRet = INSTALLSHIELD_CANCEL;
             }
 
             if (drDialogResult == DialogResult.Ignore)
@@ -753,7 +753,7 @@ namespace Priveren.InstallUI
             strSelection = DlgSerialNumber_Obj.m_strSelection;
 
             // handle click on OK or Cancel buttons
-            iRet = 1;
+            iRet = INSTALLSHIELD_NEXT;
             if (drDialogResult == DialogResult.OK)
             {
                 if ((DlgSerialNumber_Obj.m_Hyperlink2ClicksNext == true) && (DlgSerialNumber_Obj.m_Hyperlink2Clicked == true))
@@ -762,13 +762,13 @@ namespace Priveren.InstallUI
                 }
                 else
                 {
-                    iRet = 1;
+                    iRet = INSTALLSHIELD_NEXT;
                 }
             }
 
             if (drDialogResult == DialogResult.Cancel)
             {
-                iRet = 2;
+                iRet = INSTALLSHIELD_CANCEL;
             }
 
             if (drDialogResult == DialogResult.Ignore)
@@ -942,15 +942,15 @@ namespace Priveren.InstallUI
             strSelectedProducts = DlgSelectProducts_Obj.m_strSelectedProducts;
 
             // handle click on OK or Cancel buttons
-            iRet = 1;
+            iRet = INSTALLSHIELD_NEXT;
             if (drDialogResult == DialogResult.OK)
             {
-                iRet = 1;
+                iRet = INSTALLSHIELD_NEXT;
             }
 
             if (drDialogResult == DialogResult.Cancel)
             {
-                iRet = 2;
+                iRet = INSTALLSHIELD_CANCEL;
             }
 
             if (drDialogResult == DialogResult.Ignore)
@@ -1126,15 +1126,15 @@ namespace Priveren.InstallUI
             strSelectedProducts = DlgSelectProducts_Obj.m_strSelectedProducts;
 
             // handle click on OK or Cancel buttons
-            iRet = 1;
+            iRet = INSTALLSHIELD_NEXT;
             if (drDialogResult == DialogResult.OK)
             {
-                iRet = 1;
+                iRet = INSTALLSHIELD_NEXT;
             }
 
             if (drDialogResult == DialogResult.Cancel)
             {
-                iRet = 2;
+                iRet = INSTALLSHIELD_CANCEL;
             }
 
             if (drDialogResult == DialogResult.Ignore)
@@ -1456,15 +1456,15 @@ namespace Priveren.InstallUI
             }
 
             // handle click on OK or Cancel buttons
-            iRet = 1;
+            iRet = INSTALLSHIELD_NEXT;
             if (drDialogResult == DialogResult.OK)
             {
-                iRet = 1;
+                iRet = INSTALLSHIELD_NEXT;
             }
 
             if (drDialogResult == DialogResult.Cancel)
             {
-                iRet = 2;
+                iRet = INSTALLSHIELD_CANCEL;
             }
 
             return iRet;

@@ -172,11 +172,11 @@ namespace Priveren.InstallUI
             // The default of 1 means any result other than OK, Cancel or Ignore, for example the
             // dialog being closed another way, is reported to the caller the same as choosing
             // next.
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             // The dialog's Ignore result stands for the back button and is translated into the
             // installer's back code; OK maps to 1 and Cancel to 2.
             if (result == DialogResult.Ignore)
@@ -305,11 +305,11 @@ namespace Priveren.InstallUI
             strEdit1 = dlg.m_strEdit1;
 
 
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             if (result == DialogResult.Ignore)
                 return_value = INSTALLSHIELD_BACK;
 
@@ -433,11 +433,11 @@ namespace Priveren.InstallUI
             // Copy textbox text back to the ref parameter we were passed
             strEdit1 = dlg.m_strEdit1;
 
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             if (result == DialogResult.Ignore)
                 return_value = INSTALLSHIELD_BACK;
 
@@ -564,11 +564,11 @@ namespace Priveren.InstallUI
             strEdit1 = dlg.m_strEdit1;
             strEdit2 = dlg.m_strEdit2;
 
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             if (result == DialogResult.Ignore)
                 return_value = INSTALLSHIELD_BACK;
 
@@ -696,11 +696,11 @@ namespace Priveren.InstallUI
             strEdit1 = dlg.m_strEdit1;
             strEdit2 = dlg.m_strEdit2;
 
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             if (result == DialogResult.Ignore)
                 return_value = INSTALLSHIELD_BACK;
 
@@ -827,11 +827,11 @@ namespace Priveren.InstallUI
             strEdit1 = dlg.m_strEdit1;
             strEdit2 = dlg.m_strEdit2;
 
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             if (result == DialogResult.Ignore)
                 return_value = INSTALLSHIELD_BACK;
 
@@ -964,11 +964,11 @@ namespace Priveren.InstallUI
             strEdit2 = dlg.m_strEdit2;
             strEdit3 = dlg.m_strEdit3;
 
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             if (result == DialogResult.Ignore)
                 return_value = INSTALLSHIELD_BACK;
 
@@ -1135,11 +1135,11 @@ namespace Priveren.InstallUI
             else
                 lOption1 = 2;
 
-            return_value = 1;
+            return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.OK)
-                return_value = 1;
+                return_value = INSTALLSHIELD_NEXT;
             if (result == DialogResult.Cancel)
-                return_value = 2;
+                return_value = INSTALLSHIELD_CANCEL;
             if (result == DialogResult.Ignore)
                 return_value = INSTALLSHIELD_BACK;
 
