@@ -390,7 +390,7 @@ namespace Priveren.InstallUI
             // dropped. Example: "abc\0def" becomes "abc".
             for (int iPos = 0; iPos < strInput.Length; iPos++)
             {
-                char cValue = (char)strInput[iPos];
+                char cValue = strInput[iPos];
 
                 // If we get to an ending NULL character, stop
                 if (cValue == (char)0)
