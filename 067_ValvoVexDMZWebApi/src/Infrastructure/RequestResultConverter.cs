@@ -161,8 +161,7 @@ namespace ValvoVex.DMZ.WebApi.Infrastructure
         {
             if (successResponseFunc == null)
             {
-                IHttpActionResult negotiatedContentResult = new OkNegotiatedContentResult<TResult>(model, controller);
-                return negotiatedContentResult;
+                return new OkNegotiatedContentResult<TResult>(model, controller);
             }
 
             return successResponseFunc(model);
@@ -174,8 +173,7 @@ namespace ValvoVex.DMZ.WebApi.Infrastructure
         {
             if (successResponseFunc == null)
             {
-                IHttpActionResult negotiatedContentResult = new OkResult(controller);
-                return negotiatedContentResult;
+                return new OkResult(controller);
             }
 
             return successResponseFunc();
