@@ -88,8 +88,8 @@ namespace ValvoVex.DMZ.Application.Tests
             string root = Engine.folderEngine.FolderAddRoot();
             int id = 0, type = (int)FolderTypeEnum.WorkSpace, parentNumber = 0, inherit = 0;
             string path = "", mail = "", parent = root;
-            bool b1 = true, b2 = false, b3 = false, b4 = false;
-            int newId = ((IFolderEngine)Engine.folderEngine).FolderAdd(name, ref id, ref type, ref parentNumber, ref path, ref mail, ref b1, ref parent, ref b2, ref b3, ref b4, ref inherit, true);
+            bool disableAutoDelete = true, inheritFolderUserPerms = false, notifyDelete = false, caseInsensitive = false;
+            int newId = ((IFolderEngine)Engine.folderEngine).FolderAdd(name, ref id, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
             Assert.True(newId > 0, Engine.ErrorDescription);
             return newId;
         }

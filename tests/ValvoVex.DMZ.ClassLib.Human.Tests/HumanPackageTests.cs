@@ -17,8 +17,8 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
             g.objUser.ActAsAutomation(m_data.OrgId);
             int newId = 0, type = 50, parentNumber = 0, inherit = 0;
             string path = "", mail = "", parent = g.objEngine.folderEngine.FolderAddRoot(), fileId = "";
-            bool b1 = true, b2 = false, b3 = false, b4 = false;
-            int folderId = g.objEngine.folderEngine.FolderAdd(subject, ref newId, ref type, ref parentNumber, ref path, ref mail, ref b1, ref parent, ref b2, ref b3, ref b4, ref inherit, true);
+            bool disableAutoDelete = true, inheritFolderUserPerms = false, notifyDelete = false, caseInsensitive = false;
+            int folderId = g.objEngine.folderEngine.FolderAdd(subject, ref newId, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
             Assert.True(g.objUser.ActAsUser(m_data.SenderId));
             Assert.Equal(40, g.objEngine.fileEngine.FileSaveBuffer(folderId, "", "", "0", "0", "plan.txt", 0, "", "", "the plan", ref fileId, false, false));
             g.CleanupVariables();

@@ -56,8 +56,8 @@ namespace ValvoVex.DMZ.ClassLib.Human.Tests
             string root = g.objEngine.folderEngine.FolderAddRoot();
             int newId = 0, type = 50, parentNumber = 0, inherit = 0;
             string path = "", mail = "", parent = root;
-            bool b1 = true, b2 = false, b3 = false, b4 = false;
-            HomeId = g.objEngine.folderEngine.FolderAdd("Home " + tag, ref newId, ref type, ref parentNumber, ref path, ref mail, ref b1, ref parent, ref b2, ref b3, ref b4, ref inherit, true);
+            bool disableAutoDelete = true, inheritFolderUserPerms = false, notifyDelete = false, caseInsensitive = false;
+            HomeId = g.objEngine.folderEngine.FolderAdd("Home " + tag, ref newId, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
             Assert.True(HomeId > 0, g.objEngine.ErrorDescription);
             Assert.True(g.objEngine.folderEngine.FolderUserAdd(HomeId.ToString(), UserId, (int)SILFolderEngine.FullRights, default(ValvoVex.DMZ.Application.Contracts.Folders.Acls.OverrideBehaviourType),
                 false, false, true, false, "", "", 0), g.objEngine.ErrorDescription);

@@ -60,8 +60,8 @@ namespace ValvoVex.DMZ.WebApi.Tests
             var root = globs.objEngine.folderEngine.FolderAddRoot();
             int newId = 0, type = 50, parentNumber = 0, inherit = 0;
             string path = string.Empty, mail = string.Empty;
-            bool b1 = true, b2 = false, b3 = false, b4 = false;
-            FolderId = globs.objEngine.folderEngine.FolderAdd("Projects", ref newId, ref type, ref parentNumber, ref path, ref mail, ref b1, ref root, ref b2, ref b3, ref b4, ref inherit, true);
+            bool disableAutoDelete = true, inheritFolderUserPerms = false, notifyDelete = false, caseInsensitive = false;
+            FolderId = globs.objEngine.folderEngine.FolderAdd("Projects", ref newId, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref root, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
             Assert.True(FolderId > 0, globs.objEngine.ErrorDescription);
             globs.CleanupVariables();
         }
