@@ -89,7 +89,7 @@ namespace ValvoVex.DMZ.Application.Tests
             int id = 0, type = (int)FolderTypeEnum.WorkSpace, parentNumber = 0, inherit = 0;
             string path = "", mail = "", parent = root;
             bool disableAutoDelete = true, inheritFolderUserPerms = false, notifyDelete = false, caseInsensitive = false;
-            int newId = ((IFolderEngine)Engine.folderEngine).FolderAdd(name, ref id, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
+            int newId = Engine.folderEngine.FolderAdd(name, ref id, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
             Assert.True(newId > 0, Engine.ErrorDescription);
             return newId;
         }
@@ -232,7 +232,7 @@ namespace ValvoVex.DMZ.Application.Tests
             Assert.False(details.Handle(new FolderRequest { Id = ws }).IsSuccessful);
 
             s.As(s.AdminId);
-            Assert.True(((IFolderEngine)s.Engine.folderEngine).FolderUserAdd(ws.ToString(), s.UserId, 1 << 22, Contracts.Folders.Acls.OverrideBehaviourType.AddToInherited,
+            Assert.True(s.Engine.folderEngine.FolderUserAdd(ws.ToString(), s.UserId, 1 << 22, Contracts.Folders.Acls.OverrideBehaviourType.AddToInherited,
                 false, false, false, false, null, "", 0), s.Engine.ErrorDescription);
             s.As(s.UserId);
             var seen = details.Handle(new FolderRequest { Id = ws });

@@ -64,7 +64,7 @@ namespace ValvoVex.DMZ.Application.Tests
         {
             var s = new Server();
             int ws = s.AddWorkspace("ReadOnly");
-            Assert.True(((IFolderEngine)s.Engine.folderEngine).FolderUserAdd(ws.ToString(), s.UserId, (1 << 22) | (1 << 20),
+            Assert.True(s.Engine.folderEngine.FolderUserAdd(ws.ToString(), s.UserId, (1 << 22) | (1 << 20),
                 Contracts.Folders.Acls.OverrideBehaviourType.AddToInherited, false, false, false, false, null, "", 0));
             s.As(s.UserId);
             var upload = Uploader(s);

@@ -38,7 +38,7 @@ namespace ValvoVex.DMZ.WebApi.Tests
             int id = 0, type = 45, parentNumber = 0, inherit = 0;
             string path = "", mail = "", parent = globs.objEngine.folderEngine.FolderAddRoot();
             bool disableAutoDelete = true, inheritFolderUserPerms = false, notifyDelete = false, caseInsensitive = false;
-            int ws = ((IFolderEngine)globs.objEngine.folderEngine).FolderAdd("Team", ref id, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
+            int ws = globs.objEngine.folderEngine.FolderAdd("Team", ref id, ref type, ref parentNumber, ref path, ref mail, ref disableAutoDelete, ref parent, ref inheritFolderUserPerms, ref notifyDelete, ref caseInsensitive, ref inherit, true);
             Assert.True(ws > 0, globs.objEngine.ErrorDescription);
             Assert.True(globs.objWrap.DoUpdateQuery("INSERT INTO files (ID, InstID, FolderID, Name, OriginalFilename, FileSize, Deleted, UploadStamp, UploadUsername) VALUES (@id, @i, @f, 'a.txt', 'a.txt', 5, 0, NOW(), @u)",
                 new Dictionary<string, object> { { "@id", globs.objEngine.fileEngine.FileMakeNewID() }, { "@i", api.OrgId }, { "@f", ws }, { "@u", globs.objUser.Username } }));
