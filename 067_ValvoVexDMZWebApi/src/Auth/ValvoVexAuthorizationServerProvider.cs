@@ -792,17 +792,17 @@ namespace ValvoVex.DMZ.WebApi.Auth
 
         private static bool SignonErrorIndicatesMfaRequired(SILGlobals globals)
         {
-            return (globals.objUser.ErrorCode == 2028);
+            return (globals.objUser.ErrorCode == SignonErrorCode.FourFactorAuthorizationRequired);
         }
 
         private static bool SignonErrorIndicatesMfaSetupRequired(SILGlobals globals)
         {
-            return (globals.objUser.ErrorCode == 2029);
+            return (globals.objUser.ErrorCode == SignonErrorCode.MfaSetupRequired);
         }
 
         private static bool SignonErrorIndicatesAcceptSecurityNoticeRequired(SILGlobals globals)
         {
-            return (globals.objUser.ErrorCode == 3985);
+            return (globals.objUser.ErrorCode == SignonErrorCode.SignonWithSecurityNoticeRequired);
         }
 
         /// <summary>
