@@ -432,7 +432,7 @@ namespace ValvoVex.DMZ.API
             {
                 // The failure is recorded on the shared response so that StatusCode and
                 // StatusDescription report it the same way as a server-side error.
-                commservice.Response.ErrorCode = 2236;
+                commservice.Response.ErrorCode = CALDEZOErrors.FILESYSTEM_FILEMOVE;
                 commservice.Response.ErrorDescription = string.Format("Invalid file name '{0}'", miFileInfo.OriginalFilename);
                 return false;
             }
@@ -484,7 +484,7 @@ namespace ValvoVex.DMZ.API
                     catch (Exception e)
                     {
                         Utils.DebugWrite("FileDownloadAsByID", "Error deleting existing file '{0}': {1}", LocalPath, e.Message);
-                        commservice.Response.ErrorCode = 2236;
+                        commservice.Response.ErrorCode = CALDEZOErrors.FILESYSTEM_FILEMOVE;
                         commservice.Response.ErrorDescription = string.Format("Unable to delete existing file '{0}'", LocalPath);
                         return false;
                     }
@@ -501,7 +501,7 @@ namespace ValvoVex.DMZ.API
                 catch (Exception ex)
                 {
                     Utils.DebugWrite("FileDownloadAsByID", "Error renaming temp file '{0}': {1}", theTempFileInfo.FullName, ex.Message);
-                    commservice.Response.ErrorCode = 2236;
+                    commservice.Response.ErrorCode = CALDEZOErrors.FILESYSTEM_FILEMOVE;
                     commservice.Response.ErrorDescription = string.Format("Unable to rename temporary file '{0}'. It may have been removed by anti-virus software.", theTempFileInfo.FullName);
                     return false;
                 }
@@ -732,7 +732,7 @@ namespace ValvoVex.DMZ.API
                 }
             }
 
-            commservice.Response.ErrorCode = 100;
+            commservice.Response.ErrorCode = CALDEZOErrors.INTERNAL;
             commservice.Response.ErrorDescription = string.Format("Unable to locate file '{0}'", theFileInfo.FullName);
             return "0";
         }
@@ -1514,10 +1514,10 @@ namespace ValvoVex.DMZ.API
                     else
                     {
                         /*Upload the local file attachment to the message attachments folder.*/
-                        FileInfo theFileInfo = new FileInfo((String)filekey);
-                        // The key is cast to String and read as a local path; the uploaded file
+                        FileInfo theFileInfo = new FileInfo(filekey);
+                        // The key is read as a local path; the uploaded file
                         // keeps its local leaf name.
-                        theFileID = FileUploadAs((String)filekey, theFileInfo.Name, "0", string.Empty);
+                        theFileID = FileUploadAs(filekey, theFileInfo.Name, "0", string.Empty);
                         if (theFileID != "0")
                         {
                             Utils.Text.DelimitAppend(theFilesToSend, theFileID, ",");
@@ -1692,7 +1692,7 @@ namespace ValvoVex.DMZ.API
                 }
                 // A missing group is reported through the shared response. If the group list
                 // itself could not be fetched, the error from that request stays in place instead.
-                commservice.Response.ErrorCode = 2850;
+                commservice.Response.ErrorCode = CALDEZOErrors.INVALID_PARAMETER;
                 commservice.Response.ErrorDescription = string.Format("Unable to locate group '{0}' in list of accessible groups.", GroupName);
             }
             return false;
@@ -1738,7 +1738,7 @@ namespace ValvoVex.DMZ.API
                     // the "group:" prefix used when adding.
                     return commservice.DoTransactionRequest("userdeleteaddrbookentry", new RequestParams(Owner, group.ID, "group"));
                 }
-                commservice.Response.ErrorCode = 2850;
+                commservice.Response.ErrorCode = CALDEZOErrors.INVALID_PARAMETER;
                 commservice.Response.ErrorDescription = string.Format("Unable to locate group '{0}' in list of accessible groups.", GroupName);
             }
             return false;
@@ -2185,13 +2185,13 @@ namespace ValvoVex.DMZ.API
                 {
                     // Read errors never reach the caller as exceptions; only StatusCode and
                     // StatusDescription show them.
-                    commservice.Response.ErrorCode = 100;
+                    commservice.Response.ErrorCode = CALDEZOErrors.INTERNAL;
                     commservice.Response.ErrorDescription = "Exception caught while trying to read file: " + e.Message;
                 }
             }
             else
             {
-                commservice.Response.ErrorCode = 2850;
+                commservice.Response.ErrorCode = CALDEZOErrors.INVALID_PARAMETER;
                 commservice.Response.ErrorDescription = string.Format("Unable to locate local file '{0}'", Filepath);
             }
             return false;
@@ -2231,13 +2231,13 @@ namespace ValvoVex.DMZ.API
                 }
                 catch (Exception e)
                 {
-                    commservice.Response.ErrorCode = 100;
+                    commservice.Response.ErrorCode = CALDEZOErrors.INTERNAL;
                     commservice.Response.ErrorDescription = "Exception caught while trying to read file: " + e.Message;
                 }
             }
             else
             {
-                commservice.Response.ErrorCode = 2850;
+                commservice.Response.ErrorCode = CALDEZOErrors.INVALID_PARAMETER;
                 commservice.Response.ErrorDescription = string.Format("Unable to locate local file '{0}'", Filepath);
             }
             return false;
@@ -2333,7 +2333,7 @@ namespace ValvoVex.DMZ.API
                     // "group:" plus its ID; AllowExpansion is sent as "1" or "0".
                     return commservice.DoTransactionRequest("usergroupaddaddrbookentry", new RequestParams(OwnerGroupName, "group:" + group.ID, AllowExpansion ? "1" : "0"));
                 }
-                commservice.Response.ErrorCode = 2850;
+                commservice.Response.ErrorCode = CALDEZOErrors.INVALID_PARAMETER;
                 commservice.Response.ErrorDescription = "Unable to locate group '" + GroupName + "' in list of accessible groups.";
             }
             return false;
@@ -2380,7 +2380,7 @@ namespace ValvoVex.DMZ.API
                     // UserAddressBookDeleteGroup.
                     return commservice.DoTransactionRequest("usergroupdeleteaddrbookentry", new RequestParams(OwnerGroupName, group.ID, "group"));
                 }
-                commservice.Response.ErrorCode = 2850;
+                commservice.Response.ErrorCode = CALDEZOErrors.INVALID_PARAMETER;
                 commservice.Response.ErrorDescription = "Unable to locate group '" + GroupName + "' in list of accessible groups.";
             }
             return false;
@@ -2687,7 +2687,7 @@ namespace ValvoVex.DMZ.API
                     {
                         // Write failures are stored on the shared response, so StatusCode shows
                         // them even though the server request itself succeeded.
-                        commservice.Response.ErrorCode = 100;
+                        commservice.Response.ErrorCode = CALDEZOErrors.INTERNAL;
                         commservice.Response.ErrorDescription = "Error writing report contents to file '" + LocalPath + "': " + e.Message;
                     }
                 }

@@ -238,7 +238,7 @@ namespace ValvoVex.DMZ.API
 				}
 				catch(XmlException e)
 				{
-					m_response.ErrorCode = 100;
+					m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 					m_response.ErrorDescription = "Error parsing XML response: " + e.Message;
 					throw new ApplicationException("Error parsing XML response document.", e);
 				}
@@ -249,7 +249,7 @@ namespace ValvoVex.DMZ.API
 			{
 				// Unexpected error, we'll return an error code of 100 for anything unhandled.
 				m_response = new ResponseContainer();
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "Error sending transaction request: " + e.Message;
 			}
 
@@ -308,7 +308,7 @@ namespace ValvoVex.DMZ.API
 			{
 				Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToHandle", "Received cancel flag from caller; transfer aborted");
 				response.Close();
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "File download was cancelled";
 				return false;
 			}
@@ -334,7 +334,7 @@ namespace ValvoVex.DMZ.API
 			{
 				Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToHandle", "Received cancel flag from caller; transfer aborted");
 				response.Close();
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "File download was cancelled";
 				return false;
 			}
@@ -343,12 +343,12 @@ namespace ValvoVex.DMZ.API
 			{
 				lumpedstream.Finish();
 				response.Close();
-				m_response.ErrorCode = 0;
+				m_response.ErrorCode = CALDEZOErrors.NONE;
 				m_response.ErrorDescription = string.Empty;
 			}
 			catch(Exception e)
 			{
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "Error downloading file: " + e.Message;
 				Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToHandle", "Caught exception finishing lump stream: " + e.Message);
 
@@ -411,7 +411,7 @@ namespace ValvoVex.DMZ.API
 			{
 				Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToStream", "Received cancel flag from caller; transfer aborted");
 				response.Close();
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "File download was cancelled";
 				return false;
 			}
@@ -419,12 +419,12 @@ namespace ValvoVex.DMZ.API
 			try
 			{
 				lumpedstream.Finish();
-				m_response.ErrorCode = 0;
+				m_response.ErrorCode = CALDEZOErrors.NONE;
 				m_response.ErrorDescription = "";
 			}
 			catch(Exception e)
 			{
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "Error downloading file: " + e.Message;
 				Utils.DebugWrite(CLASSNAME + ".DoFileDownloadToStream", "Caught exception finishing lump stream: " + e.Message);
 			}
@@ -513,7 +513,7 @@ namespace ValvoVex.DMZ.API
 				Utils.DebugWrite(CLASSNAME + ".DoFileUploadFromStream", 
 					"Received cancel flag from caller; transfer aborted");
 				outputstream.Close();
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "File upload was cancelled";
 				return FileID;
 			}
@@ -539,7 +539,7 @@ namespace ValvoVex.DMZ.API
 				Utils.DebugWrite(CLASSNAME + ".DoFileUploadFromStream", 
 					"Received cancel flag from caller; transfer aborted");
 				outputstream.Close();
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = "File upload was cancelled";
 				return FileID;
 			}
@@ -597,7 +597,7 @@ namespace ValvoVex.DMZ.API
 			theRequestObject.KeepAlive = false;
 			theRequestObject.CookieContainer = new CookieContainer();
 			foreach(string cookiename in m_cookies.Keys)
-				theRequestObject.CookieContainer.Add(url, new Cookie(cookiename, (string)m_cookies[cookiename]));
+				theRequestObject.CookieContainer.Add(url, new Cookie(cookiename, m_cookies[cookiename]));
 
 			Uri proxyurl = getProxyUrl();
 			if(proxyurl != null)
@@ -675,7 +675,7 @@ namespace ValvoVex.DMZ.API
 
 			if(response.StatusCode != HttpStatusCode.OK)
 			{
-				m_response.ErrorCode = 100;
+				m_response.ErrorCode = CALDEZOErrors.INTERNAL;
 				m_response.ErrorDescription = string.Format("Web server returned non-OK status: {0} {1}",
 					response.StatusCode.ToString(),
 					response.StatusDescription);
