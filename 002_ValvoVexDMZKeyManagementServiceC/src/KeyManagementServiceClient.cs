@@ -249,8 +249,7 @@ namespace ValvoVex.DMZ.KeyManagementServiceClient
                 c =>
                 {
                     var apiResponse = requestAction(c);
-                    var result = Mapper.Map<TThriftResponse, TResult>(apiResponse);
-                    return result;
+                    return Mapper.Map<TThriftResponse, TResult>(apiResponse);
                 });
         }
     }

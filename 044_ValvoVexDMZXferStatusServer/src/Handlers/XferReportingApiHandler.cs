@@ -477,8 +477,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Handlers
             if (ipRange != null)
                 return s => ipRange.IsMatch(s);
 
-            var predicate = GetWildcardStringPredicate(rawQueryString);
-            return predicate;
+            return GetWildcardStringPredicate(rawQueryString);
         }
 
         private static IPAddressRange TryParseIpRange(string querystring)
