@@ -263,28 +263,28 @@ namespace ConsistencyRepair
                 Command = Command.Replace("%20", " ").Replace("\\", "/");
             }
             var parts = Command.Split(" ".ToCharArray());
-            var tempa = string.Empty;
+            var quotedArg = string.Empty;
             foreach (var part in parts)
             {
                 if (part != string.Empty)
                 {
                     if (part.StartsWith("\"")) // cultlint:ignore - ok for tools
                     {
-                        tempa = part.Substring(1);
-                        if (tempa.EndsWith("\"")) // cultlint:ignore - ok for tools
+                        quotedArg = part.Substring(1);
+                        if (quotedArg.EndsWith("\"")) // cultlint:ignore - ok for tools
                         {
-                            result.Add(tempa.Substring(0, tempa.Length - 1));
-                            tempa = string.Empty;
+                            result.Add(quotedArg.Substring(0, quotedArg.Length - 1));
+                            quotedArg = string.Empty;
                         }
                         continue;
                     }
-                    if (tempa != string.Empty)
+                    if (quotedArg != string.Empty)
                     {
-                        tempa = tempa + " " + part;
-                        if (tempa.EndsWith("\"")) // cultlint:ignore - ok for tools
+                        quotedArg = quotedArg + " " + part;
+                        if (quotedArg.EndsWith("\"")) // cultlint:ignore - ok for tools
                         {
-                            result.Add(tempa.Substring(0, tempa.Length - 1));
-                            tempa = string.Empty;
+                            result.Add(quotedArg.Substring(0, quotedArg.Length - 1));
+                            quotedArg = string.Empty;
                         }
                     }
                     else

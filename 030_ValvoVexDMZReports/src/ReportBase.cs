@@ -1166,15 +1166,15 @@ namespace ValvoVex.DMZ.Reports
 		/// <returns>String</returns>
 		protected string DateRangeSQL2(string fieldname)
 		{
-			var FR = DateRangeSQL(fieldname);
+			var dateRange = DateRangeSQL(fieldname);
 			// DateRangeSQL always starts with "AND" when it returns anything. Removing three
 			// characters leaves the condition with a leading space. For example, "AND LogTime >=
 			// '…' " becomes " LogTime >= '…' ". An empty result passes through unchanged.
-			if (FR.Length > 3)
+			if (dateRange.Length > 3)
 			{
-				FR = FR.Substring(3);
+				dateRange = dateRange.Substring(3);
 			}
-			return FR;
+			return dateRange;
 		}
 		
 		/// <summary>
@@ -1923,7 +1923,7 @@ namespace ValvoVex.DMZ.Reports
 			// ST_IN_STR skips literal text, and ST_STR_QUOTE decides whether a quote ended the
 			// literal or was a doubled ''.
 			enum_state state = enum_state.ST_BEG;
-			var tmp = new StringBuilder();
+			var token = new StringBuilder();
 			List<string> tokens = new List<string>();
 
 			foreach (char ch in sql)
@@ -1940,8 +1940,8 @@ namespace ValvoVex.DMZ.Reports
 						}
 						else
 						{							// start of token
-							tmp.Length = 0;
-							tmp.Append(ch);
+							token.Length = 0;
+							token.Append(ch);
 							state = enum_state.ST_IN_TOKEN;
 						}
 						break;
@@ -1949,12 +1949,12 @@ namespace ValvoVex.DMZ.Reports
 					case enum_state.ST_IN_TOKEN:		// token-reading
 						if (!isDelimiter(ch))
 						{
-							tmp.Append(ch);
+							token.Append(ch);
 						}
 						else
 						{
-							tokens.Add(tmp.ToString());
-							tmp.Length = 0;
+							tokens.Add(token.ToString());
+							token.Length = 0;
 							state = enum_state.ST_BEG;
 						}
 						break;
@@ -1990,7 +1990,7 @@ namespace ValvoVex.DMZ.Reports
 			// input is not added as a token.
 			if (enum_state.ST_IN_TOKEN == state)
 			{
-				tokens.Add(tmp.ToString());
+				tokens.Add(token.ToString());
 			}
 
 			return tokens;
@@ -2594,7 +2594,7 @@ namespace ValvoVex.DMZ.Reports
 			var sGroup = $" log.Action, ";
 			// On SQL Server the LIKE needs an explicit ESCAPE '\' so that \_ matches a literal
 			// underscore. Other engines use backslash as the default escape, so nothing is added.
-			var notGuestKludge = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
+			var likeEscapeClause = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
 			var sSQL = $"SELECT \r\n" +
 				$"\t\t\t\t{MakePeriodSQL(RTP, "", "log.LogTime", ",")}\r\n" +
 				$"\t\t\t\tinstitutions.Name AS OrgName,\r\n" +
@@ -2604,7 +2604,7 @@ namespace ValvoVex.DMZ.Reports
 				$"\t\t\t\tlog \r\n" +
 				$"\t   \t\tLEFT JOIN institutions ON log.InstID = institutions.ID \r\n" +
 				$"\t\tWHERE \r\n" +
-				$"\t (log.Action LIKE 'user\\_%'{notGuestKludge} OR log.Action LIKE 'usrgrp\\_%'{notGuestKludge})\r\n" +
+				$"\t (log.Action LIKE 'user\\_%'{likeEscapeClause} OR log.Action LIKE 'usrgrp\\_%'{likeEscapeClause})\r\n" +
 				$"\t\t\t\tAND \r\n" +
 				$"\t\t\t\tlog.Error = 0\r\n" +
 				$"\t\t\t\t{(OrgID > -1 ? " AND log.InstID = " + OrgID : string.Empty)}\r\n" +
@@ -2851,43 +2851,43 @@ namespace ValvoVex.DMZ.Reports
 
 		private IDataReader CreateReport_SecuritySuspiciousUsernamesManyAttempts_AsDataReader()
 		{
-			var notGuestKludge = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
+			var likeEscapeClause = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
 			ReportSQLQuery = "";
 			// With all organizations, the name column is added to the select, group and order
 			// lists together, so all three must change in step.
 			var sSQL =
-				$"SELECT\r\n                    {(OrgID == -1 ? "institutions.Name AS OrgName," : string.Empty)}\r\n                    CASE WHEN users.LoginName IS NULL THEN log.Username ELSE users.LoginName END AS Username,\r\n                    COUNT(*) AS Attempts,\r\n                    MIN(LogTime) AS TriedFrom,\r\n                    MAX(LogTime) AS TriedUntil\r\n                FROM\r\n                    log\r\n                    LEFT JOIN institutions ON log.InstID=institutions.ID\r\n                    LEFT JOIN users ON log.Username = users.Username\r\n                WHERE\r\n                    log.Error > 0\r\n                    AND log.Action LIKE 'sec\\_%'{notGuestKludge}\r\n                    {(OrgID > -1 ? "AND log.InstID = " + OrgID : String.Empty)}\r\n                    {DateRangeSQL("LogTime")}\r\n                GROUP BY\r\n                    {(OrgID == -1 ? "institutions.Name," : string.Empty)}\r\n                    log.Username, users.LoginName\r\n                HAVING\r\n                    COUNT(*) >= {Option_AttemptThreshold}\r\n                ORDER BY\r\n                    {(OrgID == -1 ? "OrgName," : string.Empty)}\r\n                    Username";
+				$"SELECT\r\n                    {(OrgID == -1 ? "institutions.Name AS OrgName," : string.Empty)}\r\n                    CASE WHEN users.LoginName IS NULL THEN log.Username ELSE users.LoginName END AS Username,\r\n                    COUNT(*) AS Attempts,\r\n                    MIN(LogTime) AS TriedFrom,\r\n                    MAX(LogTime) AS TriedUntil\r\n                FROM\r\n                    log\r\n                    LEFT JOIN institutions ON log.InstID=institutions.ID\r\n                    LEFT JOIN users ON log.Username = users.Username\r\n                WHERE\r\n                    log.Error > 0\r\n                    AND log.Action LIKE 'sec\\_%'{likeEscapeClause}\r\n                    {(OrgID > -1 ? "AND log.InstID = " + OrgID : String.Empty)}\r\n                    {DateRangeSQL("LogTime")}\r\n                GROUP BY\r\n                    {(OrgID == -1 ? "institutions.Name," : string.Empty)}\r\n                    log.Username, users.LoginName\r\n                HAVING\r\n                    COUNT(*) >= {Option_AttemptThreshold}\r\n                ORDER BY\r\n                    {(OrgID == -1 ? "OrgName," : string.Empty)}\r\n                    Username";
 
 			return RunReport(sSQL);
 		}
 
 		private IDataReader CreateReport_SecuritySuspiciousUsernamesManyIPs_AsDataReader()
 		{
-			var notGuestKludge = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
+			var likeEscapeClause = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
 			// The OrgName column is selected in the outer query only when one organization is
 			// chosen. Grouping is always by OrgName and Username, so usernames are counted per
 			// organization.
 			var sSQL =
-				$"SELECT \r\n                    {(OrgID > -1 ? " OrgName, " : string.Empty)}\r\n                    Username,\r\n                    Count(*) AS UniqueIPs,\r\n                    MIN(MinLog) AS TriedFrom,\r\n                    MAX(MaxLog) AS TriedUntil \r\n                FROM \r\n                    (\r\n\t                    SELECT \r\n\t\t                    institutions.Name AS OrgName,\r\n\t\t                    CASE WHEN users.LoginName IS NULL THEN log.Username ELSE users.LoginName END AS Username,\r\n\t\t                    IPAddress,\r\n\t\t                    MIN(LogTime) AS MinLog,\r\n\t\t                    MAX(LogTime) AS MaxLog \r\n\t                    FROM \r\n\t\t                    log \r\n\t\t                    LEFT JOIN institutions ON log.InstID = institutions.ID \r\n                            LEFT JOIN users ON log.Username = users.Username\r\n\t                    WHERE \r\n                            {(OrgID > -1 ? $" log.InstID = {OrgID} AND " : string.Empty)}\r\n\t\t                    Error > 0 \r\n\t\t                    AND \r\n\t\t                    Action LIKE 'sec\\_%'{notGuestKludge}\r\n                            {DateRangeSQL("LogTime")}\r\n\t                    GROUP BY \r\n\t\t                    institutions.Name,\r\n\t\t                    log.Username, users.LoginName,\r\n\t\t                    IPAddress \r\n                    ) AS MinMaxLog\r\n                GROUP BY \r\n                    OrgName,\r\n                    Username\r\n                HAVING\r\n                    Count(*) >= {Option_IPThreshold}";
+				$"SELECT \r\n                    {(OrgID > -1 ? " OrgName, " : string.Empty)}\r\n                    Username,\r\n                    Count(*) AS UniqueIPs,\r\n                    MIN(MinLog) AS TriedFrom,\r\n                    MAX(MaxLog) AS TriedUntil \r\n                FROM \r\n                    (\r\n\t                    SELECT \r\n\t\t                    institutions.Name AS OrgName,\r\n\t\t                    CASE WHEN users.LoginName IS NULL THEN log.Username ELSE users.LoginName END AS Username,\r\n\t\t                    IPAddress,\r\n\t\t                    MIN(LogTime) AS MinLog,\r\n\t\t                    MAX(LogTime) AS MaxLog \r\n\t                    FROM \r\n\t\t                    log \r\n\t\t                    LEFT JOIN institutions ON log.InstID = institutions.ID \r\n                            LEFT JOIN users ON log.Username = users.Username\r\n\t                    WHERE \r\n                            {(OrgID > -1 ? $" log.InstID = {OrgID} AND " : string.Empty)}\r\n\t\t                    Error > 0 \r\n\t\t                    AND \r\n\t\t                    Action LIKE 'sec\\_%'{likeEscapeClause}\r\n                            {DateRangeSQL("LogTime")}\r\n\t                    GROUP BY \r\n\t\t                    institutions.Name,\r\n\t\t                    log.Username, users.LoginName,\r\n\t\t                    IPAddress \r\n                    ) AS MinMaxLog\r\n                GROUP BY \r\n                    OrgName,\r\n                    Username\r\n                HAVING\r\n                    Count(*) >= {Option_IPThreshold}";
 
 			return RunReport(sSQL);
 		}
 
 		private IDataReader CreateReport_SecuritySuspiciousIPsManyAttempts_AsDataReader()
 		{
-			var notGuestKludge = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
+			var likeEscapeClause = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
 			// IP-based reports group across all organizations, and this one ignores OrgID.
 			var sSQL =
-				$"SELECT \r\n\t\t\t        AgentBrand,\r\n\t\t\t        IPAddress,\r\n\t\t\t        COUNT(*) AS Attempts,\r\n\t\t\t        MIN(LogTime) AS TriedFrom,\r\n\t\t\t        MAX(LogTime) AS TriedUntil \r\n\t\t        FROM \r\n\t\t\t        log \r\n\t\t        WHERE \r\n\t\t\t        Error > 0 \r\n\t\t\t        AND Action LIKE 'sec\\_%'{notGuestKludge} \r\n                    {DateRangeSQL("LogTime")}\r\n\t\t        GROUP BY \r\n\t\t\t        IPAddress,\r\n\t\t\t        AgentBrand\r\n                HAVING\r\n                    COUNT(*) >= {Option_AttemptThreshold}\r\n                ORDER BY \r\n\t                AgentBrand,\r\n\t                IPAddress";
+				$"SELECT \r\n\t\t\t        AgentBrand,\r\n\t\t\t        IPAddress,\r\n\t\t\t        COUNT(*) AS Attempts,\r\n\t\t\t        MIN(LogTime) AS TriedFrom,\r\n\t\t\t        MAX(LogTime) AS TriedUntil \r\n\t\t        FROM \r\n\t\t\t        log \r\n\t\t        WHERE \r\n\t\t\t        Error > 0 \r\n\t\t\t        AND Action LIKE 'sec\\_%'{likeEscapeClause} \r\n                    {DateRangeSQL("LogTime")}\r\n\t\t        GROUP BY \r\n\t\t\t        IPAddress,\r\n\t\t\t        AgentBrand\r\n                HAVING\r\n                    COUNT(*) >= {Option_AttemptThreshold}\r\n                ORDER BY \r\n\t                AgentBrand,\r\n\t                IPAddress";
 
 			return RunReport(sSQL);
 		}
 
 		private IDataReader CreateReport_SecuritySuspiciousIPsManyUsernames_AsDataReader()
 		{
-			var notGuestKludge = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
+			var likeEscapeClause = _MySQL.Engine == SIDBEngine.SQLServer ? " ESCAPE '\\'" : string.Empty;
 			var sSQL =
-				$"SELECT \r\n\t                *\r\n                FROM\r\n\t                (\r\n\t\t                SELECT \r\n\t\t\t                IPAddress,\r\n\t\t\t                Count(*) AS UniqueUsernames,\r\n\t\t\t                MIN(MinLog) AS TriedFrom,\r\n\t\t\t                MAX(MaxLog) AS TriedUntil\r\n\t\t                FROM \r\n\t\t\t                (\r\n\t\t\t\t                SELECT \r\n\t\t\t\t\t                IPAddress,\r\n\t\t\t\t\t                CASE WHEN users.LoginName IS NULL THEN log.Username ELSE users.LoginName END AS Username,\r\n\t\t\t\t\t                Count(*) AS N,\r\n\t\t\t\t\t                MIN(LogTime) AS MinLog,\r\n\t\t\t\t\t                MAX(LogTime) AS MaxLog \r\n\t\t\t\t                FROM \r\n\t\t\t\t\t                log \r\n                                    LEFT JOIN users ON log.Username = users.Username\r\n\t\t\t\t                WHERE \r\n\t\t\t\t\t                Error > 0 \r\n\t\t\t\t\t                AND \r\n\t\t\t\t\t                Action LIKE 'sec\\_%'{notGuestKludge}\r\n                                    {MakeWhereForOrgID("AND", "log.InstID", "")}\r\n                                    {DateRangeSQL("LogTime")}\r\n\t\t\t\t                GROUP BY \r\n\t\t\t\t\t                IPAddress,log.Username,users.LoginName\r\n\t\t\t                ) AS loglist\r\n\t\t                GROUP BY \r\n\t\t\t                IPAddress\r\n\t                ) AS sumlist\r\n                WHERE\r\n\t                sumlist.UniqueUsernames >= {Option_UsernameThreshold}\r\n                ORDER BY \r\n\t                sumlist.IPAddress ";
+				$"SELECT \r\n\t                *\r\n                FROM\r\n\t                (\r\n\t\t                SELECT \r\n\t\t\t                IPAddress,\r\n\t\t\t                Count(*) AS UniqueUsernames,\r\n\t\t\t                MIN(MinLog) AS TriedFrom,\r\n\t\t\t                MAX(MaxLog) AS TriedUntil\r\n\t\t                FROM \r\n\t\t\t                (\r\n\t\t\t\t                SELECT \r\n\t\t\t\t\t                IPAddress,\r\n\t\t\t\t\t                CASE WHEN users.LoginName IS NULL THEN log.Username ELSE users.LoginName END AS Username,\r\n\t\t\t\t\t                Count(*) AS N,\r\n\t\t\t\t\t                MIN(LogTime) AS MinLog,\r\n\t\t\t\t\t                MAX(LogTime) AS MaxLog \r\n\t\t\t\t                FROM \r\n\t\t\t\t\t                log \r\n                                    LEFT JOIN users ON log.Username = users.Username\r\n\t\t\t\t                WHERE \r\n\t\t\t\t\t                Error > 0 \r\n\t\t\t\t\t                AND \r\n\t\t\t\t\t                Action LIKE 'sec\\_%'{likeEscapeClause}\r\n                                    {MakeWhereForOrgID("AND", "log.InstID", "")}\r\n                                    {DateRangeSQL("LogTime")}\r\n\t\t\t\t                GROUP BY \r\n\t\t\t\t\t                IPAddress,log.Username,users.LoginName\r\n\t\t\t                ) AS loglist\r\n\t\t                GROUP BY \r\n\t\t\t                IPAddress\r\n\t                ) AS sumlist\r\n                WHERE\r\n\t                sumlist.UniqueUsernames >= {Option_UsernameThreshold}\r\n                ORDER BY \r\n\t                sumlist.IPAddress ";
 
 			return RunReport(sSQL);
 		}

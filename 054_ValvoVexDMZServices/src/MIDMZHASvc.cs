@@ -108,9 +108,9 @@ namespace ValvoVex.DMZ.Services
 
     private static void RefreshDebugSettings()
     {
-      var fl = LogUtility.Logger as Core.IApplicationLogger;
-      if (fl != null)
-        fl.RefreshSettings();
+      var appLogger = LogUtility.Logger as Core.IApplicationLogger;
+      if (appLogger != null)
+        appLogger.RefreshSettings();
     }
 
     /// <summary>
@@ -494,26 +494,26 @@ namespace ValvoVex.DMZ.Services
 
           try
           {
-            bool ok1;
-            bool ok2;
+            bool pooledOk;
+            bool nonPooledOk;
             using (var dbc = new DbConn(SystemSettings.DatabaseSettings()))
             {
-              ok1 = dbc.Connect();
+              pooledOk = dbc.Connect();
               dbc.Disconnect();
-              ok2 = dbc.ConnectNonPool();
+              nonPooledOk = dbc.ConnectNonPool();
               dbc.Disconnect();
             }
 
             // The test passes if either the pooled or the non-pooled connection works. It fails
             // only when both fail.
-            if (ok1 && ok2)
+            if (pooledOk && nonPooledOk)
             {
               LogUtility.Log(LogLev.INFO, $@"{Name}: Pooled and non-pooled connection tests succeeded");
               _result = TestResult.Pass;
             }
-            else if (ok1 || ok2)
+            else if (pooledOk || nonPooledOk)
             {
-              if (ok1)
+              if (pooledOk)
               {
                 LogUtility.Log(LogLev.WARN, $@"{Name}: Pooled connection test succeeded, but non-pooled connection test failed");
               }

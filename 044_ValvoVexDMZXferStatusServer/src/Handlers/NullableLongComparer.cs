@@ -15,17 +15,17 @@ namespace ValvoVex.DMZ.XferStatusServer.Handlers
             long x = (long)xObj;
             long y = (long)yObj;
 
-            bool xDotNet = (x == -1);  // a value of -1 means 'whatever this column is, it's NULL'
-            bool yDotNet = (y == -1);
+            bool xIsNull = (x == -1);  // a value of -1 means 'whatever this column is, it's NULL'
+            bool yIsNull = (y == -1);
 
-            if (xDotNet && yDotNet)
+            if (xIsNull && yIsNull)
                 return 0; // two nulls, considered equal
 
             // A NULL (-1) sorts after every real value in ascending order.
-            if ((xDotNet))
+            if ((xIsNull))
                 return 1;
 
-            if ((yDotNet))
+            if ((yIsNull))
                 return -1;
 
             return Comparer<long>.Default.Compare(x, y);

@@ -131,11 +131,11 @@ namespace ValvoVex.DMZ.KeyManagementService.Common
                 // mid-query.
                 cancelToken?.ThrowIfCancellationRequested();
 
-                string tabelName = field.TableName.GetTableNameAttribute();
+                string tableName = field.TableName.GetTableNameAttribute();
 
                 // Table and column names are formatted by the connection because they cannot be
                 // bound as parameters.
-                string table = dataConnection.FormatName(tabelName),
+                string table = dataConnection.FormatName(tableName),
                     encryptedColumn = dataConnection.FormatName(field.EncryptedColumn);
 
                 // NULL and empty values are excluded, as they hold nothing to re-encrypt.
@@ -162,7 +162,7 @@ namespace ValvoVex.DMZ.KeyManagementService.Common
                             count = 0;
                         }
 
-                        _logger.Debug($"{nameof(EncryptedDatabaseFieldsService)}.{nameof(CountEncryptedDatabaseFields)}: counted {count} total non-empty encrypted values in {tabelName}.{field.EncryptedColumn}");
+                        _logger.Debug($"{nameof(EncryptedDatabaseFieldsService)}.{nameof(CountEncryptedDatabaseFields)}: counted {count} total non-empty encrypted values in {tableName}.{field.EncryptedColumn}");
 
                         // return number conversions
                         fields += count;

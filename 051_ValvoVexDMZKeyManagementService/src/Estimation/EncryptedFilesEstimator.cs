@@ -218,11 +218,11 @@ namespace ValvoVex.DMZ.KeyManagementService.Estimation
 
             // read base file ONE and decrypt and write file TWO bit by bit
             using (var t1 = _fileSystem.OpenRead(file1))
-            using (var t1Enc = fileStreamFactory.GetDecryptionStream(t1, id => key1))
+            using (var t1Dec = fileStreamFactory.GetDecryptionStream(t1, id => key1))
             using (var t2 = _fileSystem.OpenWrite(file2))
             using (var t2Enc = fileStreamFactory.GetEncryptionStream(t2, key2))
             {
-                t1Enc.CopyTo(t2Enc);
+                t1Dec.CopyTo(t2Enc);
             }
 
             // Deleting the first file is inside the timed span, so secure deletion cost is part of
