@@ -46,11 +46,9 @@ namespace ValvoVex.DMZ.KeyManagementServiceClient
         public KeyRotationStatusResult GetStatus(GetKeyRotationStatusRequest request)
         {
             // Execute Thrift request
-            var result = this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
+            return this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
                 "KeyManagementServiceClient.GetStatus",
                 c => c.GetStatus(request.OrgId));
-
-            return result;
         }
 
         /// <summary>
@@ -61,11 +59,9 @@ namespace ValvoVex.DMZ.KeyManagementServiceClient
         public KeyRotationStatusResult BeginEstimate(BeginKeyRotationEstimateRequest request)
         {
             // Execute Thrift request
-            var result = this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
+            return this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
                 "KeyManagementServiceClient.BeginEstimate",
                 c => c.BeginEstimate(request.OrgId));
-
-            return result;
         }
 
         /// <summary>
@@ -116,11 +112,9 @@ namespace ValvoVex.DMZ.KeyManagementServiceClient
         public KeyRotationStatusResult PauseRotation(PauseKeyRotationRequest request)
         {
             // Execute Thrift request
-            var result = this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
+            return this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
                 "KeyManagementServiceClient.PauseRotation",
                 c => c.PauseRotation(request.OrgId));
-
-            return result;
         }
 
         /// <summary>
@@ -131,11 +125,9 @@ namespace ValvoVex.DMZ.KeyManagementServiceClient
         public KeyRotationStatusResult ResumeRotation(ResumeKeyRotationRequest request)
         {
             // Execute Thrift request
-            var result = this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
+            return this.ExecuteThriftRequest<KeyRotationResponse, KeyRotationStatusResult>(
                 "KeyManagementServiceClient.ResumeRotation",
                 c => c.ResumeRotation(request.OrgId));
-
-            return result;
         }
 
         /// <summary>
@@ -189,9 +181,7 @@ namespace ValvoVex.DMZ.KeyManagementServiceClient
             // caller's try block.
             var transport = new TSocket(new TcpClient("127.0.0.1", this._settings.ApiServerPort));
             var protocol = new TBinaryProtocol(transport);
-            var client = new KeyManagementApi.Client(protocol);
-            
-            return client;
+            return new KeyManagementApi.Client(protocol);
         }
 
         private TResult ExecuteThriftRequest<TResult>(

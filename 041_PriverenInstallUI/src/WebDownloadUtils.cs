@@ -980,13 +980,12 @@ namespace Priveren.InstallUI
 
 			// Handles the request.
 			strErrorMsg = "";
-			int iStatus = DownloadFileStatic(strFixedParam_URL, 
+			return DownloadFileStatic(strFixedParam_URL, 
 				strFixedParam_ProxyUser, strFixedParam_ProxyPassword, 
 				strFixedParam_TargetFile, 
 				lTimeout, strFixedParam_CancelNotifyFile, lProgressWindow, strFixedParam_ProgressMsg, 
 				lProgressMsgID, strFixedParam_MsgTokenPercent, strFixedParam_MsgTokenDetails,
 				ref strErrorMsg);
-			return iStatus;
 		}
 
 		// Downloads a file.

@@ -103,9 +103,7 @@ namespace ValvoVex.Automation.DatabaseConnectionProvider
                             // Validate message.
                             cipherStream.Finish();
 
-                            var outputBytes = outputStream.ToArray();
-
-                            return outputBytes;
+                            return outputStream.ToArray();
                         }
                     }
                 }

@@ -235,13 +235,12 @@ namespace ValvoVex.DMZ.Application.Users
             // A null Status becomes the enum's default value; in practice HasStatus gates this
             // call.
             string newStatus = message.Status.GetValueOrDefault().ToString();
-            bool success = userEngine.UserChangeSecurity(
+            return userEngine.UserChangeSecurity(
                 message.Id,
                 newStatus,
                 message.StatusNote,
                 false
             );
-            return success;
         }
 
         /// <summary>

@@ -102,9 +102,7 @@ namespace ValvoVex.Net.Syslog
         private string FormatMessage(Severity Severity, DateTime Timestamp, String Message)
         {
             int priority = CalculatePriority(Facility, Severity);
-            string msg = String.Format("<{0}>{1} {2} {3}: {4}", priority, FormatTimestamp(Timestamp), FormatHostname(), ApplicationName, ReplaceNonPrintableASCIIChars(Message));
-
-            return msg;
+            return String.Format("<{0}>{1} {2} {3}: {4}", priority, FormatTimestamp(Timestamp), FormatHostname(), ApplicationName, ReplaceNonPrintableASCIIChars(Message));
         }
 
         private string FormatTimestamp(DateTime Timestamp)

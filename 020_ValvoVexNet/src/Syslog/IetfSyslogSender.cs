@@ -58,9 +58,7 @@ namespace ValvoVex.Net.Syslog
         private string FormatHeader(Severity Severity, DateTime Timestamp)
         {
             int priority = CalculatePriority(Facility, Severity);
-            string header = String.Format("<{0}>{1} {2} {3} {4} {5} {5}", priority, PROTOCOL_VERSION, FormatTimestamp(Timestamp), FormatHostname(), ApplicationName, NILVALUE);
-
-            return header;
+            return String.Format("<{0}>{1} {2} {3} {4} {5} {5}", priority, PROTOCOL_VERSION, FormatTimestamp(Timestamp), FormatHostname(), ApplicationName, NILVALUE);
         }
 
         private string FormatTimestamp(DateTime Timestamp)

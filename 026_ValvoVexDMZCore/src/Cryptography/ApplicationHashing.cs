@@ -190,9 +190,7 @@ namespace ValvoVex.DMZ.Core.Cryptography
                 input, 0, input.Length);
             Array.Clear(input, 0, input.Length);
 
-            byte[] result = algorithm.Hash;
-
-            return result;
+            return algorithm.Hash;
         }
 
         private static byte[] MakeV0V1PasswordHash(byte[] salt, byte[] orgKey, string password)

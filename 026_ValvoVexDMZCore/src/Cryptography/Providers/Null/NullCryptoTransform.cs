@@ -107,10 +107,8 @@ namespace ValvoVex.DMZ.Core.Cryptography.Providers.Null
 			Int32 inputOffset,
 			Int32 inputCount)
 		{
-			var result = new ArraySegment<Byte>(array: inputBuffer, offset: inputOffset, count: inputCount)
+			return new ArraySegment<Byte>(array: inputBuffer, offset: inputOffset, count: inputCount)
 				.ToArray();
-
-			return result;
 		}
 
 		#endregion

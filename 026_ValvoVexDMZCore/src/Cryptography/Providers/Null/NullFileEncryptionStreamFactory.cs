@@ -34,28 +34,24 @@ namespace ValvoVex.DMZ.Core.Cryptography.Providers.Null
 		public EncryptedStream GetEncryptionStream(FileHeaderStream baseStream, BaseKey baseKey)
 		{
 			var header = _encryptedFileHeaderFactory.Create(baseKey);
-			var encryptionStream = new EncryptedStream(
+			return new EncryptedStream(
 				baseStream: baseStream,
 				encryptedMessageHeader: header,
 				symmetricAlgorithmFactory: _symmetricAlgorithmFactory,
 				hashAlgorithmFactory: _hashAlgorithmFactory,
 				cryptoMode: EncryptedStream.CryptoMode.Encrypt);
-
-			return encryptionStream;
 		}
 
 		[SuppressMessage("Microsoft.Reliability", "CA2000:DisposeObjectsBeforeLosingScope")]
 		public EncryptedStream GetDecryptionStream(FileHeaderStream baseStream, Func<byte[], BaseKey> baseKeyProvider)
 		{
 			var header = _encryptedFileHeaderFactory.ReadFromStream(baseStream, baseKeyProvider);
-			var encryptionStream = new EncryptedStream(
+			return new EncryptedStream(
 				baseStream: baseStream,
 				encryptedMessageHeader: header,
 				symmetricAlgorithmFactory: _symmetricAlgorithmFactory,
 				hashAlgorithmFactory: _hashAlgorithmFactory,
 				cryptoMode: EncryptedStream.CryptoMode.Decrypt);
-
-			return encryptionStream;
 		}
 
 		#endregion
