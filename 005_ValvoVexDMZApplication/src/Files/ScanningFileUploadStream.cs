@@ -3,7 +3,7 @@ using System.Linq;
 using System.Security.Cryptography;
 using ValvoVex.DMZ.Application.Contracts.FileSystem;
 using ValvoVex.DMZ.Application.Contracts.Files.Scanning;
-using ValvoVex.DMZ.Cryptography.Contracts.EncryptedStream;
+using static ValvoVex.DMZ.Cryptography.Contracts.EncryptedStream;
 
 namespace ValvoVex.DMZ.Application.Files
 {
@@ -15,7 +15,7 @@ namespace ValvoVex.DMZ.Application.Files
         internal ScanningFileUploadStream(string filename, DataFilePath filePath,
             IFileScannerCollectionFactory scannerFactory, HashAlgorithm integrityHashAlgorithm,
             IFileSystemFactory fileSystemFactory)
-            : base(filePath, CryptoMode.None, fileSystemFactory)
+            : base(filePath, CryptoMode.Write, fileSystemFactory)
         {
             // Scanners start here, before any Write, so each one sees the whole file from its
             // first byte.
@@ -32,7 +32,7 @@ namespace ValvoVex.DMZ.Application.Files
         {
             base.Write(buffer, offset, count);
 
-            // Hashing the same bytes just written keeps the hash matching the stored data; a null
+            // Hashing the same bytes just written keeps the hash matching the uploaded data; a null
             // hasher skips integrity hashing.
             _hasher?.TransformBlock(buffer, offset, count, buffer, offset);
 
