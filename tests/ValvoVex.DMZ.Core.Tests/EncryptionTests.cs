@@ -107,6 +107,27 @@ namespace ValvoVex.DMZ.Core.Tests
             }
         }
 
+        [Fact]
+        public void PasswordHashesVerifyAndOnesStoredBeforeKeyStretchingAreOld()
+        {
+            // A version 4 hash (one salted SHA-384 digest), as stored before key stretching.
+            const string storedV4 = "PwQAAwAAACbI4ExPRnXCUg7f1SJPPeqfZqZdRTDaya0sa1TAdhZHXZ9UYVCB2gW3Nspj4ciRAHbKnK/maEhj";
+            ApplicationHashing.SetProviders(new FixedOrgKeys());
+            try
+            {
+                string hash = ApplicationHashing.ComputePasswordHash("Grüße, secret", 3);
+
+                Assert.Equal(ApplicationHashing.PasswordHashTestResult.Good, ApplicationHashing.CheckPasswordHash("Grüße, secret", hash, 3));
+                Assert.Equal(ApplicationHashing.PasswordHashTestResult.Bad, ApplicationHashing.CheckPasswordHash("Grüße, Secret", hash, 3));
+                Assert.Equal(ApplicationHashing.PasswordHashTestResult.GoodButOld, ApplicationHashing.CheckPasswordHash("Grüße, secret", storedV4, 3));
+                Assert.Equal(ApplicationHashing.PasswordHashTestResult.Bad, ApplicationHashing.CheckPasswordHash("Grüße, Secret", storedV4, 3));
+            }
+            finally
+            {
+                ApplicationHashing.SetProviders(new OrgKeyRegistryProvider(new RegUtilityServiceWrapper()));
+            }
+        }
+
         /// <summary>
         /// One fixed key per organisation, for the test.
         /// </summary>
@@ -115,7 +136,7 @@ namespace ValvoVex.DMZ.Core.Tests
             private static OrgKey KeyOf(int orgId) => new OrgKey { IdBytes = BitConverter.GetBytes(orgId), KeyBytes = Enumerable.Range(orgId, 32).Select(i => (byte)i).ToArray() };
             public OrgKey GetOrgKey(int orgId) => KeyOf(orgId);
             public Func<byte[], BaseKey> GetBaseKeyProvider(int orgId) => id => KeyOf(orgId);
-            public OrgKey GetOrgKey(int orgId, byte[] keyId) => throw new NotSupportedException();
+            public OrgKey GetOrgKey(int orgId, byte[] keyId) => KeyOf(orgId);
             public System.Collections.Generic.IEnumerable<OrgKey> ListOrgKeys(int orgId) => throw new NotSupportedException();
             public System.Collections.Generic.List<OrgKey> ListOrgKeys(int orgId, ValvoVex.DMZ.Application.Contracts.Result.OutCollectionInfo collectionInfo, int pageNum = -1, int perPage = 25, string sortBy = "", bool sortAscending = false) => throw new NotSupportedException();
             public OrgKey SetOrgKey(int orgId, string passphrase) => throw new NotSupportedException();

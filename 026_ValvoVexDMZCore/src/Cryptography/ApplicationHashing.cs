@@ -12,13 +12,14 @@ namespace ValvoVex.DMZ.Core.Cryptography
     {
         private static IOrgKeyProvider _orgKeyProvider;
         private const int PASSWORD_CURRENT_LENGTH = 63;
-        private const int PASSWORD_CURRENT_VERSION = 4;
+        private const int PASSWORD_CURRENT_VERSION = 5;
         private const int PASSWORD_CURRENT_KEYIDOFFSET = 3;
         private const int PASSWORD_CURRENT_KEYIDLENGTH = 4;
         private const int PASSWORD_CURRENT_SALTOFFSET = 7;
         private const int PASSWORD_CURRENT_SALTLENGTH = 8;
         private const int PASSWORD_CURRENT_HASHOFFSET = 15;
         private const int PASSWORD_CURRENT_HASHLENGTH = 48;
+        private const int PASSWORD_CURRENT_ITERATIONS = 210000;
 
         static ApplicationHashing()
         {
@@ -60,7 +61,7 @@ namespace ValvoVex.DMZ.Core.Cryptography
             Array.Copy(saltBytes, 0, passwordHash, PASSWORD_CURRENT_SALTOFFSET, saltBytes.Length);
 
             // compute 
-            byte[] passwordHashBytes = MakeV3V4PasswordHash(saltBytes, orgKey.KeyBytes, password);
+            byte[] passwordHashBytes = MakeV5PasswordHash(saltBytes, orgKey.KeyBytes, password);
             Array.Copy(passwordHashBytes, 0, passwordHash, PASSWORD_CURRENT_HASHOFFSET, passwordHashBytes.Length);
             return ByteArrayToPasswordHashString(passwordHash);
         }
@@ -74,8 +75,9 @@ namespace ValvoVex.DMZ.Core.Cryptography
             // V1 - length, version: 0x01, reserved, salt: byte[4], hash
             // V2 - length, version: 0x02, reserved, salt: byte[8], hash
             // V3 - length, version: 0x03, reserved, salt: byte[8], hash
-            // new
             // V4 - length: 63, version: 0x04, reserved, keyId, salt, hash
+            // new
+            // V5 - length: 63, version: 0x05, reserved, keyId, salt, hash (PBKDF2 over the V4 hash)
 
 
             byte[] hashBytes = PasswordHashStringToByteArray(hashString);
@@ -97,6 +99,14 @@ namespace ValvoVex.DMZ.Core.Cryptography
             switch (hashBytes[1])
             {
                 case PASSWORD_CURRENT_VERSION:
+                    orgKeyBytes = GetOrgKeyBytes(new ArraySegment<byte>(hashBytes, PASSWORD_CURRENT_KEYIDOFFSET, PASSWORD_CURRENT_KEYIDLENGTH).ToArray());
+                    saltBytes = new ArraySegment<byte>(hashBytes, PASSWORD_CURRENT_SALTOFFSET, PASSWORD_CURRENT_SALTLENGTH).ToArray();
+                    expectedHashBytes = new ArraySegment<byte>(hashBytes, PASSWORD_CURRENT_HASHOFFSET, PASSWORD_CURRENT_HASHLENGTH).ToArray();
+                    computedHashBytes = MakeV5PasswordHash(saltBytes, orgKeyBytes, password);
+                    break;
+
+                case 4: // type 4 (the current layout, without key stretching)
+                    ret = PasswordHashTestResult.GoodButOld;
                     orgKeyBytes = GetOrgKeyBytes(new ArraySegment<byte>(hashBytes, PASSWORD_CURRENT_KEYIDOFFSET, PASSWORD_CURRENT_KEYIDLENGTH).ToArray());
                     saltBytes = new ArraySegment<byte>(hashBytes, PASSWORD_CURRENT_SALTOFFSET, PASSWORD_CURRENT_SALTLENGTH).ToArray();
                     expectedHashBytes = new ArraySegment<byte>(hashBytes, PASSWORD_CURRENT_HASHOFFSET, PASSWORD_CURRENT_HASHLENGTH).ToArray();
@@ -216,6 +226,14 @@ namespace ValvoVex.DMZ.Core.Cryptography
             using (ValvoVex.Crypto.Contracts.SerializableHashAlgorithm ss = Hashing.GetHashObject(Hashing.HashAlgorithms.Sha384))
             {
                 return MakePasswordHash(salt, orgKey, Constants.Utf8Encoding.GetBytes(password), ss);
+            }
+        }
+
+        private static byte[] MakeV5PasswordHash(byte[] salt, byte[] orgKey, string password)
+        {
+            using (var pbkdf2 = new Rfc2898DeriveBytes(MakeV3V4PasswordHash(salt, orgKey, password), salt, PASSWORD_CURRENT_ITERATIONS, HashAlgorithmName.SHA384))
+            {
+                return pbkdf2.GetBytes(PASSWORD_CURRENT_HASHLENGTH);
             }
         }
 
