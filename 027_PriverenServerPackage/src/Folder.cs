@@ -459,8 +459,8 @@ namespace Priveren.ServerPackage
         }
 
         /// <summary>
-        /// Drops one character at a time until fewer than two remain, then returns this folder. The
-        /// path text itself is never matched against a child name.
+        /// Drops the leading '/' and looks up the remaining segments, so "/a/b" gives the child "b"
+        /// of the child "a". A path shorter than two characters returns this folder.
         /// </summary>
         public SubFolder QueryFolderByPath(string parts)
         {
@@ -471,7 +471,7 @@ namespace Priveren.ServerPackage
                 return this;
             }
 
-            return QueryFolderByPath(parts.Substring(1));
+            return QueryFolderByPath(parts.Substring(1).Split(new char[]{'/'}));
         }
 
         /// <summary>

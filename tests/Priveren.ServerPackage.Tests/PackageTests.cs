@@ -185,5 +185,23 @@ namespace Priveren.ServerPackage.Tests
                 Assert.Contains(log.Lines, l => l.Contains("Temp users do not have a home folder"));
             }
         }
+
+        [Fact]
+        public void HomeFolderPathFindsTheNamedSubfolder()
+        {
+            using (PackageManager pm = new PackageManager(new FileInfo(NewBase())))
+            {
+                Host h = pm.Summary.AddHost();
+                TopFolder home = h.AddTopFolder();
+                home.Type = TopFolderType.Home;
+                home.Owner = h.AddUser("11");
+                SubFolder docs = home.AddFolder("Docs");
+                SubFolder old = docs.AddFolder("Old");
+                Assert.Same(home, h.QueryFolderByPath("Home:11"));
+                Assert.Same(docs, h.QueryFolderByPath("Home:11:/Docs"));
+                Assert.Same(old, h.QueryFolderByPath("Home:11:/Docs/Old"));
+                Assert.Null(h.QueryFolderByPath("Home:11:/Other"));
+            }
+        }
     }
 }
