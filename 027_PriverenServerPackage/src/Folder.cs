@@ -242,6 +242,33 @@ namespace Priveren.ServerPackage
 
             CommonSave(writer);
         }
+
+        /// <summary>
+        /// The path of a folder in this tree in the form Host.QueryFolderByPath reads, such as
+        /// "Home:11", "Home:11:/a/b" or "Shared:/Top/a/b". A folder outside this tree gives null.
+        /// </summary>
+        public string QueryFolderPath(Folder folder)
+        {
+            string path = QueryPathOfFolder(folder);
+
+            if(path == null || (m_ftype == TopFolderType.Home && m_ownuser == null))
+            {
+                return null;
+            }
+
+            if(m_ftype == TopFolderType.Home)
+            {
+                return "Home:" + m_ownuser.ID + (path.Length > 0 ? ":" + path : "");
+            }
+
+            // The root shared folder has no name, so its own path is "Shared:/".
+            if(Name == null || Name.Length == 0)
+            {
+                return "Shared:" + (path.Length > 0 ? path : "/");
+            }
+
+            return "Shared:/" + Name + path;
+        }
     }
 
     /// <summary>
@@ -497,6 +524,30 @@ namespace Priveren.ServerPackage
                     }
 
                     return sf.QueryFolderByPath(DataTypes.TrimFirstElement(parts));
+                }
+            }
+
+            return null;
+        }
+
+        /// <summary>
+        /// The "/a/b" path of a folder below this one, "" for this folder, or null when the folder
+        /// is not in this tree.
+        /// </summary>
+        public string QueryPathOfFolder(Folder folder)
+        {
+            if(folder == this)
+            {
+                return "";
+            }
+
+            foreach(SubFolder sf in m_folders)
+            {
+                string path = sf.QueryPathOfFolder(folder);
+
+                if(path != null)
+                {
+                    return "/" + sf.Name + path;
                 }
             }
 

@@ -607,7 +607,21 @@ namespace Priveren.ServerPackage
                     }
                 }
 
-                if(m_DefaultFolder != null && m_DefaultFolder.Length > 0)
+                // In WFT mode the path is built from the linked folder. Otherwise the path is
+                // looked up on the host.
+                if(vcontext.Mode == ValidateMode.WFT)
+                {
+                    m_DefaultFolder = null;
+
+                    foreach(TopFolder tf in vcontext.Host.TopFolders)
+                    {
+                        if(m_deffolder != null && m_DefaultFolder == null)
+                        {
+                            m_DefaultFolder = tf.QueryFolderPath(m_deffolder);
+                        }
+                    }
+                }
+                else if(m_DefaultFolder != null && m_DefaultFolder.Length > 0)
                 {
                     m_deffolder = vcontext.Host.QueryFolderByPath(m_DefaultFolder);
 
@@ -632,8 +646,8 @@ namespace Priveren.ServerPackage
         }
 
         /// <summary>
-        /// Writes only the string forms. For WFT output, phase One must run before this, or the
-        /// typed changes are lost.
+        /// Writes only the string forms. For WFT output, both validation phases must run before
+        /// this, or the typed changes are lost.
         /// </summary>
         public override void Save(XmlTextWriter writer)
         {

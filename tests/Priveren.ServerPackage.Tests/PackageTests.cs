@@ -203,5 +203,42 @@ namespace Priveren.ServerPackage.Tests
                 Assert.Null(h.QueryFolderByPath("Home:11:/Other"));
             }
         }
+
+        [Fact]
+        public void DefaultFolderSetOnTheExportSideIsSavedAndFoundByTheImport()
+        {
+            string pkg = NewBase();
+            using (PackageManager pm = new PackageManager(new FileInfo(pkg)))
+            {
+                Host h = pm.Summary.AddHost();
+                User ann = h.AddUser("1");
+                ann.Login = "ann";
+                User bob = h.AddUser("2");
+                bob.Login = "bob";
+                TopFolder shared = h.AddTopFolder();
+                shared.Name = "Shared1";
+                TopFolder home = h.AddTopFolder();
+                home.Type = TopFolderType.Home;
+                home.Owner = bob;
+                ann.DefaultFolder = shared.AddFolder("In").AddFolder("Deep");
+                bob.DefaultFolder = home;
+                Assert.True(pm.ValidateSettings(new ListLogger(), ValidateMode.Accounts, null, null, null, null, null, null, null));
+                pm.Package();
+            }
+            using (PackageManager pm = new PackageManager(new FileInfo(pkg + ".zip")))
+            {
+                pm.Load();
+                Assert.True(pm.ValidateSettings(new ListLogger(), ValidateMode.WarnSkip, null, null, null, null, null, null, null));
+                Host h = pm.Summary.Hosts[0];
+                Assert.Same(h.TopFolders[0].Folders[0].Folders[0], h.QueryUserByID("1").DefaultFolder);
+                Assert.Same(h.TopFolders[1], h.QueryUserByID("2").DefaultFolder);
+
+                h.QueryUserByID("1").DefaultFolder = h.TopFolders[0];
+                Assert.True(pm.ValidateSettings(new ListLogger(), ValidateMode.Accounts, null, null, null, null, null, null, null));
+                Assert.Same(h.TopFolders[0], h.QueryUserByID("1").DefaultFolder);
+                pm.Save(new FileInfo(pkg + "-changed.xml"));
+            }
+            Assert.Contains("DefaultFolder=\"Shared:/Shared1\"", System.IO.File.ReadAllText(pkg + "-changed.xml"));
+        }
     }
 }
