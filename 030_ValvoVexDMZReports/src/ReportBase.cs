@@ -1823,12 +1823,12 @@ namespace ValvoVex.DMZ.Reports
 				{
 					// The styled header falls back to a default page when no template is set. A
 					// template is passed through ParseMacros.
-					return "<html>\r\n<head>\r\n<title>" + OrgName + " - " + ReportName + "</title>\r\n<meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\"/>\r\n</head>\r\n<body>\r\n<h1>" + OrgName + " - " + ReportName + "</h1>\r\n";
+					return "<html>\r\n<head>\r\n<title>" + TechBase.XHTMLClean(OrgName) + " - " + ReportName + "</title>\r\n<meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\"/>\r\n</head>\r\n<body>\r\n<h1>" + TechBase.XHTMLClean(OrgName) + " - " + ReportName + "</h1>\r\n";
 				}
 				return ParseMacros(HTML_HeaderTemplate);
 			}
 			// The unstyled header ignores the templates and uses only the organization name.
-			return "<html>\r\n<head>\r\n<title>" + OrgName + "</title>\r\n<meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\"/>\r\n</head>\r\n<body>\r\n<h1>" + OrgName + "</h1>\r\n";
+			return "<html>\r\n<head>\r\n<title>" + TechBase.XHTMLClean(OrgName) + "</title>\r\n<meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\"/>\r\n</head>\r\n<body>\r\n<h1>" + TechBase.XHTMLClean(OrgName) + "</h1>\r\n";
 		}
 
 		private string ReportHTMLFooter(bool Styled)

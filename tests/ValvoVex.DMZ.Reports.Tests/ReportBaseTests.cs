@@ -113,5 +113,33 @@ namespace ValvoVex.DMZ.Reports.Tests
                 Assert.Contains("\"Org Actions\",\"user_suspended\",\"Suspend User\",\"1\"", csv);
             }
         }
+
+        // Org 7930 is these tests'; its name holds markup characters.
+        private static void AddMarkupOrg(DbConn conn)
+        {
+            Assert.True(conn.DoExec("DELETE FROM institutions WHERE ID = 7930"));
+            Assert.True(conn.DoExec("INSERT INTO institutions (ID, Name, BaseURL, NoteSig, SchemeID) VALUES (7930, '<i>Smith</i> & Sons', '', '', 100)"));
+        }
+
+        [Fact]
+        public void HtmlReportsEncodeTheOrganizationName()
+        {
+            using (var conn = Open("vvdmz", "vvdmz"))
+            {
+                Assert.True(conn.Connect(out string error), error);
+                AddMarkupOrg(conn);
+                foreach (var format in new[] { ReportOutputFormats.HTMLNAKED, ReportOutputFormats.HTMLSTYLED })
+                {
+                    var report = new ReportBase { OrgID = 7930, OutputFormat = format };
+                    report.AttachValvoVexTech(conn);
+                    var table = new DataTable();
+                    table.Columns.Add("Files", typeof(int));
+                    table.Rows.Add(1);
+                    Assert.True(report.FormatReport(table, out string html));
+                    Assert.Contains("<h1>&lt;i&gt;Smith&lt;/i&gt; &amp; Sons", html);
+                    Assert.DoesNotContain("<i>", html);
+                }
+            }
+        }
     }
 }
