@@ -1860,31 +1860,48 @@ namespace ValvoVex.DMZ.Reports
 		/// Date/time macros are then parsed as well.
 		/// </summary>
 		/// <param name="OrigText">string</param>
+		/// <param name="SQLParameters">Given for SQL, where OrigText is one string literal: a macro in it
+		/// becomes a parameter, added here, that holds the plain value, and the pieces are joined by CONCAT</param>
 		/// <returns>String</returns>
-		public string ParseMacros(string OrigText)
+		public string ParseMacros(string OrigText, Dictionary<string, object> SQLParameters = null)
 		{
 			var NewText = OrigText;
+			var joinPieces = false;
+			string MacroValue(string name, string value)
+			{
+				if (SQLParameters == null)
+				{
+					return TechBase.XHTMLClean(value);
+				}
+				if (NewText.IndexOf("[" + name + "]", StringComparison.OrdinalIgnoreCase) > -1)
+				{
+					SQLParameters[name] = value ?? string.Empty;
+					joinPieces = true;
+				}
+				// The literal's own quote closes it before the parameter and opens it again after.
+				return OrigText[0] + ", " + _MySQL.FormatParameterName(name) + ", " + OrigText[0];
+			}
 
 
 			// Replace ReportSQL
-			NewText = TechBase.CIReplace(NewText, "[ReportSQL]", TechBase.XHTMLClean(ReportSQLQuery));
+			NewText = TechBase.CIReplace(NewText, "[ReportSQL]", MacroValue("ReportSQL", ReportSQLQuery));
 
 			// Name - Report Name
-			NewText = TechBase.CIReplace(NewText, "[ReportName]", TechBase.XHTMLClean(ReportName));
+			NewText = TechBase.CIReplace(NewText, "[ReportName]", MacroValue("ReportName", ReportName));
 			// Title - Report Title
-			NewText = TechBase.CIReplace(NewText, "[ReportTitle]", TechBase.XHTMLClean(ReportTitle));
+			NewText = TechBase.CIReplace(NewText, "[ReportTitle]", MacroValue("ReportTitle", ReportTitle));
 			// Machine Name - Name of machine report is running on
-			NewText = TechBase.CIReplace(NewText, "[MachineName]", TechBase.XHTMLClean(MachineName));
+			NewText = TechBase.CIReplace(NewText, "[MachineName]", MacroValue("MachineName", MachineName));
 			// OrgName - Name of organization
-			NewText = TechBase.CIReplace(NewText, "[OrgName]", TechBase.XHTMLClean(OrgName));
+			NewText = TechBase.CIReplace(NewText, "[OrgName]", MacroValue("OrgName", OrgName));
 			// Filter - Report filter
-			NewText = TechBase.CIReplace(NewText, "[Filter]", TechBase.XHTMLClean(FilterDescription));
+			NewText = TechBase.CIReplace(NewText, "[Filter]", MacroValue("Filter", FilterDescription));
 			// OrgLogRetain - Date to which log of organization is retained
-			NewText = TechBase.CIReplace(NewText, "[OrgLogRetain]", TechBase.XHTMLClean(OrgLogRetain));
+			NewText = TechBase.CIReplace(NewText, "[OrgLogRetain]", MacroValue("OrgLogRetain", OrgLogRetain));
 			// SysStatRetain - Days to which statistics are retained 
 			if (NewText.IndexOf("[SysStatRetain]") > -1)
 			{
-				NewText = TechBase.CIReplace(NewText, "[SysStatRetain]", TechBase.XHTMLClean(SysStatRetain));
+				NewText = TechBase.CIReplace(NewText, "[SysStatRetain]", MacroValue("SysStatRetain", SysStatRetain));
 			}
 			// ReportCreateMS - The number of millseconds it took the elapsed time from request to result to execute
 			endTicks = (Environment.TickCount - startTicks) + 1;
@@ -1893,7 +1910,7 @@ namespace ValvoVex.DMZ.Reports
 			// Parse date/time macros
 			NewText = TechBase.ParseDateTimeMacro(NewText);
 
-			return NewText;
+			return joinPieces ? "CONCAT(" + NewText + ")" : NewText;
 		}
 
 		#region SQL Parsing
@@ -2021,7 +2038,7 @@ namespace ValvoVex.DMZ.Reports
 			return isInvolved;
 		}
 
-		private IDataReader RunReport(string sSQL, int commandTimeout = 0)
+		private IDataReader RunReport(string sSQL, int commandTimeout = 0, Dictionary<string, object> parameters = null)
 		{
 			LogUtility.Log(LogLev.LogLevDebug, "RunReport: Query: {0}", sSQL);
 			// record facts for possible later use by report scheduler
@@ -2031,7 +2048,7 @@ namespace ValvoVex.DMZ.Reports
 			// _Error is cleared first and then filled by the read call's out parameter, so it
 			// reflects only this query.
 			_Error = string.Empty;
-			var dr = _MySQL.DoRead_DR_ReadOnly(sSQL, null, out _Error, commandTimeout);
+			var dr = _MySQL.DoRead_DR_ReadOnly(sSQL, parameters, out _Error, commandTimeout);
 			// The text of the command actually sent is preferred over the input SQL when the
 			// connection exposes it.
 			ReportSQLQuery = _MySQL.LastCommand != null ? _MySQL.LastCommand.CommandText : sSQL;
@@ -3683,18 +3700,20 @@ namespace ValvoVex.DMZ.Reports
 			// The components are checked and combined into one statement here. An empty result is
 			// treated as invalid and reported through _Error below.
 			var csql = DbConn.AreValidSELECTComponents(Custom_Fields, Custom_Tables, Custom_Criteria, Custom_Grouping, Custom_Order, Custom_Limit, OrgID, ref sErr);
-			csql = ParseMacros(csql);
+			// Macros stand only inside string literals (the check allows no brackets outside them),
+			// so each literal is parsed alone and a macro's value is passed as a parameter.
+			var macroParameters = new Dictionary<string, object>();
+			csql = Regex.Replace(csql, "'(?:[^'\\\\]|\\\\.|'')*'|\"(?:[^\"\\\\]|\\\\.|\"\")*\"", literal => ParseMacros(literal.Value, macroParameters), RegexOptions.Singleline);
 			// The lookahead only accepts a match when an even number of quote characters follows
 			// it, so the word groups is escaped only outside string literals. In SELECT
 			// groups.Name FROM groups WHERE x='groups', the two unquoted occurrences are replaced
-			// and the one inside the literal is kept. This runs after ParseMacros, so a groups
-			// that a macro brings in is escaped too.
+			// and the one inside the literal is kept.
 			csql = Regex.Replace(csql, "\\bgroups\\b(?=([^\"']*[\"'][^\"']*[\"'])*[^\"']*$)", _MySQL.EscapeName("groups"), RegexOptions.IgnoreCase);
 			if (csql.Length > 0)
 			{
 				// The custom timeout is read in minutes and converted to seconds. Its default of 0
 				// is passed straight to the read.
-				return RunReport(csql, CustomReportRunCommandTimeout);
+				return RunReport(csql, CustomReportRunCommandTimeout, macroParameters);
 			}
 			_Error =
 				"CreateReport_Custom_AsDataReader cannot create valid SQL statement given: Custom_Fields='" +

@@ -141,5 +141,31 @@ namespace ValvoVex.DMZ.Reports.Tests
                 }
             }
         }
+
+        // A custom report's macros stand for their plain values, a name with & or ' included.
+        [Fact]
+        public void CustomReportMacrosTakeTheirPlainValues()
+        {
+            using (var conn = Open("vvdmz", "vvdmz"))
+            {
+                Assert.True(conn.Connect(out string error), error);
+                AddMarkupOrg(conn);
+                var report = new ReportBase
+                {
+                    ReportType = ReportTypes.CustomCustom,
+                    OrgID = 7930,
+                    ReportTitle = "Bob's orgs",
+                    OutputFormat = ReportOutputFormats.CSV,
+                    Custom_Fields = "institutions.ID, '[ReportTitle] ([yyyy])' AS Title",
+                    Custom_Tables = "institutions",
+                    Custom_Criteria = "institutions.Name = '[OrgName]'",
+                };
+                report.AttachValvoVexTech(conn);
+                DataTable table = report.CreateReportAsDataTable("", true);
+                Assert.True(table != null, report.Error);
+                Assert.Equal(1, table.Rows.Count);
+                Assert.Equal("Bob's orgs (" + System.DateTime.Now.Year + ")", table.Rows[0]["Title"]);
+            }
+        }
     }
 }
