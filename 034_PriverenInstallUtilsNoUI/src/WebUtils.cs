@@ -1320,15 +1320,14 @@ namespace Priveren.InstallUtilsNoUI
                         return 4;
                     }
 
-                    // This callback is required for using https:// tp connect to website whose certificate was issued by non-standard CA.
-                    // e.g. The Engine is installed in the internal LAN, and is accessible from the external LAN.
-                    // if a non-standard CA server certificate is used, the validation would fail resulting in:
+                    // This callback accepts valid certificates only. A server whose certificate was issued by a non-standard CA
+                    // (e.g. the Engine in the internal LAN) fails with
                     //      System.Net.WebException
                     //      Exception: "The underlying connection was closed: Could not establish trust relationship for the SSL/TLS secure channel."
-                    // This 'fix' is just BRUTE FORCE, as it assume we want to always complete the SSL/TLS handshake. SECURITY HAZARD.
+                    // until that CA is trusted on this machine.
                     RemoteCertificateValidationCallback oCertificateValidationCallback = (sender, certificate, chain, sslPolicyErrors) =>
                     {
-                        return true;
+                        return sslPolicyErrors == SslPolicyErrors.None;
                     };
 
                     bool bOverrodeCallback = false;
