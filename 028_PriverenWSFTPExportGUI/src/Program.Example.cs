@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 
 namespace Priveren.WSFTP.Export.GUI
@@ -30,11 +31,11 @@ namespace Priveren.WSFTP.Export.GUI
             proc.WaitForExit();
             proc.Close();
 
-            // Any root file absent from the earlier snapshot counts as installer output and is
-            // deleted.
+            // A root file absent from the earlier snapshot is deleted only when it bears the name of a setup file
+            // the Visual C++ 2008 redistributable leaves in a drive root; other new files are kept.
             foreach (string file in Directory.GetFiles(@"C:\"))
             {
-                if (!files_before.Contains(file))
+                if (!files_before.Contains(file) && Regex.IsMatch(Path.GetFileName(file), @"^(install\.(exe|ini|res\.\d+\.dll)|globdata\.ini|eula\.\d+\.txt|vcredist\.bmp|vc_red\.(msi|cab))$", RegexOptions.IgnoreCase))
                 {
                     // GetFiles returns full paths, so Path.Combine yields the path unchanged.
                     File.Delete(Path.Combine(@"C:\", file));
