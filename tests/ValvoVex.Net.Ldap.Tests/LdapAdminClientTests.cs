@@ -44,6 +44,14 @@ public class LdapAdminClientTests
     }
 
     [Fact]
+    public void SearchForGroupsWithParenthesesInTheDNFindsNothing()
+    {
+        Hashtable groups = Client().SearchForGroups("cn=Sales (EMEA),ou=groups,dc=vvtest,dc=local");
+
+        Assert.Empty(groups);
+    }
+
+    [Fact]
     public void SearchForUsersAllKeysEveryUserByLowerCaseUsername()
     {
         Hashtable users = Client().SearchForUsersAll();

@@ -351,7 +351,7 @@ namespace ValvoVex.Net.Ldap
         /// <summary>
         /// Searches for groups using the user search filter
         /// </summary>
-        /// <param name="userDN">DN mask</param>
+        /// <param name="userDN">DN, matched literally</param>
         /// <returns>all groups with matching GROUP field</returns>
         public Hashtable SearchForGroups(string userDN)
         {
@@ -372,9 +372,9 @@ namespace ValvoVex.Net.Ldap
                     ds.PageSize = 100;     // I chose 100 because I thought it was big enough but not too big; no timings... ...
                 }
                 ds.SearchScope = SearchScope.Subtree;
-                // Builds the filter with the user filter and no escaping, so the value given is
-                // used as a raw username mask.
-                ds.Filter = this.BuildUserSearchFilter(userDN, false);
+                // Builds the filter with the user filter, the value escaped (RFC 4515) so it is
+                // matched literally.
+                ds.Filter = this.BuildUserSearchFilter(userDN, true);
                 _addDiagMessage("SearchForGroups: filter='" + ds.Filter + "'");
                 ds.PropertiesToLoad.Add(_usernameField);
                 startTime = DateTime.Now;
@@ -604,8 +604,7 @@ namespace ValvoVex.Net.Ldap
 			{
 				objectclassclause = "objectClass=" + _userObjClass;
 			}
-            // The mask is escaped only when asked; unescaped callers pass "*" or a DN meant to be
-            // used as given.
+            // The mask is escaped only when asked; unescaped callers pass "*".
             string retrievalmask = bNeedsEscaping ? LdapClient.EscapeLdapSearchFilter(usernamemask) : usernamemask;
             usernameclause = _usernameField + "=" + retrievalmask;
 			retval = "(&(" + objectclassclause + ")(" + usernameclause + "))";
