@@ -21,12 +21,12 @@ namespace ValvoVex.DMZ.XferStatusServer.Handlers
             if (xIsNull && yIsNull)
                 return 0; // two nulls, considered equal
 
-            // A NULL (-1) sorts after every real value in ascending order.
+            // A NULL (-1) sorts before every real value in ascending order.
             if ((xIsNull))
-                return 1;
+                return -1;
 
             if ((yIsNull))
-                return -1;
+                return 1;
 
             return Comparer<long>.Default.Compare(x, y);
         }
