@@ -76,6 +76,47 @@ namespace ValvoVex.DMZ.KeyManagementService.Tests
             return value;
         }
 
+        /// <summary>The server's settings, with this web-farm node's id.</summary>
+        private class FarmNode : Crosscutting.Contracts.IConfigurationProvider
+        {
+            private readonly int _nodeId;
+            public FarmNode(int nodeId) { _nodeId = nodeId; }
+            public T GetConfiguration<T>() where T : class => typeof(T) == typeof(Crosscutting.Contracts.Settings.WebfarmSettings)
+                ? new Crosscutting.Contracts.Settings.WebfarmSettings { NodeId = _nodeId } as T
+                : new DefaultConfigurationProvider().GetConfiguration<T>();
+            public void SetConfiguration<T>(T newConfiguration) where T : class { }
+        }
+
+        [Fact]
+        public void AFarmNodeWritingItsStateAgainLeavesTheOtherNodesRow()
+        {
+            TestServer.CleanUp(OrgId);
+            State.StateManager Node(int nodeId)
+            {
+                var node = new State.StateManager(new NoLog(), new FarmNode(nodeId), new DefaultDateTimeProvider(), new DefaultTimerProvider(),
+                    new Core.Data.DbConnFactory(new DefaultConfigurationProvider().GetConfiguration<Crosscutting.Contracts.Settings.DatabaseSettings>()));
+                node.Initialize();
+                return node;
+            }
+            var first = Node(51);
+            var second = Node(52);
+            first.BeginEstimate(OrgId);
+            second.BeginEstimate(OrgId + 1);
+
+            // The second write of node 51 updates its own row; Shutdown writes it at once.
+            first.ResetState(OrgId);
+            first.Shutdown();
+            second.Shutdown();
+            try
+            {
+                Assert.Equal("51,52", Column("SELECT GROUP_CONCAT(ResilNode ORDER BY ResilNode) FROM wfkeymgmtstate WHERE ResilNode IN (51, 52)"));
+            }
+            finally
+            {
+                TestServer.CleanUp(OrgId);
+            }
+        }
+
         [Fact]
         public void AWindowOpenAllWeekEndsAtTheLastDayOfTheWeekAhead()
         {

@@ -604,6 +604,7 @@ namespace ValvoVex.DMZ.KeyManagementService.State
                 .AddColumnValue(StateNodeColumn, _webfarmSettings.NodeId, true)
                 .AddCurrentTimestampColumn(StateTimestampColumn)
                 .AddColumnValue(StateStoreColumn, string.Empty, true)
+                .AddAndColumnEqualsToWhere(StateNodeColumn, _webfarmSettings.NodeId)
                 .AllowNoWhereClauses(true);
         }
 
