@@ -101,10 +101,12 @@ namespace App.Cryptography
             {
                 return true;
             }
-            // Comparison is case-insensitive and ignores "." and "..", with both sides normalized
-            // to "/" separators.
-            path = NormalizePath(path.ToLower());
-            root = NormalizePath(root.ToLower());
+            // Comparison ignores case only where the file system does (Windows, "\\" separators),
+            // since elsewhere "/Data" and "/data" are different folders; it ignores "." and "..",
+            // with both sides normalized to "/" separators.
+            bool ignoreCase = System.IO.Path.DirectorySeparatorChar == '\\';
+            path = NormalizePath(ignoreCase ? path.ToLower() : path);
+            root = NormalizePath(ignoreCase ? root.ToLower() : root);
             if (path.Equals(root))
             {
                 return false;
