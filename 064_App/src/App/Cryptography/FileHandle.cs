@@ -223,20 +223,20 @@ namespace App.Cryptography
                     return FileHelpers.FX_NO_SUCH_FILE;
                 }
             }
-            // TRUNC is applied before the EXCL test, so TRUNC with EXCL on an existing file is
-            // acted on before FX_FILE_ALREADY_EXISTS is returned.
-            if ((flags & FileHelpers.TRUNC) != 0)
-            {
-                if (file.s())
-                {
-                    file.A();
-                }
-            }
+            // The EXCL test runs before TRUNC is applied, so TRUNC with EXCL on an existing file
+            // returns FX_FILE_ALREADY_EXISTS and leaves the file untouched.
             if ((flags & FileHelpers.EXCL) != 0)
             {
                 if (file.s())
                 {
                     return FileHelpers.FX_FILE_ALREADY_EXISTS;
+                }
+            }
+            if ((flags & FileHelpers.TRUNC) != 0)
+            {
+                if (file.s())
+                {
+                    file.A();
                 }
             }
             if ((flags & FileHelpers.APPEND) != 0)
