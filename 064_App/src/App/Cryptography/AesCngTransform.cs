@@ -338,16 +338,17 @@ namespace App.Cryptography {
 
         private void DestroyKeyHandle()
         {
-            if (this.m_pKeyObject != IntPtr.Zero)
-            {
-                Marshal.FreeHGlobal(this.m_pKeyObject);
-                this.m_pKeyObject = IntPtr.Zero;
-            }
-
+            // The key handle uses the key object buffer, so it is destroyed before the buffer is freed.
             if (this.m_hKey != IntPtr.Zero)
             {
                 os.W(this.m_hKey);
                 this.m_hKey = IntPtr.Zero;
+            }
+
+            if (this.m_pKeyObject != IntPtr.Zero)
+            {
+                Marshal.FreeHGlobal(this.m_pKeyObject);
+                this.m_pKeyObject = IntPtr.Zero;
             }
         }
 
