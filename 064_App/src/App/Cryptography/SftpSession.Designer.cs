@@ -726,6 +726,11 @@ namespace App.Cryptography {
                 SendStatus(requestId, 5);
                 return;
             }
+            // A read may return fewer bytes than asked, so a longer request is cut to 262144
+            // bytes, the MaxPacketLength that SftpSession2 also applies to reads.
+            if ((length > 262144)) {
+                length = 262144;
+            }
             buffer = new byte[length];
             bytesRead = this.ReadFileData(handleId, offset, length, buffer, status);
             if ((status[0] == 0)) {
