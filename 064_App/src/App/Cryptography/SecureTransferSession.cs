@@ -1221,9 +1221,8 @@ namespace App.Cryptography {
 
 		public void OnDirectoryEntry(string s, DirectoryEntry entry) {
 			for (int i = 0; i < ignoredEntries.Length; i++) {
-				// Only the ignore list is lowercased, so entry names are compared exactly against
-				// lowercase entries.
-				if (entry.C.Equals(ignoredEntries[i].ToLower())) {
+				// Both names are lowercased, so entries match regardless of case.
+				if (entry.C.ToLower().Equals(ignoredEntries[i].ToLower())) {
 					return;
 				}
 			}
