@@ -1159,7 +1159,7 @@ namespace App.Cryptography {
 			}
 
 			request = FileHelpers.CreateHeader(SSH_FXP_EXTENDED);
-			request.vB("space-avaliable");
+			request.vB("space-available");
 			request.vB(this.remotePath);
 			reply = new SftpPacket();
 			try {
