@@ -218,12 +218,12 @@ namespace ValvoVex.DMZ.Application
         switch (configType)
         {
           case FileSystemConfigTypes.Encrypted:
-            // Encrypted is blocked only when blob storage is on with encryption disabled; with
+            // Encrypted is blocked only when blob storage is on with encryption enabled; with
             // blob storage off this case never blocks.
-            if (azureBlobSettings.IsEnabled && dmzFilesSettings.DisableEncryption) TrySetAsBlocked();
+            if (azureBlobSettings.IsEnabled && !dmzFilesSettings.DisableEncryption) TrySetAsBlocked();
             break;
           case FileSystemConfigTypes.ClearText:
-            if (azureBlobSettings.IsEnabled && !dmzFilesSettings.DisableEncryption) TrySetAsBlocked();
+            if (azureBlobSettings.IsEnabled && dmzFilesSettings.DisableEncryption) TrySetAsBlocked();
             break;
           // Any type not listed, including future enum values, falls through to the local-disk
           // rule.

@@ -12,9 +12,9 @@ namespace ValvoVex.DMZ.Application.Contracts
         // Names the access checker and handlers use; each is the storage set-up that the
         // checker's case of that name refuses.
         LocalOrSharedDisk = LocalEncryptedFileSystem,
-        Encrypted = AzureBlobs,
+        Encrypted = ValvoVexEncryptedAzureBlobs,
         Vfs = AzureBlobs,
         UserSpecific = AzureBlobs,
-        ClearText = ValvoVexEncryptedAzureBlobs
+        ClearText = AzureBlobs
     }
 }
