@@ -84,7 +84,7 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
         }
 
         [Fact]
-        public void SearchTermsStartingWithOrAndTrailingSpacesStillFilter()
+        public void SearchTermsFilterAndTransfersStillRunningSortAsOldestByTimeEnded()
         {
             AutoMapper.Mapper.Reset();
             ServiceManager.ConfigureAutoMapper();
@@ -106,32 +106,12 @@ namespace ValvoVex.DMZ.XferStatusServer.Tests
             Assert.Equal(new[] { "oran" }, Found("oran"));
             Assert.Equal(new[] { "carol" }, Found("carol "));
             Assert.Equal(new[] { "carol", "oran" }, Found("carol or oran").OrderBy(n => n).ToArray());
-        }
-
-        [Fact]
-        public void SortingByTimeEndedAscendingPutsTransfersStillRunningFirst()
-        {
-            AutoMapper.Mapper.Reset();
-            ServiceManager.ConfigureAutoMapper();
-            var clock = new ManualClock();
-            var manager = new TransfersManager(clock, new NoLog(), new NoCounters());
-            manager.Init(0, 2000, 30 * TimeSpan.TicksPerSecond, 60 * TimeSpan.TicksPerSecond);
-            var handler = new XferStatusUpdateApiHandler(manager, new NoLog(), clock);
-            string now = clock.Now.ToString("yyyy-MM-dd HH:mm:ss.ff", CultureInfo.InvariantCulture);
-            foreach (var (id, login) in new[] { (1L, "ended"), (2L, "running") })
-                handler.InitXferStatus(new XferStatusInitThrift
-                {
-                    XferId = id, OrgId = 1, UserId = login, UserLoginName = login, UserRealName = login, UserIP = "127.0.0.1",
-                    TimeStarted = now, TotalBytes = 100, FileId = "f" + id, Filename = login + ".txt", FolderId = "d", FolderPath = "/Home/" + login,
-                    AgentBrand = "", AgentVersion = ""
-                });
-            handler.EndXferStatus(1, now, 0, "", true);
-            var reporting = new XferReportingApiHandler(manager, new NoLog(), clock);
 
             // A transfer still running has no end time (-1), which sorts as older than any real one.
+            handler.EndXferStatus(1, clock.Now.ToString("yyyy-MM-dd HH:mm:ss.ff", CultureInfo.InvariantCulture), 0, "", true);
             var sorted = reporting.GetXferStatusAll(new XferStatusRequest
                 { Page = 1, PerPage = 25, RecentlyCompletedPeriod = 60, SortField = "TimeEnded", SortDirection = "asc" });
-            Assert.Equal(new[] { "running", "ended" }, sorted.Statuses.Select(s => s.UserLoginName).ToArray());
+            Assert.Equal(new[] { "oran", "carol" }, sorted.Statuses.Select(s => s.UserLoginName).ToArray());
         }
     }
 }
