@@ -150,8 +150,8 @@ namespace App.Cryptography {
 			Flags = packet.E();
 			if (version >= 4) {
 				FileType = packet.o();
-				IsDirectory = (FileType & 2) == 2;
-				IsSymbolicLink = (FileType & 3) == 3;
+				IsDirectory = FileType == 2;
+				IsSymbolicLink = FileType == 3;
 			}
 			if ((Flags & 1) == 1) {
 				AccessTime = packet.K();
@@ -174,8 +174,8 @@ namespace App.Cryptography {
 			if ((Flags & 4) == 4) {
 				Permissions = packet.E();
 				if (version < 4) {
-					IsDirectory = (Permissions & 16384) == 16384;
-					IsSymbolicLink = (Permissions & 40960) == 40960;
+					IsDirectory = (Permissions & 61440) == 16384;
+					IsSymbolicLink = (Permissions & 61440) == 40960;
 				}
 			}
 			if (version < 4) {
