@@ -2434,14 +2434,9 @@ namespace App.Cryptography {
 		private SftpPacket CreateSetTimesPacket(TransferState transfer) {
 			SftpPacket request = null;
 			try {
-				if (this.NegotiatedVersion >= 4) {
-					request = FileHelpers.CreateHeader(SSH_FXP_FSETSTAT);
-					request.vi(transfer.GetBuffer());
-				} else {
-					String path = FileHelpers.CombineRelative(this.allowBackslashInName, this.remotePath, transfer.GetFileName());
-					request = FileHelpers.CreateHeader(SSH_FXP_SETSTAT);
-					request.D(path, ((IEngineBase)this).E());
-				}
+				String path = FileHelpers.CombineRelative(this.allowBackslashInName, this.remotePath, transfer.GetFileName());
+				request = FileHelpers.CreateHeader(SSH_FXP_SETSTAT);
+				request.D(path, ((IEngineBase)this).E());
 				SftpFileAttributes attributes = new SftpFileAttributes();
 				LocalFileInfo file = new LocalFileInfo(transfer.GetLocalFile());
 				attributes.SetFlags(56);

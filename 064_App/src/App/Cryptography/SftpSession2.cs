@@ -1546,8 +1546,8 @@ namespace App.Cryptography
             {
               response.ReadInt64();
             }
-            totalSpace = freeBlocks * blockSize;
-            availableSpace = blocks * blockSize;
+            totalSpace = blocks * blockSize;
+            availableSpace = freeBlocks * blockSize;
             operation.WriteCount = 11;
           }
           catch (SshException ex)
@@ -1581,8 +1581,8 @@ namespace App.Cryptography
             response.ReadInt64();
             response.ReadInt64();
             response.ReadInt32();
-            totalSpace = unusedBytes;
-            availableSpace = bytesOnDevice;
+            totalSpace = bytesOnDevice;
+            availableSpace = unusedBytes;
           }
           catch (SshException ex)
           {
@@ -2532,17 +2532,9 @@ namespace App.Cryptography
       SftpPacket packet = null;
       try
       {
-        if (protocolVersion >= 4)
-        {
-          packet = FileHelpers.CreateHeader((byte)10);
-          packet.WriteBinaryString(operation.ReadBuffer);
-        }
-        else
-        {
-          string path = FileHelpers.CombineRelative(windowsPaths, currentPath, operation.RemoteHost);
-          packet = FileHelpers.CreateHeader((byte)9);
-          packet.WriteEncodedString(path, SessionEncoding());
-        }
+        string path = FileHelpers.CombineRelative(windowsPaths, currentPath, operation.RemoteHost);
+        packet = FileHelpers.CreateHeader((byte)9);
+        packet.WriteEncodedString(path, SessionEncoding());
         SftpFileAttributes attributes = new SftpFileAttributes();
         LocalFileInfo localFile = new LocalFileInfo(operation.Password);
         attributes.SetFlags(56);
