@@ -11,6 +11,15 @@ namespace nsoftware.IPWorksSSH {
     
     public IPWorksSSHException(string message) : base(message) {
     }
+
+    public IPWorksSSHException(string message, Exception inner) : base(message, inner) {}
+
+    protected IPWorksSSHException(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) {}
+
+    /// <summary>
+    /// Takes the message of an engine SshException, so callers never see the engine type.
+    /// </summary>
+    internal IPWorksSSHException(SshException wrapped) : this(wrapped.GetMessage()) {}
   }
   
   /// <summary>
