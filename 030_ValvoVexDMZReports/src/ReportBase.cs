@@ -3047,7 +3047,7 @@ namespace ValvoVex.DMZ.Reports
 					104 + "' AND (folders0.FolderType IS NULL OR folders0.FolderType='" +
 					4 + "') ";
 				if (OrgID > -1)
-					sSQL += " AND folders.InstID='" + OrgID + "' ";
+					sSQL += " AND folders.InstID=" + OrgID + " ";
 				sSQL += " GROUP BY folders.InstID,folders.ID";
 				LogUtility.Log(LogLev.LogLevDebug, "sSQL=" + sSQL);
 				_MySQL.DoExec(sSQL, null);
@@ -3056,7 +3056,8 @@ namespace ValvoVex.DMZ.Reports
 				// cannot touch '110'. The pairs must move in this order: 4/104, then 7/107,
 				// 10/110, 19/119, 28/128. Each step rewrites the values the previous step
 				// produced, so changing the order or dropping the quotes would make two statements
-				// run with the same type pair.
+				// run with the same type pair. The organization id above goes in unquoted, so no
+				// Replace can turn it into another organization's.
 				sSQL = sSQL.Replace("'4'", "'7'");
 				sSQL = sSQL.Replace("'104'", "'107'");
 				LogUtility.Log(LogLev.LogLevDebug, "sSQL=" + sSQL);

@@ -114,6 +114,40 @@ namespace ValvoVex.DMZ.Reports.Tests
             }
         }
 
+        // The storage report including subfolders totals each organization's folders of a type 1xx with the
+        // files of its folders of type xx, one statement per type pair; organization 4's own 107 folder counts.
+        [Fact]
+        public void StorageIncludingSubfoldersTotalsOnlyItsOrganization()
+        {
+            using (var conn = Open())
+            {
+                Assert.True(conn.Connect(out string error), error);
+                foreach (var sql in new[]
+                {
+                    "DROP TABLE IF EXISTS folders, files, institutions",
+                    "CREATE TABLE institutions (ID INT, Name VARCHAR(50))",
+                    "CREATE TABLE folders (ID INT, InstID INT, ParentID INT, FolderPath VARCHAR(256), FolderType INT)",
+                    "CREATE TABLE files (ID INT, InstID INT, FolderID INT, FileSize BIGINT)",
+                    "INSERT INTO institutions VALUES (4, 'Org Four'), (7, 'Org Seven')",
+                    "INSERT INTO folders VALUES (1, 4, 0, '/Four', 107), (2, 4, 1, '/Four/a', 7), (3, 7, 0, '/Seven', 107), (4, 7, 3, '/Seven/a', 7)",
+                    "INSERT INTO files VALUES (1, 4, 2, 1048576), (2, 7, 4, 1048576)",
+                })
+                {
+                    Assert.True(conn.DoExec(sql), sql);
+                }
+
+                var report = new ReportBase { ReportType = ReportTypes.StorageByFolderIncludingSubFolders, OrgID = 4, OutputFormat = ReportOutputFormats.CSV };
+                report.AttachValvoVexTech(conn);
+                DataTable table = report.CreateReportAsDataTable("", true);
+                Assert.True(table != null, report.Error);
+                Assert.True(report.FormatReport(table, out string csv));
+                var lines = csv.Split(new[] { "\r\n" }, System.StringSplitOptions.None);
+                Assert.Equal(3, lines.Length);
+                Assert.StartsWith("\"Org Four\",\"/Four\",\"1\"", lines[1]);
+                Assert.StartsWith("\"Org Four\",\"/Four/a\",\"1\"", lines[2]);
+            }
+        }
+
         // Org 7930 is these tests'; its name holds markup characters.
         private static void AddMarkupOrg(DbConn conn)
         {
