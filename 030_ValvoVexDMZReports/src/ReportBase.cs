@@ -871,6 +871,7 @@ namespace ValvoVex.DMZ.Reports
 						ReportTitle = curVal;
 						break;
 					case "instid":
+					case "orgid":
 						if (curVal.Length > 0)
 						{
 							// instid is written to the field rather than the property. Setting the

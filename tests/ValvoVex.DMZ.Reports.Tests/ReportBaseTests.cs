@@ -29,7 +29,7 @@ namespace ValvoVex.DMZ.Reports.Tests
         [Fact]
         public void ATypeGivesItsCategoryAndNameAndTheDefinitionReadsBack()
         {
-            var report = new ReportBase { ReportType = ReportTypes.FileTransferByUserByMonth, OutputFormat = ReportOutputFormats.CSV };
+            var report = new ReportBase { ReportType = ReportTypes.FileTransferByUserByMonth, OrgID = 4, OutputFormat = ReportOutputFormats.CSV };
             Assert.Equal(ReportCategories.FileTransfer, report.ReportCategory);
             Assert.Equal("File Transfer - By User, By Month", report.ReportName);
 
@@ -37,6 +37,7 @@ namespace ValvoVex.DMZ.Reports.Tests
             Assert.True(loaded.LoadFromXML(report.XMLIdentity(true)));
             Assert.Equal(ReportTypes.FileTransferByUserByMonth, loaded.ReportType);
             Assert.Equal(ReportOutputFormats.CSV, loaded.OutputFormat);
+            Assert.Equal(4, loaded.OrgID);
 
             var securityTypes = ReportBase.ReportTypesAsXML(ReportCategories.Security);
             Assert.Contains("SecurityLockedOutUsersCurrent", securityTypes);
