@@ -1389,10 +1389,11 @@ namespace ValvoVex.DMZ.Reports
 
 					// CopyToDataTable throws on an empty row sequence, which is why sorting is
 					// done only when rows exist. Sorting uses the column's values as objects, so a
-					// column must hold comparable values of one type.
+					// column must hold comparable values of one type; database nulls compare with no
+					// value, so they go first (last when descending) and only the others are compared.
 					dt = isAscending 
-						? dataRows.OrderBy(x => x[sortField]).CopyToDataTable() 
-						: dataRows.OrderByDescending(x => x[sortField]).CopyToDataTable();
+						? dataRows.OrderBy(x => x[sortField] != DBNull.Value).ThenBy(x => x[sortField]).CopyToDataTable() 
+						: dataRows.OrderByDescending(x => x[sortField] != DBNull.Value).ThenByDescending(x => x[sortField]).CopyToDataTable();
 				}
 				
 				// The reader is closed only on success, because the failure branch has no reader.

@@ -82,6 +82,16 @@ namespace ValvoVex.DMZ.Reports.Tests
                 // formula is escaped.
                 Assert.StartsWith("\"Org Four\",\"alice\",\"Alice A\",\"Upload\",\"2\"", lines[1]);
                 Assert.StartsWith("\"Org Four\",\"bob\",\"'=Bob\",\"Download\",\"1\"", lines[2]);
+
+                // Sorted on a column that holds database nulls (a user the users table lacks has no
+                // real name): the nulls come first ascending and last descending.
+                Assert.True(conn.DoExec("INSERT INTO log (InstID, Username, LogTime, Action, XferSize, Error) VALUES (4, 'u3', '2026-01-07 10:00:00', 'file_upload', 1048576, 0)"));
+                foreach (var (ascending, order) in new[] { (true, "u3 bob alice"), (false, "alice bob u3") })
+                {
+                    table = report.CreateReportAsDataTable("Realname", ascending);
+                    Assert.True(table != null, report.Error);
+                    Assert.Equal(order, string.Join(" ", System.Linq.Enumerable.Select(table.Select(), r => r["Username"])));
+                }
             }
         }
 
