@@ -253,7 +253,7 @@ namespace Priveren.InstallUI
 
 
             // Debug message.
-            System.Windows.Forms.MessageBox.Show("Text panel size: " + iMinTextAreaWidth + " X " + 
+            System.Diagnostics.Debug.WriteLine("Text panel size: " + iMinTextAreaWidth + " X " + 
                 iMinTextAreaHeight + "\nButtons panel size: " + iButtonAreaWidth + " X " + iButtonAreaHeight + "\n");
 
             // Set the text area to be at least as wide as the button area.
@@ -271,7 +271,7 @@ namespace Priveren.InstallUI
             }
 
             // Debug message.
-            System.Windows.Forms.MessageBox.Show("Text panel size: " + iMinTextAreaWidth + " X " + 
+            System.Diagnostics.Debug.WriteLine("Text panel size: " + iMinTextAreaWidth + " X " + 
                 iMinTextAreaHeight + "\nButtons panel size: " + iButtonAreaWidth + " X " + iButtonAreaHeight + "\n");
 
             #endregion
@@ -420,7 +420,7 @@ namespace Priveren.InstallUI
                 mainFormTable.Controls.Add(buttonsPanel, 0, 1);
 
                 // Debug messages.
-                System.Windows.Forms.MessageBox.Show("Text panel size: " + textAreaPanel.Width + " X " + textAreaPanel.Height + 
+                System.Diagnostics.Debug.WriteLine("Text panel size: " + textAreaPanel.Width + " X " + textAreaPanel.Height + 
                     "\nButtons panel size: " + buttonsPanel.Width + " X " + buttonsPanel.Height + "\nTop panel size: " + 
                     mainFormTable.Width + " X " + mainFormTable.Height);
 
