@@ -1555,10 +1555,8 @@ namespace Priveren.InstallUtilsNoUI
                             }
                             catch (System.Exception e)
                             {
-                                // A failed update still returns 0; only the message shows that the
-                                // existing entry may not have changed.
                                 strErrorMsg = "The specified ISAPI filter already exists. Failed to update all attributes: " + e.ToString();
-                                return 0;
+                                return 2;
                             }
                             strErrorMsg = "The specified ISAPI filter already exists. All attributes have been updated.";
                             return 0;

@@ -75,5 +75,22 @@ namespace Priveren.InstallUtilsNoUI.Tests
             Assert.Equal(1, handlers.Count);
             Assert.Equal("GET,POST", ((XmlElement)handlers[0]).GetAttribute("verb"));
         }
+
+        [Fact]
+        public void AddISAPIFilter_UpdateThatCannotBeSaved_ReturnsError()
+        {
+            string dll = Path.Combine(root, "filter.dll");
+            File.WriteAllText(dll, "");
+            IIS7Utils utils = new IIS7Utils();
+            string err = "";
+            Assert.Equal(0, utils.IIS7AddISAPIFilter("3", "DMZFilter", 1, dll, ref err));
+
+            // Another program holds the configuration open for reading, so the update is not written.
+            using (new FileStream(appHost, FileMode.Open, FileAccess.Read, FileShare.Read))
+            {
+                Assert.NotEqual(0, utils.IIS7AddISAPIFilter("3", "DMZFilter", 0, dll, ref err));
+            }
+            Assert.Contains("Failed to update", err);
+        }
     }
 }
