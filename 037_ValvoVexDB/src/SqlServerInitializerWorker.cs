@@ -650,7 +650,8 @@ ORDER BY sys.columns.column_id", currenttable.TableName);
     sys.indexes.name as index_name,
     sys.columns.name as column_name,
     sys.indexes.is_unique,
-    sys.indexes.is_primary_key
+    sys.indexes.is_primary_key,
+    sys.index_columns.is_included_column
 FROM sys.tables
 LEFT JOIN sys.indexes ON sys.tables.object_id=sys.indexes.object_id
 LEFT JOIN sys.index_columns ON sys.indexes.object_id=sys.index_columns.object_id AND sys.indexes.index_id=sys.index_columns.index_id
@@ -686,7 +687,7 @@ ORDER BY sys.indexes.index_id,(CASE WHEN sys.index_columns.key_ordinal > 0 THEN 
                         }
                     }
 
-                    curindex.Columns.Add(rdr2.GetString(1));
+                    curindex.Columns.Add(rdr2.GetString(1), rdr2.GetBoolean(4));
                     curindex.IsUnique = rdr2.GetBoolean(2);
                     curindex.IsPrimary = rdr2.GetBoolean(3);
                 }
