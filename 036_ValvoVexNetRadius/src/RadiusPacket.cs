@@ -456,13 +456,13 @@ namespace ValvoVex.Net.Radius
             bool bSuccess = false;
 
             // Matching is done on AttrVendorID and AttrVendorType; the first Vendor-Specific
-            // attribute with that id and type wins.
+            // attribute with that id and type and a parsed vendor value wins.
             for (int i = 0; i < m_Attributes.Count; i++)
             {
                 if( ((RadiusAttribute)m_Attributes[i]).AttrType == AttrType_VendorSpecific )
                 {
                     RadiusAttribute attr = (RadiusAttribute)m_Attributes[i];
-                    if (attr.AttrVendorID==VendorID && attr.AttrVendorType==VendorType)
+                    if (attr.AttrVendorID==VendorID && attr.AttrVendorType==VendorType && attr.AttrVendorValue!=null)
                     {
                         Result = attr.AttrVendorValue;
                         bSuccess = true;
