@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
@@ -44,11 +45,13 @@ namespace ValvoVex.DMZ.KeyManagementService
 
 		private readonly Crosscutting.Contracts.Settings.WebfarmSettings _webfarmSettings;
 
-		public Dictionary<int, Task> EstimateTasks { get; } = new Dictionary<int, Task>();
-		public Dictionary<int, Task> RotationTasks { get; } = new Dictionary<int, Task>();
-		private readonly Dictionary<int, CancellationTokenSource> _estimationCancelTokenSources;
-		private readonly Dictionary<int, CancellationTokenSource> _rotationHaltTokenSources;
-		public Dictionary<int, IRotationSchedulerService> SchedulerServices;
+		// Concurrent dictionaries: API calls, schedule timers and finishing tasks of different orgs
+		// add and remove entries from their own threads at the same time.
+		public IDictionary<int, Task> EstimateTasks { get; } = new ConcurrentDictionary<int, Task>();
+		public IDictionary<int, Task> RotationTasks { get; } = new ConcurrentDictionary<int, Task>();
+		private readonly IDictionary<int, CancellationTokenSource> _estimationCancelTokenSources;
+		private readonly IDictionary<int, CancellationTokenSource> _rotationHaltTokenSources;
+		public IDictionary<int, IRotationSchedulerService> SchedulerServices;
 
 		private readonly ApplicationKeyRotationSchedule defaultSchedule = new ApplicationKeyRotationSchedule();
 
@@ -73,9 +76,9 @@ namespace ValvoVex.DMZ.KeyManagementService
 			_sleeper = timerProvider.CreateSleeper();
 			_auditLogEngine = auditLogEngine;
 			
-			_estimationCancelTokenSources = new Dictionary<int, CancellationTokenSource>();
-			_rotationHaltTokenSources = new Dictionary<int, CancellationTokenSource>();
-			SchedulerServices = new Dictionary<int, IRotationSchedulerService>();
+			_estimationCancelTokenSources = new ConcurrentDictionary<int, CancellationTokenSource>();
+			_rotationHaltTokenSources = new ConcurrentDictionary<int, CancellationTokenSource>();
+			SchedulerServices = new ConcurrentDictionary<int, IRotationSchedulerService>();
 
 			_notificationService = notificationService;
 			_schedulerFactory = schedulerFactory;
@@ -152,7 +155,7 @@ namespace ValvoVex.DMZ.KeyManagementService
 			_logger.Info("KeyRotationService.Shutdown: Shutting down any key rotation tasks...");
 
 			// The values are copied first because cancelled tasks remove their own entries in
-			// finally blocks, and changing a dictionary while enumerating it throws.
+			// finally blocks while Shutdown goes on.
 			foreach (var cancelSource in new List<CancellationTokenSource>(_estimationCancelTokenSources.Values))
 			{
 				cancelSource.Cancel();
