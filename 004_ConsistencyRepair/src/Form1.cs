@@ -201,6 +201,8 @@ namespace ConsistencyRepair
                                 var folderPath = ConvertCommandToDataFolderPath(commandargs[1]);
                                 var result = FileSystem.CreateDirectoryIfNotExists(folderPath);
                                 logger.LogMessage(LogLev.Info, string.Format("Create directory {0}, Error: {1}", commandargs[1], result.Error)); // cultlint:ignore - ok for tools
+                                if (!result.IsSuccessful)
+                                    throw new IOException(result.Error.Description);
                             });
                             break;
                         case "del":
@@ -210,6 +212,8 @@ namespace ConsistencyRepair
                                 var filePath = ConvertCommandToDataFilePath(commandargs[1]);
                                 var result = FileSystem.Delete(filePath);
                                 logger.LogMessage(LogLev.Info, string.Format("Delete file {0}, Error: {1}", commandargs[1], result.Error)); // cultlint:ignore - ok for tools
+                                if (!result.IsSuccessful)
+                                    throw new IOException(result.Error.Description);
                             });
                             break;
                         case "move":
@@ -220,6 +224,8 @@ namespace ConsistencyRepair
                                 var filePath2 = ConvertCommandToDataFilePath(commandargs[2]);
                                 var result = FileSystem.Move(filePath1, filePath2);
                                 logger.LogMessage(LogLev.Info, string.Format("Move file {0} to {1}, Error: {2}", commandargs[1], commandargs[2], result.Error)); // cultlint:ignore - ok for tools
+                                if (!result.IsSuccessful)
+                                    throw new IOException(result.Error.Description);
                             });
                             break;
                         case "rmdir":
@@ -229,6 +235,8 @@ namespace ConsistencyRepair
                                 var folderPath = ConvertCommandToDataFolderPath(commandargs[1]);
                                 var result = FileSystem.DeleteFolderWithContents(folderPath);
                                 logger.LogMessage(LogLev.Info, string.Format("Delete directory {0}, Error: {1}", commandargs[1], result.Error)); // cultlint:ignore - ok for tools
+                                if (!result.IsSuccessful)
+                                    throw new IOException(result.Error.Description);
                             });
                             break;
                         default:
@@ -376,8 +384,8 @@ namespace ConsistencyRepair
                         OpDelegate del = (OpDelegate)item.Tag;
                         try
                         {
-                            // The Error from the storage call is only written to the log. Only an
-                            // exception marks the item as "error" here.
+                            // A storage call's Error is written to the log and thrown, so it marks
+                            // the item as "error" here as an exception does.
                             del();
                             item.ImageKey = "ok";
                         }

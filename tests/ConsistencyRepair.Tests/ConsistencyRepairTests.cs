@@ -109,8 +109,9 @@ namespace ConsistencyRepair.Tests
                 TestProgram.RunMono(scheduler, "ConsistencyCheck.exe", "", Path.Combine(Root, "registry"), out _);
                 Assert.Contains("move \"5001|6|124\" \"5001|7|124\"", File.ReadAllText(Path.Combine(scheduler, "ConsistencyCheck.CRS")));
                 Assert.Contains("DELETE FROM files WHERE ID='126';", File.ReadAllText(Path.Combine(scheduler, "ConsistencyCheck.SQL")));
-                // A blank line in the file-store commands is passed over.
-                File.AppendAllText(Path.Combine(scheduler, "ConsistencyCheck.CRS"), "\r\n\r\n");
+                // A blank line in the file-store commands is passed over; a move of a file that is no longer
+                // there fails, and its error box (no caption) comes before Complete.
+                File.AppendAllText(Path.Combine(scheduler, "ConsistencyCheck.CRS"), "\r\n\r\nmove \"5001|6|125\" \"5001|7|125\"\r\n");
 
                 Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"));
                 if (Environment.GetEnvironmentVariable("DISPLAY") == null)
@@ -119,7 +120,7 @@ namespace ConsistencyRepair.Tests
                 try
                 {
                     domain.DoCallBack(RunForm);
-                    Assert.Equal("Complete", domain.GetData("captions"));
+                    Assert.Equal("|Complete", domain.GetData("captions"));
                 }
                 finally
                 {
