@@ -174,7 +174,7 @@ Module GarbageCollection
 
         End While
 
-        DeleteFileEntriesInQuery = LogLev.Info
+        DeleteFileEntriesInQuery = ThisErrcode
 
     End Function
 
@@ -253,6 +253,7 @@ Module GarbageCollection
         ' This local hides the module-level TotalDeleted, so partial files removed here are not
         ' part of the final summary count.
         Dim TotalDeleted As Integer = 0
+        DeletePartialFiles = LogLev.Info
 
         ' Total up the files to be deleted
         Sql = "SELECT ID,InstID,FolderID FROM Files WHERE (Deleted=1 OR " &
@@ -299,6 +300,7 @@ Module GarbageCollection
                 If siGlobs.objUtility.IsWorseThan(ThisErrcode, LogLev.Info) Then
                     MyMsg = $"{ModName}.{NameOf(DeletePartialFiles)}: Unable to delete file {FileObj}: {ErrorCode} {ErrorText}"
                     ShowMsg(MyMsg, LogLev.Error)
+                    DeletePartialFiles = LogLev.Error
                 Else
                     ' Delete file entries in Files table in DB
                     Sql = "DELETE FROM Files WHERE ID='" & FileID & "';"
@@ -321,8 +323,6 @@ Module GarbageCollection
                 ShowMsg(MyMsg)
             End If
         End If
-
-        DeletePartialFiles = LogLev.Info
     End Function
 
     ' ------------------------------------------------------------------------------------------

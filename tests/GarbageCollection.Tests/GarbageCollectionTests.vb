@@ -15,7 +15,7 @@ Public Class GarbageCollectionTests
     End Sub
 
     <Fact>
-    Public Sub GarbageCollection_DeletesFilesPastTheirFolderCleanTime()
+    Public Sub GarbageCollection_DeletesFilesPastTheirFolderCleanTime_AndFailsWhenOneCannotBeDeleted()
         Dim filesDir = Path.Combine(CStr(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Standard Networks\siLock").GetValue("NonWebBaseDir")), "Files", "7023", "702304")
         Using conn As New MySqlConnection("Server=localhost;Database=vvdmz;Uid=vvdmz;Pwd=;SslMode=None;")
             conn.Open()
@@ -39,6 +39,20 @@ Public Class GarbageCollectionTests
             Assert.Equal("702302", CStr(Exec(conn, "SELECT GROUP_CONCAT(ID) FROM files WHERE InstID=7023")))
             Assert.False(File.Exists(Path.Combine(filesDir, "702301")), output)
             Assert.True(File.Exists(Path.Combine(filesDir, "702302")))
+
+            ' An expired file that cannot be deleted (immutable) fails the run: no success marker.
+            Exec(conn, "INSERT INTO files (ID,InstID,FolderID,Name,FileSize,Deleted,UploadStamp) VALUES (702303,7023,702304,'kept.txt',4,0,TIMESTAMPADD(DAY,-40,NOW()))")
+            File.WriteAllText(Path.Combine(filesDir, "702303"), "kept")
+            TestProgram.Run(New Diagnostics.ProcessStartInfo("chattr", "+i """ & Path.Combine(filesDir, "702303") & """"))
+            Try
+                output = TestProgram.RunInFreshFolder(workDir, "GarbageCollection.exe")
+
+                Assert.Contains("FAILED TO DELETE", output)
+                Assert.False(File.Exists(Path.Combine(workDir, "GarbageCollection.ok")), output)
+                Assert.Equal("702302,702303", CStr(Exec(conn, "SELECT GROUP_CONCAT(ID ORDER BY ID) FROM files WHERE InstID=7023")))
+            Finally
+                TestProgram.Run(New Diagnostics.ProcessStartInfo("chattr", "-i """ & Path.Combine(filesDir, "702303") & """"))
+            End Try
         End Using
     End Sub
 
